@@ -1,0 +1,13 @@
+using System;
+using System.Web.Mvc;
+
+namespace Aras.Web.Client.Controllers
+{
+    public class ModulesController : Controller
+    {
+        public ActionResult Index(string view)
+        {
+            return View(view);
+        }
+    }
+}

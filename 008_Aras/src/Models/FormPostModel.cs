@@ -1,0 +1,10 @@
+namespace Models
+{
+	/// <summary>
+	/// Adds the form payload to the shared posted values.
+	/// </summary>
+	public class FormPostModel : BasePostModel
+	{
+		public string FormInfo { get; set; }
+	}
+}

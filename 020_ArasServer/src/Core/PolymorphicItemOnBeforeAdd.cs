@@ -1,0 +1,31 @@
+using System.Xml;
+
+using Aras.VisualBasic.CompilerServices;
+
+namespace Aras.Server.Core
+{
+	internal class PolymorphicItemOnBeforeAdd : CCProxy, IInternalMethod
+    {
+		internal PolymorphicItemOnBeforeAdd(CallContext callContext) : base(callContext)
+        {
+        }
+
+		/// <summary>
+		/// Direct add of a record of a polymorphic type is refused with a fault; other records
+		/// pass.
+		/// </summary>
+		private void IInternalMethod_Main(XmlDocument inDom, XmlDocument outDom, object eventData)
+        {
+			XmlElement notNullRequestItem = CCO.XML.GetNotNullRequestItem(inDom);
+			if (CCO.Utilities.ItemIsPolymorphic(notNullRequestItem))
+			{
+				XML.SetErrorMessage(outDom, FaultCodes.Aras_GeneralServerFault, CCO.ErrorLookup.Lookup("polymorphic_item_onBeforeAdd"));
+			}
+		}
+
+		void IInternalMethod.Main(XmlDocument inDom, XmlDocument outDom, object eventData)
+		{
+            IInternalMethod_Main(inDom, outDom, eventData);
+		}
+	}
+}

@@ -1,0 +1,994 @@
+namespace Aras.Webservices.TruCore {
+    using System.Web.Services;
+    using System.Web.Services.Protocols;
+    using System;
+    using System.Xml.Serialization;
+
+    public partial class Service : System.Web.Services.Protocols.SoapHttpClientProtocol {
+        
+        /// <summary>
+        /// Subscribers are kept as one immutable multicast delegate in field x. Every change builds
+        /// a new delegate and publishes it with a compare-and-swap, so two threads subscribing at
+        /// the same moment cannot overwrite each other's handler, and no lock is taken.
+        /// </summary>
+        public event GetCommunitiesCompletedEventHandler GetCommunitiesCompleted {
+            // Null and duplicate input: Combine with a null value returns the current list
+            // unchanged, so adding null does nothing. Adding the same handler twice puts it in the
+            // list twice, and it runs twice per completion.
+            add {
+                GetCommunitiesCompletedEventHandler GetCommunitiesCompletedEvent2;
+                // This first read is only a starting guess. If another thread changes x before the
+                // swap below, the loop runs again with the value the swap reports.
+                GetCommunitiesCompletedEvent2 = this.x;
+                GetCommunitiesCompletedEventHandler GetCommunitiesCompletedEvent3;
+                do {
+                    // Keep the value the new list is built from. The swap must compare against
+                    // this exact reference, not re-read x.
+                    GetCommunitiesCompletedEventHandler GetCommunitiesCompletedEvent1 = GetCommunitiesCompletedEvent2;
+                    // Combine never changes GetCommunitiesCompletedEvent1; it returns a new
+                    // delegate. Anything that read x earlier still holds the old, complete list
+                    // and can invoke it without seeing a half-built one.
+                    GetCommunitiesCompletedEvent3 = ((GetCommunitiesCompletedEventHandler)(System.Delegate.Combine(GetCommunitiesCompletedEvent1, value)));
+                    // The swap writes x only if x still holds GetCommunitiesCompletedEvent1, and
+                    // it always returns the value that was there. On success that is the same
+                    // reference, so the loop ends. On failure it is the newer list, which the next
+                    // pass builds on.
+                    GetCommunitiesCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.x, GetCommunitiesCompletedEvent3, GetCommunitiesCompletedEvent1);
+                }
+                while ((object)GetCommunitiesCompletedEvent2 != (object)GetCommunitiesCompletedEvent1);
+            }
+            // Removal takes out only the last occurrence of the handler. For example, with the
+            // list A, B, A, removing A leaves A, B. Removing a handler that is not subscribed, or
+            // null, leaves the list as it was.
+            remove {
+                GetCommunitiesCompletedEventHandler GetCommunitiesCompletedEvent2;
+                // As in add, a stale read here is corrected by the retry loop rather than by
+                // locking.
+                GetCommunitiesCompletedEvent2 = this.x;
+                GetCommunitiesCompletedEventHandler GetCommunitiesCompletedEvent3;
+                do {
+                    GetCommunitiesCompletedEventHandler GetCommunitiesCompletedEvent1 = GetCommunitiesCompletedEvent2;
+                    // When the last handler is removed, Remove returns null. Readers of x must
+                    // therefore allow for null whenever nobody is subscribed.
+                    GetCommunitiesCompletedEvent3 = ((GetCommunitiesCompletedEventHandler)(System.Delegate.Remove(GetCommunitiesCompletedEvent1, value)));
+                    // Whether the loop ends depends only on reference identity. The cast to object
+                    // in the condition below avoids the delegate equality operator, which compares
+                    // invocation lists. Two distinct delegates with equal lists would compare
+                    // equal, the loop would stop although the swap failed, and this removal would
+                    // be lost.
+                    GetCommunitiesCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.x, GetCommunitiesCompletedEvent3, GetCommunitiesCompletedEvent1);
+                }
+                while ((object)GetCommunitiesCompletedEvent2 != (object)GetCommunitiesCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Same lock-free pattern as GetCommunitiesCompleted, using field y. Both accessors must
+        /// read and swap the same field. If one of them names another event's field, subscriptions
+        /// would end up in the wrong list.
+        /// </summary>
+        public event GetPublicKeyCompletedEventHandler GetPublicKeyCompleted {
+            add {
+                GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent2;
+                // Snapshot of y. It may be out of date by the time of the swap, and the loop
+                // handles that.
+                GetPublicKeyCompletedEvent2 = this.y;
+                GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent3;
+                do {
+                    GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent1 = GetPublicKeyCompletedEvent2;
+                    // Builds a new list that holds the old handlers plus value. A null value gives
+                    // back GetPublicKeyCompletedEvent1 itself, and the swap then succeeds with no
+                    // change.
+                    GetPublicKeyCompletedEvent3 = ((GetPublicKeyCompletedEventHandler)(System.Delegate.Combine(GetPublicKeyCompletedEvent1, value)));
+                    // Publishes the new list only if y was not replaced in the meantime. The value
+                    // returned is what y held at the instant of the swap.
+                    GetPublicKeyCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.y, GetPublicKeyCompletedEvent3, GetPublicKeyCompletedEvent1);
+                }
+                while ((object)GetPublicKeyCompletedEvent2 != (object)GetPublicKeyCompletedEvent1);
+            }
+            // Retry loop for removal. Under contention it may run several times, but each pass
+            // does a bounded amount of work and some thread always makes progress.
+            remove {
+                GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent2;
+                GetPublicKeyCompletedEvent2 = this.y;
+                GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent3;
+                do {
+                    GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent1 = GetPublicKeyCompletedEvent2;
+                    // When value appears more than once, only its last occurrence is dropped, so a
+                    // handler added twice needs two removals.
+                    GetPublicKeyCompletedEvent3 = ((GetPublicKeyCompletedEventHandler)(System.Delegate.Remove(GetPublicKeyCompletedEvent1, value)));
+                    // A failed swap leaves y untouched. The list returned here becomes the base
+                    // for the next attempt, so a handler added by another thread in the meantime
+                    // is kept.
+                    GetPublicKeyCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.y, GetPublicKeyCompletedEvent3, GetPublicKeyCompletedEvent1);
+                }
+                while ((object)GetPublicKeyCompletedEvent2 != (object)GetPublicKeyCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field z holds the subscribers for GetServiceUserIdCompleted. The add and remove
+        /// accessors below follow the same compare-and-swap rules as the events above.
+        /// </summary>
+        public event GetServiceUserIdCompletedEventHandler GetServiceUserIdCompleted {
+            add {
+                GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent2;
+                // Initial read of z. Correctness does not depend on it being current.
+                GetServiceUserIdCompletedEvent2 = this.z;
+                GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent3;
+                do {
+                    GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent1 = GetServiceUserIdCompletedEvent2;
+                    // The old list in GetServiceUserIdCompletedEvent1 stays valid and unchanged,
+                    // so a completion raised concurrently sees either the list before or after
+                    // this subscription, never a mix.
+                    GetServiceUserIdCompletedEvent3 = ((GetServiceUserIdCompletedEventHandler)(System.Delegate.Combine(GetServiceUserIdCompletedEvent1, value)));
+                    // The loop ends only when the returned reference is the snapshot, meaning this
+                    // thread's list was the one stored.
+                    GetServiceUserIdCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.z, GetServiceUserIdCompletedEvent3, GetServiceUserIdCompletedEvent1);
+                }
+                while ((object)GetServiceUserIdCompletedEvent2 != (object)GetServiceUserIdCompletedEvent1);
+            }
+            // Unsubscribing a handler that was never added is harmless; the same list is written
+            // back.
+            remove {
+                GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent2;
+                GetServiceUserIdCompletedEvent2 = this.z;
+                GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent3;
+                do {
+                    GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent1 = GetServiceUserIdCompletedEvent2;
+                    // A null result here means no subscribers remain.
+                    GetServiceUserIdCompletedEvent3 = ((GetServiceUserIdCompletedEventHandler)(System.Delegate.Remove(GetServiceUserIdCompletedEvent1, value)));
+                    // Compare-and-swap against the snapshot. Any interleaving with another add or
+                    // remove makes this pass retry instead of losing the other change.
+                    GetServiceUserIdCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.z, GetServiceUserIdCompletedEvent3, GetServiceUserIdCompletedEvent1);
+                }
+                while ((object)GetServiceUserIdCompletedEvent2 != (object)GetServiceUserIdCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Subscribers for GetServiceUserPublicKeyCompleted live in field aa. The same field must
+        /// be used in the read, the ref argument and the comparand.
+        /// </summary>
+        public event GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompleted {
+            add {
+                GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent2;
+                // Snapshot of aa that the loop starts from.
+                GetServiceUserPublicKeyCompletedEvent2 = this.aa;
+                GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent3;
+                do {
+                    GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent1 = GetServiceUserPublicKeyCompletedEvent2;
+                    // The cast is needed because Combine is typed as returning Delegate. Combining
+                    // delegates of two different types throws, so only this handler type can be
+                    // added.
+                    GetServiceUserPublicKeyCompletedEvent3 = ((GetServiceUserPublicKeyCompletedEventHandler)(System.Delegate.Combine(GetServiceUserPublicKeyCompletedEvent1, value)));
+                    // If aa changed since the snapshot, nothing is written and the current value
+                    // comes back for another pass.
+                    GetServiceUserPublicKeyCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.aa, GetServiceUserPublicKeyCompletedEvent3, GetServiceUserPublicKeyCompletedEvent1);
+                }
+                while ((object)GetServiceUserPublicKeyCompletedEvent2 != (object)GetServiceUserPublicKeyCompletedEvent1);
+            }
+            // Removal mirrors add. It takes out the last matching occurrence, or does nothing when
+            // value is not present.
+            remove {
+                GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent2;
+                GetServiceUserPublicKeyCompletedEvent2 = this.aa;
+                GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent3;
+                do {
+                    GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent1 = GetServiceUserPublicKeyCompletedEvent2;
+                    GetServiceUserPublicKeyCompletedEvent3 = ((GetServiceUserPublicKeyCompletedEventHandler)(System.Delegate.Remove(GetServiceUserPublicKeyCompletedEvent1, value)));
+                    // The loop exits only on reference identity with the snapshot. An equal but
+                    // different delegate does not count as a successful swap.
+                    GetServiceUserPublicKeyCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.aa, GetServiceUserPublicKeyCompletedEvent3, GetServiceUserPublicKeyCompletedEvent1);
+                }
+                while ((object)GetServiceUserPublicKeyCompletedEvent2 != (object)GetServiceUserPublicKeyCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Subscribers for UpdatePublicKeyCompleted are kept in field ab and changed only through
+        /// the compare-and-swap loop below.
+        /// </summary>
+        public event UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompleted {
+            add {
+                UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent2;
+                // Starting value for the loop. A concurrent change before the swap only costs one
+                // more pass.
+                UpdatePublicKeyCompletedEvent2 = this.ab;
+                UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent3;
+                do {
+                    UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent1 = UpdatePublicKeyCompletedEvent2;
+                    // Adding the same handler again is not rejected. Both copies are kept in
+                    // order, and each completion calls the handler once per copy.
+                    UpdatePublicKeyCompletedEvent3 = ((UpdatePublicKeyCompletedEventHandler)(System.Delegate.Combine(UpdatePublicKeyCompletedEvent1, value)));
+                    // Atomic publish to ab. The return value is ab as it was just before the
+                    // attempt.
+                    UpdatePublicKeyCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ab, UpdatePublicKeyCompletedEvent3, UpdatePublicKeyCompletedEvent1);
+                }
+                while ((object)UpdatePublicKeyCompletedEvent2 != (object)UpdatePublicKeyCompletedEvent1);
+            }
+            // Unsubscribe with a retry loop. The loop ends as soon as this thread's result has
+            // been stored.
+            remove {
+                UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent2;
+                UpdatePublicKeyCompletedEvent2 = this.ab;
+                UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent3;
+                do {
+                    UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent1 = UpdatePublicKeyCompletedEvent2;
+                    // Removing null or an unknown handler yields the same list reference, so the
+                    // swap succeeds at once with nothing changed.
+                    UpdatePublicKeyCompletedEvent3 = ((UpdatePublicKeyCompletedEventHandler)(System.Delegate.Remove(UpdatePublicKeyCompletedEvent1, value)));
+                    // A lost race gives back the winner's list, and this removal is then applied
+                    // to that list.
+                    UpdatePublicKeyCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ab, UpdatePublicKeyCompletedEvent3, UpdatePublicKeyCompletedEvent1);
+                }
+                while ((object)UpdatePublicKeyCompletedEvent2 != (object)UpdatePublicKeyCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Subscribers for GetTransactionStatusCompleted are kept in field ac, using the same
+        /// lock-free add and remove.
+        /// </summary>
+        public event GetTransactionStatusCompletedEventHandler GetTransactionStatusCompleted {
+            add {
+                GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent2;
+                // The first read may be stale. Every later pass starts from the value the swap
+                // returned, not from a fresh read.
+                GetTransactionStatusCompletedEvent2 = this.ac;
+                GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent3;
+                do {
+                    GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent1 = GetTransactionStatusCompletedEvent2;
+                    // Builds a new invocation list. The delegate in
+                    // GetTransactionStatusCompletedEvent1 is never changed.
+                    GetTransactionStatusCompletedEvent3 = ((GetTransactionStatusCompletedEventHandler)(System.Delegate.Combine(GetTransactionStatusCompletedEvent1, value)));
+                    // Only stores the new list if ac still equals the snapshot, which prevents two
+                    // concurrent subscriptions from dropping each other.
+                    GetTransactionStatusCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ac, GetTransactionStatusCompletedEvent3, GetTransactionStatusCompletedEvent1);
+                }
+                while ((object)GetTransactionStatusCompletedEvent2 != (object)GetTransactionStatusCompletedEvent1);
+            }
+            // Removal keeps the order of the remaining handlers.
+            remove {
+                GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent2;
+                GetTransactionStatusCompletedEvent2 = this.ac;
+                GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent3;
+                do {
+                    GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent1 = GetTransactionStatusCompletedEvent2;
+                    // When the list shrinks to nothing, the result is null rather than an empty
+                    // delegate.
+                    GetTransactionStatusCompletedEvent3 = ((GetTransactionStatusCompletedEventHandler)(System.Delegate.Remove(GetTransactionStatusCompletedEvent1, value)));
+                    // Retries until this thread's removal is the one stored in ac.
+                    GetTransactionStatusCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ac, GetTransactionStatusCompletedEvent3, GetTransactionStatusCompletedEvent1);
+                }
+                while ((object)GetTransactionStatusCompletedEvent2 != (object)GetTransactionStatusCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field ad holds the subscribers for GetTransRecipientsStatusCompleted.
+        /// </summary>
+        public event GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompleted {
+            add {
+                GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent2;
+                // Snapshot of ad.
+                GetTransRecipientsStatusCompletedEvent2 = this.ad;
+                GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent3;
+                do {
+                    GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent1 = GetTransRecipientsStatusCompletedEvent2;
+                    // Combine(null, value) returns value, so the first subscription leaves ad
+                    // holding just that handler.
+                    GetTransRecipientsStatusCompletedEvent3 = ((GetTransRecipientsStatusCompletedEventHandler)(System.Delegate.Combine(GetTransRecipientsStatusCompletedEvent1, value)));
+                    // The compare-and-swap makes this read-modify-write atomic as a whole, even
+                    // though it is spread over several statements.
+                    GetTransRecipientsStatusCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ad, GetTransRecipientsStatusCompletedEvent3, GetTransRecipientsStatusCompletedEvent1);
+                }
+                while ((object)GetTransRecipientsStatusCompletedEvent2 != (object)GetTransRecipientsStatusCompletedEvent1);
+            }
+            // The removal loop matches the add loop, with Remove in place of Combine.
+            remove {
+                GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent2;
+                GetTransRecipientsStatusCompletedEvent2 = this.ad;
+                GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent3;
+                do {
+                    GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent1 = GetTransRecipientsStatusCompletedEvent2;
+                    // For example, with A, B, C stored, removing B leaves A, C, and removing D
+                    // leaves A, B, C.
+                    GetTransRecipientsStatusCompletedEvent3 = ((GetTransRecipientsStatusCompletedEventHandler)(System.Delegate.Remove(GetTransRecipientsStatusCompletedEvent1, value)));
+                    // Reference comparison after the swap decides whether to try again.
+                    GetTransRecipientsStatusCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ad, GetTransRecipientsStatusCompletedEvent3, GetTransRecipientsStatusCompletedEvent1);
+                }
+                while ((object)GetTransRecipientsStatusCompletedEvent2 != (object)GetTransRecipientsStatusCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Subscribers for GetTransRecipientsCompleted are stored in field ae.
+        /// </summary>
+        public event GetTransRecipientsCompletedEventHandler GetTransRecipientsCompleted {
+            add {
+                GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent2;
+                // A stale value here is corrected by the loop below.
+                GetTransRecipientsCompletedEvent2 = this.ae;
+                GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent3;
+                do {
+                    GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent1 = GetTransRecipientsCompletedEvent2;
+                    // Creates a new list holding the earlier handlers followed by value, so
+                    // handlers run in subscription order.
+                    GetTransRecipientsCompletedEvent3 = ((GetTransRecipientsCompletedEventHandler)(System.Delegate.Combine(GetTransRecipientsCompletedEvent1, value)));
+                    // Writes ae only if no other thread replaced it since the snapshot.
+                    GetTransRecipientsCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ae, GetTransRecipientsCompletedEvent3, GetTransRecipientsCompletedEvent1);
+                }
+                while ((object)GetTransRecipientsCompletedEvent2 != (object)GetTransRecipientsCompletedEvent1);
+            }
+            // Removing is also lock-free and safe to call from any thread at the same time as add.
+            remove {
+                GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent2;
+                GetTransRecipientsCompletedEvent2 = this.ae;
+                GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent3;
+                do {
+                    GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent1 = GetTransRecipientsCompletedEvent2;
+                    // Only the last occurrence of value is dropped.
+                    GetTransRecipientsCompletedEvent3 = ((GetTransRecipientsCompletedEventHandler)(System.Delegate.Remove(GetTransRecipientsCompletedEvent1, value)));
+                    // A failed swap returns the newer list, which becomes the base for the next
+                    // pass.
+                    GetTransRecipientsCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ae, GetTransRecipientsCompletedEvent3, GetTransRecipientsCompletedEvent1);
+                }
+                while ((object)GetTransRecipientsCompletedEvent2 != (object)GetTransRecipientsCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field af holds the subscribers for GetSenderTransStatusCompleted.
+        /// </summary>
+        public event GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompleted {
+            add {
+                GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent2;
+                // Snapshot used for the first attempt.
+                GetSenderTransStatusCompletedEvent2 = this.af;
+                GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent3;
+                do {
+                    GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent1 = GetSenderTransStatusCompletedEvent2;
+                    // A null value leaves the list unchanged.
+                    GetSenderTransStatusCompletedEvent3 = ((GetSenderTransStatusCompletedEventHandler)(System.Delegate.Combine(GetSenderTransStatusCompletedEvent1, value)));
+                    // The returned reference equals the snapshot only when the swap succeeded.
+                    GetSenderTransStatusCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.af, GetSenderTransStatusCompletedEvent3, GetSenderTransStatusCompletedEvent1);
+                }
+                while ((object)GetSenderTransStatusCompletedEvent2 != (object)GetSenderTransStatusCompletedEvent1);
+            }
+            // Removal under concurrency. A handler added by another thread during this loop is
+            // kept.
+            remove {
+                GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent2;
+                GetSenderTransStatusCompletedEvent2 = this.af;
+                GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent3;
+                do {
+                    GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent1 = GetSenderTransStatusCompletedEvent2;
+                    // Removing the only handler sets af to null.
+                    GetSenderTransStatusCompletedEvent3 = ((GetSenderTransStatusCompletedEventHandler)(System.Delegate.Remove(GetSenderTransStatusCompletedEvent1, value)));
+                    // The comparison below uses object identity so that a failed swap is never
+                    // taken for a success.
+                    GetSenderTransStatusCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.af, GetSenderTransStatusCompletedEvent3, GetSenderTransStatusCompletedEvent1);
+                }
+                while ((object)GetSenderTransStatusCompletedEvent2 != (object)GetSenderTransStatusCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field ag holds the subscribers for UpdateTransRecipientStatusCompleted.
+        /// </summary>
+        public event UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompleted {
+            add {
+                UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent2;
+                // Starting snapshot of ag.
+                UpdateTransRecipientStatusCompletedEvent2 = this.ag;
+                UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent3;
+                do {
+                    UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent1 = UpdateTransRecipientStatusCompletedEvent2;
+                    // Duplicates are allowed, and each copy is invoked.
+                    UpdateTransRecipientStatusCompletedEvent3 = ((UpdateTransRecipientStatusCompletedEventHandler)(System.Delegate.Combine(UpdateTransRecipientStatusCompletedEvent1, value)));
+                    // Publishes the new list only when ag still matches the snapshot.
+                    UpdateTransRecipientStatusCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ag, UpdateTransRecipientStatusCompletedEvent3, UpdateTransRecipientStatusCompletedEvent1);
+                }
+                while ((object)UpdateTransRecipientStatusCompletedEvent2 != (object)UpdateTransRecipientStatusCompletedEvent1);
+            }
+            // Unsubscribe loop, with the same rules as add.
+            remove {
+                UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent2;
+                UpdateTransRecipientStatusCompletedEvent2 = this.ag;
+                UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent3;
+                do {
+                    UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent1 = UpdateTransRecipientStatusCompletedEvent2;
+                    // Removing a handler that is not present leaves the list reference unchanged.
+                    UpdateTransRecipientStatusCompletedEvent3 = ((UpdateTransRecipientStatusCompletedEventHandler)(System.Delegate.Remove(UpdateTransRecipientStatusCompletedEvent1, value)));
+                    // Retries against the current value whenever another thread wins the race.
+                    UpdateTransRecipientStatusCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ag, UpdateTransRecipientStatusCompletedEvent3, UpdateTransRecipientStatusCompletedEvent1);
+                }
+                while ((object)UpdateTransRecipientStatusCompletedEvent2 != (object)UpdateTransRecipientStatusCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field ah holds the subscribers for CreateNewTransactionCompleted.
+        /// </summary>
+        public event CreateNewTransactionCompletedEventHandler CreateNewTransactionCompleted {
+            add {
+                CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent2;
+                // The snapshot may already be out of date, which the loop tolerates.
+                CreateNewTransactionCompletedEvent2 = this.ah;
+                CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent3;
+                do {
+                    CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent1 = CreateNewTransactionCompletedEvent2;
+                    // The old list stays intact for any reader holding it.
+                    CreateNewTransactionCompletedEvent3 = ((CreateNewTransactionCompletedEventHandler)(System.Delegate.Combine(CreateNewTransactionCompletedEvent1, value)));
+                    // Atomic swap. A lost race means another pass.
+                    CreateNewTransactionCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ah, CreateNewTransactionCompletedEvent3, CreateNewTransactionCompletedEvent1);
+                }
+                while ((object)CreateNewTransactionCompletedEvent2 != (object)CreateNewTransactionCompletedEvent1);
+            }
+            // Removal drops the last matching occurrence.
+            remove {
+                CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent2;
+                CreateNewTransactionCompletedEvent2 = this.ah;
+                CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent3;
+                do {
+                    CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent1 = CreateNewTransactionCompletedEvent2;
+                    // Null when no handlers remain.
+                    CreateNewTransactionCompletedEvent3 = ((CreateNewTransactionCompletedEventHandler)(System.Delegate.Remove(CreateNewTransactionCompletedEvent1, value)));
+                    // Loops until this thread's change has been stored.
+                    CreateNewTransactionCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ah, CreateNewTransactionCompletedEvent3, CreateNewTransactionCompletedEvent1);
+                }
+                while ((object)CreateNewTransactionCompletedEvent2 != (object)CreateNewTransactionCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field ai holds the subscribers for GetAvailableTransactionsCompleted.
+        /// </summary>
+        public event GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompleted {
+            add {
+                GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent2;
+                // Initial read of ai.
+                GetAvailableTransactionsCompletedEvent2 = this.ai;
+                GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent3;
+                do {
+                    GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent1 = GetAvailableTransactionsCompletedEvent2;
+                    // Appends value after the handlers already in the list.
+                    GetAvailableTransactionsCompletedEvent3 = ((GetAvailableTransactionsCompletedEventHandler)(System.Delegate.Combine(GetAvailableTransactionsCompletedEvent1, value)));
+                    // Stores the result only if ai is unchanged since the snapshot.
+                    GetAvailableTransactionsCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ai, GetAvailableTransactionsCompletedEvent3, GetAvailableTransactionsCompletedEvent1);
+                }
+                while ((object)GetAvailableTransactionsCompletedEvent2 != (object)GetAvailableTransactionsCompletedEvent1);
+            }
+            // Concurrent add and remove on this event both succeed, in some order.
+            remove {
+                GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent2;
+                GetAvailableTransactionsCompletedEvent2 = this.ai;
+                GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent3;
+                do {
+                    GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent1 = GetAvailableTransactionsCompletedEvent2;
+                    // For example, with A, A stored, removing A leaves a single A.
+                    GetAvailableTransactionsCompletedEvent3 = ((GetAvailableTransactionsCompletedEventHandler)(System.Delegate.Remove(GetAvailableTransactionsCompletedEvent1, value)));
+                    // Compare-and-swap with retry.
+                    GetAvailableTransactionsCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ai, GetAvailableTransactionsCompletedEvent3, GetAvailableTransactionsCompletedEvent1);
+                }
+                while ((object)GetAvailableTransactionsCompletedEvent2 != (object)GetAvailableTransactionsCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field aj holds the subscribers for UploadFileFTPCompleted.
+        /// </summary>
+        public event UploadFileFTPCompletedEventHandler UploadFileFTPCompleted {
+            add {
+                UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent2;
+                // Snapshot of aj.
+                UploadFileFTPCompletedEvent2 = this.aj;
+                UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent3;
+                do {
+                    UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent1 = UploadFileFTPCompletedEvent2;
+                    // Adding null does nothing.
+                    UploadFileFTPCompletedEvent3 = ((UploadFileFTPCompletedEventHandler)(System.Delegate.Combine(UploadFileFTPCompletedEvent1, value)));
+                    // Publishes only when aj still matches.
+                    UploadFileFTPCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.aj, UploadFileFTPCompletedEvent3, UploadFileFTPCompletedEvent1);
+                }
+                while ((object)UploadFileFTPCompletedEvent2 != (object)UploadFileFTPCompletedEvent1);
+            }
+            // Unsubscribe loop.
+            remove {
+                UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent2;
+                UploadFileFTPCompletedEvent2 = this.aj;
+                UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent3;
+                do {
+                    UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent1 = UploadFileFTPCompletedEvent2;
+                    // An unknown handler leaves the list as it is.
+                    UploadFileFTPCompletedEvent3 = ((UploadFileFTPCompletedEventHandler)(System.Delegate.Remove(UploadFileFTPCompletedEvent1, value)));
+                    // Retries when aj was changed by another thread.
+                    UploadFileFTPCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.aj, UploadFileFTPCompletedEvent3, UploadFileFTPCompletedEvent1);
+                }
+                while ((object)UploadFileFTPCompletedEvent2 != (object)UploadFileFTPCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field ak holds the subscribers for AsyncUploadFileFTPCompleted. This list is separate
+        /// from the one for UploadFileFTPCompleted.
+        /// </summary>
+        public event AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompleted {
+            add {
+                AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent2;
+                // Snapshot of ak.
+                AsyncUploadFileFTPCompletedEvent2 = this.ak;
+                AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent3;
+                do {
+                    AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent1 = AsyncUploadFileFTPCompletedEvent2;
+                    // Builds a new list, leaving the old one unchanged.
+                    AsyncUploadFileFTPCompletedEvent3 = ((AsyncUploadFileFTPCompletedEventHandler)(System.Delegate.Combine(AsyncUploadFileFTPCompletedEvent1, value)));
+                    // Atomic publish to ak.
+                    AsyncUploadFileFTPCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ak, AsyncUploadFileFTPCompletedEvent3, AsyncUploadFileFTPCompletedEvent1);
+                }
+                while ((object)AsyncUploadFileFTPCompletedEvent2 != (object)AsyncUploadFileFTPCompletedEvent1);
+            }
+            // Removal with the same retry rules.
+            remove {
+                AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent2;
+                AsyncUploadFileFTPCompletedEvent2 = this.ak;
+                AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent3;
+                do {
+                    AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent1 = AsyncUploadFileFTPCompletedEvent2;
+                    // Drops only the last occurrence.
+                    AsyncUploadFileFTPCompletedEvent3 = ((AsyncUploadFileFTPCompletedEventHandler)(System.Delegate.Remove(AsyncUploadFileFTPCompletedEvent1, value)));
+                    // Retries with the returned value after a lost race.
+                    AsyncUploadFileFTPCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ak, AsyncUploadFileFTPCompletedEvent3, AsyncUploadFileFTPCompletedEvent1);
+                }
+                while ((object)AsyncUploadFileFTPCompletedEvent2 != (object)AsyncUploadFileFTPCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field al holds the subscribers for GetStandardsCompleted.
+        /// </summary>
+        public event GetStandardsCompletedEventHandler GetStandardsCompleted {
+            add {
+                GetStandardsCompletedEventHandler GetStandardsCompletedEvent2;
+                // Snapshot of al.
+                GetStandardsCompletedEvent2 = this.al;
+                GetStandardsCompletedEventHandler GetStandardsCompletedEvent3;
+                do {
+                    GetStandardsCompletedEventHandler GetStandardsCompletedEvent1 = GetStandardsCompletedEvent2;
+                    // A duplicate handler would run twice.
+                    GetStandardsCompletedEvent3 = ((GetStandardsCompletedEventHandler)(System.Delegate.Combine(GetStandardsCompletedEvent1, value)));
+                    // Stores the list only if al is unchanged.
+                    GetStandardsCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.al, GetStandardsCompletedEvent3, GetStandardsCompletedEvent1);
+                }
+                while ((object)GetStandardsCompletedEvent2 != (object)GetStandardsCompletedEvent1);
+            }
+            // Unsubscribe loop.
+            remove {
+                GetStandardsCompletedEventHandler GetStandardsCompletedEvent2;
+                GetStandardsCompletedEvent2 = this.al;
+                GetStandardsCompletedEventHandler GetStandardsCompletedEvent3;
+                do {
+                    GetStandardsCompletedEventHandler GetStandardsCompletedEvent1 = GetStandardsCompletedEvent2;
+                    // Null once the last handler is removed.
+                    GetStandardsCompletedEvent3 = ((GetStandardsCompletedEventHandler)(System.Delegate.Remove(GetStandardsCompletedEvent1, value)));
+                    // Compare-and-swap with retry.
+                    GetStandardsCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.al, GetStandardsCompletedEvent3, GetStandardsCompletedEvent1);
+                }
+                while ((object)GetStandardsCompletedEvent2 != (object)GetStandardsCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field am holds the subscribers for GetStandardLinkCompleted.
+        /// </summary>
+        public event GetStandardLinkCompletedEventHandler GetStandardLinkCompleted {
+            add {
+                GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent2;
+                // Snapshot of am.
+                GetStandardLinkCompletedEvent2 = this.am;
+                GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent3;
+                do {
+                    GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent1 = GetStandardLinkCompletedEvent2;
+                    // Combine(null, value) returns value.
+                    GetStandardLinkCompletedEvent3 = ((GetStandardLinkCompletedEventHandler)(System.Delegate.Combine(GetStandardLinkCompletedEvent1, value)));
+                    // Atomic publish to am.
+                    GetStandardLinkCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.am, GetStandardLinkCompletedEvent3, GetStandardLinkCompletedEvent1);
+                }
+                while ((object)GetStandardLinkCompletedEvent2 != (object)GetStandardLinkCompletedEvent1);
+            }
+            // Removal loop.
+            remove {
+                GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent2;
+                GetStandardLinkCompletedEvent2 = this.am;
+                GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent3;
+                do {
+                    GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent1 = GetStandardLinkCompletedEvent2;
+                    // A missing handler leaves the list unchanged.
+                    GetStandardLinkCompletedEvent3 = ((GetStandardLinkCompletedEventHandler)(System.Delegate.Remove(GetStandardLinkCompletedEvent1, value)));
+                    // Retries when am changed under this thread.
+                    GetStandardLinkCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.am, GetStandardLinkCompletedEvent3, GetStandardLinkCompletedEvent1);
+                }
+                while ((object)GetStandardLinkCompletedEvent2 != (object)GetStandardLinkCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field an holds the subscribers for GetEmergencySendLinkCompleted.
+        /// </summary>
+        public event GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompleted {
+            add {
+                GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent2;
+                // Snapshot of an.
+                GetEmergencySendLinkCompletedEvent2 = this.an;
+                GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent3;
+                do {
+                    GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent1 = GetEmergencySendLinkCompletedEvent2;
+                    // The new list keeps subscription order.
+                    GetEmergencySendLinkCompletedEvent3 = ((GetEmergencySendLinkCompletedEventHandler)(System.Delegate.Combine(GetEmergencySendLinkCompletedEvent1, value)));
+                    // Publishes only when an matches the snapshot.
+                    GetEmergencySendLinkCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.an, GetEmergencySendLinkCompletedEvent3, GetEmergencySendLinkCompletedEvent1);
+                }
+                while ((object)GetEmergencySendLinkCompletedEvent2 != (object)GetEmergencySendLinkCompletedEvent1);
+            }
+            // Unsubscribe loop.
+            remove {
+                GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent2;
+                GetEmergencySendLinkCompletedEvent2 = this.an;
+                GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent3;
+                do {
+                    GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent1 = GetEmergencySendLinkCompletedEvent2;
+                    // Only the last occurrence of value is removed.
+                    GetEmergencySendLinkCompletedEvent3 = ((GetEmergencySendLinkCompletedEventHandler)(System.Delegate.Remove(GetEmergencySendLinkCompletedEvent1, value)));
+                    // Retries when the swap fails.
+                    GetEmergencySendLinkCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.an, GetEmergencySendLinkCompletedEvent3, GetEmergencySendLinkCompletedEvent1);
+                }
+                while ((object)GetEmergencySendLinkCompletedEvent2 != (object)GetEmergencySendLinkCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field ao holds the subscribers for GetOEMCompaniesCompleted.
+        /// </summary>
+        public event GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompleted {
+            add {
+                GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent2;
+                // Snapshot of ao.
+                GetOEMCompaniesCompletedEvent2 = this.ao;
+                GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent3;
+                do {
+                    GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent1 = GetOEMCompaniesCompletedEvent2;
+                    // Adding null does nothing.
+                    GetOEMCompaniesCompletedEvent3 = ((GetOEMCompaniesCompletedEventHandler)(System.Delegate.Combine(GetOEMCompaniesCompletedEvent1, value)));
+                    // Atomic publish to ao.
+                    GetOEMCompaniesCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ao, GetOEMCompaniesCompletedEvent3, GetOEMCompaniesCompletedEvent1);
+                }
+                while ((object)GetOEMCompaniesCompletedEvent2 != (object)GetOEMCompaniesCompletedEvent1);
+            }
+            // Removal loop.
+            remove {
+                GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent2;
+                GetOEMCompaniesCompletedEvent2 = this.ao;
+                GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent3;
+                do {
+                    GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent1 = GetOEMCompaniesCompletedEvent2;
+                    // Null when the list empties.
+                    GetOEMCompaniesCompletedEvent3 = ((GetOEMCompaniesCompletedEventHandler)(System.Delegate.Remove(GetOEMCompaniesCompletedEvent1, value)));
+                    // Compare-and-swap with retry.
+                    GetOEMCompaniesCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ao, GetOEMCompaniesCompletedEvent3, GetOEMCompaniesCompletedEvent1);
+                }
+                while ((object)GetOEMCompaniesCompletedEvent2 != (object)GetOEMCompaniesCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field ap holds the subscribers for GetOEMCompanyUsersCompleted.
+        /// </summary>
+        public event GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompleted {
+            add {
+                GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent2;
+                // Snapshot of ap.
+                GetOEMCompanyUsersCompletedEvent2 = this.ap;
+                GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent3;
+                do {
+                    GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent1 = GetOEMCompanyUsersCompletedEvent2;
+                    // New list, with the old one left unchanged.
+                    GetOEMCompanyUsersCompletedEvent3 = ((GetOEMCompanyUsersCompletedEventHandler)(System.Delegate.Combine(GetOEMCompanyUsersCompletedEvent1, value)));
+                    // Stores the list only if ap is unchanged.
+                    GetOEMCompanyUsersCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ap, GetOEMCompanyUsersCompletedEvent3, GetOEMCompanyUsersCompletedEvent1);
+                }
+                while ((object)GetOEMCompanyUsersCompletedEvent2 != (object)GetOEMCompanyUsersCompletedEvent1);
+            }
+            // Unsubscribe loop.
+            remove {
+                GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent2;
+                GetOEMCompanyUsersCompletedEvent2 = this.ap;
+                GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent3;
+                do {
+                    GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent1 = GetOEMCompanyUsersCompletedEvent2;
+                    // An unknown handler makes no change.
+                    GetOEMCompanyUsersCompletedEvent3 = ((GetOEMCompanyUsersCompletedEventHandler)(System.Delegate.Remove(GetOEMCompanyUsersCompletedEvent1, value)));
+                    // Retries after a lost race.
+                    GetOEMCompanyUsersCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ap, GetOEMCompanyUsersCompletedEvent3, GetOEMCompanyUsersCompletedEvent1);
+                }
+                while ((object)GetOEMCompanyUsersCompletedEvent2 != (object)GetOEMCompanyUsersCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field aq holds the subscribers for GetOEMCompDepartmentsCompleted.
+        /// </summary>
+        public event GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompleted {
+            add {
+                GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent2;
+                // Snapshot of aq.
+                GetOEMCompDepartmentsCompletedEvent2 = this.aq;
+                GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent3;
+                do {
+                    GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent1 = GetOEMCompDepartmentsCompletedEvent2;
+                    // Duplicates are kept.
+                    GetOEMCompDepartmentsCompletedEvent3 = ((GetOEMCompDepartmentsCompletedEventHandler)(System.Delegate.Combine(GetOEMCompDepartmentsCompletedEvent1, value)));
+                    // Atomic publish to aq.
+                    GetOEMCompDepartmentsCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.aq, GetOEMCompDepartmentsCompletedEvent3, GetOEMCompDepartmentsCompletedEvent1);
+                }
+                while ((object)GetOEMCompDepartmentsCompletedEvent2 != (object)GetOEMCompDepartmentsCompletedEvent1);
+            }
+            // Removal loop.
+            remove {
+                GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent2;
+                GetOEMCompDepartmentsCompletedEvent2 = this.aq;
+                GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent3;
+                do {
+                    GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent1 = GetOEMCompDepartmentsCompletedEvent2;
+                    // Drops the last occurrence only.
+                    GetOEMCompDepartmentsCompletedEvent3 = ((GetOEMCompDepartmentsCompletedEventHandler)(System.Delegate.Remove(GetOEMCompDepartmentsCompletedEvent1, value)));
+                    // Compare-and-swap with retry.
+                    GetOEMCompDepartmentsCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.aq, GetOEMCompDepartmentsCompletedEvent3, GetOEMCompDepartmentsCompletedEvent1);
+                }
+                while ((object)GetOEMCompDepartmentsCompletedEvent2 != (object)GetOEMCompDepartmentsCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field ar holds the subscribers for GetOEMCompDepartUsersCompleted.
+        /// </summary>
+        public event GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompleted {
+            add {
+                GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent2;
+                // Snapshot of ar.
+                GetOEMCompDepartUsersCompletedEvent2 = this.ar;
+                GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent3;
+                do {
+                    GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent1 = GetOEMCompDepartUsersCompletedEvent2;
+                    // Combine with null returns the other argument.
+                    GetOEMCompDepartUsersCompletedEvent3 = ((GetOEMCompDepartUsersCompletedEventHandler)(System.Delegate.Combine(GetOEMCompDepartUsersCompletedEvent1, value)));
+                    // Publishes only when ar still matches.
+                    GetOEMCompDepartUsersCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ar, GetOEMCompDepartUsersCompletedEvent3, GetOEMCompDepartUsersCompletedEvent1);
+                }
+                while ((object)GetOEMCompDepartUsersCompletedEvent2 != (object)GetOEMCompDepartUsersCompletedEvent1);
+            }
+            // Unsubscribe loop.
+            remove {
+                GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent2;
+                GetOEMCompDepartUsersCompletedEvent2 = this.ar;
+                GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent3;
+                do {
+                    GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent1 = GetOEMCompDepartUsersCompletedEvent2;
+                    // Null once no handlers remain.
+                    GetOEMCompDepartUsersCompletedEvent3 = ((GetOEMCompDepartUsersCompletedEventHandler)(System.Delegate.Remove(GetOEMCompDepartUsersCompletedEvent1, value)));
+                    // Retries when ar changed.
+                    GetOEMCompDepartUsersCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ar, GetOEMCompDepartUsersCompletedEvent3, GetOEMCompDepartUsersCompletedEvent1);
+                }
+                while ((object)GetOEMCompDepartUsersCompletedEvent2 != (object)GetOEMCompDepartUsersCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field at holds the subscribers for GetOEMCompLocationDetailsCompleted.
+        /// </summary>
+        public event GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompleted {
+            add {
+                GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent2;
+                // Snapshot of at.
+                GetOEMCompLocationDetailsCompletedEvent2 = this.at;
+                GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent3;
+                do {
+                    GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent1 = GetOEMCompLocationDetailsCompletedEvent2;
+                    // Builds a new list after the existing handlers.
+                    GetOEMCompLocationDetailsCompletedEvent3 = ((GetOEMCompLocationDetailsCompletedEventHandler)(System.Delegate.Combine(GetOEMCompLocationDetailsCompletedEvent1, value)));
+                    // Atomic publish to at.
+                    GetOEMCompLocationDetailsCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.at, GetOEMCompLocationDetailsCompletedEvent3, GetOEMCompLocationDetailsCompletedEvent1);
+                }
+                while ((object)GetOEMCompLocationDetailsCompletedEvent2 != (object)GetOEMCompLocationDetailsCompletedEvent1);
+            }
+            // Removal loop.
+            remove {
+                GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent2;
+                GetOEMCompLocationDetailsCompletedEvent2 = this.at;
+                GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent3;
+                do {
+                    GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent1 = GetOEMCompLocationDetailsCompletedEvent2;
+                    // A missing handler leaves the list unchanged.
+                    GetOEMCompLocationDetailsCompletedEvent3 = ((GetOEMCompLocationDetailsCompletedEventHandler)(System.Delegate.Remove(GetOEMCompLocationDetailsCompletedEvent1, value)));
+                    // Compare-and-swap with retry.
+                    GetOEMCompLocationDetailsCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.at, GetOEMCompLocationDetailsCompletedEvent3, GetOEMCompLocationDetailsCompletedEvent1);
+                }
+                while ((object)GetOEMCompLocationDetailsCompletedEvent2 != (object)GetOEMCompLocationDetailsCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field au holds the subscribers for GetCommonVNForLocationCompleted, using the same
+        /// lock-free pattern.
+        /// </summary>
+        public event GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompleted
+        {
+            add {
+                GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent2;
+                // Snapshot of au.
+                GetCommonVNForLocationCompletedEvent2 = this.au;
+                GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent3;
+                do
+                {
+                    GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent1 = GetCommonVNForLocationCompletedEvent2;
+                    // Adding null does nothing.
+                    GetCommonVNForLocationCompletedEvent3 = ((GetCommonVNForLocationCompletedEventHandler)(System.Delegate.Combine(GetCommonVNForLocationCompletedEvent1, value)));
+                    // Stores the list only if au is unchanged.
+                    GetCommonVNForLocationCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.au, GetCommonVNForLocationCompletedEvent3, GetCommonVNForLocationCompletedEvent1);
+                }
+                while ((object)GetCommonVNForLocationCompletedEvent2 != (object)GetCommonVNForLocationCompletedEvent1);
+            }
+            // Unsubscribe loop.
+            remove {
+                GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent2;
+                GetCommonVNForLocationCompletedEvent2 = this.au;
+                GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent3;
+                do
+                {
+                    GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent1 = GetCommonVNForLocationCompletedEvent2;
+                    // Only the last occurrence is removed.
+                    GetCommonVNForLocationCompletedEvent3 = ((GetCommonVNForLocationCompletedEventHandler)(System.Delegate.Remove(GetCommonVNForLocationCompletedEvent1, value)));
+                    // Retries after a lost race.
+                    GetCommonVNForLocationCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.au, GetCommonVNForLocationCompletedEvent3, GetCommonVNForLocationCompletedEvent1);
+                }
+                while ((object)GetCommonVNForLocationCompletedEvent2 != (object)GetCommonVNForLocationCompletedEvent1);
+            }
+        }
+
+        /// <summary>
+        /// Field av holds the subscribers for GetRecipientVNDetailsCompleted.
+        /// </summary>
+        public event GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompleted {
+            add {
+                GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent2;
+                // Snapshot of av.
+                GetRecipientVNDetailsCompletedEvent2 = this.av;
+                GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent3;
+                do {
+                    GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent1 = GetRecipientVNDetailsCompletedEvent2;
+                    // Duplicates run once per copy.
+                    GetRecipientVNDetailsCompletedEvent3 = ((GetRecipientVNDetailsCompletedEventHandler)(System.Delegate.Combine(GetRecipientVNDetailsCompletedEvent1, value)));
+                    // Atomic publish to av.
+                    GetRecipientVNDetailsCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.av, GetRecipientVNDetailsCompletedEvent3, GetRecipientVNDetailsCompletedEvent1);
+                }
+                while ((object)GetRecipientVNDetailsCompletedEvent2 != (object)GetRecipientVNDetailsCompletedEvent1);
+            }
+            // Removal loop.
+            remove {
+                GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent2;
+                GetRecipientVNDetailsCompletedEvent2 = this.av;
+                GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent3;
+                do {
+                    GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent1 = GetRecipientVNDetailsCompletedEvent2;
+                    // Null when the list empties.
+                    GetRecipientVNDetailsCompletedEvent3 = ((GetRecipientVNDetailsCompletedEventHandler)(System.Delegate.Remove(GetRecipientVNDetailsCompletedEvent1, value)));
+                    // Compare-and-swap with retry.
+                    GetRecipientVNDetailsCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.av, GetRecipientVNDetailsCompletedEvent3, GetRecipientVNDetailsCompletedEvent1);
+                }
+                while ((object)GetRecipientVNDetailsCompletedEvent2 != (object)GetRecipientVNDetailsCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field aw holds the subscribers for GetTransactionReferenceNumberCompleted.
+        /// </summary>
+        public event GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompleted {
+            add {
+                GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent2;
+                // Snapshot of aw.
+                GetTransactionReferenceNumberCompletedEvent2 = this.aw;
+                GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent3;
+                do {
+                    GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent1 = GetTransactionReferenceNumberCompletedEvent2;
+                    // New list, with the old one left unchanged.
+                    GetTransactionReferenceNumberCompletedEvent3 = ((GetTransactionReferenceNumberCompletedEventHandler)(System.Delegate.Combine(GetTransactionReferenceNumberCompletedEvent1, value)));
+                    // Publishes only when aw matches the snapshot.
+                    GetTransactionReferenceNumberCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.aw, GetTransactionReferenceNumberCompletedEvent3, GetTransactionReferenceNumberCompletedEvent1);
+                }
+                while ((object)GetTransactionReferenceNumberCompletedEvent2 != (object)GetTransactionReferenceNumberCompletedEvent1);
+            }
+            // Unsubscribe loop.
+            remove {
+                GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent2;
+                GetTransactionReferenceNumberCompletedEvent2 = this.aw;
+                GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent3;
+                do {
+                    GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent1 = GetTransactionReferenceNumberCompletedEvent2;
+                    // An unknown handler makes no change.
+                    GetTransactionReferenceNumberCompletedEvent3 = ((GetTransactionReferenceNumberCompletedEventHandler)(System.Delegate.Remove(GetTransactionReferenceNumberCompletedEvent1, value)));
+                    // Retries when the swap fails.
+                    GetTransactionReferenceNumberCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.aw, GetTransactionReferenceNumberCompletedEvent3, GetTransactionReferenceNumberCompletedEvent1);
+                }
+                while ((object)GetTransactionReferenceNumberCompletedEvent2 != (object)GetTransactionReferenceNumberCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field ax holds the subscribers for UpdateDepartmentCompleted.
+        /// </summary>
+        public event UpdateDepartmentCompletedEventHandler UpdateDepartmentCompleted {
+            add {
+                UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent2;
+                // Snapshot of ax.
+                UpdateDepartmentCompletedEvent2 = this.ax;
+                UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent3;
+                do {
+                    UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent1 = UpdateDepartmentCompletedEvent2;
+                    // Combine with null returns the list unchanged.
+                    UpdateDepartmentCompletedEvent3 = ((UpdateDepartmentCompletedEventHandler)(System.Delegate.Combine(UpdateDepartmentCompletedEvent1, value)));
+                    // Atomic publish to ax.
+                    UpdateDepartmentCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ax, UpdateDepartmentCompletedEvent3, UpdateDepartmentCompletedEvent1);
+                }
+                while ((object)UpdateDepartmentCompletedEvent2 != (object)UpdateDepartmentCompletedEvent1);
+            }
+            // Removal loop.
+            remove {
+                UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent2;
+                UpdateDepartmentCompletedEvent2 = this.ax;
+                UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent3;
+                do {
+                    UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent1 = UpdateDepartmentCompletedEvent2;
+                    // Drops the last occurrence only.
+                    UpdateDepartmentCompletedEvent3 = ((UpdateDepartmentCompletedEventHandler)(System.Delegate.Remove(UpdateDepartmentCompletedEvent1, value)));
+                    // Compare-and-swap with retry.
+                    UpdateDepartmentCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ax, UpdateDepartmentCompletedEvent3, UpdateDepartmentCompletedEvent1);
+                }
+                while ((object)UpdateDepartmentCompletedEvent2 != (object)UpdateDepartmentCompletedEvent1);
+            }
+        }
+        
+        /// <summary>
+        /// Field ay holds the subscribers for AddDepartmentToCompanyCompleted.
+        /// </summary>
+        public event AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompleted {
+            add {
+                AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent2;
+                // Snapshot of ay.
+                AddDepartmentToCompanyCompletedEvent2 = this.ay;
+                AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent3;
+                do {
+                    AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent1 = AddDepartmentToCompanyCompletedEvent2;
+                    // Appends value in subscription order.
+                    AddDepartmentToCompanyCompletedEvent3 = ((AddDepartmentToCompanyCompletedEventHandler)(System.Delegate.Combine(AddDepartmentToCompanyCompletedEvent1, value)));
+                    // Stores the list only if ay is unchanged.
+                    AddDepartmentToCompanyCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ay, AddDepartmentToCompanyCompletedEvent3, AddDepartmentToCompanyCompletedEvent1);
+                }
+                while ((object)AddDepartmentToCompanyCompletedEvent2 != (object)AddDepartmentToCompanyCompletedEvent1);
+            }
+            // Unsubscribe loop.
+            remove {
+                AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent2;
+                AddDepartmentToCompanyCompletedEvent2 = this.ay;
+                AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent3;
+                do {
+                    AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent1 = AddDepartmentToCompanyCompletedEvent2;
+                    // Null once the last handler is removed.
+                    AddDepartmentToCompanyCompletedEvent3 = ((AddDepartmentToCompanyCompletedEventHandler)(System.Delegate.Remove(AddDepartmentToCompanyCompletedEvent1, value)));
+                    // Retries against the current value after a lost race.
+                    AddDepartmentToCompanyCompletedEvent2 = System.Threading.Interlocked.CompareExchange(ref this.ay, AddDepartmentToCompanyCompletedEvent3, AddDepartmentToCompanyCompletedEvent1);
+                }
+                while ((object)AddDepartmentToCompanyCompletedEvent2 != (object)AddDepartmentToCompanyCompletedEvent1);
+            }
+        }
+    }
+}
