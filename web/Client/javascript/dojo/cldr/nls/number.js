@@ -1,0 +1,9 @@
+define({ root:
+{
+	"scientificFormat": "#E0",
+	"infinity": "∞",
+	"list": ";",
+	"percentSign": "%"
+},
+	"ru": true
+});

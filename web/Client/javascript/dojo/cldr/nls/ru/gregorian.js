@@ -1,0 +1,5 @@
+define({
+	"field-weekday": "День недели",
+	"field-era": "Эра",
+	"field-year": "Год"
+});
