@@ -1,0 +1,9 @@
+using System.Net;
+
+namespace Aras.Net
+{
+	public interface ICookieContainerProvider
+	{
+		CookieContainer CookieContainer { get; }
+	}
+}
