@@ -6,6 +6,60 @@ namespace Aras.Webservices.TruCore {
 
     public partial class Service : System.Web.Services.Protocols.SoapHttpClientProtocol {
         
+        private GetCommunitiesCompletedEventHandler x;
+        
+        private GetPublicKeyCompletedEventHandler y;
+        
+        private GetServiceUserIdCompletedEventHandler z;
+        
+        private GetServiceUserPublicKeyCompletedEventHandler aa;
+        
+        private UpdatePublicKeyCompletedEventHandler ab;
+        
+        private GetTransactionStatusCompletedEventHandler ac;
+        
+        private GetTransRecipientsStatusCompletedEventHandler ad;
+        
+        private GetTransRecipientsCompletedEventHandler ae;
+        
+        private GetSenderTransStatusCompletedEventHandler af;
+        
+        private UpdateTransRecipientStatusCompletedEventHandler ag;
+        
+        private CreateNewTransactionCompletedEventHandler ah;
+        
+        private GetAvailableTransactionsCompletedEventHandler ai;
+        
+        private UploadFileFTPCompletedEventHandler aj;
+        
+        private AsyncUploadFileFTPCompletedEventHandler ak;
+        
+        private GetStandardsCompletedEventHandler al;
+        
+        private GetStandardLinkCompletedEventHandler am;
+        
+        private GetEmergencySendLinkCompletedEventHandler an;
+        
+        private GetOEMCompaniesCompletedEventHandler ao;
+        
+        private GetOEMCompanyUsersCompletedEventHandler ap;
+        
+        private GetOEMCompDepartmentsCompletedEventHandler aq;
+        
+        private GetOEMCompDepartUsersCompletedEventHandler ar;
+        
+        private GetOEMCompLocationDetailsCompletedEventHandler at;
+        
+        private GetCommonVNForLocationCompletedEventHandler au;
+        
+        private GetRecipientVNDetailsCompletedEventHandler av;
+        
+        private GetTransactionReferenceNumberCompletedEventHandler aw;
+        
+        private UpdateDepartmentCompletedEventHandler ax;
+        
+        private AddDepartmentToCompanyCompletedEventHandler ay;
+        
         /// <summary>
         /// Subscribers are kept as one immutable multicast delegate in field x. Every change builds
         /// a new delegate and publishes it with a compare-and-swap, so two threads subscribing at
@@ -21,10 +75,11 @@ namespace Aras.Webservices.TruCore {
                 // swap below, the loop runs again with the value the swap reports.
                 GetCommunitiesCompletedEvent2 = this.x;
                 GetCommunitiesCompletedEventHandler GetCommunitiesCompletedEvent3;
+                GetCommunitiesCompletedEventHandler GetCommunitiesCompletedEvent1;
                 do {
                     // Keep the value the new list is built from. The swap must compare against
                     // this exact reference, not re-read x.
-                    GetCommunitiesCompletedEventHandler GetCommunitiesCompletedEvent1 = GetCommunitiesCompletedEvent2;
+                    GetCommunitiesCompletedEvent1 = GetCommunitiesCompletedEvent2;
                     // Combine never changes GetCommunitiesCompletedEvent1; it returns a new
                     // delegate. Anything that read x earlier still holds the old, complete list
                     // and can invoke it without seeing a half-built one.
@@ -46,8 +101,9 @@ namespace Aras.Webservices.TruCore {
                 // locking.
                 GetCommunitiesCompletedEvent2 = this.x;
                 GetCommunitiesCompletedEventHandler GetCommunitiesCompletedEvent3;
+                GetCommunitiesCompletedEventHandler GetCommunitiesCompletedEvent1;
                 do {
-                    GetCommunitiesCompletedEventHandler GetCommunitiesCompletedEvent1 = GetCommunitiesCompletedEvent2;
+                    GetCommunitiesCompletedEvent1 = GetCommunitiesCompletedEvent2;
                     // When the last handler is removed, Remove returns null. Readers of x must
                     // therefore allow for null whenever nobody is subscribed.
                     GetCommunitiesCompletedEvent3 = ((GetCommunitiesCompletedEventHandler)(System.Delegate.Remove(GetCommunitiesCompletedEvent1, value)));
@@ -74,8 +130,9 @@ namespace Aras.Webservices.TruCore {
                 // handles that.
                 GetPublicKeyCompletedEvent2 = this.y;
                 GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent3;
+                GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent1;
                 do {
-                    GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent1 = GetPublicKeyCompletedEvent2;
+                    GetPublicKeyCompletedEvent1 = GetPublicKeyCompletedEvent2;
                     // Builds a new list that holds the old handlers plus value. A null value gives
                     // back GetPublicKeyCompletedEvent1 itself, and the swap then succeeds with no
                     // change.
@@ -92,8 +149,9 @@ namespace Aras.Webservices.TruCore {
                 GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent2;
                 GetPublicKeyCompletedEvent2 = this.y;
                 GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent3;
+                GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent1;
                 do {
-                    GetPublicKeyCompletedEventHandler GetPublicKeyCompletedEvent1 = GetPublicKeyCompletedEvent2;
+                    GetPublicKeyCompletedEvent1 = GetPublicKeyCompletedEvent2;
                     // When value appears more than once, only its last occurrence is dropped, so a
                     // handler added twice needs two removals.
                     GetPublicKeyCompletedEvent3 = ((GetPublicKeyCompletedEventHandler)(System.Delegate.Remove(GetPublicKeyCompletedEvent1, value)));
@@ -116,8 +174,9 @@ namespace Aras.Webservices.TruCore {
                 // Initial read of z. Correctness does not depend on it being current.
                 GetServiceUserIdCompletedEvent2 = this.z;
                 GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent3;
+                GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent1;
                 do {
-                    GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent1 = GetServiceUserIdCompletedEvent2;
+                    GetServiceUserIdCompletedEvent1 = GetServiceUserIdCompletedEvent2;
                     // The old list in GetServiceUserIdCompletedEvent1 stays valid and unchanged,
                     // so a completion raised concurrently sees either the list before or after
                     // this subscription, never a mix.
@@ -134,8 +193,9 @@ namespace Aras.Webservices.TruCore {
                 GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent2;
                 GetServiceUserIdCompletedEvent2 = this.z;
                 GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent3;
+                GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent1;
                 do {
-                    GetServiceUserIdCompletedEventHandler GetServiceUserIdCompletedEvent1 = GetServiceUserIdCompletedEvent2;
+                    GetServiceUserIdCompletedEvent1 = GetServiceUserIdCompletedEvent2;
                     // A null result here means no subscribers remain.
                     GetServiceUserIdCompletedEvent3 = ((GetServiceUserIdCompletedEventHandler)(System.Delegate.Remove(GetServiceUserIdCompletedEvent1, value)));
                     // Compare-and-swap against the snapshot. Any interleaving with another add or
@@ -156,8 +216,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of aa that the loop starts from.
                 GetServiceUserPublicKeyCompletedEvent2 = this.aa;
                 GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent3;
+                GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent1;
                 do {
-                    GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent1 = GetServiceUserPublicKeyCompletedEvent2;
+                    GetServiceUserPublicKeyCompletedEvent1 = GetServiceUserPublicKeyCompletedEvent2;
                     // The cast is needed because Combine is typed as returning Delegate. Combining
                     // delegates of two different types throws, so only this handler type can be
                     // added.
@@ -174,8 +235,9 @@ namespace Aras.Webservices.TruCore {
                 GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent2;
                 GetServiceUserPublicKeyCompletedEvent2 = this.aa;
                 GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent3;
+                GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent1;
                 do {
-                    GetServiceUserPublicKeyCompletedEventHandler GetServiceUserPublicKeyCompletedEvent1 = GetServiceUserPublicKeyCompletedEvent2;
+                    GetServiceUserPublicKeyCompletedEvent1 = GetServiceUserPublicKeyCompletedEvent2;
                     GetServiceUserPublicKeyCompletedEvent3 = ((GetServiceUserPublicKeyCompletedEventHandler)(System.Delegate.Remove(GetServiceUserPublicKeyCompletedEvent1, value)));
                     // The loop exits only on reference identity with the snapshot. An equal but
                     // different delegate does not count as a successful swap.
@@ -196,8 +258,9 @@ namespace Aras.Webservices.TruCore {
                 // more pass.
                 UpdatePublicKeyCompletedEvent2 = this.ab;
                 UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent3;
+                UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent1;
                 do {
-                    UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent1 = UpdatePublicKeyCompletedEvent2;
+                    UpdatePublicKeyCompletedEvent1 = UpdatePublicKeyCompletedEvent2;
                     // Adding the same handler again is not rejected. Both copies are kept in
                     // order, and each completion calls the handler once per copy.
                     UpdatePublicKeyCompletedEvent3 = ((UpdatePublicKeyCompletedEventHandler)(System.Delegate.Combine(UpdatePublicKeyCompletedEvent1, value)));
@@ -213,8 +276,9 @@ namespace Aras.Webservices.TruCore {
                 UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent2;
                 UpdatePublicKeyCompletedEvent2 = this.ab;
                 UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent3;
+                UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent1;
                 do {
-                    UpdatePublicKeyCompletedEventHandler UpdatePublicKeyCompletedEvent1 = UpdatePublicKeyCompletedEvent2;
+                    UpdatePublicKeyCompletedEvent1 = UpdatePublicKeyCompletedEvent2;
                     // Removing null or an unknown handler yields the same list reference, so the
                     // swap succeeds at once with nothing changed.
                     UpdatePublicKeyCompletedEvent3 = ((UpdatePublicKeyCompletedEventHandler)(System.Delegate.Remove(UpdatePublicKeyCompletedEvent1, value)));
@@ -237,8 +301,9 @@ namespace Aras.Webservices.TruCore {
                 // returned, not from a fresh read.
                 GetTransactionStatusCompletedEvent2 = this.ac;
                 GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent3;
+                GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent1;
                 do {
-                    GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent1 = GetTransactionStatusCompletedEvent2;
+                    GetTransactionStatusCompletedEvent1 = GetTransactionStatusCompletedEvent2;
                     // Builds a new invocation list. The delegate in
                     // GetTransactionStatusCompletedEvent1 is never changed.
                     GetTransactionStatusCompletedEvent3 = ((GetTransactionStatusCompletedEventHandler)(System.Delegate.Combine(GetTransactionStatusCompletedEvent1, value)));
@@ -253,8 +318,9 @@ namespace Aras.Webservices.TruCore {
                 GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent2;
                 GetTransactionStatusCompletedEvent2 = this.ac;
                 GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent3;
+                GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent1;
                 do {
-                    GetTransactionStatusCompletedEventHandler GetTransactionStatusCompletedEvent1 = GetTransactionStatusCompletedEvent2;
+                    GetTransactionStatusCompletedEvent1 = GetTransactionStatusCompletedEvent2;
                     // When the list shrinks to nothing, the result is null rather than an empty
                     // delegate.
                     GetTransactionStatusCompletedEvent3 = ((GetTransactionStatusCompletedEventHandler)(System.Delegate.Remove(GetTransactionStatusCompletedEvent1, value)));
@@ -274,8 +340,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of ad.
                 GetTransRecipientsStatusCompletedEvent2 = this.ad;
                 GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent3;
+                GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent1;
                 do {
-                    GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent1 = GetTransRecipientsStatusCompletedEvent2;
+                    GetTransRecipientsStatusCompletedEvent1 = GetTransRecipientsStatusCompletedEvent2;
                     // Combine(null, value) returns value, so the first subscription leaves ad
                     // holding just that handler.
                     GetTransRecipientsStatusCompletedEvent3 = ((GetTransRecipientsStatusCompletedEventHandler)(System.Delegate.Combine(GetTransRecipientsStatusCompletedEvent1, value)));
@@ -290,8 +357,9 @@ namespace Aras.Webservices.TruCore {
                 GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent2;
                 GetTransRecipientsStatusCompletedEvent2 = this.ad;
                 GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent3;
+                GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent1;
                 do {
-                    GetTransRecipientsStatusCompletedEventHandler GetTransRecipientsStatusCompletedEvent1 = GetTransRecipientsStatusCompletedEvent2;
+                    GetTransRecipientsStatusCompletedEvent1 = GetTransRecipientsStatusCompletedEvent2;
                     // For example, with A, B, C stored, removing B leaves A, C, and removing D
                     // leaves A, B, C.
                     GetTransRecipientsStatusCompletedEvent3 = ((GetTransRecipientsStatusCompletedEventHandler)(System.Delegate.Remove(GetTransRecipientsStatusCompletedEvent1, value)));
@@ -311,8 +379,9 @@ namespace Aras.Webservices.TruCore {
                 // A stale value here is corrected by the loop below.
                 GetTransRecipientsCompletedEvent2 = this.ae;
                 GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent3;
+                GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent1;
                 do {
-                    GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent1 = GetTransRecipientsCompletedEvent2;
+                    GetTransRecipientsCompletedEvent1 = GetTransRecipientsCompletedEvent2;
                     // Creates a new list holding the earlier handlers followed by value, so
                     // handlers run in subscription order.
                     GetTransRecipientsCompletedEvent3 = ((GetTransRecipientsCompletedEventHandler)(System.Delegate.Combine(GetTransRecipientsCompletedEvent1, value)));
@@ -326,8 +395,9 @@ namespace Aras.Webservices.TruCore {
                 GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent2;
                 GetTransRecipientsCompletedEvent2 = this.ae;
                 GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent3;
+                GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent1;
                 do {
-                    GetTransRecipientsCompletedEventHandler GetTransRecipientsCompletedEvent1 = GetTransRecipientsCompletedEvent2;
+                    GetTransRecipientsCompletedEvent1 = GetTransRecipientsCompletedEvent2;
                     // Only the last occurrence of value is dropped.
                     GetTransRecipientsCompletedEvent3 = ((GetTransRecipientsCompletedEventHandler)(System.Delegate.Remove(GetTransRecipientsCompletedEvent1, value)));
                     // A failed swap returns the newer list, which becomes the base for the next
@@ -347,8 +417,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot used for the first attempt.
                 GetSenderTransStatusCompletedEvent2 = this.af;
                 GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent3;
+                GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent1;
                 do {
-                    GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent1 = GetSenderTransStatusCompletedEvent2;
+                    GetSenderTransStatusCompletedEvent1 = GetSenderTransStatusCompletedEvent2;
                     // A null value leaves the list unchanged.
                     GetSenderTransStatusCompletedEvent3 = ((GetSenderTransStatusCompletedEventHandler)(System.Delegate.Combine(GetSenderTransStatusCompletedEvent1, value)));
                     // The returned reference equals the snapshot only when the swap succeeded.
@@ -362,8 +433,9 @@ namespace Aras.Webservices.TruCore {
                 GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent2;
                 GetSenderTransStatusCompletedEvent2 = this.af;
                 GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent3;
+                GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent1;
                 do {
-                    GetSenderTransStatusCompletedEventHandler GetSenderTransStatusCompletedEvent1 = GetSenderTransStatusCompletedEvent2;
+                    GetSenderTransStatusCompletedEvent1 = GetSenderTransStatusCompletedEvent2;
                     // Removing the only handler sets af to null.
                     GetSenderTransStatusCompletedEvent3 = ((GetSenderTransStatusCompletedEventHandler)(System.Delegate.Remove(GetSenderTransStatusCompletedEvent1, value)));
                     // The comparison below uses object identity so that a failed swap is never
@@ -383,8 +455,9 @@ namespace Aras.Webservices.TruCore {
                 // Starting snapshot of ag.
                 UpdateTransRecipientStatusCompletedEvent2 = this.ag;
                 UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent3;
+                UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent1;
                 do {
-                    UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent1 = UpdateTransRecipientStatusCompletedEvent2;
+                    UpdateTransRecipientStatusCompletedEvent1 = UpdateTransRecipientStatusCompletedEvent2;
                     // Duplicates are allowed, and each copy is invoked.
                     UpdateTransRecipientStatusCompletedEvent3 = ((UpdateTransRecipientStatusCompletedEventHandler)(System.Delegate.Combine(UpdateTransRecipientStatusCompletedEvent1, value)));
                     // Publishes the new list only when ag still matches the snapshot.
@@ -397,8 +470,9 @@ namespace Aras.Webservices.TruCore {
                 UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent2;
                 UpdateTransRecipientStatusCompletedEvent2 = this.ag;
                 UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent3;
+                UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent1;
                 do {
-                    UpdateTransRecipientStatusCompletedEventHandler UpdateTransRecipientStatusCompletedEvent1 = UpdateTransRecipientStatusCompletedEvent2;
+                    UpdateTransRecipientStatusCompletedEvent1 = UpdateTransRecipientStatusCompletedEvent2;
                     // Removing a handler that is not present leaves the list reference unchanged.
                     UpdateTransRecipientStatusCompletedEvent3 = ((UpdateTransRecipientStatusCompletedEventHandler)(System.Delegate.Remove(UpdateTransRecipientStatusCompletedEvent1, value)));
                     // Retries against the current value whenever another thread wins the race.
@@ -417,8 +491,9 @@ namespace Aras.Webservices.TruCore {
                 // The snapshot may already be out of date, which the loop tolerates.
                 CreateNewTransactionCompletedEvent2 = this.ah;
                 CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent3;
+                CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent1;
                 do {
-                    CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent1 = CreateNewTransactionCompletedEvent2;
+                    CreateNewTransactionCompletedEvent1 = CreateNewTransactionCompletedEvent2;
                     // The old list stays intact for any reader holding it.
                     CreateNewTransactionCompletedEvent3 = ((CreateNewTransactionCompletedEventHandler)(System.Delegate.Combine(CreateNewTransactionCompletedEvent1, value)));
                     // Atomic swap. A lost race means another pass.
@@ -431,8 +506,9 @@ namespace Aras.Webservices.TruCore {
                 CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent2;
                 CreateNewTransactionCompletedEvent2 = this.ah;
                 CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent3;
+                CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent1;
                 do {
-                    CreateNewTransactionCompletedEventHandler CreateNewTransactionCompletedEvent1 = CreateNewTransactionCompletedEvent2;
+                    CreateNewTransactionCompletedEvent1 = CreateNewTransactionCompletedEvent2;
                     // Null when no handlers remain.
                     CreateNewTransactionCompletedEvent3 = ((CreateNewTransactionCompletedEventHandler)(System.Delegate.Remove(CreateNewTransactionCompletedEvent1, value)));
                     // Loops until this thread's change has been stored.
@@ -451,8 +527,9 @@ namespace Aras.Webservices.TruCore {
                 // Initial read of ai.
                 GetAvailableTransactionsCompletedEvent2 = this.ai;
                 GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent3;
+                GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent1;
                 do {
-                    GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent1 = GetAvailableTransactionsCompletedEvent2;
+                    GetAvailableTransactionsCompletedEvent1 = GetAvailableTransactionsCompletedEvent2;
                     // Appends value after the handlers already in the list.
                     GetAvailableTransactionsCompletedEvent3 = ((GetAvailableTransactionsCompletedEventHandler)(System.Delegate.Combine(GetAvailableTransactionsCompletedEvent1, value)));
                     // Stores the result only if ai is unchanged since the snapshot.
@@ -465,8 +542,9 @@ namespace Aras.Webservices.TruCore {
                 GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent2;
                 GetAvailableTransactionsCompletedEvent2 = this.ai;
                 GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent3;
+                GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent1;
                 do {
-                    GetAvailableTransactionsCompletedEventHandler GetAvailableTransactionsCompletedEvent1 = GetAvailableTransactionsCompletedEvent2;
+                    GetAvailableTransactionsCompletedEvent1 = GetAvailableTransactionsCompletedEvent2;
                     // For example, with A, A stored, removing A leaves a single A.
                     GetAvailableTransactionsCompletedEvent3 = ((GetAvailableTransactionsCompletedEventHandler)(System.Delegate.Remove(GetAvailableTransactionsCompletedEvent1, value)));
                     // Compare-and-swap with retry.
@@ -485,8 +563,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of aj.
                 UploadFileFTPCompletedEvent2 = this.aj;
                 UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent3;
+                UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent1;
                 do {
-                    UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent1 = UploadFileFTPCompletedEvent2;
+                    UploadFileFTPCompletedEvent1 = UploadFileFTPCompletedEvent2;
                     // Adding null does nothing.
                     UploadFileFTPCompletedEvent3 = ((UploadFileFTPCompletedEventHandler)(System.Delegate.Combine(UploadFileFTPCompletedEvent1, value)));
                     // Publishes only when aj still matches.
@@ -499,8 +578,9 @@ namespace Aras.Webservices.TruCore {
                 UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent2;
                 UploadFileFTPCompletedEvent2 = this.aj;
                 UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent3;
+                UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent1;
                 do {
-                    UploadFileFTPCompletedEventHandler UploadFileFTPCompletedEvent1 = UploadFileFTPCompletedEvent2;
+                    UploadFileFTPCompletedEvent1 = UploadFileFTPCompletedEvent2;
                     // An unknown handler leaves the list as it is.
                     UploadFileFTPCompletedEvent3 = ((UploadFileFTPCompletedEventHandler)(System.Delegate.Remove(UploadFileFTPCompletedEvent1, value)));
                     // Retries when aj was changed by another thread.
@@ -520,8 +600,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of ak.
                 AsyncUploadFileFTPCompletedEvent2 = this.ak;
                 AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent3;
+                AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent1;
                 do {
-                    AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent1 = AsyncUploadFileFTPCompletedEvent2;
+                    AsyncUploadFileFTPCompletedEvent1 = AsyncUploadFileFTPCompletedEvent2;
                     // Builds a new list, leaving the old one unchanged.
                     AsyncUploadFileFTPCompletedEvent3 = ((AsyncUploadFileFTPCompletedEventHandler)(System.Delegate.Combine(AsyncUploadFileFTPCompletedEvent1, value)));
                     // Atomic publish to ak.
@@ -534,8 +615,9 @@ namespace Aras.Webservices.TruCore {
                 AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent2;
                 AsyncUploadFileFTPCompletedEvent2 = this.ak;
                 AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent3;
+                AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent1;
                 do {
-                    AsyncUploadFileFTPCompletedEventHandler AsyncUploadFileFTPCompletedEvent1 = AsyncUploadFileFTPCompletedEvent2;
+                    AsyncUploadFileFTPCompletedEvent1 = AsyncUploadFileFTPCompletedEvent2;
                     // Drops only the last occurrence.
                     AsyncUploadFileFTPCompletedEvent3 = ((AsyncUploadFileFTPCompletedEventHandler)(System.Delegate.Remove(AsyncUploadFileFTPCompletedEvent1, value)));
                     // Retries with the returned value after a lost race.
@@ -554,8 +636,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of al.
                 GetStandardsCompletedEvent2 = this.al;
                 GetStandardsCompletedEventHandler GetStandardsCompletedEvent3;
+                GetStandardsCompletedEventHandler GetStandardsCompletedEvent1;
                 do {
-                    GetStandardsCompletedEventHandler GetStandardsCompletedEvent1 = GetStandardsCompletedEvent2;
+                    GetStandardsCompletedEvent1 = GetStandardsCompletedEvent2;
                     // A duplicate handler would run twice.
                     GetStandardsCompletedEvent3 = ((GetStandardsCompletedEventHandler)(System.Delegate.Combine(GetStandardsCompletedEvent1, value)));
                     // Stores the list only if al is unchanged.
@@ -568,8 +651,9 @@ namespace Aras.Webservices.TruCore {
                 GetStandardsCompletedEventHandler GetStandardsCompletedEvent2;
                 GetStandardsCompletedEvent2 = this.al;
                 GetStandardsCompletedEventHandler GetStandardsCompletedEvent3;
+                GetStandardsCompletedEventHandler GetStandardsCompletedEvent1;
                 do {
-                    GetStandardsCompletedEventHandler GetStandardsCompletedEvent1 = GetStandardsCompletedEvent2;
+                    GetStandardsCompletedEvent1 = GetStandardsCompletedEvent2;
                     // Null once the last handler is removed.
                     GetStandardsCompletedEvent3 = ((GetStandardsCompletedEventHandler)(System.Delegate.Remove(GetStandardsCompletedEvent1, value)));
                     // Compare-and-swap with retry.
@@ -588,8 +672,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of am.
                 GetStandardLinkCompletedEvent2 = this.am;
                 GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent3;
+                GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent1;
                 do {
-                    GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent1 = GetStandardLinkCompletedEvent2;
+                    GetStandardLinkCompletedEvent1 = GetStandardLinkCompletedEvent2;
                     // Combine(null, value) returns value.
                     GetStandardLinkCompletedEvent3 = ((GetStandardLinkCompletedEventHandler)(System.Delegate.Combine(GetStandardLinkCompletedEvent1, value)));
                     // Atomic publish to am.
@@ -602,8 +687,9 @@ namespace Aras.Webservices.TruCore {
                 GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent2;
                 GetStandardLinkCompletedEvent2 = this.am;
                 GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent3;
+                GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent1;
                 do {
-                    GetStandardLinkCompletedEventHandler GetStandardLinkCompletedEvent1 = GetStandardLinkCompletedEvent2;
+                    GetStandardLinkCompletedEvent1 = GetStandardLinkCompletedEvent2;
                     // A missing handler leaves the list unchanged.
                     GetStandardLinkCompletedEvent3 = ((GetStandardLinkCompletedEventHandler)(System.Delegate.Remove(GetStandardLinkCompletedEvent1, value)));
                     // Retries when am changed under this thread.
@@ -622,8 +708,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of an.
                 GetEmergencySendLinkCompletedEvent2 = this.an;
                 GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent3;
+                GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent1;
                 do {
-                    GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent1 = GetEmergencySendLinkCompletedEvent2;
+                    GetEmergencySendLinkCompletedEvent1 = GetEmergencySendLinkCompletedEvent2;
                     // The new list keeps subscription order.
                     GetEmergencySendLinkCompletedEvent3 = ((GetEmergencySendLinkCompletedEventHandler)(System.Delegate.Combine(GetEmergencySendLinkCompletedEvent1, value)));
                     // Publishes only when an matches the snapshot.
@@ -636,8 +723,9 @@ namespace Aras.Webservices.TruCore {
                 GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent2;
                 GetEmergencySendLinkCompletedEvent2 = this.an;
                 GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent3;
+                GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent1;
                 do {
-                    GetEmergencySendLinkCompletedEventHandler GetEmergencySendLinkCompletedEvent1 = GetEmergencySendLinkCompletedEvent2;
+                    GetEmergencySendLinkCompletedEvent1 = GetEmergencySendLinkCompletedEvent2;
                     // Only the last occurrence of value is removed.
                     GetEmergencySendLinkCompletedEvent3 = ((GetEmergencySendLinkCompletedEventHandler)(System.Delegate.Remove(GetEmergencySendLinkCompletedEvent1, value)));
                     // Retries when the swap fails.
@@ -656,8 +744,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of ao.
                 GetOEMCompaniesCompletedEvent2 = this.ao;
                 GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent3;
+                GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent1;
                 do {
-                    GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent1 = GetOEMCompaniesCompletedEvent2;
+                    GetOEMCompaniesCompletedEvent1 = GetOEMCompaniesCompletedEvent2;
                     // Adding null does nothing.
                     GetOEMCompaniesCompletedEvent3 = ((GetOEMCompaniesCompletedEventHandler)(System.Delegate.Combine(GetOEMCompaniesCompletedEvent1, value)));
                     // Atomic publish to ao.
@@ -670,8 +759,9 @@ namespace Aras.Webservices.TruCore {
                 GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent2;
                 GetOEMCompaniesCompletedEvent2 = this.ao;
                 GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent3;
+                GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent1;
                 do {
-                    GetOEMCompaniesCompletedEventHandler GetOEMCompaniesCompletedEvent1 = GetOEMCompaniesCompletedEvent2;
+                    GetOEMCompaniesCompletedEvent1 = GetOEMCompaniesCompletedEvent2;
                     // Null when the list empties.
                     GetOEMCompaniesCompletedEvent3 = ((GetOEMCompaniesCompletedEventHandler)(System.Delegate.Remove(GetOEMCompaniesCompletedEvent1, value)));
                     // Compare-and-swap with retry.
@@ -690,8 +780,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of ap.
                 GetOEMCompanyUsersCompletedEvent2 = this.ap;
                 GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent3;
+                GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent1;
                 do {
-                    GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent1 = GetOEMCompanyUsersCompletedEvent2;
+                    GetOEMCompanyUsersCompletedEvent1 = GetOEMCompanyUsersCompletedEvent2;
                     // New list, with the old one left unchanged.
                     GetOEMCompanyUsersCompletedEvent3 = ((GetOEMCompanyUsersCompletedEventHandler)(System.Delegate.Combine(GetOEMCompanyUsersCompletedEvent1, value)));
                     // Stores the list only if ap is unchanged.
@@ -704,8 +795,9 @@ namespace Aras.Webservices.TruCore {
                 GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent2;
                 GetOEMCompanyUsersCompletedEvent2 = this.ap;
                 GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent3;
+                GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent1;
                 do {
-                    GetOEMCompanyUsersCompletedEventHandler GetOEMCompanyUsersCompletedEvent1 = GetOEMCompanyUsersCompletedEvent2;
+                    GetOEMCompanyUsersCompletedEvent1 = GetOEMCompanyUsersCompletedEvent2;
                     // An unknown handler makes no change.
                     GetOEMCompanyUsersCompletedEvent3 = ((GetOEMCompanyUsersCompletedEventHandler)(System.Delegate.Remove(GetOEMCompanyUsersCompletedEvent1, value)));
                     // Retries after a lost race.
@@ -724,8 +816,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of aq.
                 GetOEMCompDepartmentsCompletedEvent2 = this.aq;
                 GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent3;
+                GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent1;
                 do {
-                    GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent1 = GetOEMCompDepartmentsCompletedEvent2;
+                    GetOEMCompDepartmentsCompletedEvent1 = GetOEMCompDepartmentsCompletedEvent2;
                     // Duplicates are kept.
                     GetOEMCompDepartmentsCompletedEvent3 = ((GetOEMCompDepartmentsCompletedEventHandler)(System.Delegate.Combine(GetOEMCompDepartmentsCompletedEvent1, value)));
                     // Atomic publish to aq.
@@ -738,8 +831,9 @@ namespace Aras.Webservices.TruCore {
                 GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent2;
                 GetOEMCompDepartmentsCompletedEvent2 = this.aq;
                 GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent3;
+                GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent1;
                 do {
-                    GetOEMCompDepartmentsCompletedEventHandler GetOEMCompDepartmentsCompletedEvent1 = GetOEMCompDepartmentsCompletedEvent2;
+                    GetOEMCompDepartmentsCompletedEvent1 = GetOEMCompDepartmentsCompletedEvent2;
                     // Drops the last occurrence only.
                     GetOEMCompDepartmentsCompletedEvent3 = ((GetOEMCompDepartmentsCompletedEventHandler)(System.Delegate.Remove(GetOEMCompDepartmentsCompletedEvent1, value)));
                     // Compare-and-swap with retry.
@@ -758,8 +852,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of ar.
                 GetOEMCompDepartUsersCompletedEvent2 = this.ar;
                 GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent3;
+                GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent1;
                 do {
-                    GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent1 = GetOEMCompDepartUsersCompletedEvent2;
+                    GetOEMCompDepartUsersCompletedEvent1 = GetOEMCompDepartUsersCompletedEvent2;
                     // Combine with null returns the other argument.
                     GetOEMCompDepartUsersCompletedEvent3 = ((GetOEMCompDepartUsersCompletedEventHandler)(System.Delegate.Combine(GetOEMCompDepartUsersCompletedEvent1, value)));
                     // Publishes only when ar still matches.
@@ -772,8 +867,9 @@ namespace Aras.Webservices.TruCore {
                 GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent2;
                 GetOEMCompDepartUsersCompletedEvent2 = this.ar;
                 GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent3;
+                GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent1;
                 do {
-                    GetOEMCompDepartUsersCompletedEventHandler GetOEMCompDepartUsersCompletedEvent1 = GetOEMCompDepartUsersCompletedEvent2;
+                    GetOEMCompDepartUsersCompletedEvent1 = GetOEMCompDepartUsersCompletedEvent2;
                     // Null once no handlers remain.
                     GetOEMCompDepartUsersCompletedEvent3 = ((GetOEMCompDepartUsersCompletedEventHandler)(System.Delegate.Remove(GetOEMCompDepartUsersCompletedEvent1, value)));
                     // Retries when ar changed.
@@ -792,8 +888,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of at.
                 GetOEMCompLocationDetailsCompletedEvent2 = this.at;
                 GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent3;
+                GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent1;
                 do {
-                    GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent1 = GetOEMCompLocationDetailsCompletedEvent2;
+                    GetOEMCompLocationDetailsCompletedEvent1 = GetOEMCompLocationDetailsCompletedEvent2;
                     // Builds a new list after the existing handlers.
                     GetOEMCompLocationDetailsCompletedEvent3 = ((GetOEMCompLocationDetailsCompletedEventHandler)(System.Delegate.Combine(GetOEMCompLocationDetailsCompletedEvent1, value)));
                     // Atomic publish to at.
@@ -806,8 +903,9 @@ namespace Aras.Webservices.TruCore {
                 GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent2;
                 GetOEMCompLocationDetailsCompletedEvent2 = this.at;
                 GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent3;
+                GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent1;
                 do {
-                    GetOEMCompLocationDetailsCompletedEventHandler GetOEMCompLocationDetailsCompletedEvent1 = GetOEMCompLocationDetailsCompletedEvent2;
+                    GetOEMCompLocationDetailsCompletedEvent1 = GetOEMCompLocationDetailsCompletedEvent2;
                     // A missing handler leaves the list unchanged.
                     GetOEMCompLocationDetailsCompletedEvent3 = ((GetOEMCompLocationDetailsCompletedEventHandler)(System.Delegate.Remove(GetOEMCompLocationDetailsCompletedEvent1, value)));
                     // Compare-and-swap with retry.
@@ -828,9 +926,10 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of au.
                 GetCommonVNForLocationCompletedEvent2 = this.au;
                 GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent3;
+                GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent1;
                 do
                 {
-                    GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent1 = GetCommonVNForLocationCompletedEvent2;
+                    GetCommonVNForLocationCompletedEvent1 = GetCommonVNForLocationCompletedEvent2;
                     // Adding null does nothing.
                     GetCommonVNForLocationCompletedEvent3 = ((GetCommonVNForLocationCompletedEventHandler)(System.Delegate.Combine(GetCommonVNForLocationCompletedEvent1, value)));
                     // Stores the list only if au is unchanged.
@@ -843,9 +942,10 @@ namespace Aras.Webservices.TruCore {
                 GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent2;
                 GetCommonVNForLocationCompletedEvent2 = this.au;
                 GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent3;
+                GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent1;
                 do
                 {
-                    GetCommonVNForLocationCompletedEventHandler GetCommonVNForLocationCompletedEvent1 = GetCommonVNForLocationCompletedEvent2;
+                    GetCommonVNForLocationCompletedEvent1 = GetCommonVNForLocationCompletedEvent2;
                     // Only the last occurrence is removed.
                     GetCommonVNForLocationCompletedEvent3 = ((GetCommonVNForLocationCompletedEventHandler)(System.Delegate.Remove(GetCommonVNForLocationCompletedEvent1, value)));
                     // Retries after a lost race.
@@ -864,8 +964,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of av.
                 GetRecipientVNDetailsCompletedEvent2 = this.av;
                 GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent3;
+                GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent1;
                 do {
-                    GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent1 = GetRecipientVNDetailsCompletedEvent2;
+                    GetRecipientVNDetailsCompletedEvent1 = GetRecipientVNDetailsCompletedEvent2;
                     // Duplicates run once per copy.
                     GetRecipientVNDetailsCompletedEvent3 = ((GetRecipientVNDetailsCompletedEventHandler)(System.Delegate.Combine(GetRecipientVNDetailsCompletedEvent1, value)));
                     // Atomic publish to av.
@@ -878,8 +979,9 @@ namespace Aras.Webservices.TruCore {
                 GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent2;
                 GetRecipientVNDetailsCompletedEvent2 = this.av;
                 GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent3;
+                GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent1;
                 do {
-                    GetRecipientVNDetailsCompletedEventHandler GetRecipientVNDetailsCompletedEvent1 = GetRecipientVNDetailsCompletedEvent2;
+                    GetRecipientVNDetailsCompletedEvent1 = GetRecipientVNDetailsCompletedEvent2;
                     // Null when the list empties.
                     GetRecipientVNDetailsCompletedEvent3 = ((GetRecipientVNDetailsCompletedEventHandler)(System.Delegate.Remove(GetRecipientVNDetailsCompletedEvent1, value)));
                     // Compare-and-swap with retry.
@@ -898,8 +1000,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of aw.
                 GetTransactionReferenceNumberCompletedEvent2 = this.aw;
                 GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent3;
+                GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent1;
                 do {
-                    GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent1 = GetTransactionReferenceNumberCompletedEvent2;
+                    GetTransactionReferenceNumberCompletedEvent1 = GetTransactionReferenceNumberCompletedEvent2;
                     // New list, with the old one left unchanged.
                     GetTransactionReferenceNumberCompletedEvent3 = ((GetTransactionReferenceNumberCompletedEventHandler)(System.Delegate.Combine(GetTransactionReferenceNumberCompletedEvent1, value)));
                     // Publishes only when aw matches the snapshot.
@@ -912,8 +1015,9 @@ namespace Aras.Webservices.TruCore {
                 GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent2;
                 GetTransactionReferenceNumberCompletedEvent2 = this.aw;
                 GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent3;
+                GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent1;
                 do {
-                    GetTransactionReferenceNumberCompletedEventHandler GetTransactionReferenceNumberCompletedEvent1 = GetTransactionReferenceNumberCompletedEvent2;
+                    GetTransactionReferenceNumberCompletedEvent1 = GetTransactionReferenceNumberCompletedEvent2;
                     // An unknown handler makes no change.
                     GetTransactionReferenceNumberCompletedEvent3 = ((GetTransactionReferenceNumberCompletedEventHandler)(System.Delegate.Remove(GetTransactionReferenceNumberCompletedEvent1, value)));
                     // Retries when the swap fails.
@@ -932,8 +1036,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of ax.
                 UpdateDepartmentCompletedEvent2 = this.ax;
                 UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent3;
+                UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent1;
                 do {
-                    UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent1 = UpdateDepartmentCompletedEvent2;
+                    UpdateDepartmentCompletedEvent1 = UpdateDepartmentCompletedEvent2;
                     // Combine with null returns the list unchanged.
                     UpdateDepartmentCompletedEvent3 = ((UpdateDepartmentCompletedEventHandler)(System.Delegate.Combine(UpdateDepartmentCompletedEvent1, value)));
                     // Atomic publish to ax.
@@ -946,8 +1051,9 @@ namespace Aras.Webservices.TruCore {
                 UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent2;
                 UpdateDepartmentCompletedEvent2 = this.ax;
                 UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent3;
+                UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent1;
                 do {
-                    UpdateDepartmentCompletedEventHandler UpdateDepartmentCompletedEvent1 = UpdateDepartmentCompletedEvent2;
+                    UpdateDepartmentCompletedEvent1 = UpdateDepartmentCompletedEvent2;
                     // Drops the last occurrence only.
                     UpdateDepartmentCompletedEvent3 = ((UpdateDepartmentCompletedEventHandler)(System.Delegate.Remove(UpdateDepartmentCompletedEvent1, value)));
                     // Compare-and-swap with retry.
@@ -966,8 +1072,9 @@ namespace Aras.Webservices.TruCore {
                 // Snapshot of ay.
                 AddDepartmentToCompanyCompletedEvent2 = this.ay;
                 AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent3;
+                AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent1;
                 do {
-                    AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent1 = AddDepartmentToCompanyCompletedEvent2;
+                    AddDepartmentToCompanyCompletedEvent1 = AddDepartmentToCompanyCompletedEvent2;
                     // Appends value in subscription order.
                     AddDepartmentToCompanyCompletedEvent3 = ((AddDepartmentToCompanyCompletedEventHandler)(System.Delegate.Combine(AddDepartmentToCompanyCompletedEvent1, value)));
                     // Stores the list only if ay is unchanged.
@@ -980,8 +1087,9 @@ namespace Aras.Webservices.TruCore {
                 AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent2;
                 AddDepartmentToCompanyCompletedEvent2 = this.ay;
                 AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent3;
+                AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent1;
                 do {
-                    AddDepartmentToCompanyCompletedEventHandler AddDepartmentToCompanyCompletedEvent1 = AddDepartmentToCompanyCompletedEvent2;
+                    AddDepartmentToCompanyCompletedEvent1 = AddDepartmentToCompanyCompletedEvent2;
                     // Null once the last handler is removed.
                     AddDepartmentToCompanyCompletedEvent3 = ((AddDepartmentToCompanyCompletedEventHandler)(System.Delegate.Remove(AddDepartmentToCompanyCompletedEvent1, value)));
                     // Retries against the current value after a lost race.

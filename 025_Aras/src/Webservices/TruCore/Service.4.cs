@@ -67,12 +67,12 @@ namespace Aras.Webservices.TruCore
         /// call.
         /// </summary>
         private void OnGetUserDetailsOperationCompleted(object arg) {
-            // With no handler attached to w, the completed result is dropped without notice, and
+            // With no handler attached to GetUserDetailsCompleted, the completed result is dropped without notice, and
             // so is any error or cancellation. Attach the handler before calling
             // GetUserDetailsAsync.
-            if ((this.w != null)) {
+            if ((this.GetUserDetailsCompleted != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.w(this, new GetUserDetailsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetUserDetailsCompleted(this, new GetUserDetailsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         

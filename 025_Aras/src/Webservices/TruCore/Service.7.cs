@@ -18,12 +18,12 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetAllAssignedUsersForSubscriptionOperationCompleted(object arg) {
-            // When bp is null the results and any error are discarded.
-            if ((this.bp != null)) {
+            // When GetAllAssignedUsersForSubscriptionCompleted is null the results and any error are discarded.
+            if ((this.GetAllAssignedUsersForSubscriptionCompleted != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
                 // Results is passed through so the typed event args can read the return value from
                 // index 0.
-                this.bp(this, new GetAllAssignedUsersForSubscriptionCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetAllAssignedUsersForSubscriptionCompleted(this, new GetAllAssignedUsersForSubscriptionCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -33,7 +33,7 @@ namespace Aras.Webservices.TruCore {
         /// parameter changes the message on the wire. The header is filled from the member named
         /// licenseInfoValue.
         /// </summary>
-        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://lorrero.net/AssignUsersToSubsription", RequestNamespace="http://lorrero.net/", ResponseNamespace="http://lorrero.net/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
+        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://autoweb.net/AssignUsersToSubsription", RequestNamespace="http://autoweb.net/", ResponseNamespace="http://autoweb.net/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
         [System.Web.Services.Protocols.SoapHeaderAttribute("licenseInfoValue")]
         public void AssignUsersToSubsription(string listOfUserId, int subscriptionId, int locationId, int productId, int loggedInUserId) {
             // Invoke finds this method by the name string, so the string must equal the method
@@ -95,17 +95,17 @@ namespace Aras.Webservices.TruCore {
         /// Receives the InvokeCompletedEventArgs built by InvokeAsync, so the cast always matches.
         /// </summary>
         private void OnAssignUsersToSubsriptionOperationCompleted(object arg) {
-            // When bq is null the completion is dropped without notice, and a failed call's Error
+            // When AssignUsersToSubsriptionCompleted is null the completion is dropped without notice, and a failed call's Error
             // is lost along with it.
-            if ((this.bq != null)) {
+            if ((this.AssignUsersToSubsriptionCompleted != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
                 // The operation returns void, so only Error, Cancelled and UserState are passed on
                 // and there are no Results.
-                this.bq(this, new System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.AssignUsersToSubsriptionCompleted(this, new System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
-        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://lorrero.net/DeAssignUsersFromSubsription", RequestNamespace="http://lorrero.net/", ResponseNamespace="http://lorrero.net/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
+        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://autoweb.net/DeAssignUsersFromSubsription", RequestNamespace="http://autoweb.net/", ResponseNamespace="http://autoweb.net/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
         [System.Web.Services.Protocols.SoapHeaderAttribute("licenseInfoValue")]
         public void DeAssignUsersFromSubsription(string listOfUserId, int subscriptionId, int locationId, int productId, int loggedInUserId) {
             this.Invoke("DeAssignUsersFromSubsription", new object[] {
@@ -153,13 +153,13 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnDeAssignUsersFromSubsriptionOperationCompleted(object arg) {
-            if ((this.br != null)) {
+            if ((this.DeAssignUsersFromSubsriptionCompleted != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.br(this, new System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.DeAssignUsersFromSubsriptionCompleted(this, new System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
-        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://lorrero.net/ChangeUserLocation", RequestNamespace="http://lorrero.net/", ResponseNamespace="http://lorrero.net/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
+        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://autoweb.net/ChangeUserLocation", RequestNamespace="http://autoweb.net/", ResponseNamespace="http://autoweb.net/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
         [System.Web.Services.Protocols.SoapHeaderAttribute("licenseInfoValue")]
         public void ChangeUserLocation(int userid, int newLocationid, int oldLocationId, int loggedInUserId) {
             // Both location ids are int, so swapping newLocationid and oldLocationId still
@@ -203,13 +203,13 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnChangeUserLocationOperationCompleted(object arg) {
-            if ((this.bs != null)) {
+            if ((this.ChangeUserLocationCompleted != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.bs(this, new System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.ChangeUserLocationCompleted(this, new System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
-        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://lorrero.net/GetCommunityPublicKey", RequestNamespace="http://lorrero.net/", ResponseNamespace="http://lorrero.net/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
+        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://autoweb.net/GetCommunityPublicKey", RequestNamespace="http://autoweb.net/", ResponseNamespace="http://autoweb.net/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
         [System.Web.Services.Protocols.SoapHeaderAttribute("licenseInfoValue")]
         public string GetCommunityPublicKey(int CommunityId) {
             object[] results = this.Invoke("GetCommunityPublicKey", new object[] {
@@ -248,15 +248,15 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetCommunityPublicKeyOperationCompleted(object arg) {
-            if ((this.bt != null)) {
+            if ((this.GetCommunityPublicKeyCompleted != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
                 // The typed args take the raw results array so the key string is read only when
                 // the handler asks for it.
-                this.bt(this, new GetCommunityPublicKeyCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetCommunityPublicKeyCompleted(this, new GetCommunityPublicKeyCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
-        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://lorrero.net/GetCommunityPrivateKey", RequestNamespace="http://lorrero.net/", ResponseNamespace="http://lorrero.net/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
+        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://autoweb.net/GetCommunityPrivateKey", RequestNamespace="http://autoweb.net/", ResponseNamespace="http://autoweb.net/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
         [System.Web.Services.Protocols.SoapHeaderAttribute("licenseInfoValue")]
         public string GetCommunityPrivateKey(int CommunityId) {
             object[] results = this.Invoke("GetCommunityPrivateKey", new object[] {
@@ -291,9 +291,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetCommunityPrivateKeyOperationCompleted(object arg) {
-            if ((this.bu != null)) {
+            if ((this.GetCommunityPrivateKeyCompleted != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.bu(this, new GetCommunityPrivateKeyCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetCommunityPrivateKeyCompleted(this, new GetCommunityPrivateKeyCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -301,7 +301,7 @@ namespace Aras.Webservices.TruCore {
         /// The return element name must match the response element, or the result deserializes as
         /// null.
         /// </summary>
-        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://lorrero.net/GetAllUsersForCompleteUpdate", RequestNamespace="http://lorrero.net/", ResponseNamespace="http://lorrero.net/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
+        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://autoweb.net/GetAllUsersForCompleteUpdate", RequestNamespace="http://autoweb.net/", ResponseNamespace="http://autoweb.net/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
         [System.Web.Services.Protocols.SoapHeaderAttribute("licenseInfoValue")]
         [return: System.Xml.Serialization.XmlElementAttribute("GetAllUsersForCompleteUpdateResult")]
         public UserBE[] GetAllUsersForCompleteUpdate(int startRecrod, int recordCount) {
@@ -342,9 +342,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetAllUsersForCompleteUpdateOperationCompleted(object arg) {
-            if ((this.bv != null)) {
+            if ((this.GetAllUsersForCompleteUpdateCompleted != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.bv(this, new GetAllUsersForCompleteUpdateCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetAllUsersForCompleteUpdateCompleted(this, new GetAllUsersForCompleteUpdateCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
