@@ -251,21 +251,36 @@ namespace Aras.Server.FileExchange.SelvaTia
         
         private static void ZipUpFile(FileEncryptingOutputStream @out, FileInfo file)
         {
-            using (ZipOutputStream zipFile = new ZipOutputStream(@out))
+            // The zip is written to a temporary file and then copied into the encrypting stream:
+            // the zip writer seeks back to patch the entry header, and enciphered bytes can't be
+            // rewritten in place.
+            string zipPath = Path.GetTempFileName();
+            try
             {
-                zipFile.PutNextEntry(file.Name);
-
-                using (FileStream fileToInputtIntoZip = file.OpenRead())
+                using (ZipOutputStream zipFile = new ZipOutputStream(File.Create(zipPath)))
                 {
-                    byte[] Buffer = new byte[4096];
-                    int read;
-                    while ((read = fileToInputtIntoZip.Read(Buffer, 0, Buffer.Length)) != 0)
+                    zipFile.PutNextEntry(file.Name);
+
+                    using (FileStream fileToInputtIntoZip = file.OpenRead())
                     {
-                        zipFile.Write(Buffer, 0, read);
+                        byte[] Buffer = new byte[4096];
+                        int read;
+                        while ((read = fileToInputtIntoZip.Read(Buffer, 0, Buffer.Length)) != 0)
+                        {
+                            zipFile.Write(Buffer, 0, read);
+                        }
                     }
                 }
 
-                @out.BoolSeek = false;
+                using (@out)
+                using (FileStream zipped = File.OpenRead(zipPath))
+                {
+                    zipped.CopyTo(@out);
+                }
+            }
+            finally
+            {
+                File.Delete(zipPath);
             }
         }
     }
