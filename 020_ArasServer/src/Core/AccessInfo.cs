@@ -1,6 +1,6 @@
 using System;
-using Aras.Server.Core.Cache;
-using Aras.Server.Core.Cache.Dependencies;
+using Aras.Server.Core;
+using Aras.Server.Core;
 using Aras.IOME;
 using Aras.VisualBasic.CompilerServices;
 

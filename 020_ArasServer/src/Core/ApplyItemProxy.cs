@@ -16,7 +16,7 @@ namespace Aras.Server.Core
 	using Aras.Server.Replication;
 	using Aras.Server.Security;
 	using Aras.VisualBasic.CompilerServices;
-	using Utilities;
+	using Aras.Server.Core;
 
 	public class ApplyItemProxy : CCProxy, IApplyItem
 	{

@@ -13,14 +13,14 @@ using System.Xml;
 
 using Aras.IOME;
 using Aras.Server.Core.MetaDataInfo;
-using Aras.Server.Security.Library;
+using Aras.Server.Security;
 using Aras.Utils;
 using Aras.VisualBasic.CompilerServices;
 using Microsoft.VisualBasic;
-using Innovator.Core;
+using Aras.Server.Core;
 using Aras.I18NUtils;
 using Aras.Common;
-using Aras.Server.Core.MetaDataInfo.Deserializers;
+using Aras.Server.Core.MetaDataInfo;
 
 #endregion
 

@@ -1,6 +1,6 @@
 using System;
 using System.Xml;
-using Aras.Core;
+using Aras.Server.Core;
 using Aras.I18NUtils;
 using Aras.VisualBasic.CompilerServices;
 

@@ -8,9 +8,9 @@ namespace Aras.Server.Core
 // ReSharper restore CheckNamespace
 {
     [Serializable]
-    public class InnovatorServerException : Exception
+    public partial class InnovatorServerException : Exception
     {
-        readonly XmlQualifiedName _faultcode;
+        XmlQualifiedName _faultcode;
         readonly string _faultstring;
         readonly IExceptionDetail _failedDetails;
         readonly XmlDocument _externalFaultDom;
@@ -83,11 +83,6 @@ namespace Aras.Server.Core
         public InnovatorServerException(string message, Exception innerException) : base(message, innerException) {}
 
         public InnovatorServerException(string message) : base(message) { }
-
-        protected virtual XmlQualifiedName FaultCode
-        {
-            get { return _faultcode; }
-        }
 
         protected virtual string FaultString
         {

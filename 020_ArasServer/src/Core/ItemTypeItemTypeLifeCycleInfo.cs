@@ -2,7 +2,7 @@
 
 using System;
 using System.Xml;
-using Aras.Server.Core.Properties;
+using Aras.Server.Core;
 
 #endregion Using directives
 

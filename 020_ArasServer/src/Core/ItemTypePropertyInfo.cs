@@ -3,7 +3,7 @@
 using System;
 using System.Linq;
 using System.Xml;
-using Aras.Server.Core.Properties;
+using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 
 #endregion Using directives

@@ -1,6 +1,6 @@
 using System;
 using Aras.IOME;
-using Aras.Server.Core.Properties;
+using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 
 namespace Aras.Server.Core

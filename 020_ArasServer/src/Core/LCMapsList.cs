@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using Aras.IOME;
-using Aras.Server.Core.Properties;
+using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 
 namespace Aras.Server.Core

@@ -1,8 +1,8 @@
 using Aras.IOME;
-using Aras.Server.Core.Cache;
+using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 using System;
-using Aras.Server.Core.Cache.Dependencies;
+using Aras.Server.Core;
 using System.Xml;
 
 namespace Aras.Server.Core

@@ -1,10 +1,10 @@
 using System.Data.SqlClient;
 using Aras.IOME;
-using Aras.Server.Core.Cache;
-using Aras.Server.Core.Cache.Dependencies;
+using Aras.Server.Core;
+using Aras.Server.Core;
 using Aras.Server.Security;
-using Aras.Server.MetaUpdates;
-using Aras.Server.Core.MetaUpdates;
+using Aras.Server.Core;
+using Aras.Server.Core;
 
 namespace Aras.Server.Core
 {

@@ -1,5 +1,5 @@
-using Aras.Server.Core.Cache;
-using Aras.Server.Core.Cache.Dependencies;
+using Aras.Server.Core;
+using Aras.Server.Core;
 using System.Xml;
 using Aras.IOME;
 using Aras.Server.Core;

@@ -1,7 +1,7 @@
 using Aras.IOME;
-using Aras.Server.Core.Cache;
+using Aras.Server.Core;
 using System;
-using Aras.Server.Core.Cache.Dependencies;
+using Aras.Server.Core;
 
 namespace Aras.Server.Core
 {

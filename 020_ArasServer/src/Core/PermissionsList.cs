@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using IC = Aras.IomInnovator.Core;
+using IC = Aras.Server.Core;
 
 namespace Aras.Server.Core
 {

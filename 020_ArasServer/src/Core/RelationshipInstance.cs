@@ -1,4 +1,4 @@
-using Aras.Tools.InnovatorDataSetHelpers;
+using Aras.Server.Core;
 
 namespace Aras.Server.Core
 {

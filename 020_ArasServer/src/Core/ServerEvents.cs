@@ -3,7 +3,7 @@ using System.Linq;
 using System.Xml;
 using Aras.Server.Security;
 using Aras.VisualBasic.CompilerServices;
-using Innovator.Server;
+using Aras.Server.Core;
 
 namespace Aras.Server.Core
 {

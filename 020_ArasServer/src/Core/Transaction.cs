@@ -4,7 +4,7 @@ namespace Aras.Server.Core
     using System.Collections.Generic;
     using System.Text.RegularExpressions;
     using System.Xml;
-    using Aras.IomInternal;
+    using Aras.IOME;
     using Aras.VisualBasic.CompilerServices;
 
     /// <summary>

@@ -19,7 +19,7 @@ namespace Aras.Server.Core
 	using System.Xml.Xsl;
 	using Aras.VisualBasic;
 	using Aras.VisualBasic.CompilerServices;
-	using Innovator.Server;
+	using Aras.Server.Core;
 	using Microsoft.VisualBasic;
 	using File = System.IO.File;
 

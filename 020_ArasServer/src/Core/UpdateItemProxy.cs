@@ -6,8 +6,8 @@ using System.Diagnostics.CodeAnalysis;
 using System.Globalization;
 using System.Linq;
 using System.Xml;
-using Innovator.Server;
-using Aras.Server.Core.Locking;
+using Aras.Server.Core;
+using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 using Information = Microsoft.VisualBasic.Information;
 

@@ -7,7 +7,7 @@ using System.Collections.Generic;
 using System.Collections.Concurrent;
 using System.Linq;
 using Aras.Server.Core;
-using Aras.Server.MethodSources;
+using Aras.Server.Core;
 using Aras.Server.Security;
 
 namespace Aras.Server.Licensing
@@ -252,6 +252,15 @@ namespace Aras.Server.Licensing
 			{
 				throw new InnovatorServerException((XmlNode)result);
 			}
+		}
+
+		/// <summary>
+		/// Decrypts the feature license with the public key; one that does not decrypt throws.
+		/// Returns the decrypted license.
+		/// </summary>
+		public string Validate(string license)
+		{
+			return FeatureLicense.DecryptLicense(license, this.ErrorLookup).OuterXml;
 		}
 
 		/// <summary>

@@ -5,7 +5,7 @@ using Aras.IOM;
 using Aras.Server;
 using Aras.Server.Core;
 
-using Innovator.Server;
+using Aras.Server.Core;
 
 
 namespace Aras.Server.SSVC

@@ -5,7 +5,7 @@ namespace Aras.Common
     using System.Diagnostics.CodeAnalysis;
     using System.IO;
     using System.Xml;
-    using Aras.IServer;
+    using Aras.Server;
     using Aras.Server.Core;
     using Aras.Server.Security;
 

@@ -1,5 +1,5 @@
 using System;
-using Aras.Core;
+using Aras.Server.Core;
 using Aras.I18NUtils;
 
 namespace Aras.Server.Core.MetadataCacheService

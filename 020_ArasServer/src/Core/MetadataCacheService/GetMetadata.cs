@@ -1,4 +1,4 @@
-using Aras.Core;
+using Aras.Server.Core;
 using Aras.I18NUtils;
 
 namespace Aras.Server.Core.MetadataCacheService

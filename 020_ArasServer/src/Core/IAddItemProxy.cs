@@ -1,0 +1,11 @@
+using System.Xml;
+
+namespace Aras.Server.Core
+{
+    internal interface IAddItemProxy
+    {
+        void AddItem(XmlDocument itemDom, XmlDocument responseDom);
+
+        void AddItemEx(XmlDocument inDom, XmlDocument outDom, string parentTypeName);
+    }
+}

@@ -1,0 +1,7 @@
+namespace Aras.Server.Core
+{
+    internal interface IDelete
+    {
+        void DeleteItem(string itemTypeName, string[] ids);
+    }
+}

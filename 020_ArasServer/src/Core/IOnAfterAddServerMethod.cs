@@ -1,0 +1,15 @@
+using System.Diagnostics.CodeAnalysis;
+using System.Xml;
+using Aras.IOM;
+
+namespace Aras.Server.Core
+{
+    /// <summary>
+    /// Server method run for the onAfterAdd server event.
+    /// </summary>
+    public interface IOnAfterAddServerMethod
+    {
+        [SuppressMessage("Microsoft.Naming", "CA1709:IdentifiersShouldBeCasedCorrectly", MessageId = "FNC")]
+        void FNCMethod(IServerConnection innovatorObjectArg, XmlDocument inDom, OnAfterAddEventArgs eventData, XmlDocument outDom);
+    }
+}

@@ -1,0 +1,15 @@
+using System.Diagnostics.CodeAnalysis;
+using System.Xml;
+using Aras.IOM;
+
+namespace Aras.Server.Core
+{
+    /// <summary>
+    /// Server method run for the onAfterDelete server event.
+    /// </summary>
+    public interface IOnAfterDeleteServerMethod
+    {
+        [SuppressMessage("Microsoft.Naming", "CA1709:IdentifiersShouldBeCasedCorrectly", MessageId = "FNC")]
+        void FNCMethod(IServerConnection innovatorObjectArg, XmlDocument inDom, OnAfterDeleteEventArgs eventData, XmlDocument outDom);
+    }
+}
