@@ -6,6 +6,9 @@ using System.Xml;
 
 using Aras.Net;
 
+// 025's provider (Aras.Server.FileExchange.DorteRo.dll) builds on these helpers and the DorteRo types.
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Aras.Server.FileExchange.DorteRo")]
+
 namespace Aras.Server {
 	internal class AsyncResponseState {
 		internal object Data {
@@ -176,7 +179,7 @@ namespace Aras.Server {
 
 			var fault = (XmlElement)body.AppendChild(xmlDom.CreateElement("SOAP-ENV", "Fault", "http://schemas.xmlsoap.org/soap/envelope/"));
 			var namespaceAttribute = xmlDom.CreateAttribute("xmlns:af");
-			namespaceAttribute.InnerText = "http://www.vendor.example/InnovatorFault";
+			namespaceAttribute.InnerText = "http://www.aras.com/InnovatorFault";
 			fault.SetAttributeNode(namespaceAttribute);
 
 			XmlElement faultcode = xmlDom.CreateElement("faultcode");

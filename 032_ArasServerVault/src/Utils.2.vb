@@ -372,7 +372,7 @@ Class XmlUtils
         ' Declares the af prefix on Fault so the legacy detail elements below serialize with
         ' that prefix.
         Dim faultNamespace As XmlAttribute = doc.CreateAttribute("xmlns:af")
-        faultNamespace.InnerText = "http://www.vendor.example/InnovatorFault"
+        faultNamespace.InnerText = "http://www.aras.com/InnovatorFault"
         fault.SetAttributeNode(faultNamespace)
 
         Dim faultCode As XmlElement = doc.CreateElement("faultcode")
