@@ -1,0 +1,156 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading.Tasks;
+using System.Xml;
+using Aras.IOM;
+using Xunit;
+
+namespace Aras.IOM.Tests
+{
+	public class IomTests
+	{
+		private const string Envelope = "<SOAP-ENV:Envelope xmlns:SOAP-ENV='http://schemas.xmlsoap.org/soap/envelope/'><SOAP-ENV:Body>{0}</SOAP-ENV:Body></SOAP-ENV:Envelope>";
+
+		/// <summary>
+		/// Stands in for the server's InnovatorServer.aspx on 127.0.0.1: answers each POST with the
+		/// next of the given (status, body) pairs and records the requests.
+		/// </summary>
+		private sealed class ServerEndpoint : IDisposable
+		{
+			private readonly HttpListener listener = new HttpListener();
+			internal readonly List<(WebHeaderCollection Headers, string Body)> Requests = new List<(WebHeaderCollection, string)>();
+			internal readonly string Url;
+
+			internal ServerEndpoint(params (int Status, string Body)[] answers)
+			{
+				var probe = new TcpListener(IPAddress.Loopback, 0);
+				probe.Start();
+				int port = ((IPEndPoint)probe.LocalEndpoint).Port;
+				probe.Stop();
+				Url = "http://127.0.0.1:" + port + "/Server/InnovatorServer.aspx";
+				listener.Prefixes.Add("http://127.0.0.1:" + port + "/Server/");
+				listener.Start();
+				Task.Run(() =>
+				{
+					foreach (var answer in answers)
+					{
+						HttpListenerContext context = listener.GetContext();
+						var headers = new WebHeaderCollection();
+						headers.Add(context.Request.Headers);
+						using (var reader = new StreamReader(context.Request.InputStream, Encoding.UTF8))
+							Requests.Add((headers, reader.ReadToEnd()));
+						byte[] bytes = Encoding.UTF8.GetBytes(answer.Body);
+						context.Response.StatusCode = answer.Status;
+						context.Response.ContentType = "text/xml";
+						context.Response.OutputStream.Write(bytes, 0, bytes.Length);
+						context.Response.Close();
+					}
+				});
+			}
+
+			public void Dispose()
+			{
+				listener.Close();
+			}
+		}
+
+		[Fact]
+		public void ApplyOverHttpSendsTheServersEnvelopeAndHeadersAndTurnsAFaultIntoAnError()
+		{
+			string fault = string.Format(Envelope, "<SOAP-ENV:Fault><faultcode>SOAP-ENV:Server.ItemNotFoundException</faultcode><faultstring>No items of type Part found.</faultstring><detail>Part 7</detail></SOAP-ENV:Fault>");
+			using (var server = new ServerEndpoint((500, fault)))
+			{
+				HttpServerConnection connection = IomFactory.CreateHttpServerConnection(server.Url, "InnovatorSolutions", "admin", "innovator");
+				Item query = IomFactory.CreateInnovator(connection).newItem("Part", "get");
+				query.setProperty("item_number", "7");
+
+				Item result = query.apply();
+
+				var (headers, body) = server.Requests[0];
+				Assert.Equal("ApplyItem", headers["SOAPACTION"]);
+				Assert.Equal("InnovatorSolutions", headers["DATABASE"]);
+				Assert.Equal("admin", headers["AUTHUSER"]);
+				Assert.Equal("607920b64fe136f9ab2389e371852af2", headers["AUTHPASSWORD"]);
+				var request = new XmlDocument();
+				request.LoadXml(body);
+				XmlNode sent = request.SelectSingleNode(Item.XPathResult.Replace("/Result", "/ApplyItem/Item[@type='Part' and @action='get']/item_number"));
+				Assert.Equal("7", sent?.InnerText);
+
+				Assert.True(result.isError());
+				Assert.False(result.isEmpty());
+				Assert.Equal("SOAP-ENV:Server.ItemNotFoundException", result.getErrorCode());
+				Assert.Equal("No items of type Part found.", result.getErrorString());
+				Assert.Equal("Part 7", result.getErrorDetail());
+				Assert.Equal(0, result.getItemCount());
+			}
+		}
+
+		[Fact]
+		public void LoginKeepsTheUserAndSessionContextThatLockStatusAndDatesUse()
+		{
+			string validated = string.Format(Envelope, "<Result><id>U1</id><user_type>user</user_type><i18nsessioncontext><locale>de-DE</locale><language_code>de</language_code><time_zone>Europe/Berlin</time_zone></i18nsessioncontext></Result>");
+			string locked = string.Format(Envelope, "<Result><Item type='Part' id='P1'><locked_by_id>U2</locked_by_id></Item></Result>");
+			using (var server = new ServerEndpoint((200, validated), (200, locked)))
+			{
+				HttpServerConnection connection = IomFactory.CreateHttpServerConnection(server.Url, "db", "admin", "607920b64fe136f9ab2389e371852af2");
+				Item login = connection.Login();
+				Innovator innovator = IomFactory.CreateInnovator(connection);
+				Item part = innovator.newItem("Part");
+				part.setID("P1");
+
+				Assert.False(login.isError());
+				Assert.Equal("ValidateUser", server.Requests[0].Headers["SOAPACTION"]);
+				Assert.Equal("607920b64fe136f9ab2389e371852af2", server.Requests[0].Headers["AUTHPASSWORD"]);
+				Assert.Equal("U1", innovator.getUserID());
+				Assert.Equal(2, part.fetchLockStatus());
+				part.setProperty("locked_by_id", "U1");
+				Assert.Equal(1, part.getLockStatus());
+
+				I18NSessionContext context = innovator.getI18NSessionContext();
+				Assert.Equal("2024-07-01T14:30:00", context.ConvertUtcDateTimeToNeutral("2024-07-01T12:30:00", "yyyy-MM-ddTHH:mm:ss"));
+				Assert.Equal("2024-01-15T11:00:00", context.ConvertNeutralToUtcDateTime("2024-01-15T12:00:00", "yyyy-MM-ddTHH:mm:ss"));
+				Assert.Equal("1234,5", context.ConvertFromNeutral("1234.5", "decimal", null));
+				Assert.Equal("01.07.2024", context.ConvertFromNeutral("2024-07-01T14:30:00", "date", context.GetUIDatePattern("short_date")));
+			}
+		}
+
+		[Fact]
+		public void ItemAnswersPropertyRelationshipAndListCallsOnAResponse()
+		{
+			Item result = IomFactory.CreateInnovator(IomFactory.CreateHttpServerConnection("http://127.0.0.1:1/", "db", "u", "p")).newItem();
+			result.loadAML(string.Format(Envelope, "<Result>" +
+				"<Item type='File' id='F1'><filename>a.txt</filename><Relationships>" +
+				"<Item type='Located' id='L1'><related_id keyed_name='Default'><Item type='Vault' id='V1'><vault_url>http://127.0.0.1/vault</vault_url></Item></related_id></Item>" +
+				"<Item type='Located' id='L2'><related_id type='Vault'>V2</related_id></Item>" +
+				"<Item type='Other' id='O1'/></Relationships></Item>" +
+				"<Item type='File' id='F2'><filename>b.txt</filename></Item></Result>"));
+
+			Assert.False(result.isError());
+			Assert.True(result.isCollection());
+			Assert.Equal(2, result.getItemCount());
+			Item first = result.getItemByIndex(0);
+			Assert.Equal("b.txt", result.getItemByIndex(1).getProperty("filename"));
+			Assert.Equal("F1", first.getID());
+			Assert.Equal("none", first.getProperty("checksum", "none"));
+
+			Item located = first.getRelationships("Located");
+			Assert.Equal(2, located.getItemCount());
+			Assert.Equal(3, first.getRelationships().getItemCount());
+			Assert.Equal("V1", located.getItemByIndex(0).getRelatedItemID());
+			Assert.Equal("Default", located.getItemByIndex(0).getPropertyAttribute("related_id", "keyed_name"));
+			Assert.Equal("http://127.0.0.1/vault", located.getItemByIndex(0).getRelatedItem().getProperty("vault_url"));
+			Item vault2 = located.getItemByIndex(1).getRelatedItem();
+			Assert.Equal("Vault", vault2.getType());
+			Assert.Equal("V2", vault2.getID());
+
+			Item added = result.newItem("Located", "add");
+			first.addRelationship(added);
+			added.setProperty("related_id", "V3");
+			Assert.Equal("V3", first.getRelationships("Located").getItemByIndex(2).getRelatedItemID());
+		}
+	}
+}
