@@ -18,7 +18,7 @@ namespace Aras.Client.Controls
     #region IUtilsComIncoming
 
     [Guid("8FD930B9-2E5B-41b8-A9D6-3037B4CA8F76"), InterfaceType(ComInterfaceType.InterfaceIsIDispatch), ComVisible(true)]
-    public interface IUtilsComIncoming
+    public partial interface IUtilsComIncoming
     {
         IInnovatorUserComIncoming CurrentInnovatorUser
         {

@@ -10,6 +10,7 @@ using System.Windows.Forms;
 using Aras.IOM;
 using Aras.Net;
 using Aras.Diagnostics;
+using Aras.Client.Controls.Drag;
 
 namespace Aras.Client.Controls
 {
