@@ -634,7 +634,7 @@ namespace Aras.Client.Controls
             {
               break;
             }
-            else if (!((MenuBarElement)curObj).Visible)
+            else if (!((MenuElement)curObj).Visible)
             {
               break;
             }
