@@ -44,6 +44,9 @@ namespace Aras.Client.Controls.Converter.Tests
             Assert.Null(converter.SimpleToAml("(a|b", "<name/>"));
             Assert.Null(converter.AmlToAdvanced(Item("text<name>a</name>")));
             Assert.Throws<XmlException>(() => converter.AmlToAdvanced("<Item>"));
+            // A rejected AML leaves nothing behind for the next conversion.
+            Assert.Null(converter.AmlToSimple(Item("text<name>a</name>")));
+            Assert.Equal("[[\"Item[@type='Part']/name\",\"name\",\"a\",\"\"] ]", converter.AmlToSimple(Item("<name>a</name>")));
         }
     }
 }

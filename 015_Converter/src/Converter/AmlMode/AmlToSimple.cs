@@ -13,12 +13,8 @@ namespace Converter.AmlMode
 	/// </summary>
 	internal class AmlToSimple : IOnReduceDispatcher
 	{
-		/// <summary>
-		/// These stacks are static and shared by every instance; Clear on any instance empties them
-		/// for all.
-		/// </summary>
-		private static Stack<int> inLastNode = new Stack<int>();
-		private static Stack<DataXmlNode> xmlNodes = new Stack<DataXmlNode>();
+		private Stack<int> inLastNode = new Stack<int>();
+		private Stack<DataXmlNode> xmlNodes = new Stack<DataXmlNode>();
 		private static string itemName = "Item";
 		private List<DataXmlNode> itemsList = new List<DataXmlNode>();
 
