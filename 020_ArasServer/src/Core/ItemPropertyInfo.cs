@@ -37,7 +37,7 @@ namespace Aras.Server.Core
         /// Chooses the subclass by property name. The system names are checked before data_source,
         /// so a system property always gets its own class even when it has a data source.
         /// </summary>
-        internal static PropertyInfo CreateDependentOnName(InnovatorDataSet rs)
+        internal static PropertyInfo CreateDependentOnName(IInnovatorDataSet rs)
         {
             string propName = Conversions.ToString(rs["name", null]);
             PropertyInfo propertyInfo = null;

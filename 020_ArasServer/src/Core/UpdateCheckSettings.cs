@@ -36,6 +36,6 @@ namespace Aras.Server.Core
 		}
 
 		private object instance;
-		private PropertyInfo property_get_Interval;
+		private System.Reflection.PropertyInfo property_get_Interval;
 	}
 }
