@@ -42,11 +42,6 @@ namespace Aras.IOM
 				: Regex.IsMatch(password, "^[0-9a-fA-F]{32}$") ? password : Innovator.ScalcMD5(password);
 		}
 
-		public string Url
-		{
-			get { return innovatorServerUrl; }
-		}
-
 		protected override string UserName
 		{
 			get { return userName; }
@@ -89,16 +84,11 @@ namespace Aras.IOM
 			return result;
 		}
 
+		/// <summary>Ends the server session (LogOff), which also unlocks what the user locked.</summary>
 		public void Logout()
 		{
-			Logout(true);
-		}
-
-		/// <summary>Ends the server session (LogOff); unlockOnLogout false keeps the user's locks.</summary>
-		public void Logout(bool unlockOnLogout)
-		{
 			XmlDocument inDom = Item.CreateXmlDocument();
-			inDom.LoadXml(unlockOnLogout ? "<logoff/>" : "<logoff skip_unlock='1'/>");
+			inDom.LoadXml("<logoff/>");
 			CallAction("LogOff", inDom, Item.CreateXmlDocument());
 			validateUserXmlResult = "";
 			userId = null;

@@ -1,4 +1,3 @@
-using System.Collections;
 using System.Xml;
 
 namespace Aras.IOM
@@ -21,31 +20,14 @@ namespace Aras.IOM
 	{
 		void CallAction(string actionName, XmlDocument inDom, XmlDocument outDom);
 
-		void DebugLog(string reason, object msg);
-
-		bool DebugLogP();
-
 		string getUserID();
 
 		string GetDatabaseName();
 
-		string[] GetDatabases();
-
-		object GetOperatingParameter(string name, object defaultvalue);
-
-		object GetSrvContext();
-
-		object GetFromCache(string key);
-
-		void InsertIntoCache(string key, object value, string path);
-
+		/// <summary>The server's ValidateUser response for this session (its Result holds the user's i18nsessioncontext).</summary>
 		string GetValidateUserXmlResult();
 
-		string GetLicenseInfo(string issuer, string addonName);
-
 		string getFileUrl(string fileId, UrlType type);
-
-		ArrayList getFileUrls(ArrayList fileIds, UrlType type);
 
 		void DownloadFile(Item fileItem, string fileName, bool overwrite);
 	}

@@ -17,11 +17,6 @@ namespace Aras.IOM
 			this.serverConnection = serverConnection;
 		}
 
-		public IServerConnection getConnection()
-		{
-			return serverConnection;
-		}
-
 		public Item newItem()
 		{
 			return newItem(null, null);
@@ -39,7 +34,7 @@ namespace Aras.IOM
 			item.dom.LoadXml("<Item/>");
 			item.node = item.dom.DocumentElement;
 			if (itemTypeName != null)
-				item.setType(itemTypeName);
+				item.setAttribute("type", itemTypeName);
 			if (action != null)
 				item.setAction(action);
 			return item;

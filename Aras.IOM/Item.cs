@@ -130,11 +130,6 @@ namespace Aras.IOM
 
 		#region Attributes
 
-		public string getAttribute(string attributeName)
-		{
-			return getAttribute(attributeName, null);
-		}
-
 		public string getAttribute(string attributeName, string defaultValue)
 		{
 			if (node == null || !node.HasAttribute(attributeName))
@@ -155,7 +150,7 @@ namespace Aras.IOM
 
 		public string getID()
 		{
-			string id = getAttribute("id");
+			string id = getAttribute("id", null);
 			return string.IsNullOrEmpty(id) ? getProperty("id", "") : id;
 		}
 
@@ -169,16 +164,6 @@ namespace Aras.IOM
 			return getAttribute("type", "");
 		}
 
-		public void setType(string itemTypeName)
-		{
-			setAttribute("type", itemTypeName);
-		}
-
-		public string getAction()
-		{
-			return getAttribute("action", "");
-		}
-
 		public void setAction(string action)
 		{
 			setAttribute("action", action);
@@ -188,42 +173,22 @@ namespace Aras.IOM
 
 		#region Properties
 
-		/// <summary>The property element named propertyName with no language, or null.</summary>
+		/// <summary>The property element named propertyName (not a language-qualified one), or null.</summary>
 		private XmlElement GetPropertyNode(string propertyName)
-		{
-			return GetPropertyNode(propertyName, null);
-		}
-
-		private XmlElement GetPropertyNode(string propertyName, string lang)
 		{
 			if (node == null)
 				return null;
 			foreach (XmlNode child in node.ChildNodes)
 			{
-				var element = child as XmlElement;
-				if (element == null || element.LocalName != propertyName)
-					continue;
-				string elementLang = element.GetAttribute("lang", "http://www.w3.org/XML/1998/namespace");
-				if (string.IsNullOrEmpty(lang) ? elementLang.Length == 0 : elementLang == lang)
-					return element;
+				if (child is XmlElement && child.Name == propertyName && child.NamespaceURI.Length == 0)
+					return (XmlElement)child;
 			}
 			return null;
 		}
 
-		private XmlElement GetOrAddPropertyNode(string propertyName, string lang)
+		private XmlElement GetOrAddPropertyNode(string propertyName)
 		{
-			XmlElement property = GetPropertyNode(propertyName, lang);
-			if (property == null)
-			{
-				property = (XmlElement)RequireNode().AppendChild(dom.CreateElement(propertyName));
-				if (!string.IsNullOrEmpty(lang))
-				{
-					XmlAttribute langAttribute = dom.CreateAttribute("xml", "lang", "http://www.w3.org/XML/1998/namespace");
-					langAttribute.Value = lang;
-					property.Attributes.Append(langAttribute);
-				}
-			}
-			return property;
+			return GetPropertyNode(propertyName) ?? (XmlElement)RequireNode().AppendChild(dom.CreateElement(propertyName));
 		}
 
 		private static XmlElement GetChildItem(XmlElement property)
@@ -247,12 +212,7 @@ namespace Aras.IOM
 		/// </summary>
 		public string getProperty(string propertyName, string defaultValue)
 		{
-			return getProperty(propertyName, defaultValue, null);
-		}
-
-		public string getProperty(string propertyName, string defaultValue, string lang)
-		{
-			XmlElement property = GetPropertyNode(propertyName, lang);
+			XmlElement property = GetPropertyNode(propertyName);
 			if (property == null)
 				return defaultValue;
 			XmlElement item = GetChildItem(property);
@@ -263,40 +223,23 @@ namespace Aras.IOM
 
 		public void setProperty(string propertyName, string propertyValue)
 		{
-			setProperty(propertyName, propertyValue, null);
-		}
-
-		public void setProperty(string propertyName, string propertyValue, string lang)
-		{
-			XmlElement property = GetOrAddPropertyNode(propertyName, lang);
+			XmlElement property = GetOrAddPropertyNode(propertyName);
 			while (property.HasChildNodes)
 				property.RemoveChild(property.FirstChild);
 			property.InnerText = propertyValue ?? "";
 		}
 
-		public void removeProperty(string propertyName)
-		{
-			XmlElement property = GetPropertyNode(propertyName);
-			if (property != null)
-				node.RemoveChild(property);
-		}
-
 		public string getPropertyAttribute(string propertyName, string attributeName)
-		{
-			return getPropertyAttribute(propertyName, attributeName, null);
-		}
-
-		public string getPropertyAttribute(string propertyName, string attributeName, string defaultValue)
 		{
 			XmlElement property = GetPropertyNode(propertyName);
 			if (property == null || !property.HasAttribute(attributeName))
-				return defaultValue;
+				return null;
 			return property.GetAttribute(attributeName);
 		}
 
 		public void setPropertyAttribute(string propertyName, string attributeName, string attributeValue)
 		{
-			GetOrAddPropertyNode(propertyName, null).SetAttribute(attributeName, attributeValue);
+			GetOrAddPropertyNode(propertyName).SetAttribute(attributeName, attributeValue);
 		}
 
 		public void removePropertyAttribute(string propertyName, string attributeName)
@@ -335,10 +278,12 @@ namespace Aras.IOM
 		{
 			if (item == null)
 				throw new ArgumentNullException("item");
-			XmlElement property = GetOrAddPropertyNode(propertyName, null);
+			XmlElement property = GetOrAddPropertyNode(propertyName);
 			while (property.HasChildNodes)
 				property.RemoveChild(property.FirstChild);
 			var imported = (XmlElement)property.AppendChild(dom.ImportNode(item.RequireNode(), true));
+			foreach (var file in item.attachedFiles)
+				attachedFiles[file.Key] = file.Value;
 			return new Item(serverConnection, dom, imported);
 		}
 
