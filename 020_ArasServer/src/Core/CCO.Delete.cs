@@ -323,9 +323,9 @@ namespace Aras.Server.Core
 							
 							var xFault = XML.CreateNewXMLDocument();
 							XML.SetErrorMessage(xFault, FaultCodes.DeleteItem_ItemIsUsed,
-								CCO.ErrorLookup.Lookup("PurgeItemEx2_FailedDeleteIsUsed4params", itemTypeName, itemTypeName2, propsList[i], Conversions.ToString(rs["keyed_name"])),
+								CCO.ErrorLookup.Lookup("PurgeItemEx2_FailedDeleteIsUsed4params", itemTypeName, idAlias2, propsList[i], Conversions.ToString(rs["keyed_name"])),
 									"ItemMethods: PurgeItemEx2: " + itemTypeName + " cannot be deleted. It is used in " +
-										itemTypeName2 + "." + propsList[i] + " " + Conversions.ToString(rs["keyed_name"]));
+										idAlias2 + "." + propsList[i] + " " + Conversions.ToString(rs["keyed_name"]));
 							throw new InnovatorServerException(xFault);
 						}
 					}

@@ -216,7 +216,7 @@ namespace Aras.Server.Core
       {
         foreach (InnovatorDatabase innDatabaseConn in this.ActiveDatabases.Keys)
         {
-          if (innDatabaseConn.ConnectionState != InnovatorConnectionState.Closed)
+          if (innDatabaseConn.ConnectionState != System.Data.ConnectionState.Closed)
           {
             innDatabaseConn.CloseConnection();
           }

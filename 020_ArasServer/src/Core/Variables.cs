@@ -65,7 +65,7 @@ namespace Aras.Server.Core
                 {
                     serverLocale = RegionAndLanguageHelper.GetMachineCurrentLocation();
                     HttpRuntime.Cache.Insert("serverLocale", serverLocale, null, DateTime.Now.AddMinutes(5),
-                        Cache.NoSlidingExpiration);
+                        System.Web.Caching.Cache.NoSlidingExpiration);
                 }
                 else
                 {
