@@ -15,7 +15,7 @@ namespace Aras.IOM
 	public class Item
 	{
 		private const string SoapNamespaceCheck = "namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()=''";
-		private const string XPathBody = "/*[local-name()='Envelope' and (" + SoapNamespaceCheck + ")]/*[local-name()='Body' and (" + SoapNamespaceCheck + ")]";
+		internal const string XPathBody = "/*[local-name()='Envelope' and (" + SoapNamespaceCheck + ")]/*[local-name()='Body' and (" + SoapNamespaceCheck + ")]";
 
 		/// <summary>The Result element of a server response.</summary>
 		public const string XPathResult = XPathBody + "/Result";
@@ -43,11 +43,6 @@ namespace Aras.IOM
 			this.serverConnection = serverConnection;
 			this.dom = dom;
 			this.node = node;
-		}
-
-		internal IServerConnection ServerConnection
-		{
-			get { return serverConnection; }
 		}
 
 		internal static XmlDocument CreateXmlDocument()

@@ -192,7 +192,7 @@ namespace Aras.IOM
 			inDom.AppendChild(inDom.CreateElement("url")).InnerText = vaultUrl;
 			XmlDocument outDom = Item.CreateXmlDocument();
 			CallAction("TransformVaultServerURL", inDom, outDom);
-			XmlNode result = outDom.SelectSingleNode(Item.XPathResult) ?? outDom.SelectSingleNode(Item.XPathResult.Replace("/Result", "/*/Result"));
+			XmlNode result = outDom.SelectSingleNode(Item.XPathBody + "/*/Result");
 			return result == null ? vaultUrl : result.InnerText;
 		}
 

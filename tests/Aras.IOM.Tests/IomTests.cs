@@ -22,7 +22,7 @@ namespace Aras.IOM.Tests
 		private sealed class ServerEndpoint : IDisposable
 		{
 			private readonly HttpListener listener = new HttpListener();
-			internal readonly List<(WebHeaderCollection Headers, string Body)> Requests = new List<(WebHeaderCollection, string)>();
+			internal readonly List<(WebHeaderCollection Headers, string Body, string Url)> Requests = new List<(WebHeaderCollection, string, string)>();
 			internal readonly string Url;
 
 			internal ServerEndpoint(params (int Status, string Body)[] answers)
@@ -42,7 +42,7 @@ namespace Aras.IOM.Tests
 						var headers = new WebHeaderCollection();
 						headers.Add(context.Request.Headers);
 						using (var reader = new StreamReader(context.Request.InputStream, Encoding.UTF8))
-							Requests.Add((headers, reader.ReadToEnd()));
+							Requests.Add((headers, reader.ReadToEnd(), context.Request.RawUrl));
 						byte[] bytes = Encoding.UTF8.GetBytes(answer.Body);
 						context.Response.StatusCode = answer.Status;
 						context.Response.ContentType = "text/xml";
@@ -70,7 +70,7 @@ namespace Aras.IOM.Tests
 
 				Item result = query.apply();
 
-				var (headers, body) = server.Requests[0];
+				var (headers, body, _) = server.Requests[0];
 				Assert.Equal("ApplyItem", headers["SOAPACTION"]);
 				Assert.Equal("InnovatorSolutions", headers["DATABASE"]);
 				Assert.Equal("admin", headers["AUTHUSER"]);
@@ -115,6 +115,32 @@ namespace Aras.IOM.Tests
 				Assert.Equal("2024-01-15T11:00:00", context.ConvertNeutralToUtcDateTime("2024-01-15T12:00:00", "yyyy-MM-ddTHH:mm:ss"));
 				Assert.Equal("1234,5", context.ConvertFromNeutral("1234.5", "decimal", null));
 				Assert.Equal("01.07.2024", context.ConvertFromNeutral("2024-07-01T14:30:00", "date", context.GetUIDatePattern("short_date")));
+			}
+		}
+
+		[Fact]
+		public void DownloadFileFetchesTheFileFromTheUsersDefaultVaultWithTheUsersHeaders()
+		{
+			string user = string.Format(Envelope, "<Result><Item type='User' id='U1'><default_vault>V2</default_vault></Item></Result>");
+			using (var server = new ServerEndpoint((200, user), (200, "file content")))
+			{
+				HttpServerConnection connection = IomFactory.CreateHttpServerConnection(server.Url, "db", "admin", "innovator");
+				Item file = IomFactory.CreateInnovator(connection).newItem();
+				string vaultUrl = server.Url.Replace("InnovatorServer.aspx", "vault.aspx");
+				file.loadAML("<Item type='File' id='F1'><filename>a b.txt</filename><Relationships>" +
+					"<Item type='Located'><related_id><Item type='Vault' id='V1'><vault_url>http://127.0.0.1:1/none</vault_url></Item></related_id></Item>" +
+					"<Item type='Located'><related_id><Item type='Vault' id='V2'><vault_url>" + vaultUrl + "</vault_url></Item></related_id></Item>" +
+					"</Relationships></Item>");
+				string path = Path.GetTempFileName();
+
+				connection.DownloadFile(file, path, true);
+
+				Assert.Equal("file content", File.ReadAllText(path));
+				File.Delete(path);
+				var (headers, _, url) = server.Requests[1];
+				Assert.Equal("/Server/vault.aspx?dbName=db&fileId=F1&fileName=a%20b.txt&vaultId=V2", url);
+				Assert.Equal("admin", headers["AUTHUSER"]);
+				Assert.Equal("607920b64fe136f9ab2389e371852af2", headers["AUTHPASSWORD"]);
 			}
 		}
 
