@@ -1079,7 +1079,7 @@ namespace Aras.Server.Core
 			if (_iomMachine.MethodTypeSupported(methodType))
 			{
 				IList<String> identities = null;
-				var permissions = Permissions.Current;
+				var permissions = Aras.Server.Security.Permissions.Current;
 				if (permissions != null)
 				{
 					identities = permissions.GetIdentitiesList();

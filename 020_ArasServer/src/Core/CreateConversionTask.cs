@@ -26,9 +26,9 @@ namespace Aras.Server.Core
             // Both system identities are granted for the conversion and revoked in finally only if
             // this call activated them, so grants already held are left alone.
             var conversionIdentity = Identity.GetById(SysIdentities.Conversion_Manager);
-            var conversionActivated = Permissions.GrantIdentity(conversionIdentity);
+            var conversionActivated = Aras.Server.Security.Permissions.GrantIdentity(conversionIdentity);
             var fileAdministratorIdentity = Identity.GetById(SysIdentities.File_Administrators);
-            var fileAdministratorActivated = Permissions.GrantIdentity(fileAdministratorIdentity);
+            var fileAdministratorActivated = Aras.Server.Security.Permissions.GrantIdentity(fileAdministratorIdentity);
 
             try
             {
@@ -55,8 +55,8 @@ namespace Aras.Server.Core
             }
             finally 
             {
-                if(conversionActivated) Permissions.RevokeIdentity(conversionIdentity);
-                if(fileAdministratorActivated) Permissions.RevokeIdentity(fileAdministratorIdentity);
+                if(conversionActivated) Aras.Server.Security.Permissions.RevokeIdentity(conversionIdentity);
+                if(fileAdministratorActivated) Aras.Server.Security.Permissions.RevokeIdentity(fileAdministratorIdentity);
             }
         }
 

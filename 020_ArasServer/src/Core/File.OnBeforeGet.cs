@@ -16,7 +16,7 @@ namespace Aras.Server.Core
 		/// </summary>
 		public void Main(System.Xml.XmlDocument inDom, System.Xml.XmlDocument outDom, object eventData)
 		{
-			if (Permissions.Current.IdentitiesList.Contains(SysIdentities.File_Administrators) || Permissions.UserHasRootIdentityInternal())
+			if (Aras.Server.Security.Permissions.Current.IdentitiesList.Contains(SysIdentities.File_Administrators) || Permissions.UserHasRootIdentityInternal())
 			{
 				return;
 			}

@@ -20,14 +20,14 @@ namespace Aras.Server.Core
 			try
 			{
 				identity = Identity.GetByName("SecureMessageReaderWriter");
-				ownPermissionGranted = Permissions.GrantIdentity(identity);
+				ownPermissionGranted = Aras.Server.Security.Permissions.GrantIdentity(identity);
 				args.BaseGetItem(outDom, suppressExceptionIfNotDiscoverable: true);
 			}
 			finally
 			{
 				if (ownPermissionGranted)
 				{
-					Permissions.RevokeIdentity(identity);
+					Aras.Server.Security.Permissions.RevokeIdentity(identity);
 				}
 			}
 

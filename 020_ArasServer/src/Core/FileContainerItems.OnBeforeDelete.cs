@@ -46,7 +46,7 @@ namespace Aras.Server.Core
 			var identity = Identity.GetByName("File Administrators");
 			// File Administrators is granted only for the locator delete, and revoked in finally
 			// only if this call granted it.
-			var ownPermissionGranted = Permissions.GrantIdentity(identity);
+			var ownPermissionGranted = Aras.Server.Security.Permissions.GrantIdentity(identity);
 			try
 			{
 				CCO.DeleteItem.DeleteItem("FileContainerLocator", ids);
@@ -55,7 +55,7 @@ namespace Aras.Server.Core
 			{
 				if (ownPermissionGranted)
 				{
-					Permissions.RevokeIdentity(identity);
+					Aras.Server.Security.Permissions.RevokeIdentity(identity);
 				}
 			}
 

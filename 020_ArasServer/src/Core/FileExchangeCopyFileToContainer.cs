@@ -62,10 +62,10 @@ internal class FileExchangeCopyFileToContainer : CCProxy, IInternalMethod
         // file; the finally revokes the identity even if the edit throws.
         Identity rightsIdentity = Identity.GetById(SysIdentities.Super_User);
         try {
-            Permissions.GrantIdentity(rightsIdentity);
+            Aras.Server.Security.Permissions.GrantIdentity(rightsIdentity);
             ApplyItemInternal(editItemDom, outDom);
         } finally {
-            Permissions.RevokeIdentity(rightsIdentity);
+            Aras.Server.Security.Permissions.RevokeIdentity(rightsIdentity);
         }
     }
 };

@@ -1599,7 +1599,7 @@ namespace Aras.Server.Core
             if (forceIgnorePermissions || (itemType.Is_dependent && itemType.IsRelationshipAndUseSrcAccess))
                 return true;
 
-            var userIdentityList = Permissions.Current.CurrentUserIdentitiesList;
+            var userIdentityList = Aras.Server.Security.Permissions.Current.CurrentUserIdentitiesList;
             return Permissions.IdentityListHasId(userIdentityList, new[] { SysIdentities.Super_User });
         }
 
@@ -2107,11 +2107,11 @@ namespace Aras.Server.Core
             //для трекинга ошибок 'неожиданно выкидывает из системы'
             List<string> currentUserIdsFrDb;
             List<string> currentUserIdsFrSesn;
-            Permissions.PopulateIdentityListsFromDb(InnDatabase, GetUserID(), out currentUserIdsFrDb, out currentUserIdsFrSesn);
+            Aras.Server.Security.Permissions.PopulateIdentityListsFromDb(InnDatabase, GetUserID(), out currentUserIdsFrDb, out currentUserIdsFrSesn);
             bool sameIdentitiesAreInSession;
             // Marks the response when session identities differ from those in the database.
-            if (currentUserIdsFrSesn.Count == Permissions.Current.CurrentUserIdentitiesList.Count)
-                sameIdentitiesAreInSession = currentUserIdsFrSesn.All(identity => Permissions.Current.CurrentUserIdentitiesList.Contains(identity));
+            if (currentUserIdsFrSesn.Count == Aras.Server.Security.Permissions.Current.CurrentUserIdentitiesList.Count)
+                sameIdentitiesAreInSession = currentUserIdsFrSesn.All(identity => Aras.Server.Security.Permissions.Current.CurrentUserIdentitiesList.Contains(identity));
             else
                 sameIdentitiesAreInSession = false;
             if (!sameIdentitiesAreInSession)

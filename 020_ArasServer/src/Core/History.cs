@@ -436,7 +436,7 @@ WHERE  " + criteria.SqlClause;
 			var permissionGranted = false;
 			try
 			{
-				permissionGranted = Permissions.GrantIdentity(identity);
+				permissionGranted = Aras.Server.Security.Permissions.GrantIdentity(identity);
 
 				foreach (var keyAndItem in items)
 				{
@@ -469,7 +469,7 @@ WHERE  " + criteria.SqlClause;
 			{
 				if (permissionGranted)
 				{
-					Permissions.RevokeIdentity(identity);
+					Aras.Server.Security.Permissions.RevokeIdentity(identity);
 				}
 			}
 		}
@@ -627,14 +627,14 @@ WHERE  " + criteria.SqlClause;
 						var permissionGranted = false;
 						try
 						{
-							permissionGranted = Permissions.GrantIdentity(identity);
+							permissionGranted = Aras.Server.Security.Permissions.GrantIdentity(identity);
 							this.applyItem.ApplyItem(resDoc, newDom);
 						}
 						finally
 						{
 							if (permissionGranted)
 							{
-								Permissions.RevokeIdentity(identity);
+								Aras.Server.Security.Permissions.RevokeIdentity(identity);
 							}
 						}
 

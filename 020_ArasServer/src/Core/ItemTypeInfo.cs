@@ -1098,8 +1098,8 @@ WHERE i.[ID] IN (SELECT [ID] FROM " + callContext.DB.InnDatabase.GetTableName(th
 
 			// Super_User may always add. Otherwise the user needs one identity listed for this
 			// classification.
-			if (Security.Permissions.IdentityListHasId(identities, SysIdentities.Super_User)
-				|| Security.Permissions.IdentityListHasId(identities, canAddIdentitiesForItemType))
+			if (Core.Permissions.IdentityListHasId(identities, SysIdentities.Super_User)
+				|| Core.Permissions.IdentityListHasId(identities, canAddIdentitiesForItemType))
 			{
 				return true;
 			}

@@ -83,7 +83,7 @@ namespace Aras.Server.Core
 		/// </summary>
 		internal bool CanGet()
 		{
-			var tmpIdentitiesList = Permissions.Current.CurrentUserIdentitiesList;
+			var tmpIdentitiesList = Aras.Server.Security.Permissions.Current.CurrentUserIdentitiesList;
 			for (int i = 0; i <= this.Accesses.Length - 1; i++)
 			{
 				AccessInfo accessInfo = this.Accesses[i];

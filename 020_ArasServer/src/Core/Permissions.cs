@@ -1240,7 +1240,7 @@ WHERE  name = @name ";
             return ids.Any(id => identityList.Contains(id));
         }
 
-        internal static bool IdentityListHasId(List<string> identityList, string[] ids)
+        internal static bool IdentityListHasId(List<string> identityList, params string[] ids)
         {
             return ids.Any(id => identityList.Contains(id));
         }

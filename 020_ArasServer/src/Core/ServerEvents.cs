@@ -170,7 +170,7 @@ namespace Aras.Server.Core
                             //That is why we have to do "get" for items to be sure that we have proper node.
                             //This call can be expensive but such a tatic will not be used any more
                             fileAdminIdentity = Identity.GetByName("File Administrators");
-                            grantFileAdmins = Permissions.GrantIdentity(fileAdminIdentity);
+                            grantFileAdmins = Aras.Server.Security.Permissions.GrantIdentity(fileAdminIdentity);
                         }
                         // The finally block revokes the identity even when the get throws; it is
                         // revoked only when this call granted it, so an identity the user already
@@ -184,7 +184,7 @@ namespace Aras.Server.Core
                             //revoke file administrator if granted
                             if (grantFileAdmins)
                             {
-                                Permissions.RevokeIdentity(fileAdminIdentity);
+                                Aras.Server.Security.Permissions.RevokeIdentity(fileAdminIdentity);
                             }
                         }
 

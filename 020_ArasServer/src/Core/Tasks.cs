@@ -125,7 +125,7 @@ namespace Aras.Server.Core
 
         private string GetAssignedProjectActivities(string inBasketViewMode, string userID, XmlDocument responseDom, string startDatePattern, string endDatePattern)
         {
-            string identitiesList = Permissions.GetIdentitiesList(Db.InnDatabase, userID);
+            string identitiesList = Aras.Server.Security.Permissions.GetIdentitiesList(Db.InnDatabase, userID);
             string stateList = null;
             if (inBasketViewMode == "Both")
             {
@@ -304,7 +304,7 @@ namespace Aras.Server.Core
             Innovator innov = new Innovator(connection);
             IInnovatorDatabase db = Db.InnDatabase;
 
-            string identitiesList = Permissions.GetIdentitiesList(db, userID);
+            string identitiesList = Aras.Server.Security.Permissions.GetIdentitiesList(db, userID);
             Item action_Search = innov.newItem("FMEA Action", "get");
 
             action_Search.setProperty("owned_by_id", identitiesList);

@@ -142,14 +142,14 @@ namespace Aras.Server.Core
             if (dataSet != null && !dataSet.Eof)
             {
                 ArasUSERID = VB.CompilerServices.Conversions.ToString(dataSet["id"]);
-                Permissions.Initialize(CCO, db, ArasUSERID);
+                Aras.Server.Security.Permissions.Initialize(CCO, db, ArasUSERID);
                 ArasUSER = loginName;
                 ArasUSERPwd = password;
                 CCO.SessionII["arasUSERID"] = ArasUSERID;
                 CCO.SessionII["arasUSER"] = ArasUSER;
                 CCO.SessionII["arasPWD"] = ArasUSERPwd;
 
-                if (Permissions.Current.CurrentUserIdentitiesList.Count == 0)
+                if (Aras.Server.Security.Permissions.Current.CurrentUserIdentitiesList.Count == 0)
                     CCO.Utilities.RollbackTransactionsAndThrowException(loginName +
                                                                         " does not belong to any Identity");
 

@@ -1421,7 +1421,7 @@ ORDER  BY [SORT_ORDER]";
 		{
 			InnovatorDatabase innovatorDatabase = InnDatabase;
             XmlDocument responseDom = XML.CreateNewXMLDocument();
-			var allowedIdentities = Permissions.Current.CurrentUserIdentitiesList;
+			var allowedIdentities = Aras.Server.Security.Permissions.Current.CurrentUserIdentitiesList;
 			if (!(currentActivity.IsAuto) && !(allowedIdentities.Contains(assigneeId)))
 			{
 				string creatorId = null;
@@ -2701,13 +2701,13 @@ WHERE  instance.is_current = @is_current
 				bool grantedRole = false;
 				try
 				{
-				    grantedRole = Permissions.GrantIdentity(role);
+				    grantedRole = Aras.Server.Security.Permissions.GrantIdentity(role);
 					CCO.LifeCycle.PromoteItem(itemTypeInfo.Name, instanceId, targetState, null);
 				}
 				finally
 				{
                     if (grantedRole)
-				        Permissions.RevokeIdentity(role);
+				        Aras.Server.Security.Permissions.RevokeIdentity(role);
 				}
 				row.MoveNext();
 			}

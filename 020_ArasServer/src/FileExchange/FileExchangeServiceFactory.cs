@@ -122,7 +122,7 @@ namespace Aras.Server.FileExchange
 				// Runs the license read as that identity and revokes it in finally only if this
 				// call granted it.
 				id = Identity.GetByName("Vault Admin");
-				revokeIdentity = Permissions.GrantIdentity(id);
+				revokeIdentity = Aras.Server.Security.Permissions.GrantIdentity(id);
 
 				license = license.apply();
 				
@@ -134,7 +134,7 @@ namespace Aras.Server.FileExchange
 				ald = license.getProperty("additional_license_data");
 			} finally {
 				if (revokeIdentity) {
-					Permissions.RevokeIdentity(id);
+					Aras.Server.Security.Permissions.RevokeIdentity(id);
 				}
 			}
 			return ald;

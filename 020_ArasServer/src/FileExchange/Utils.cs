@@ -68,7 +68,7 @@ namespace Aras.Server.FileExchange
 			try
 			{
 				superIdentity = Identity.GetById(SysIdentities.Super_User);
-				IdentityIsGranted = Permissions.GrantIdentity(superIdentity);
+				IdentityIsGranted = Aras.Server.Security.Permissions.GrantIdentity(superIdentity);
 
 				db = this.callContext.DB.GetDatabaseOrThrowException(DatabaseGetType.OpenConnection);
 				// The context database is swapped so the edits below run on this connection and
@@ -91,7 +91,7 @@ namespace Aras.Server.FileExchange
 				db.CloseConnection();
 				if (IdentityIsGranted)
 				{
-					Permissions.RevokeIdentity(superIdentity);
+					Aras.Server.Security.Permissions.RevokeIdentity(superIdentity);
 				}
 			}
 		}
@@ -184,7 +184,7 @@ namespace Aras.Server.FileExchange
 				superIdentity = Identity.GetById(SysIdentities.Super_User);
 				// Super user rights are granted only for the apply and always revoked in finally
 				// if they were granted.
-				IdentityIsGranted = Permissions.GrantIdentity(superIdentity);
+				IdentityIsGranted = Aras.Server.Security.Permissions.GrantIdentity(superIdentity);
 
 				// When false, the edit runs on the caller's current connection and transaction and
 				// is neither committed nor rolled back here.
@@ -221,7 +221,7 @@ namespace Aras.Server.FileExchange
 				}
 				if (IdentityIsGranted)
 				{
-					Permissions.RevokeIdentity(superIdentity);
+					Aras.Server.Security.Permissions.RevokeIdentity(superIdentity);
 				}
 			}
 		}
@@ -356,14 +356,14 @@ namespace Aras.Server.FileExchange
 				{					
 					// Elevation covers only saving the transaction item, not the setup done by the
 					// service.
-					IdentityIsGranted = Permissions.GrantIdentity(superIdentity);
+					IdentityIsGranted = Aras.Server.Security.Permissions.GrantIdentity(superIdentity);
 					fileExchangeTxn = fileExchangeTxn.apply();
 				}
 				finally
 				{
 					if (IdentityIsGranted)
 					{
-						Permissions.RevokeIdentity(superIdentity);
+						Aras.Server.Security.Permissions.RevokeIdentity(superIdentity);
 					}
 				}
 				if (fileExchangeTxn.isError())

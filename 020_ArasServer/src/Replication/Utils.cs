@@ -163,7 +163,7 @@ namespace Aras.Server.Replication
             try
             {
                 identity = Identity.GetById(SysIdentities.Administrators);
-                changedPerm = Permissions.GrantIdentity(identity);
+                changedPerm = Aras.Server.Security.Permissions.GrantIdentity(identity);
 
 
                 //transaction shall be locked in order to update it
@@ -284,7 +284,7 @@ namespace Aras.Server.Replication
             {
                 if (changedPerm)
                 {
-                    Permissions.RevokeIdentity(identity);
+                    Aras.Server.Security.Permissions.RevokeIdentity(identity);
                 }
                 if (fileIsLocked)
                 {
@@ -307,7 +307,7 @@ namespace Aras.Server.Replication
         internal static int LockItem(Item item, bool acceptLockedByMe)
         {
             Identity identity = Identity.GetByName("File Administrators");
-            bool changedPerm = Permissions.GrantIdentity(identity);
+            bool changedPerm = Aras.Server.Security.Permissions.GrantIdentity(identity);
             int lockStatus = 0;
             try
             {
@@ -319,7 +319,7 @@ namespace Aras.Server.Replication
             {
                 if (changedPerm)
                 {
-                    Permissions.RevokeIdentity(identity);
+                    Aras.Server.Security.Permissions.RevokeIdentity(identity);
                 }
             }
             if ((lockStatus == 1))
@@ -340,14 +340,14 @@ namespace Aras.Server.Replication
             identity = Identity.GetById(SysIdentities.Administrators);
             try
             {
-                changedPerm = Permissions.GrantIdentity(identity);
+                changedPerm = Aras.Server.Security.Permissions.GrantIdentity(identity);
                 item.lockItem();
             }
             finally
             {
                 if (changedPerm)
                 {
-                    Permissions.RevokeIdentity(identity);
+                    Aras.Server.Security.Permissions.RevokeIdentity(identity);
                 }
             }
             if ((item.getLockStatus() != 1))
@@ -381,7 +381,7 @@ namespace Aras.Server.Replication
             bool changedPerm = false;
             try
             {
-                changedPerm = Permissions.GrantIdentity(idm);
+                changedPerm = Aras.Server.Security.Permissions.GrantIdentity(idm);
                 Item ret = item.unlockItem();
                 if (ret.isError())
                 {
@@ -392,7 +392,7 @@ namespace Aras.Server.Replication
             {
                 if (changedPerm)
                 {
-                    Permissions.RevokeIdentity(idm);
+                    Aras.Server.Security.Permissions.RevokeIdentity(idm);
                 }
             }
             if ((item.getLockStatus() != 0))

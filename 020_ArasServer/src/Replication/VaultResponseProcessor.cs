@@ -206,7 +206,7 @@ namespace Aras.Server.Replication
             try
             {
                 identity = Identity.GetById(SysIdentities.Administrators);
-                changedPerm = Permissions.GrantIdentity(identity);
+                changedPerm = Aras.Server.Security.Permissions.GrantIdentity(identity);
 
                 if ((locatedAdd != null))
                 {
@@ -251,7 +251,7 @@ namespace Aras.Server.Replication
             {
                 if (changedPerm)
                 {
-                    Permissions.RevokeIdentity(identity);
+                    Aras.Server.Security.Permissions.RevokeIdentity(identity);
                 }
             }
         }

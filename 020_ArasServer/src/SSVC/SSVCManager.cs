@@ -457,7 +457,7 @@ namespace Aras.Server.SSVC
 			try
 			{
 				identity = Identity.GetByName("SecureMessageReaderWriter");
-				isIdGranted = Permissions.GrantIdentity(identity);
+				isIdGranted = Aras.Server.Security.Permissions.GrantIdentity(identity);
 				foreach (ItemForMessages messages in messagesList)
 				{
 					if (allGenerations)
@@ -483,7 +483,7 @@ namespace Aras.Server.SSVC
 			{
 				if (isIdGranted)
 				{
-					Permissions.RevokeIdentity(identity);
+					Aras.Server.Security.Permissions.RevokeIdentity(identity);
 				}
 			}
 			return this.RemoveErasedSecureMessagesAndDublicates(messagesNodeList,hasUserDefinedFilter);
@@ -1044,7 +1044,7 @@ namespace Aras.Server.SSVC
 			try
 			{
 				identity = Identity.GetByName("SecureMessageReaderWriter");
-				isIdGranted = Permissions.GrantIdentity(identity);
+				isIdGranted = Aras.Server.Security.Permissions.GrantIdentity(identity);
 				XmlDocument tempDom = Aras.Server.Core.XML.CreateNewXMLDocument();
 				if (flag)
 				{
@@ -1089,7 +1089,7 @@ namespace Aras.Server.SSVC
 			{
 				if (isIdGranted)
 				{
-					Permissions.RevokeIdentity(identity);
+					Aras.Server.Security.Permissions.RevokeIdentity(identity);
 				}
 			}
 
@@ -1675,7 +1675,7 @@ namespace Aras.Server.SSVC
 			try
 			{
 				identity = Identity.GetByName("Super User");
-				isIdGranted = Permissions.GrantIdentity(identity);
+				isIdGranted = Aras.Server.Security.Permissions.GrantIdentity(identity);
 
 				Regex regex = new Regex(@"\${[\w|\w\s|\s\w|\w\s\w]+:@?[\w_]+(\(.*?\))?}", RegexOptions.None);
 
@@ -1761,7 +1761,7 @@ namespace Aras.Server.SSVC
 			{
 				if (isIdGranted)
 				{
-					Permissions.RevokeIdentity(identity);
+					Aras.Server.Security.Permissions.RevokeIdentity(identity);
 				}
 			}
 		}

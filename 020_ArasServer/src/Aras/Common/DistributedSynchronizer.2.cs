@@ -70,7 +70,7 @@ namespace Aras.Common
                 administrator = Identity.GetByName("Administrators", cco);
                 // Administrators is granted only for the variable reads and writes and revoked in
                 // finally, and only if this call granted it.
-                ad = Permissions.Current != null && Permissions.GrantIdentity(administrator);
+                ad = Aras.Server.Security.Permissions.Current != null && Aras.Server.Security.Permissions.GrantIdentity(administrator);
                 var varName = action.ToString();
                 var operation = GetUpdateKind(action);
                 if (operation == VariableOperation.Update)
@@ -119,7 +119,7 @@ namespace Aras.Common
             {
                 if (ad)
                 {
-                    Permissions.RevokeIdentity(administrator);
+                    Aras.Server.Security.Permissions.RevokeIdentity(administrator);
                 }
             }
 
@@ -142,7 +142,7 @@ namespace Aras.Common
             try
             {
                 administrator = Identity.GetByName("Administrators", cco);
-                ad = Permissions.Current != null && Permissions.GrantIdentity(administrator);
+                ad = Aras.Server.Security.Permissions.Current != null && Aras.Server.Security.Permissions.GrantIdentity(administrator);
                 var varName = action.ToString();
                 var id = VarNameToId(varName);
                 // The value is written before the applock is released so another instance waiting
@@ -166,7 +166,7 @@ namespace Aras.Common
             {
                 if (ad)
                 {
-                    Permissions.RevokeIdentity(administrator);
+                    Aras.Server.Security.Permissions.RevokeIdentity(administrator);
                 }
             }
         }

@@ -422,7 +422,7 @@ namespace Aras.Workflow
                     statement    = " SELECT member.related_id  FROM " + innDB.GetTableName("MEMBER") + " member, " + innDB.GetTableName("IDENTITY") + " ident  WHERE member.source_id = @id AND ident.id = member.source_id AND member.related_id NOT IN (@aliasIdList)";
                     parameters.Clear();
                     parameters.Add("@id", InnovatorDataType.item_, assigneeId);
-                    parameters.Add("@aliasIdList", InnovatorDataType.string_, string.Join(",", Permissions.Current.GetIsAliasIdentitiesList()));
+                    parameters.Add("@aliasIdList", InnovatorDataType.string_, string.Join(",", Aras.Server.Security.Permissions.Current.GetIsAliasIdentitiesList()));
                     var data1 = innDB.ExecuteSelectCommand(statement, parameters);
 
                     while (!data1.Eof)

@@ -317,7 +317,7 @@ namespace Aras.Server.Core.BrokerService
 
                 if (_isTempContextUsed)
                 {
-                    Permissions.Initialize(_callContext, _callContext.DB.InnDatabase, userId);
+                    Aras.Server.Security.Permissions.Initialize(_callContext, _callContext.DB.InnDatabase, userId);
                 }
 
                 sysIdentity = Identity.GetByName("SecureMessageReaderWriter", _callContext);
@@ -378,11 +378,11 @@ namespace Aras.Server.Core.BrokerService
 
         private static void IsMemberOf(IInnovatorDatabase connection, string userId)
         {
-            var identities = Permissions.GetIdentitiesCollection(connection,
-                Permissions.GetAliasIdentitiesCollection(connection, userId).ToArray(), true).ToList();
+            var identities = Aras.Server.Security.Permissions.GetIdentitiesCollection(connection,
+                Aras.Server.Security.Permissions.GetAliasIdentitiesCollection(connection, userId).ToArray(), true).ToList();
 
             //authenticator check
-            if (!Permissions.IdentityListHasId(identities, Aras.Server.Security.SysIdentities.Authenticators)) throw new PermissionsException();
+            if (!Permissions.IdentityListHasId(identities, Aras.Server.Core.SysIdentities.Authenticators)) throw new PermissionsException();
         }
 
         private string GetUserToken(string token)

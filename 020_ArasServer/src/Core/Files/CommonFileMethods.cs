@@ -72,7 +72,7 @@ namespace Aras.Server.Core.Files
                 var ident = Identity.GetByName("File Administrators");
                 // GrantIdentity returns false when the identity was already active; only a grant
                 // made here is revoked, so the caller's own rights stay.
-                var enabled = Permissions.GrantIdentity(ident);
+                var enabled = Aras.Server.Security.Permissions.GrantIdentity(ident);
                 try
                 {
                     callContext.DeleteItem.DeleteItem(FileContainerLocatorItemTypeName, locators.ToArray());
@@ -81,7 +81,7 @@ namespace Aras.Server.Core.Files
                 {
                     if (enabled)
                     {
-                        Permissions.RevokeIdentity(ident);
+                        Aras.Server.Security.Permissions.RevokeIdentity(ident);
                     }
                 }
             }
@@ -155,7 +155,7 @@ namespace Aras.Server.Core.Files
             if (forcedMode)
             {
                 var ident = Identity.GetByName("File Administrators");
-                var enabled = Permissions.GrantIdentity(ident);
+                var enabled = Aras.Server.Security.Permissions.GrantIdentity(ident);
                 try
                 {
                     callContext.DeleteItem.DeleteItem(FileItemTypeName, freeFilesIds.ToArray());
@@ -164,7 +164,7 @@ namespace Aras.Server.Core.Files
                 {
                     if (enabled)
                     {
-                        Permissions.RevokeIdentity(ident);
+                        Aras.Server.Security.Permissions.RevokeIdentity(ident);
                     }
                 }
                 return;
@@ -200,7 +200,7 @@ namespace Aras.Server.Core.Files
             // a grant that actually happened.
             try
             {
-                enabled = Permissions.GrantIdentity(ident);
+                enabled = Aras.Server.Security.Permissions.GrantIdentity(ident);
                 addItem.AddItem(locDom, locInfo);
                 if (XML.HasAnyFault(locInfo))
                     throw new InnovatorServerException(locInfo);
@@ -209,7 +209,7 @@ namespace Aras.Server.Core.Files
             {
                 if (enabled)
                 {
-                    Permissions.RevokeIdentity(ident);
+                    Aras.Server.Security.Permissions.RevokeIdentity(ident);
                 }
             }
         }
@@ -237,7 +237,7 @@ namespace Aras.Server.Core.Files
             var ident = Identity.GetByName("File Administrators");
             try
             {
-                enabled = Permissions.GrantIdentity(ident);
+                enabled = Aras.Server.Security.Permissions.GrantIdentity(ident);
                 delDom.LoadXml("<Item type=\"FileContainerLocator\" action=\"delete\" where=\"" + whereClause + "\" />");
                 deleteItem.DeleteItemInternal(delDom, delInfo);
                 if (XML.HasAnyFault(delInfo))
@@ -247,7 +247,7 @@ namespace Aras.Server.Core.Files
             {
                 if (enabled)
                 {
-                    Permissions.RevokeIdentity(ident);
+                    Aras.Server.Security.Permissions.RevokeIdentity(ident);
                 }
             }
         }
@@ -427,7 +427,7 @@ namespace Aras.Server.Core.Files
             var amlDom = XML.CreateNewXMLDocument(aml);
             var amlResult = XML.CreateNewXMLDocument();
             var ident = Identity.GetByName("Super User");
-            var enabled = Permissions.GrantIdentity(ident);
+            var enabled = Aras.Server.Security.Permissions.GrantIdentity(ident);
             try
             {
                 applyItem.EditItem(amlDom, amlResult);
@@ -438,7 +438,7 @@ namespace Aras.Server.Core.Files
             {
                 if (enabled)
                 {
-                    Permissions.RevokeIdentity(ident);
+                    Aras.Server.Security.Permissions.RevokeIdentity(ident);
                 }
             }
         }
