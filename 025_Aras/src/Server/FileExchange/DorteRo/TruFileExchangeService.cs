@@ -296,7 +296,7 @@ namespace Aras.Server.FileExchange.DorteRo
         {
             Item txn = _innovator.newItem("FileExchangeTxn", "get");
             txn.setID(fileExchangeTxn.getID());
-            txn.setProperty("select", "txn_status, data");
+            txn.setAttribute("select", "txn_status, data");
             txn = txn.apply();
 
             if (txn.isError())
