@@ -52,6 +52,7 @@ namespace Aras.Utils
 
                 response.OutputStream.Write(chunk, 0, bytesRead);
             }
+            objResponse.Close();
         }
     }
 }

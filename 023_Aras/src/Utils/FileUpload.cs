@@ -32,7 +32,7 @@ namespace Aras.Utils
 
             try
             {
-                webRequest.GetResponse();
+                webRequest.GetResponse().Close();
             }
             catch (WebException wExc)
             {

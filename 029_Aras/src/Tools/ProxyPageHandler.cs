@@ -56,6 +56,7 @@ namespace Aras.Tools
 			ProxyHttpWebRequest request = new ProxyHttpWebRequest(initialize_session_provider);
 			HttpWebResponse response = (HttpWebResponse)request.GetResponse();
 			ProcessSetCookieHeader(response);
+			response.Close();
 			// The flag is set only after a response comes back, so a failed validation is tried
 			// again on the next call.
 			Session["InitializeProxySession"] = "initialized";
