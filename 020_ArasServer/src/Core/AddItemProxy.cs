@@ -563,7 +563,7 @@ namespace Aras.Server.Core
         private void SetNewItemPermission(ItemTypeInfo ct, string itemId, string permissionToSet) {
             if(!string.IsNullOrEmpty(permissionToSet)) {
                 if(string.Compare(CCO.Permissions.GetItemPermissionId(ct, itemId), permissionToSet, false) != 0) {
-                    CCO.Permissions.CheckPermissions(ct, new string[] {itemId}, PermissionType.ChangeAccessPerm);
+                    CCO.Permissions.CheckPermissions(ct, new string[] {itemId}, PermissionType.can_change_access);
                     CCO.Permissions.UpdateItemsPermission(ct, new string[]{itemId}, permissionToSet);
                 }
             }
@@ -1490,7 +1490,7 @@ namespace Aras.Server.Core
                 CCO.Permissions.CheckPermissions(
                     relationshipItemTypeInfo, 
                     new string[]{itemId}, 
-                    PermissionType.UpdatePerm,
+                    PermissionType.can_update,
                     new Permissions.PermissionsInfo2AddRelationship(sourceId, sourceItemTypeInfo.Id));
             }
         }

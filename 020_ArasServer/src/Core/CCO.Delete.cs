@@ -421,7 +421,7 @@ namespace Aras.Server.Core
 				// by recursion are covered by their parent's check.
 				if(string.IsNullOrEmpty(parentId))
 				{
-					CCO.Permissions.CheckPermissions(itemType, new[] { id }, PermissionType.Delete);
+					CCO.Permissions.CheckPermissions(itemType, new[] { id }, PermissionType.can_delete);
 				}
 
 				//"Allowed Permission" which is empty outside of permission and we should handle it

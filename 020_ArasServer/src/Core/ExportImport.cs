@@ -414,10 +414,10 @@ namespace Aras.Server.Core
 			}
 			// Read permission is always checked. Create permission is checked only when events
 			// fire, which is the public entry.
-			CCO.Permissions.CheckPermissions(reqItemType, idlist, PermissionType.Read, srcPermInfo);
+			CCO.Permissions.CheckPermissions(reqItemType, idlist, PermissionType.can_get, srcPermInfo);
 			if (fireEvent)
 			{
-				CCO.Permissions.CheckPermissions(reqItemType, idlist, PermissionType.Create, srcPermInfo);
+				CCO.Permissions.CheckPermissions(reqItemType, idlist, PermissionType.can_add, srcPermInfo);
 			}
 
 			// execute methods
@@ -799,7 +799,7 @@ namespace Aras.Server.Core
 							bool lockRelItem = false;
 							if (copyItemOptions.LockRelatedItem)
 							{
-								CCO.Permissions.CheckPermissions(relItemType, new[] { relSrcType }, PermissionType.Lock);
+								CCO.Permissions.CheckPermissions(relItemType, new[] { relSrcType }, PermissionType.can_update);
 								lockRelItem = true;
 							}
 

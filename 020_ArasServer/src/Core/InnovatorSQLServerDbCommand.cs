@@ -100,7 +100,7 @@ namespace Aras.Server.Core
                     if (value == null) { value = DBNull.Value; }
                     // Empty types let ADO.NET infer the type from the value. Otherwise the mapped
                     // SqlDbType is used, with a size only when the mapping gives one of 0 or more.
-                    if (iParam.DataType == InnovatorDataType.Empty)
+                    if (iParam.DataType == InnovatorDataType.undefined)
                     {
                         _sqlCmd.Parameters.AddWithValue(iParam.Name, value);
                     }

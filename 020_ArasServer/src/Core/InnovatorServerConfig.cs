@@ -31,6 +31,14 @@ namespace Aras.Server.Core
             return new InnovatorServerConfig();
         }
 
+        /// <summary>
+        /// The parsed configuration, cached until one of its files changes.
+        /// </summary>
+        public static InnovatorServerConfig GetServerConfig()
+        {
+            return (InnovatorServerConfig)GetServerConfig("Aras.Server.Core.InnovatorServerConfig#CachedServerConfig", CreateNewInstance);
+        }
+
         private void SetError_MissingDerictive(string missingDerictive)
         {
             _containsError = true;
@@ -128,7 +136,7 @@ namespace Aras.Server.Core
                 _licenseInnovatorVersion = ver;
                 var args = new LicenseArgs
                 {
-                    Version = Conversion.ToInteger(ver.Replace(".", "")),
+                    Version = Aras.VisualBasic.CompilerServices.Conversions.ToInteger(ver.Replace(".", "")),
                     CompanyName = licCompany,
                     Count = licCount,
                     Salt = licSalt,
@@ -223,11 +231,11 @@ namespace Aras.Server.Core
 
                 if (type == "int")
                 {
-                    value = Conversion.ToInteger(value);
+                    value = Aras.VisualBasic.CompilerServices.Conversions.ToInteger(value);
                 }
                 else if (type == "lng")
                 {
-                    value = Conversion.ToLong(value);
+                    value = Aras.VisualBasic.CompilerServices.Conversions.ToLong(value);
                 }
 
                 //in some cases we dynamically change config variables, so we need to be sure we use last parameter value
@@ -434,7 +442,7 @@ namespace Aras.Server.Core
         
         internal static int GetLicenseCount()
         {
-            return Conversion.ToInteger(InnovatorServerContext.Current.CCO.ApplicationII["lic_count"]);
+            return Aras.VisualBasic.CompilerServices.Conversions.ToInteger(InnovatorServerContext.Current.CCO.ApplicationII["lic_count"]);
         }
         
         /// <summary>
@@ -442,9 +450,9 @@ namespace Aras.Server.Core
         /// </summary>
         internal static int GetLicenseMax()
         {
-            if (Conversion.ToString(InnovatorServerContext.Current.CCO.ApplicationII["lic_type"]) != "Unlimited")
+            if (Aras.VisualBasic.CompilerServices.Conversions.ToString(InnovatorServerContext.Current.CCO.ApplicationII["lic_type"]) != "Unlimited")
             {
-                return Conversion.ToInteger(InnovatorServerContext.Current.CCO.ApplicationII["lic_max"]);
+                return Aras.VisualBasic.CompilerServices.Conversions.ToInteger(InnovatorServerContext.Current.CCO.ApplicationII["lic_max"]);
             }
             else
             {

@@ -7,7 +7,8 @@ namespace Aras.Server.Core
     {
         Id = 1,
         Where = 2,
-        Idlist = 4
+        Idlist = 4,
+        WhereProps = 8
     }
 
     internal enum ItemCriteriaCondition

@@ -13,7 +13,7 @@ namespace Aras.Server.Core
 
   [Serializable]
 	[SuppressMessage("Microsoft.Maintainability", "CA1506:AvoidExcessiveClassCoupling")]
-	public class ItemTypeInfo: Aras.IOME.ICacheable
+	public partial class ItemTypeInfo: Aras.IOME.ICacheable
 	{
         private const string StrTrue = "1";
         private const string StrFalse = "0";

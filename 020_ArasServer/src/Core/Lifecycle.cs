@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.Diagnostics.CodeAnalysis;
 using System.Text;
 using System.Xml;
+using Aras.VisualBasic.CompilerServices;
 
 namespace Aras.Server.Core
 {
@@ -241,13 +242,13 @@ namespace Aras.Server.Core
 			Dictionary<string, PromoteItemInfo> result = new Dictionary<string, PromoteItemInfo>(ids.RowsNumber);
 			while (!ids.Eof)
 			{
-				string itm_id = Conversion.Convert.ToString(ids["id"]);
+				string itm_id = Conversions.ToString(ids["id"]);
 				// Any locked item aborts the whole batch, and none of the items are promoted.
 				if (!ids.IsNull("locked_by_id"))
 				{
 					throw ItemIsLockedException.Create(CCO.ErrorLookup, new FailedItemDetails(itemTypeName, CriteriaType.Id, itm_id));
 				}
-				string current_state_id = Conversion.Convert.ToString(ids["current_state", null]);
+				string current_state_id = Conversions.ToString(ids["current_state", null]);
 				// An item without a current state has no lifecycle; the caller treats this
 				// exception as "nothing to do".
 				if (string.IsNullOrEmpty(current_state_id))
@@ -262,10 +263,10 @@ namespace Aras.Server.Core
 				}
 				result[itm_id] = new PromoteItemInfo
 					(
-					Conversion.Convert.ToString(ids["created_by_id", null]),
-					Conversion.Convert.ToString(ids["managed_by_id", null]),
-					Conversion.Convert.ToString(ids["owned_by_id", null]),
-					Conversion.Convert.ToString(ids["team_id", null]),
+					Conversions.ToString(ids["created_by_id", null]),
+					Conversions.ToString(ids["managed_by_id", null]),
+					Conversions.ToString(ids["owned_by_id", null]),
+					Conversions.ToString(ids["team_id", null]),
 					current_state_id
 					);
 				ids.MoveNext();
@@ -579,11 +580,11 @@ WHERE  [SOURCE_ID] = @lc_map_id
 			for (int i = 0; i <= transitions.RowsNumber - 1; i++)
 			{
 				resultInfo[i] = new TransitionInfo(CCO,
-					Conversion.Convert.ToString(transitions["id"]),
-					Conversion.Convert.ToString(transitions["role", ""]),
-					Conversion.Convert.ToString(transitions["to_state", ""]),
-					Conversion.Convert.ToString(transitions["pre_action", ""]),
-					Conversion.Convert.ToString(transitions["post_action", ""]));
+					Conversions.ToString(transitions["id"]),
+					Conversions.ToString(transitions["role", ""]),
+					Conversions.ToString(transitions["to_state", ""]),
+					Conversions.ToString(transitions["pre_action", ""]),
+					Conversions.ToString(transitions["post_action", ""]));
 				transitions.MoveNext();
 			}
 
@@ -677,12 +678,12 @@ WHERE  [SOURCE_ID] = @lc_map_id
 			{
 				var newLcStateCachedData = (LCSInfo)null;
 
-				string id = Conversion.Convert.ToString(sp["id"]);
+				string id = Conversions.ToString(sp["id"]);
 				setDefaultLifecycleIdList.Add(id);
 
                 ResetDefaultLifecycleInfo info = new ResetDefaultLifecycleInfo();
-                info.OldLifeCycleStateId = Conversion.Convert.ToString(sp["current_state", ""]);
-                info.OldLifeCycleId = Conversion.Convert.ToString(sp["lcm_id", ""]);
+                info.OldLifeCycleStateId = Conversions.ToString(sp["current_state", ""]);
+                info.OldLifeCycleId = Conversions.ToString(sp["lcm_id", ""]);
 
                 info.NewLifeCycleStateId = info.OldLifeCycleStateId;
                 info.NewLifeCycleId = info.OldLifeCycleId;
@@ -692,7 +693,7 @@ WHERE  [SOURCE_ID] = @lc_map_id
 					// Reset returns the item to the start state of its current map; an item whose
 					// state has no map ends with an empty state.
 					var start_state = (string)null;
-					start_state = Conversion.Convert.ToString(sp["start_state", ""]);
+					start_state = Conversions.ToString(sp["start_state", ""]);
 					if (start_state != "")
 					{
 						newLcStateCachedData = CCO.Cache.GetLCSFromCache_New(start_state);
@@ -702,7 +703,7 @@ WHERE  [SOURCE_ID] = @lc_map_id
 				{
 					// Default assignment picks the map by classification; with no default map the
 					// state is cleared while the old map id stays in the info.
-					lcMapInfo = itemTypeDef.GetDefaultLcMap(CCO.Cache, Conversion.Convert.ToString(sp["classification", ""]));
+					lcMapInfo = itemTypeDef.GetDefaultLcMap(CCO.Cache, Conversions.ToString(sp["classification", ""]));
 					if (lcMapInfo != null)
 					{
 						newLcStateCachedData = CCO.Cache.GetLCSFromCache_New(lcMapInfo.StartStateID);
@@ -826,12 +827,12 @@ WHERE  [SOURCE_ID] = @lc_map_id
 			bool emptyTransition = string.IsNullOrEmpty(transitionId);
 			if (emptyTransition)
 			{
-				transitionId = "Aras_" + Conversion.Convert.ToString(_arasUnexistingTransitionCounter);
+				transitionId = "Aras_" + Conversions.ToString(_arasUnexistingTransitionCounter);
 				_arasUnexistingTransitionCounter++;
 				// The counter plus 32 underscores gives each call an id that cannot match a real
 				// transition id, so repeated state changes in one instance stay distinct; e.g.
 				// counter 0 yields "Aras_0" followed by 32 underscores.
-				transitionId = transitionId + new string(Conversion.Convert.ToChar("_"), 32);
+				transitionId = transitionId + new string(Conversions.ToChar("_"), 32);
 			}
 
 			LCSInfo lifeCycleState = null;
@@ -867,8 +868,8 @@ SET    current_state = @current_state,
 			InnovatorDBCommandParameterCollection parameters = new InnovatorDBCommandParameterCollection(criteria);
 			parameters.Add("@current_state", InnovatorDataType.item_, newStateId);
 			parameters.Add("@state", InnovatorDataType.string_, lifeCycleState.Name);
-			parameters.Add("@is_released", InnovatorDataType.boolean_, Conversion.Convert.ToString(lifeCycleState.Set_is_released ? "1" : "0"));
-			parameters.Add("@not_lockable", InnovatorDataType.boolean_, Conversion.Convert.ToString(lifeCycleState.Set_not_lockable ? "1" : "0"));
+			parameters.Add("@is_released", InnovatorDataType.boolean_, Conversions.ToString(lifeCycleState.Set_is_released ? "1" : "0"));
+			parameters.Add("@not_lockable", InnovatorDataType.boolean_, Conversions.ToString(lifeCycleState.Set_not_lockable ? "1" : "0"));
 			parameters.Add("@modified_by_id", InnovatorDataType.item_, CCO.Variables.GetUserID());
 			string statePermissionId = lifeCycleState.State_permission_id;
 			// The state's permission also replaces the permissions of the related relationships,
@@ -933,8 +934,8 @@ WHERE  [EFFECTIVE_DATE] IS NOT NULL
 			InnovatorDataSet versionData = InnDatabase.ExecuteSelectCommand(selectCommand, parameters);
 			while (!versionData.Eof)
 			{
-				string id = Conversion.Convert.ToString(versionData["id"]);
-				DateTime effective_date = Conversion.Convert.ToDate(versionData["effective_date"]);
+				string id = Conversions.ToString(versionData["id"]);
+				DateTime effective_date = Conversions.ToDate(versionData["effective_date"]);
 				// Milliseconds are cut from both dates so that equal dates differing only below
 				// one second still compare equal.
 				effective_date = effective_date.AddMilliseconds(-effective_date.Millisecond);
@@ -942,7 +943,7 @@ WHERE  [EFFECTIVE_DATE] IS NOT NULL
 				DateTime releaseDate = new DateTime();
 				if (not_null_releaseDate)
 				{
-					releaseDate = Conversion.Convert.ToDate(versionData["release_date"]);
+					releaseDate = Conversions.ToDate(versionData["release_date"]);
 					releaseDate = releaseDate.AddMilliseconds(-releaseDate.Millisecond);
 				}
 				else
@@ -996,7 +997,7 @@ WHERE  [EFFECTIVE_DATE] IS NOT NULL
 				selectStatementList.Add(@"SELECT [ID], 
               [SOURCE_ID], 
               [RELATED_ID], 
-              '" + Conversion.Convert.ToString(i) + @"' as relship_idx 
+              '" + Conversions.ToString(i) + @"' as relship_idx 
        FROM   " + InnDatabase.GetTableName(typeInfo) + @"
        WHERE  [BEHAVIOR] <> @behavior1 
               AND [BEHAVIOR] <> @behavior2 
@@ -1040,7 +1041,7 @@ FROM   (" + string.Join(" UNION ALL ", selectStatementList.ToArray()) + ") AS A 
 			//fill dictionary structure
 			while (!result.Eof)
 			{
-				int relTypeIndex = Conversion.Convert.ToInteger(result["relship_idx"]);
+				int relTypeIndex = Conversions.ToInteger(result["relship_idx"]);
 				RelationshipTypeInfo typeInfo = relTypesList[relTypeIndex];
 				if (!typedRelationshipTable.TryGetValue(typeInfo, out instanceList))
 				{

@@ -215,7 +215,7 @@ namespace Aras.Server.Core
 			}
 
 			// Check to see if the user has permissions to lock this item.
-			permissions.CheckPermissions(itemType, new string[] { id }, PermissionType.Lock);
+			permissions.CheckPermissions(itemType, new string[] { id }, PermissionType.can_update);
 
 			if (cannotLock)
 			{

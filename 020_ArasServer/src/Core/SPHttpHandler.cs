@@ -115,7 +115,7 @@ namespace Aras.Server.Core
       ItemTypeInfo typInfRead = CCO.Cache.GetItemTypeFromCache(CriteriaType._ById, sTypeId);
       // This call is expected to throw when the user lacks Get permission on the returned item;
       // the method itself has no false path.
-      CCO.Permissions.CheckPermissions(typInfRead, new string[] { sId }, PermissionType.Get);
+      CCO.Permissions.CheckPermissions(typInfRead, new string[] { sId }, PermissionType.can_get);
 
       return true;
     }

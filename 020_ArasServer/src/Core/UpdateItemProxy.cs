@@ -98,7 +98,7 @@ namespace Aras.Server.Core {
             CCO.History.BeforeAction(HistorableActions.Update, itemType, SQL_ID_in);
 
             if (!instructions.IgnorePermissions)
-                CCO.Permissions.CheckPermissions(itemType, SQL_ID_in, PermissionType.Update);
+                CCO.Permissions.CheckPermissions(itemType, SQL_ID_in, PermissionType.can_update);
 
             PropertyInfo propertyInfo;
             var props = itemType.GetProperties(CCO.Cache);
@@ -252,7 +252,7 @@ namespace Aras.Server.Core {
                 // The Change permission is required only for a permission change the caller asked
                 // for. Changes driven by a lifecycle reset or by reclassification skip this check.
                 if (!permissionIdModified && changePermission && !classificationChanged)
-                    this.CCO.Permissions.CheckPermissions(itemType, SQL_ID_in, PermissionType.Change);
+                    this.CCO.Permissions.CheckPermissions(itemType, SQL_ID_in, PermissionType.can_change_access);
                 #endregion
 
                 // Item-type specific pre-update hook runs after permissions are settled and before

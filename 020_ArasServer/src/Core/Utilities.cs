@@ -2776,7 +2776,7 @@ namespace Aras.Server.Core
             {
                 case ItemCriteriaType.Id:
                     return new string[] { itemCriteria.ParamValue };
-                case ItemCriteriaType.WhereClause:
+                case ItemCriteriaType.Where:
                     var innDatabase = InnDatabase;
                     InnovatorDataSet foundedDs = DB.GetItemInfoFromDatabase(innDatabase, CCO.ErrorLookup, itemType, new string[] { "id" }, itemCriteria);
                     string[] aStr = new string[foundedDs.RowsNumber];
@@ -2789,7 +2789,7 @@ namespace Aras.Server.Core
                     return aStr;
                 case ItemCriteriaType.WhereProps:
                     break;
-                case ItemCriteriaType.PrimaryKeyList:
+                case ItemCriteriaType.Idlist:
                     // Retreive object Ids for processing
                     // NOTE: this format is a bit incompatible with existing Innovator format <parameter /> subitems
                     return VB.Strings.Split(itemCriteria.ParamValue, ",", -1, VB.CompareMethod.Binary);

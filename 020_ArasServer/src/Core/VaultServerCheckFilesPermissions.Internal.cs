@@ -20,7 +20,7 @@ namespace Aras.Server.Core
             var idListAttr = itemNode.Attributes["idlist"];
             var idList = idListAttr.Value;
             var itemTypeInfo = CCO.Cache.GetItemTypeFromCache(CriteriaType.Name, "File");
-            CCO.Permissions.CheckPermissions(itemTypeInfo, idList.Split(','), PermissionType.Read);
+            CCO.Permissions.CheckPermissions(itemTypeInfo, idList.Split(','), PermissionType.can_get);
         }
     }
 }

@@ -123,7 +123,7 @@ namespace Aras.Server.Core
 				ids[i] = Conversions.ToString(row["id"]);
 			}
 
-			CCO.Permissions.CheckPermissions(itemType, ids, PermissionType.Versioning);
+			CCO.Permissions.CheckPermissions(itemType, ids, PermissionType.can_update);
 		}
 
 		/// <summary>

@@ -104,10 +104,10 @@ namespace Aras.Server.Core
       {
         switch (itInfo.VersioningDiscipline)
         {
-          case VersioningDisciplineType.BaselineVersioning:
+          case VersioningDisciplineType.Baseline:
             return new BaselineVersioningDiscipline();
 
-          case VersioningDisciplineType.ManualVersioning:
+          case VersioningDisciplineType.Manual:
             return new ManualVersioningDiscipline();
 
           default:
@@ -704,7 +704,7 @@ namespace Aras.Server.Core
         + itemCriteria.SqlClause;
 
       // This also requires is_current = 1 on the instance row, so older revisions never float.
-      if (itemsAffectedByFloating == ItemsAffectedByFloating.OnlyCurrentVersions)
+      if (itemsAffectedByFloating == ItemsAffectedByFloating.ItemsInCurrentConfiguration)
       {
         string isCurrentParamName = innovatorDatabase.GetUniqueParameterName(instanceTableAlias, "is_current", pars);
         filterCondition += " AND " + instanceTableAlias + ".[is_current] = " + isCurrentParamName;

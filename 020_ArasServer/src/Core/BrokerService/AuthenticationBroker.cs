@@ -327,7 +327,7 @@ namespace Aras.Server.Core.BrokerService
                 {
                     ItemTypeInfo typeInfo = _callContext.Cache.GetItemTypeFromCache(CriteriaType.ItemTypeName, "File");
 
-                    _callContext.Permissions.CheckPermissions(typeInfo, fileIds.ToArray(), PermissionType.READ);
+                    _callContext.Permissions.CheckPermissions(typeInfo, fileIds.ToArray(), PermissionType.can_get);
                 }
                 finally
                 {

@@ -29,7 +29,7 @@ namespace Aras.Server.Core.ObjectModel.Serialization.InnovatorDataSetReaders
             foreach (GetItemProxy.SelectedColumnInfo currentColumnInfo in this._allColumnsInfo)
             {
                 // Columns with a sub-select list also get the SubSelect option.
-                IPropertyDefinition current_definition = currentColumnInfo.Prop.GetPropertyDefinition(_cco, _options | (String.IsNullOrEmpty(currentColumnInfo.SubSelectList) ? 0 : DataSetReaderOptions.SubSelect));
+                IPropertyDefinition current_definition = currentColumnInfo.Prop.GetPropertyDefinition(_cco, _options | (String.IsNullOrEmpty(currentColumnInfo.SubSelectList) ? 0 : DataSetReaderOptions.SelectSubList));
                 // Several columns can map to one property; only the first definition of a name is
                 // kept, compared case insensitively, since duplicates would make DefineProperty
                 // throw.
@@ -69,7 +69,7 @@ namespace Aras.Server.Core.ObjectModel.Serialization.InnovatorDataSetReaders
                     currentColumn.Prop.PropertyValueToItemObject(
                         newItem,
                         this._cco,
-                        this._options | (String.IsNullOrEmpty(currentColumn.SubSelectList) ? 0 : DataSetReaderOptions.SubSelect),
+                        this._options | (String.IsNullOrEmpty(currentColumn.SubSelectList) ? 0 : DataSetReaderOptions.SelectSubList),
                         currentColumn,
                         rs,
                         this._itemType,
