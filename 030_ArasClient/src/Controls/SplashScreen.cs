@@ -74,7 +74,7 @@ namespace Aras.Client.Controls
                 int delay = dueTime == null || dueTime is Missing ? 0 : Convert.ToInt32(dueTime, CultureInfo.InvariantCulture);
                 if (delay <= 0)
                 {
-                    CloseSplashScreen();
+                    Close();
                     return;
                 }
                 closeTimer = new Timer();
@@ -82,7 +82,7 @@ namespace Aras.Client.Controls
                 closeTimer.Tick += delegate
                 {
                     closeTimer.Stop();
-                    CloseSplashScreen();
+                    Close();
                 };
                 closeTimer.Start();
             }
@@ -93,7 +93,7 @@ namespace Aras.Client.Controls
             }
         }
 
-        public override void CloseSplashScreen()
+        private void Close()
         {
             intervalTimer.Stop();
             base.CloseSplashScreen();
