@@ -120,6 +120,32 @@ namespace Aras.Server.Core
         internal const string CreateProtectedSchemaAndVariableTableName = "CreateProtectedSchemaAndVariableTable";
 
         /// <summary>
+        /// Names of ItemType fields in AML.
+        /// </summary>
+        internal static class DomProperty
+        {
+            internal const string Id = "id";
+            internal const string Name = "name";
+            internal const string ImplementationType = "implementation_type";
+            internal const string IsVersionable = "is_versionable";
+            internal const string IsRelationship = "is_relationship";
+            internal const string IsDependent = "is_dependent";
+            internal const string UseSrcAccess = "use_src_access";
+            internal const string ClassStructure = "class_structure";
+            internal const string ClassPath = "class_path";
+            internal const string FormClassification = "form_classification";
+        }
+
+        /// <summary>
+        /// The namespace of the per-language elements of ml_string properties in AML.
+        /// </summary>
+        internal static class Namespaces
+        {
+            internal const string I18nPrefix = I18NHelper.NamespacePrefix;
+            internal const string I18nNamespace = I18NHelper.NamespaceUri;
+        }
+
+        /// <summary>
         /// Matches whole names only, case-insensitive; a name containing one of these, such as
         /// my_id, does not match.
         /// </summary>

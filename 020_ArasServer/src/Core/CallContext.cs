@@ -397,6 +397,17 @@ namespace Aras.Server.Core
         }
 
         /// <summary>
+        /// The system item types the server code names.
+        /// </summary>
+        internal SystemItemTypes ItemTypes
+        {
+            get
+            {
+                return SystemItemTypes.Instance;
+            }
+        }
+
+        /// <summary>
         /// Global methods for xml processing
         /// </summary>
         [System.Diagnostics.CodeAnalysis.SuppressMessage("Microsoft.Naming", "CA1709:IdentifiersShouldBeCasedCorrectly", MessageId = "XML")]

@@ -52,7 +52,7 @@ namespace Aras.Server.Core
             return ComposeMessage(name, par1, par2, par3, 3);
         }
 
-        public string Lookup(string name, object[] parameters)
+        public string Lookup(string name, params object[] parameters)
         {
             var msg = LookupMessage(name);
             if (!String.IsNullOrEmpty(msg))

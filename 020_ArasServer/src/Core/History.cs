@@ -572,12 +572,12 @@ WHERE  " + criteria.SqlClause;
 			return result;
 		}
 
-		internal void AfterAction(HistorableActions action, ItemTypeInfo itemType, string itemId, History.ActionCommentParams actParams)
+		internal void AfterAction(HistorableActions action, ItemTypeInfo itemType, string itemId, History.ActionCommentParams actParams = null)
 		{
 			this.AfterAction(action, itemType, new[] { itemId }, actParams);
 		}
 
-		internal void AfterAction(HistorableActions action, ItemTypeInfo itemType, string[] idlist, History.ActionCommentParams actParams)
+		internal void AfterAction(HistorableActions action, ItemTypeInfo itemType, string[] idlist, History.ActionCommentParams actParams = null)
 		{
 			if (!ActionCouldBeRun(itemType, idlist))
 			{

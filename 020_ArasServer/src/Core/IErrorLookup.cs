@@ -13,6 +13,6 @@ namespace Aras.Server.Core
 
         string Lookup(string name, object par1, string par2, string par3);
 
-        string Lookup(string name, object[] parameters);
+        string Lookup(string name, params object[] parameters);
     }
 }

@@ -129,7 +129,7 @@ namespace Aras.Server.Core
             var detail = faultDom.SelectSingleNode("/*[local-name()='Envelope' and (namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]/*[local-name()='Body' and (namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]/*[local-name()='Fault' and (namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]/detail");
             // This assumes SetErrorMessage created a detail element; if it did not, appending the
             // details throws a NullReferenceException.
-            if (_failedDetails != null) detail.AppendChild(_failedDetails.ToXmlElement(faultDom));
+            if (_failedDetails != null) detail.AppendChild((XmlNode)_failedDetails.ToXmlElement(faultDom));
         }
     }
 }

@@ -5,7 +5,7 @@ using Aras.IOM;
 using Aras.Server;
 using Aras.Server.Core;
 
-using Aras.Server.Core;
+using System.Xml;
 
 
 namespace Aras.Server.SSVC
@@ -18,6 +18,6 @@ namespace Aras.Server.SSVC
 		/// </summary>
 		internal string ConfigId { get; set; }
 		internal string ItemTypeId { get; set; }
-		internal IXPathNavigable Item { get; set; }
+		internal XmlNode Item { get; set; }
 	}
 }

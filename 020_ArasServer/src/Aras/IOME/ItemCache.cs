@@ -3,6 +3,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Text;
+using System.Xml;
 
 namespace Aras.IOME
 {
@@ -118,6 +119,23 @@ namespace Aras.IOME
             lock (_sync)
             {
                 _items.Clear();
+            }
+        }
+
+        /// <summary>
+        /// Lists the entries under root, one element per entry with its key and the value's type.
+        /// </summary>
+        internal void PrintCacheToXml(XmlElement root)
+        {
+            lock (_sync)
+            {
+                foreach (var pair in _items)
+                {
+                    XmlElement entry = root.OwnerDocument.CreateElement("entry");
+                    entry.SetAttribute("key", pair.Key.TrimEnd(KeySeparator).Replace(KeySeparator, ','));
+                    entry.SetAttribute("type", pair.Value.Value == null ? string.Empty : pair.Value.Value.GetType().FullName);
+                    root.AppendChild(entry);
+                }
             }
         }
 
