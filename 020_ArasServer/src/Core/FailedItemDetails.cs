@@ -37,6 +37,9 @@ namespace Aras.Server.Core
     internal FailedItemDetails(string typeName, CriteriaType criteriaType, string value) : this(typeName, criteriaType, value, GetFailedPropertyDetailsArray(), null)
     {}
 
+    internal FailedItemDetails(string typeName, CriteriaType criteriaType, string value, FailedPropertyDetails failedProperty, XmlElement item) : this(typeName, criteriaType, value, new[] { failedProperty }, item)
+    {}
+
     /// <summary>
     /// Null or empty value becomes "", so ToXmlElement writes no af:id or af:name for it.
     /// </summary>

@@ -21,7 +21,7 @@ namespace Aras.Server.Core
 			{
 				identity = Identity.GetByName("SecureMessageReaderWriter");
 				ownPermissionGranted = Aras.Server.Security.Permissions.GrantIdentity(identity);
-				args.BaseGetItem(outDom, suppressExceptionIfNotDiscoverable: true);
+				args.BaseGetItem(outDom);
 			}
 			finally
 			{

@@ -33,10 +33,10 @@ namespace Aras.Server.Core
 			var fileProperties = itemType.GetPropertiesOfTypeFile(CCO);
 			var fileProperiesNames = fileProperties.Select(prop => prop.Name);
 			var updatedItemsIds = args.NewItemsIds;
-			var criteriaForContainerIdsOfAllItemsBeingUpdated = new ItemCriteria(CCO.ErrorLookup, keyOfIdsCondition: "container_id", valuesListToUseWithInCondition: updatedItemsIds);
+			var criteriaForContainerIdsOfAllItemsBeingUpdated = new ItemCriteria(CCO.ErrorLookup, "container_id", updatedItemsIds);
 			var fileContainerLocators = CommonFileMethods.GetFileContainerLocatorsInfo(CallContext, criteriaForContainerIdsOfAllItemsBeingUpdated);
 			var locatorsByContainerId = fileContainerLocators.GroupBy(x => x.ContainerId);
-			var criteriaForAllItemsBeingUpdated = new ItemCriteria(CCO.ErrorLookup, keyOfIdsCondition: "id", valuesListToUseWithInCondition: updatedItemsIds);
+			var criteriaForAllItemsBeingUpdated = new ItemCriteria(CCO.ErrorLookup, "id", updatedItemsIds);
 			var dbConnection = CCO.DB.InnDatabase;
 			// The file property names go straight into the column list, so every name must be a
 			// valid column of the item type's table.

@@ -20,7 +20,7 @@ namespace Aras.Server.Core
 			// container_id.
 			var criteria = new ItemCriteria(CCO.ErrorLookup, "container_id", deleteItemEventArgs.IdList.ToArray());
 			var dbConnection = CCO.DB.InnDatabase;
-			var results = CommonFileMethods.GetInformationAboutFileContainerLocators(dbConnection, new[] { criteria }, itemTypesToExclude: null);
+			var results = CommonFileMethods.GetInformationAboutFileContainerLocators(dbConnection, new[] { criteria });
 			// Items with no file locators need no cleanup.
 			if (results.Eof)
 			{

@@ -2470,6 +2470,14 @@ namespace Aras.Server.Core
             internal string SubSelectStr4SubConfigPath { get { return _subSelectStr4SubConfigPath; } }
         }
 
+        /// <summary>
+        /// The getHistoryItems action: history is kept in History items now, so it has no logic.
+        /// </summary>
+        internal static void GetHistoryItems_Implementation()
+        {
+            throw new NotImplementedException("This method does not contain any logic due to new implementation of History Tracking.");
+        }
+
         internal class SelectedColumnInfo
         {
             internal enum Flags

@@ -70,6 +70,15 @@ namespace Aras.Server.Core
         }
 
         /// <summary>
+        /// The item of one id, matched on columnName.
+        /// </summary>
+        internal ItemCriteria(IErrorLookup errorLookup, string columnName, string id)
+            : this(errorLookup, new[] { id })
+        {
+            _columnName = columnName;
+        }
+
+        /// <summary>
         /// A null list is reported as missing criteria; an empty list goes on to InitializeIdlist
         /// and its validation.
         /// </summary>

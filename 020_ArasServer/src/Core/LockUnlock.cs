@@ -460,7 +460,7 @@ namespace Aras.Server.Core
 		/// <param name="itemIdsAndLockedById">Dictionary of item ids with key = item id and values = id of the Identity that the item is locked by.</param>
 		/// <param name="itemDom">(optional) If this is null, we need to create it and fill it based on the rest of the parameters; otherwise, we can assume it's already properly formatted.</param>
 		internal void UnlockItems(IInnovatorDatabase innovatorDatabase, XML xml, Cache cache, IVariables variables, IErrorLookup errorLookup,
-			ServerEvents serverEvents, IDelete delete, ItemTypeInfo itemType, Dictionary<string, string> itemIdsAndLockedById, XmlDocument itemDom)
+			ServerEvents serverEvents, IDelete delete, ItemTypeInfo itemType, Dictionary<string, string> itemIdsAndLockedById, XmlDocument itemDom = null)
 		{
 			string itemTypeName = itemType.Name;
 			string itemTable = innovatorDatabase.GetTableName(itemType);

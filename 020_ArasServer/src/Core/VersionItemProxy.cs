@@ -177,10 +177,10 @@ namespace Aras.Server.Core
 				CCO.History.AfterAction(HistorableActions.ResetLifeCycleState, itemType, idList,
 				                        CCO.LifeCycle.GetActionParams4History(
 				                        	HistorableActions.ResetLifeCycleState,
-				                        	fromState: oldLcsId,
-				                        	toState: lcMap.StartStateID,
-				                        	mapId: lcMap.Id,
-				                        	lifeCycleModelID: lcMap.Id));
+				                        	oldStateId: oldLcsId,
+				                        	newStateId: lcMap.StartStateID,
+				                        	oldLcMapId: lcMap.Id,
+				                        	newLcMapId: lcMap.Id));
 			}
 
 			return lcChanged;
@@ -368,7 +368,7 @@ namespace Aras.Server.Core
 			parameterCollection.Add("@float", InnovatorDataType.string_, "float");
 			parameterCollection.Add("@hard_float", InnovatorDataType.string_, "hard_float");
 
-			var r = itemTypeToFloat.GetSqlClauseToFloatViaSQL(CCO, aPostfix: null, aParameterCollection: parameterCollection, mode: mode);
+			var r = itemTypeToFloat.GetSqlClauseToFloatViaSQL(CCO, joins: null, pars: parameterCollection, floatMode: mode);
 			if (r.Clause == null)
 			{
 				return; //nothing to float
