@@ -635,6 +635,42 @@ namespace Aras.Server.Core
 		{
 		}
 
+		/// <summary>
+		/// One translation per language of the cache. With setDefaultValues, each takes the
+		/// default value of its language from the ml_string property row (default_value plus the
+		/// language suffix), when the property exists.
+		/// </summary>
+		internal static PropertyTranslationsList Create(string mlPropName, string sourceItemTypeId, bool setDefaultValues)
+		{
+			CallContext cco = InnovatorServerContext.Current.CCO;
+			LanguagesList languages = cco.Cache.GetLanguagesListFromCache();
+			string[] defaultValues = null;
+			if (setDefaultValues && languages.Length > 0)
+			{
+				IInnovatorDatabase connection = cco.DB.InnDatabase;
+				var columns = new string[languages.Length];
+				for (int i = 0; i < languages.Length; i++)
+				{
+					columns[i] = "default_value" + languages[i].Suffix;
+				}
+				var parameters = new InnovatorDBCommandParameterCollection();
+				parameters.Add("@source_id", InnovatorDataType.item_, sourceItemTypeId);
+				parameters.Add("@name", InnovatorDataType.string_, mlPropName);
+				IInnovatorDataSet rs = connection.ExecuteSelectCommand(
+					"SELECT " + string.Join(", ", columns) + " FROM " + connection.GetTableName("PROPERTY") + " WHERE source_id = @source_id AND name = @name",
+					parameters);
+				if (!rs.Eof)
+				{
+					defaultValues = new string[languages.Length];
+					for (int i = 0; i < languages.Length; i++)
+					{
+						defaultValues[i] = Conversions.ToString(rs[columns[i], null]);
+					}
+				}
+			}
+			return new PropertyTranslationsList(languages, mlPropName, sourceItemTypeId, defaultValues, setDefaultValues);
+		}
+
 		internal TranslationInfo this[int index]
 		{
 			get

@@ -54,6 +54,20 @@ namespace Aras.Server.Licensing
 			return new FeatureTree(errorLookup);
 		}
 
+		/// <summary>
+		/// With doParseOnInit, the parsed tree of Data\FeatureTree.xml, cached until the file
+		/// changes; without it, a new unparsed instance, e.g. to write a new tree.
+		/// </summary>
+		internal static IFeatureTree CreateFeatureTree(bool doParseOnInit, IErrorLookup errorLookup)
+		{
+			if (!doParseOnInit)
+			{
+				return new FeatureTree(errorLookup);
+			}
+			_doParseOnInit = true;
+			return (FeatureTree)GetServerConfig("Aras.Server.Licensing.FeatureTree#CachedServerConfig", CreateNewInstance, new object[] { errorLookup });
+		}
+
 		protected override void ParseXmlConfig()
 		{
 			// Parsing only happens when _doParseOnInit is set; otherwise _features stays empty and

@@ -453,7 +453,7 @@ namespace Aras.Server.Replication {
 			try {
 				string timeOfStart = txn.getProperty("start_time");
 				//we should convert start_time (in user TZ) to UTC in case of using TimeZone
-				if (_cco.Cache.GetTimeZone() != null) {
+				if (I18nSessionContext.GetCorporateTimeZone(_cco.Cache, null) != null) {
 					// When a session time zone is set, start_time is stored as neutral time and
 					// must become UTC before it is compared with UtcNow.
 					timeOfStart = _innovator.getI18NSessionContext().ConvertNeutralToUtcDateTime(timeOfStart, "yyyy-MM-ddTHH:mm:ss");
