@@ -10,8 +10,8 @@ namespace Aras.Server.Core
     using System.Web.Security;
     using System.Xml.XPath;
     using System.Xml.Xsl;
-    using Aras.Server;
     using Aras.Server.Core;
+    using Aras.Server;
     using Aras.IOM;
     using Aras.Server.Security;
     using Microsoft.CSharp;
