@@ -532,14 +532,14 @@ WHERE  {4}",
         }
 
         /// <summary>
-        /// The value bound for a criterion: a like pattern takes * as its wildcard, and % and _ in
-        /// it match themselves.
+        /// The value bound for a criterion: a like pattern takes * (and %) as its wildcard, and _
+        /// in it matches itself.
         /// </summary>
         protected virtual object GetDbParamValue(IInnovatorDatabase innovatorDatabase, ICache cache, string condition, string value)
         {
             if (string.Equals(condition, "like", StringComparison.Ordinal) || string.Equals(condition, "not like", StringComparison.Ordinal))
             {
-                return value.Replace(@"\", @"\\").Replace("%", @"\%").Replace("_", @"\_").Replace("*", "%");
+                return value.Replace(@"\", @"\\").Replace("*", "%").Replace("_", @"\_");
             }
             return value;
         }
@@ -624,15 +624,11 @@ WHERE  {4}",
                     return propertyName + " " + sign + " " + fromParam + " and " + toParam;
                 default:
                     // A sign that is a like (text eq and ne) matches the value as a pattern.
-                    string valueCondition = (sign == "like" || sign == "not like") ? sign : cond;
+                    bool isLike = sign == "like" || sign == "not like";
+                    string valueCondition = isLike ? sign : cond;
                     string paramName = GetUniqueParamName(innovatorDatabase, tableName, dbCmdParams);
                     dbCmdParams.Add(paramName, GetDbParamType(valueCondition), GetDbParamValue(innovatorDatabase, cache, valueCondition, value));
-                    string clause = propertyName + " " + sign + " " + paramName;
-                    if (valueCondition != cond || sign == "like" || sign == "not like")
-                    {
-                        clause += @" ESCAPE '\'";
-                    }
-                    return clause;
+                    return propertyName + " " + sign + " " + paramName + (isLike ? @" ESCAPE '\'" : string.Empty);
             }
         }
 
