@@ -19,6 +19,7 @@ namespace Aras.ConversionFramework.Management
     public class InnovatorConversionManager
     {
         private const string DefaultVaultId = "67BBB9204FE84A8981ED8313049BA06C";
+        private string defaultVaultID = DefaultVaultId; // CreateConversionTask.RedefineDefaultVaultIdForObject sets it by this name
         private readonly Innovator _innovator;
 
         public InnovatorConversionManager(IServerConnection serverConnection)
@@ -207,9 +208,9 @@ namespace Aras.ConversionFramework.Management
         }
 
         [SuppressMessage("Microsoft.Performance", "CA1811:AvoidUncalledPrivateCode")]
-        private static string GetDefaultVaultId()
+        private string GetDefaultVaultId()
         {
-            return DefaultVaultId;
+            return defaultVaultID;
         }
 
         [SuppressMessage("Microsoft.Performance", "CA1811:AvoidUncalledPrivateCode")]

@@ -5,6 +5,7 @@ using System.Linq;
 using Aras.ConversionFramework.Exceptions;
 using Aras.ConversionFramework.Models.DAL;
 using Aras.I18NUtils;
+using Aras.IOM;
 
 namespace Aras.ConversionFramework.Models
 {
