@@ -22,7 +22,7 @@ namespace Controllers
 
 			string bodyParams = new StreamReader(Request.InputStream).ReadToEnd();
 			
-			ViewResult viewResult = View("LicenseForm", bodyParams);
+			ViewResult viewResult = View("LicenseForm", (object)bodyParams);
 			string key = GetCacheKey(actionName, activationKey);
 			AddViewToCache(key, viewResult);
 			return null;

@@ -219,7 +219,7 @@ Namespace Client.Core
 
     Public ReadOnly Property ConfigFilePath() As String
       Get
-        Return _configFilePath
+        Return XmlConfigFilePath
       End Get
     End Property
 

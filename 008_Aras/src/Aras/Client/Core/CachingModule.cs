@@ -84,7 +84,7 @@ namespace Aras.Client.Core
         {
             var cachePolicy = context.Response.Cache;
             cachePolicy.SetCacheability(HttpCacheability.Public);
-            long ticks = DateTime.Now.AddYears(1).Ticks;
+            long ticks = (DateTime.Today.AddYears(1) - DateTime.Today).Ticks;
             TimeSpan maxAge = new TimeSpan(ticks);
             cachePolicy.SetMaxAge(maxAge);
         }

@@ -7,7 +7,7 @@ using Aras.Common.Service;
 
 namespace Aras.Client.Core
 {
-    [WebService(Namespace = "http://www.innovator.example/Notifications")]
+    [WebService(Namespace = "http://www.aras.com/Notifications")]
     [ScriptService]
     public class InnovatorClientService
     {

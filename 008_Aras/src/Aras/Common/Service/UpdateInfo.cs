@@ -7,7 +7,7 @@ namespace Aras.Common.Service
 	/// <summary>
 	/// The class implements serializer and deserializer for Update service  
 	/// </summary>
-	[XmlType(Namespace = "http://updates.example/Notifications")]
+	[XmlType(Namespace = "http://www.aras.com/Notifications")]
 	[System.SerializableAttribute()]
 	public class UpdateInfo
 	{

@@ -1,0 +1,3 @@
+function BrowserInfo() {
+	this.userAgent = navigator.userAgent;
+}

@@ -1,0 +1,3 @@
+function XmlDocument() {
+	return new DOMParser().parseFromString("<root/>", "text/xml");
+}
