@@ -487,14 +487,14 @@ Friend Class DiskFile
        ''' Gets selected file's ID.
        ''' </summary>
        ''' <value>The ID.</value>
-       Friend ReadOnly Property Id() As String
+       Friend ReadOnly Property Id() As String Implements IVaultFile.Id
            Get
                Return _fileId
            End Get
        End Property
 
        ''' <value>The length of the file.</value>
-       Friend ReadOnly Property Length() As Long
+       Friend ReadOnly Property Length() As Long Implements IVaultFile.Length
            Get
                ' Reports the size of the first file in the current container, which need not be
                ' _fileName. It returns 0 when there is no name, no container or no file.
@@ -520,7 +520,7 @@ Friend Class DiskFile
        ''' Determines whether the selected file exists.
        ''' </summary>
        ''' <value><c>True</c> if the selected file exists; otherwise <c>False</c>.</value>
-       Friend ReadOnly Property Exists() As Boolean
+       Friend ReadOnly Property Exists() As Boolean Implements IVaultFile.Exists
            Get
                If [String].IsNullOrEmpty(_fileName) Then Return False
                Dim container As IDirectoryInfo = GetContainerFromEnumeration(_currentLocation)

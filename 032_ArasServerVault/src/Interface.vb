@@ -28,6 +28,8 @@ Interface IHttpApplicationState
     Sub Lock()
     Sub UnLock()
 
+    Default Property Item(ByVal key As String) As Object
+
 End Interface
 
 ''' <summary>
@@ -186,6 +188,9 @@ Namespace [Interface]
     ''' </summary>
     Interface IVaultFile
         ReadOnly Property Name() As String
+        ReadOnly Property Id() As String
+        ReadOnly Property Exists() As Boolean
+        ReadOnly Property Length() As Long
 
         Sub Save(ByVal [file] As System.Web.HttpPostedFileBase, ByVal directory As VaultFileContainer)
 
