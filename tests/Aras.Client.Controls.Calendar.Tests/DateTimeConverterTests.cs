@@ -2,7 +2,7 @@ using System;
 using Aras.I18NUtils;
 using Xunit;
 
-namespace Aras.Client.Controls.Calendar.Tests
+namespace Aras.Client.Controls.Tests
 {
     public class DateTimeConverterTests
     {
