@@ -1,0 +1,97 @@
+Imports System.IO
+Imports System.Net
+Imports System.Xml
+Imports Aras.Server.FileExchange.SelvaTia
+Imports Xunit
+
+''' <summary>
+''' The started /Vault application: a Telrivex download request fetches an encrypted file from the
+''' FTPS server into the vault tree, and vaultserver.aspx serves it back whole or in ranges.
+''' </summary>
+Public Class TelrivexServiceTests
+    Implements IDisposable
+
+    Private Shared ReadOnly Community As New LorreroKeys("truaras")
+    Private ReadOnly _ftps As New FtpsServer()
+    Private ReadOnly _innovator As New InnovatorListener()
+    Private ReadOnly _content(99999) As Byte
+
+    Public Sub New()
+        Directory.CreateDirectory(Path.Combine(_ftps.Root, "out"))
+        Dim random As New Random(11)
+        random.NextBytes(_content)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _innovator.Dispose()
+        _ftps.Dispose()
+    End Sub
+
+    Private Shared Function Headers() As WebHeaderCollection
+        Dim result As New WebHeaderCollection()
+        result.Add("SOAPAction", "PostFileExchangeRequest")
+        result.Add("AUTHUSER", "admin")
+        result.Add("AUTHPASSWORD", "607920b64fe136f9ab2389e371852af2")
+        result.Add("DATABASE", "InnovatorSolutions")
+        Return result
+    End Function
+
+    ''' <summary>Places the file on the FTPS server encrypted for the community, posts the download request and returns the new file id the vault reports.</summary>
+    Private Function TransferIntoVault(ByVal name As String) As String
+        Dim plain As String = Path.Combine(_ftps.Root, "plain.bin"), config As String = Path.Combine(_ftps.Root, "send.xml")
+        File.WriteAllBytes(plain, _content)
+        File.WriteAllText(config, "<ROOT><ACTION>Encryption</ACTION><SENDERPRIVATEKEY>" & Community.PrivateHex & "</SENDERPRIVATEKEY><RECEIVER><METADATA><PUBLICKEY>" & Community.PublicHex &
+            "</PUBLICKEY></METADATA></RECEIVER><FILELIST><FILE><INPUTFILE>" & plain & "</INPUTFILE><OUTPUTFILE>" & Path.Combine(_ftps.Root, "out", "T7_" & name) & "</OUTPUTFILE></FILE></FILELIST></ROOT>")
+        FileEncryptionAndDecryption.FileEncryptOrDecrypt(config)
+
+        Dim request As String = "<FileExchange service='Aras.TelrivexTRUAras' action='download' fex_txn_id='FEX7'><txn_id>T7</txn_id>" &
+            "<user_name>" & FtpsServer.User & "</user_name><user_pwd>" & FtpsServer.Password & "</user_pwd><host>" & _ftps.Host & "</host>" &
+            "<upload_dir>in</upload_dir><download_dir>out</download_dir><free_comunity_public_key>" & Community.PublicHex & "</free_comunity_public_key>" &
+            "<free_comunity_private_key>" & Community.PrivateHex & "</free_comunity_private_key><srv_user><id>42</id><public_key/></srv_user>" &
+            "<files><file><rel_file_id>REL7</rel_file_id><file_name>" & name & "</file_name></file></files></FileExchange>"
+        Dim answer As New XmlDocument()
+        Using response As HttpWebResponse = Site.Send("/Vault/TelrivexService.aspx", request, Headers())
+            answer.Load(response.GetResponseStream())
+        End Using
+        Assert.Equal("Ok", answer.SelectSingleNode("/*[local-name()='Body']/Response/Result").InnerText)
+
+        Dim result As New XmlDocument()
+        result.LoadXml(_innovator.NextBody("ProcessFileTransferResult"))
+        result.LoadXml(_innovator.NextBody("ProcessFileTransferResult"))
+        Dim state As XmlNode = result.SelectSingleNode("Item/Relationships/Item[@type='FileExchangeTxnState']")
+        Assert.Equal("Success", state.SelectSingleNode("status").InnerText)
+        Return state.SelectSingleNode("file_id").InnerText
+    End Function
+
+    Private Shared Function DownloadUrl(ByVal fileId As String, ByVal name As String, ByVal rkey As String) As String
+        Return "/Vault/vaultserver.aspx?dbName=InnovatorSolutions&fileId=" & fileId & "&fileName=" & Uri.EscapeDataString(name) & "&rkey=" & rkey
+    End Function
+
+    <Fact>
+    Public Sub ADownloadedExchangeFileIsStoredInTheVaultAndServedBack()
+        Dim fileId As String = TransferIntoVault("report.txt")
+
+        Dim response As HttpWebResponse = Site.Send(DownloadUrl(fileId, "report.txt", New UtilsImplementation().GenerateDownloadKey(fileId, "report.txt")))
+        Assert.Equal(HttpStatusCode.OK, response.StatusCode)
+        Assert.Equal("text/plain", response.ContentType)
+        Assert.Equal(_content, Site.ReadBytes(response))
+    End Sub
+
+    <Fact>
+    Public Sub RangesAreServedAndAWrongKeyOrRangeIsRefused()
+        Dim fileId As String = TransferIntoVault("data.bin")
+        Dim url As String = DownloadUrl(fileId, "data.bin", New UtilsImplementation().GenerateDownloadKey(fileId, "data.bin"))
+
+        Dim part As HttpWebResponse = Site.Send(url, range:={100, 199})
+        Assert.Equal(HttpStatusCode.PartialContent, part.StatusCode)
+        Assert.Equal("bytes 100-199/100000", part.Headers("Content-Range"))
+        Assert.Equal(_content.Skip(100).Take(100).ToArray(), Site.ReadBytes(part))
+
+        Using beyond As HttpWebResponse = Site.Send(url, range:={200000, 200010})
+            Assert.Equal(HttpStatusCode.RequestedRangeNotSatisfiable, beyond.StatusCode)
+        End Using
+        Using wrongKey As HttpWebResponse = Site.Send(DownloadUrl(fileId, "data.bin", New String("0"c, 32)))
+            Assert.Equal(HttpStatusCode.Forbidden, wrongKey.StatusCode)
+        End Using
+    End Sub
+End Class

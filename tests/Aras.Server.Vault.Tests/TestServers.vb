@@ -1,0 +1,164 @@
+Imports System.Collections.Concurrent
+Imports System.Configuration
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+Imports Org.BouncyCastle.Crypto
+Imports Org.BouncyCastle.Crypto.Generators
+Imports Org.BouncyCastle.Pkcs
+Imports Org.BouncyCastle.Security
+Imports Org.BouncyCastle.X509
+
+''' <summary>A 1024-bit RSA pair in the key format the file encryption reads, as hex text.</summary>
+Friend NotInheritable Class LorreroKeys
+    Friend ReadOnly PublicHex As String
+    Friend ReadOnly PrivateHex As String
+
+    Friend Sub New(ByVal keyId As String)
+        Dim generator As New RsaKeyPairGenerator()
+        generator.Init(New KeyGenerationParameters(New SecureRandom(), 1024))
+        Dim pair As AsymmetricCipherKeyPair = generator.GenerateKeyPair()
+        PublicHex = Wrap(SubjectPublicKeyInfoFactory.CreateSubjectPublicKeyInfo(pair.Public).GetDerEncoded(), keyId)
+        PrivateHex = Wrap(PrivateKeyInfoFactory.CreatePrivateKeyInfo(pair.Private).GetDerEncoded(), keyId)
+    End Sub
+
+    ' Length, version 1, cookie 0xDEADBABE, software version 1, key version 1, key id at 16, DER key from 32.
+    Private Shared Function Wrap(ByVal der As Byte(), ByVal keyId As String) As String
+        Dim bytes(32 + der.Length - 1) As Byte
+        bytes(0) = CByte(bytes.Length >> 8) : bytes(1) = CByte(bytes.Length And &HFF)
+        bytes(3) = 1 : bytes(4) = &HDE : bytes(5) = &HAD : bytes(6) = &HBA : bytes(7) = &HBE : bytes(9) = 1 : bytes(11) = 1
+        Encoding.ASCII.GetBytes(keyId).CopyTo(bytes, 16)
+        der.CopyTo(bytes, 32)
+        Return BitConverter.ToString(bytes).Replace("-", "")
+    End Function
+End Class
+
+''' <summary>
+''' Debian's pyftpdlib as an FTPS server on 127.0.0.1 (explicit TLS, one user). Its self-signed
+''' certificate is made once and added to Mono's trust store, where the vault's web server finds it.
+''' </summary>
+Friend NotInheritable Class FtpsServer
+    Implements IDisposable
+
+    Friend Const User As String = "fex", Password As String = "fexpwd"
+    Friend ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "vault-ftps-" & Guid.NewGuid().ToString("N"))
+    Friend ReadOnly Port As Integer = FreePort()
+    Private ReadOnly _process As Process
+
+    Friend Sub New()
+        Directory.CreateDirectory(Root)
+        Dim cert As String = Path.Combine(Path.GetTempPath(), "aras-vault-tests-ftps.pem")
+        Dim script As String = Path.Combine(Path.GetDirectoryName(GetType(FtpsServer).Assembly.Location), "ftps_server.py")
+        _process = Process.Start(New ProcessStartInfo("/usr/bin/python3", String.Join(" ", script, Root, Port, cert, User, Password)) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+        If _process.StandardOutput.ReadLine() <> "ready" Then Throw New InvalidOperationException("FTPS server did not start: " & _process.StandardError.ReadToEnd())
+        AddHandler _process.ErrorDataReceived, Sub(sender, e) Return
+        _process.BeginErrorReadLine()
+        Dim certOnly As String = Path.Combine(Root, "..", Path.GetFileName(Root) & ".crt")
+        File.WriteAllText(certOnly, File.ReadAllText(cert).Split({"-----BEGIN PRIVATE KEY-----"}, StringSplitOptions.None)(0))
+        Process.Start(New ProcessStartInfo("cert-sync", "--user --quiet " & certOnly) With {.UseShellExecute = False}).WaitForExit()
+        File.Delete(certOnly)
+    End Sub
+
+    Friend ReadOnly Property Host() As String
+        Get
+            Return "ftp://127.0.0.1:" & Port
+        End Get
+    End Property
+
+    Friend Shared Function FreePort() As Integer
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim result As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Return result
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not _process.HasExited Then _process.Kill()
+        _process.WaitForExit(5000)
+        Directory.Delete(Root, True)
+    End Sub
+End Class
+
+''' <summary>
+''' A local listener at the vault's AppServerURL (VaultServerConfig.xml) in the place of the
+''' Innovator server: records each POST and answers with a SOAP envelope.
+''' </summary>
+Friend NotInheritable Class InnovatorListener
+    Implements IDisposable
+
+    Friend ReadOnly Requests As New BlockingCollection(Of KeyValuePair(Of String, String))()
+    Private ReadOnly _listener As New HttpListener()
+
+    Friend Sub New()
+        _listener.Prefixes.Add("http://127.0.0.1:18733/")
+        _listener.Start()
+        Dim thread As New Thread(AddressOf Serve) With {.IsBackground = True}
+        thread.Start()
+    End Sub
+
+    Private Sub Serve()
+        While _listener.IsListening
+            Dim context As HttpListenerContext
+            Try
+                context = _listener.GetContext()
+            Catch ex As Exception
+                Return
+            End Try
+            Dim action As String = context.Request.Headers("SOAPAction")
+            Requests.Add(New KeyValuePair(Of String, String)(action, New StreamReader(context.Request.InputStream).ReadToEnd()))
+            Dim result As String = If(action = "GetItem", "<Item type='FileType' id='FT1'><mimetype>text/plain</mimetype></Item>", "<Item/>")
+            Dim answer As Byte() = Encoding.UTF8.GetBytes("<SOAP-ENV:Envelope xmlns:SOAP-ENV='http://schemas.xmlsoap.org/soap/envelope/'><SOAP-ENV:Body><Result>" & result & "</Result></SOAP-ENV:Body></SOAP-ENV:Envelope>")
+            context.Response.ContentType = "text/xml"
+            context.Response.OutputStream.Write(answer, 0, answer.Length)
+            context.Response.Close()
+        End While
+    End Sub
+
+    ''' <summary>The body of the next request with the given SOAP action, within 60 seconds.</summary>
+    Friend Function NextBody(ByVal soapAction As String) As String
+        Dim until As DateTime = DateTime.UtcNow.AddSeconds(60)
+        Dim request As KeyValuePair(Of String, String)
+        While Requests.TryTake(request, CInt(Math.Max(0, (until - DateTime.UtcNow).TotalMilliseconds)))
+            If request.Key = soapAction Then Return request.Value
+        End While
+        Throw New TimeoutException("No " & soapAction & " request")
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _listener.Close()
+    End Sub
+End Class
+
+''' <summary>Requests to the started vault application at the address the Site setting names.</summary>
+Friend Module Site
+    Friend Function Send(ByVal path As String, Optional ByVal body As String = Nothing, Optional ByVal headers As WebHeaderCollection = Nothing, Optional ByVal range As Long() = Nothing) As HttpWebResponse
+        Dim request As HttpWebRequest = CType(WebRequest.Create(ConfigurationManager.AppSettings("Site") & path), HttpWebRequest)
+        If headers IsNot Nothing Then request.Headers.Add(headers)
+        If range IsNot Nothing Then request.AddRange(range(0), range(1))
+        If body IsNot Nothing Then
+            request.Method = "POST"
+            request.ContentType = "text/xml"
+            Dim bytes As Byte() = Encoding.UTF8.GetBytes(body)
+            Using stream As Stream = request.GetRequestStream()
+                stream.Write(bytes, 0, bytes.Length)
+            End Using
+        End If
+        Try
+            Return CType(request.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            Return CType(ex.Response, HttpWebResponse)
+        End Try
+    End Function
+
+    Friend Function ReadBytes(ByVal response As HttpWebResponse) As Byte()
+        Using memory As New MemoryStream()
+            response.GetResponseStream().CopyTo(memory)
+            response.Close()
+            Return memory.ToArray()
+        End Using
+    End Function
+End Module
