@@ -1,8 +1,8 @@
-// Stand-in for the key assembly (cryptokey.dll) that holds the public key of the feature
-// licences. No key is shipped: every request for it is refused, so no feature licence or
-// feature tree can be decrypted and every licensed feature stays refused.
-using System;
-
+// Stand-in for the key assembly (cryptokey.dll) that holds the maker's public key of the feature
+// licences and the feature tree, which can't be had. It holds the public half of a fresh RSA key
+// pair whose private half was never kept: nothing decrypts to a licence under it, so every
+// feature licence and feature tree is refused the way a wrongly signed one is
+// (FeatureLicenseDecryptException).
 namespace Aras.Cryptokey
 {
     public class CryptoKey
@@ -20,7 +20,7 @@ namespace Aras.Cryptokey
 
         public string RsaPublicKeyXmlString
         {
-            get { throw new InvalidOperationException("No licence key is installed."); }
+            get { return "<RSAKeyValue><Modulus>8C2uGKh/M8C2l3pFahGjrZuhJk3Zr5aeQ4/fn0A0EomIc4+3nLbksWQVimW38mlfPAJIi4V/Ua1tUAmTfm2fzjSim1sBRO/kwgxIWYwd3653c51FrJgfADdK0t350u4lqG7+BlkSghY3tQedZaUUwNbVYIrxiqPPGymoRxRf/XY6Hx8DFsCCD3WUj19ewChDEN5xt7OYHk0BbhbVhwzTG7hrm8cF2aqSkhkHUjHCopfrZJLssqmjjQsijtkD064f9W3pbKpH5YcaN+DMMPMjzXaAEJzvRuBirPlIrzl6TxRm41aqlTmdTfnmuki+iyxNEl+rSap3rnYhL4U7qA7XIQ==</Modulus><Exponent>AQAB</Exponent></RSAKeyValue>"; }
         }
     }
 }

@@ -57,9 +57,9 @@ namespace Aras.Server.FileExchange
 			var assemblyList = AppDomain.CurrentDomain.GetAssemblies();
 			Type dynClass = null;
 			foreach (var assembly in assemblyList) {
-				// Skips every assembly whose manifest module name differs from an empty string in
-				// lower case.
-				if (Strings.LCase(assembly.ManifestModule.Name) != Strings.LCase("")) {
+				// Only the provider's assembly (its dll file name, compared in lower case) is
+				// searched.
+				if (Strings.LCase(assembly.ManifestModule.Name) != Strings.LCase("Aras.Server.FileExchange.DorteRo.dll")) {
 					continue;
 				}
 
