@@ -8,6 +8,7 @@ Imports Xunit
 ''' The started /Vault application: a Telrivex download request fetches an encrypted file from the
 ''' FTPS server into the vault tree, and vaultserver.aspx serves it back whole or in ranges.
 ''' </summary>
+<Collection("Vault application")>
 Public Class TelrivexServiceTests
     Implements IDisposable
 
@@ -92,6 +93,52 @@ Public Class TelrivexServiceTests
         End Using
         Using wrongKey As HttpWebResponse = Site.Send(DownloadUrl(fileId, "data.bin", New String("0"c, 32)))
             Assert.Equal(HttpStatusCode.Forbidden, wrongKey.StatusCode)
+        End Using
+    End Sub
+End Class
+
+''' <summary>
+''' Download tokens: the vault has the Innovator server's AuthenticationBroker check the token for
+''' the file, and signs its own calls to the server with a vault token.
+''' </summary>
+<Collection("Vault application")>
+Public Class DownloadTokenTests
+    Implements IDisposable
+
+    Private Const FileId As String = "0123456789ABCDEF0123456789ABCDEF"
+    Private ReadOnly _innovator As New InnovatorListener()
+    Private ReadOnly _file As String
+    ' A new extension each run, so the vault asks the server for its file type (it keeps the answers).
+    Private ReadOnly _name As String = "note." & Guid.NewGuid().ToString("N").Substring(0, 8)
+
+    Public Sub New()
+        ' The vault tree of the started application: run/www/Vault/App_Data/Vault/<db>/<1>/<2>/<29>/name.
+        Dim root As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(DownloadTokenTests).Assembly.Location), "..", "..", "..", "..", "..", "run", "www", "Vault", "App_Data", "Vault"))
+        _file = Path.Combine(root, "InnovatorSolutions", "0", "12", FileId.Substring(3), _name)
+        Directory.CreateDirectory(Path.GetDirectoryName(_file))
+        File.WriteAllText(_file, "vaulted text")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _innovator.Dispose()
+        File.Delete(_file)
+    End Sub
+
+    <Fact>
+    Public Sub AnIssuedTokenOpensTheFileAndAWrongOneIsRefused()
+        _innovator.IssuedToken = New KeyValuePair(Of String, String)("issued-token-1", FileId)
+        Dim url As String = "/Vault/vaultserver.aspx?dbName=InnovatorSolutions&fileId=" & FileId & "&fileName=" & _name & "&token="
+
+        Dim response As HttpWebResponse = Site.Send(url & "issued-token-1")
+        Assert.Equal(HttpStatusCode.OK, response.StatusCode)
+        Assert.Equal("vaulted text", System.Text.Encoding.UTF8.GetString(Site.ReadBytes(response)))
+        Dim vaultToken As String = Nothing
+        Assert.True(_innovator.VaultTokens.TryDequeue(vaultToken))
+        Assert.True(Aras.Utils.VaultServerTokenGenerator.CheckToken(vaultToken))
+        Assert.False(Aras.Utils.VaultServerTokenGenerator.CheckToken(vaultToken.Substring(4)))
+
+        Using refused As HttpWebResponse = Site.Send(url & "forged-token")
+            Assert.Equal(HttpStatusCode.Forbidden, refused.StatusCode)
         End Using
     End Sub
 End Class

@@ -91,6 +91,9 @@ Friend NotInheritable Class InnovatorListener
     Implements IDisposable
 
     Friend ReadOnly Requests As New BlockingCollection(Of KeyValuePair(Of String, String))()
+    Friend ReadOnly VaultTokens As New ConcurrentQueue(Of String)()
+    ''' <summary>The download token the broker accepts, for the file id it was issued for.</summary>
+    Friend IssuedToken As KeyValuePair(Of String, String)
     Private ReadOnly _listener As New HttpListener()
 
     Friend Sub New()
@@ -109,14 +112,31 @@ Friend NotInheritable Class InnovatorListener
                 Return
             End Try
             Dim action As String = context.Request.Headers("SOAPAction")
-            Requests.Add(New KeyValuePair(Of String, String)(action, New StreamReader(context.Request.InputStream).ReadToEnd()))
-            Dim result As String = If(action = "GetItem", "<Item type='FileType' id='FT1'><mimetype>text/plain</mimetype></Item>", "<Item/>")
-            Dim answer As Byte() = Encoding.UTF8.GetBytes("<SOAP-ENV:Envelope xmlns:SOAP-ENV='http://schemas.xmlsoap.org/soap/envelope/'><SOAP-ENV:Body><Result>" & result & "</Result></SOAP-ENV:Body></SOAP-ENV:Envelope>")
+            Dim body As String = New StreamReader(context.Request.InputStream).ReadToEnd()
+            Requests.Add(New KeyValuePair(Of String, String)(action, body))
+            If context.Request.Headers("VAULTTOKEN") IsNot Nothing Then VaultTokens.Enqueue(context.Request.Headers("VAULTTOKEN"))
+            Dim result As String = "<Result>" & If(action = "GetItem", "<Item type='FileType' id='FT1'><mimetype>text/plain</mimetype></Item>", "<Item/>") & "</Result>"
+            If context.Request.Url.AbsolutePath.EndsWith("/AuthenticationBroker.asmx", StringComparison.Ordinal) Then result = Broker(body, context.Response)
+            Dim answer As Byte() = Encoding.UTF8.GetBytes("<soap:Envelope xmlns:soap='http://schemas.xmlsoap.org/soap/envelope/'><soap:Body>" & result & "</soap:Body></soap:Envelope>")
             context.Response.ContentType = "text/xml"
             context.Response.OutputStream.Write(answer, 0, answer.Length)
             context.Response.Close()
         End While
     End Sub
+
+    ''' <summary>ValidateFileDownloadTokenAndPromote: a user token for the issued token and file, else a SOAP fault.</summary>
+    Private Function Broker(ByVal body As String, ByVal response As HttpListenerResponse) As String
+        Dim doc As New System.Xml.XmlDocument()
+        doc.LoadXml(body)
+        Dim ns As New System.Xml.XmlNamespaceManager(doc.NameTable)
+        ns.AddNamespace("t", "http://tempuri.org/")
+        Dim call_ As System.Xml.XmlNode = doc.SelectSingleNode("//t:ValidateFileDownloadTokenAndPromote", ns)
+        If call_.SelectSingleNode("t:token", ns).InnerText = IssuedToken.Key AndAlso call_.SelectSingleNode("t:param/t:fileId", ns).InnerText = IssuedToken.Value Then
+            Return "<ValidateFileDownloadTokenAndPromoteResponse xmlns='http://tempuri.org/'><ValidateFileDownloadTokenAndPromoteResult>user-token</ValidateFileDownloadTokenAndPromoteResult></ValidateFileDownloadTokenAndPromoteResponse>"
+        End If
+        response.StatusCode = 500
+        Return "<soap:Fault><faultcode>soap:Server</faultcode><faultstring>Wrong token</faultstring></soap:Fault>"
+    End Function
 
     ''' <summary>The body of the next request with the given SOAP action, within 60 seconds.</summary>
     Friend Function NextBody(ByVal soapAction As String) As String
