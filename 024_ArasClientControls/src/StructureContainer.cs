@@ -5,6 +5,7 @@ using System.Drawing;
 using System.Xml.XPath;
 using System.Xml;
 using Aras.Diagnostics;
+using Aras.Client.Controls.Drag;
 using Aras.Net;
 
 namespace Aras.Client.Controls

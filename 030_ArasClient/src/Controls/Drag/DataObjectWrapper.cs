@@ -14,5 +14,13 @@ namespace Aras.Client.Controls.Drag
             : base(drgevent.Data)
         {
         }
+
+        /// <summary>
+        /// The control the drag is over; the data is the same.
+        /// </summary>
+        public DataObjectWrapper(DragEventArgs drgevent, Control control)
+            : this(drgevent)
+        {
+        }
     }
 }
