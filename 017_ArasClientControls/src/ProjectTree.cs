@@ -786,7 +786,7 @@ namespace Aras.Client.Controls
             // Only the visible part of the grid is printed: the control width, or the scroll
             // content width if that is smaller. Columns scrolled out of view to the right are not
             // included.
-            gridWidth = Math.Min(treegrid.Width, treegrid.Controls[0].AutoScrollMinSize.Width);
+            gridWidth = Math.Min(treegrid.Width, ((Grid)treegrid.Controls[0]).AutoScrollMinSize.Width);
             chartSize.Width += gridWidth;
 
             // Ceiling rounding keeps a partial last row or column of pages. For example, a height
@@ -1116,7 +1116,7 @@ namespace Aras.Client.Controls
             }
         }
 
-        class ProjectSplitter : Splitter
+        class ProjectSplitter : System.Windows.Forms.Splitter
         {
             internal ProjectSplitter()
             {
