@@ -1255,9 +1255,10 @@ namespace Aras.Client.Controls
 					string result = "";
 					using (FileStream fs = new FileStream(fname, FileMode.Open, FileAccess.Read))
 					{
-						count = (int)(count == 0 ? fs.Length : count);
+						fs.Seek(offset, SeekOrigin.Begin);
+						count = (int)(count == 0 ? fs.Length - offset : count);
 						byte[] buffer = new byte[count];
-						int numRead = fs.Read(buffer, offset, count);
+						int numRead = fs.Read(buffer, 0, count);
 						if (numRead != 0)
 							result = Convert.ToBase64String(buffer, 0, buffer.Length);
 						return result;
