@@ -386,7 +386,7 @@ namespace Aras.Client.Controls.error_list
                 Assembly executingAssembly = Assembly.GetExecutingAssembly();
                 string assemblyPath = executingAssembly.CodeBase.Replace(executingAssembly.ManifestModule.Name, "");
 
-                System.Drawing.Image image = InternalUtils.GetImageA(assemblyPath + "/icons/" + strImage);
+                System.Drawing.Image image = InternalUtils.GetImageA(assemblyPath + "icons/" + strImage);
 
 
                 cellStyle.Alignment = System.Windows.Forms.DataGridViewContentAlignment.TopCenter;
