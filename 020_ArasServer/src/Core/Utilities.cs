@@ -2596,7 +2596,7 @@ namespace Aras.Server.Core
         internal static string GetVarValue(ICache cache, string name, string defaultValue)
         {
             DateTime actual;
-            return GetVarValue(cache, name, defaultValue, null, out actual);
+            return GetVarValue(cache, name, null, defaultValue, out actual);
         }
 
         internal static string GetVarValue(ICache cache, string name, string id, string defaultValue, out DateTime actual)
