@@ -114,7 +114,7 @@ Friend Class AddSelfAccessForUser
         End If
     End Sub 'Main
 
-    Private Sub IInternalMethod_Main(ByVal inDom As System.Xml.XmlDocument, ByVal outDom As System.Xml.XmlDocument) Implements IInternalMethod.Main
+    Private Sub IInternalMethod_Main(ByVal inDom As System.Xml.XmlDocument, ByVal outDom As System.Xml.XmlDocument, ByVal eventData As Object) Implements IInternalMethod.Main
         Main(inDom, outDom)
     End Sub
 End Class

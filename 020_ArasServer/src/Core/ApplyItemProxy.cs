@@ -821,7 +821,7 @@ namespace Aras.Server.Core
 			var myNamespace = GetType().Namespace;
 			var myAssembly = Assembly.GetExecutingAssembly();
 			var fullClassName = myNamespace + "." + className;
-			Type t = myAssembly.GetType(fullClassName);
+			Type t = myAssembly.GetType(fullClassName) ?? Type.GetType(fullClassName + ", Aras.Server.VB");
 			var args = new Object[1];
 			args[0] = CCO;
 			var o = Activator.CreateInstance(t, args);

@@ -34,9 +34,8 @@ Public Class NeitherIdNorWhereIsSpecifiedException
 			Inherits InnovatorServerException
 
 			Friend Sub New(ByVal faultString As String, failedItem As FailedItemDetails, innerException As Exception)
-				' The single failed item is wrapped in a one-element array for the base
-				' constructor, and the inner exception is kept.
-				MyBase.New(New XmlQualifiedName("Server.PatternMistmatchException", "SOAP-ENV"), faultString, New FailedItemDetails() {failedItem}, innerException)
+				' The failed item and the inner exception are both kept.
+				MyBase.New(New XmlQualifiedName("Server.PatternMistmatchException", "SOAP-ENV"), faultString, failedItem, innerException)
 			End Sub
 		End Class
 

@@ -14,7 +14,7 @@ Namespace Aras.Server.Core
       MyBase.New(callContext)
     End Sub
 
-    Public Sub Main(ByVal inDom As XmlDocument, ByVal outDom As XmlDocument) Implements IInternalMethod.Main
+    Public Sub Main(ByVal inDom As XmlDocument, ByVal outDom As XmlDocument, ByVal eventData As Object) Implements IInternalMethod.Main
 
       Dim Item As XmlElement
       Dim dom As XmlDocument
