@@ -130,8 +130,8 @@ Friend Class UtilsImplementation
         url = Replace(url, "$[http_path_server]", path_server)
         url = Replace(url, "$[http_folder_server]", folder_server)
         url = Replace(url, "$[http_prefix_client]", http_prefix_client)
-        url = Replace(url, "$[http_host_server]", http_host_client)
-        url = Replace(url, "$[http_port_server]", http_port_client)
+        url = Replace(url, "$[http_host_client]", http_host_client)
+        url = Replace(url, "$[http_port_client]", http_port_client)
         url = Replace(url, "$[http_path_client]", path_client)
         url = Replace(url, "$[http_folder_client]", folder_client)
 

@@ -14,17 +14,18 @@ Public Class TelrivexServiceTests
 
     Private Shared ReadOnly Community As New LorreroKeys("truaras")
     Private ReadOnly _ftps As New FtpsServer()
-    Private ReadOnly _innovator As New InnovatorListener()
+    Private ReadOnly _innovator As InnovatorListener
     Private ReadOnly _content(99999) As Byte
 
-    Public Sub New()
+    Public Sub New(ByVal vault As VaultApplication)
+        _innovator = vault.Innovator
+        _innovator.Clear()
         Directory.CreateDirectory(Path.Combine(_ftps.Root, "out"))
         Dim random As New Random(11)
         random.NextBytes(_content)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        _innovator.Dispose()
         _ftps.Dispose()
     End Sub
 
@@ -106,30 +107,32 @@ Public Class DownloadTokenTests
     Implements IDisposable
 
     Private Const FileId As String = "0123456789ABCDEF0123456789ABCDEF"
-    Private ReadOnly _innovator As New InnovatorListener()
+    Private ReadOnly _vault As VaultApplication
+    Private ReadOnly _innovator As InnovatorListener
     Private ReadOnly _file As String
     ' A new extension each run, so the vault asks the server for its file type (it keeps the answers).
     Private ReadOnly _name As String = "note." & Guid.NewGuid().ToString("N").Substring(0, 8)
+    Private ReadOnly _url As String
 
-    Public Sub New()
+    Public Sub New(ByVal vault As VaultApplication)
+        _vault = vault
+        _innovator = vault.Innovator
+        _innovator.Clear()
+        _innovator.IssuedToken = New KeyValuePair(Of String, String)("issued-token-1", FileId)
+        _url = "/Vault/vaultserver.aspx?dbName=InnovatorSolutions&fileId=" & FileId & "&fileName=" & _name & "&token="
         ' The vault tree of the started application: run/www/Vault/App_Data/Vault/<db>/<1>/<2>/<29>/name.
-        Dim root As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(DownloadTokenTests).Assembly.Location), "..", "..", "..", "..", "..", "run", "www", "Vault", "App_Data", "Vault"))
-        _file = Path.Combine(root, "InnovatorSolutions", "0", "12", FileId.Substring(3), _name)
+        _file = Path.Combine(Site.VaultFolder, "App_Data", "Vault", "InnovatorSolutions", "0", "12", FileId.Substring(3), _name)
         Directory.CreateDirectory(Path.GetDirectoryName(_file))
         File.WriteAllText(_file, "vaulted text")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        _innovator.Dispose()
         File.Delete(_file)
     End Sub
 
     <Fact>
     Public Sub AnIssuedTokenOpensTheFileAndAWrongOneIsRefused()
-        _innovator.IssuedToken = New KeyValuePair(Of String, String)("issued-token-1", FileId)
-        Dim url As String = "/Vault/vaultserver.aspx?dbName=InnovatorSolutions&fileId=" & FileId & "&fileName=" & _name & "&token="
-
-        Dim response As HttpWebResponse = Site.Send(url & "issued-token-1")
+        Dim response As HttpWebResponse = Site.Send(_url & "issued-token-1")
         Assert.Equal(HttpStatusCode.OK, response.StatusCode)
         Assert.Equal("vaulted text", System.Text.Encoding.UTF8.GetString(Site.ReadBytes(response)))
         Dim vaultToken As String = Nothing
@@ -137,8 +140,34 @@ Public Class DownloadTokenTests
         Assert.True(Aras.Utils.VaultServerTokenGenerator.CheckToken(vaultToken))
         Assert.False(Aras.Utils.VaultServerTokenGenerator.CheckToken(vaultToken.Substring(4)))
 
-        Using refused As HttpWebResponse = Site.Send(url & "forged-token")
+        Using refused As HttpWebResponse = Site.Send(_url & "forged-token")
             Assert.Equal(HttpStatusCode.Forbidden, refused.StatusCode)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub AWrongServerUrlLeavesTheFileUnserved()
+        ' No Innovator server at this address: the broker cannot be asked, so the token is not taken.
+        _vault.PointAt("/Wrong/InnovatorServer.aspx")
+        Try
+            Using response As HttpWebResponse = Site.Send(_url & "issued-token-1")
+                Assert.Equal(HttpStatusCode.InternalServerError, response.StatusCode)
+                Assert.DoesNotContain("vaulted text", New StreamReader(response.GetResponseStream()).ReadToEnd())
+            End Using
+        Finally
+            _vault.PointAt("/Server/InnovatorServer.aspx")
+        End Try
+    End Sub
+End Class
+
+''' <summary>The $[http_*] macros of a configured server address.</summary>
+Public Class TransformUrlTests
+    <Fact>
+    Public Sub ServerAndClientMacrosTakeTheirOwnHostAndPort()
+        Dim variables As New System.Collections.Specialized.NameValueCollection() From {
+            {"SERVER_NAME", "vault.local"}, {"SERVER_PORT", "8080"}, {"SERVER_PORT_SECURE", "0"}, {"HTTP_HOST", "front.local:81"},
+            {"HTTPS", "off"}, {"URL", "/Vault/x.aspx"}, {"SCRIPT_NAME", "/Vault/x.aspx"}}
+        Assert.Equal("http://vault.local:8080/a http://front.local:81/b", New UtilsImplementation().TransformUrl(
+            "$[http_prefix_server]$[http_host_server]$[http_port_server]/a $[http_prefix_client]$[http_host_client]$[http_port_client]/b", variables))
     End Sub
 End Class

@@ -5,6 +5,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
+Imports Xunit
 Imports Org.BouncyCastle.Crypto
 Imports Org.BouncyCastle.Crypto.Generators
 Imports Org.BouncyCastle.Pkcs
@@ -84,8 +85,8 @@ Friend NotInheritable Class FtpsServer
 End Class
 
 ''' <summary>
-''' A local listener at the vault's AppServerURL (VaultServerConfig.xml) in the place of the
-''' Innovator server: records each POST and answers with a SOAP envelope.
+''' A local listener in the place of the Innovator server: records each POST to /Server/ and
+''' answers with a SOAP envelope; any other path is not found.
 ''' </summary>
 Friend NotInheritable Class InnovatorListener
     Implements IDisposable
@@ -94,10 +95,13 @@ Friend NotInheritable Class InnovatorListener
     Friend ReadOnly VaultTokens As New ConcurrentQueue(Of String)()
     ''' <summary>The download token the broker accepts, for the file id it was issued for.</summary>
     Friend IssuedToken As KeyValuePair(Of String, String)
+    ''' <summary>The path of the last request.</summary>
+    Friend LastPath As String
+    Friend ReadOnly Url As String = "http://127.0.0.1:" & FtpsServer.FreePort()
     Private ReadOnly _listener As New HttpListener()
 
     Friend Sub New()
-        _listener.Prefixes.Add("http://127.0.0.1:18733/")
+        _listener.Prefixes.Add(Url & "/")
         _listener.Start()
         Dim thread As New Thread(AddressOf Serve) With {.IsBackground = True}
         thread.Start()
@@ -111,6 +115,12 @@ Friend NotInheritable Class InnovatorListener
             Catch ex As Exception
                 Return
             End Try
+            LastPath = context.Request.Url.AbsolutePath
+            If Not LastPath.StartsWith("/Server/", StringComparison.Ordinal) Then
+                context.Response.StatusCode = 404
+                context.Response.Close()
+                Continue While
+            End If
             Dim action As String = context.Request.Headers("SOAPAction")
             Dim body As String = New StreamReader(context.Request.InputStream).ReadToEnd()
             Requests.Add(New KeyValuePair(Of String, String)(action, body))
@@ -148,13 +158,80 @@ Friend NotInheritable Class InnovatorListener
         Throw New TimeoutException("No " & soapAction & " request")
     End Function
 
+    ''' <summary>Forgets what earlier tests left.</summary>
+    Friend Sub Clear()
+        While Requests.TryTake(Nothing)
+        End While
+        While VaultTokens.TryDequeue(Nothing)
+        End While
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         _listener.Close()
     End Sub
 End Class
 
+''' <summary>
+''' The started /Vault application pointed at an InnovatorListener: the deployed copy of
+''' VaultServerConfig.xml gets the listener's address, and a touched web.config restarts the
+''' application so that it reads it again (it keeps AppServerURL in its application state). The
+''' shipped settings are put back at the end.
+''' </summary>
+Public NotInheritable Class VaultApplication
+    Implements IDisposable
+
+    Friend ReadOnly Innovator As New InnovatorListener()
+    Private ReadOnly _config As String = Path.Combine(Site.VaultFolder, "VaultServerConfig.xml")
+    Private ReadOnly _shipped As String = File.ReadAllText(_config)
+
+    Public Sub New()
+        PointAt("/Server/InnovatorServer.aspx")
+    End Sub
+
+    ''' <summary>Points the vault at the given path on the listener and waits until its calls arrive there.</summary>
+    Friend Sub PointAt(ByVal serverPath As String)
+        Dim config As New System.Xml.XmlDocument()
+        config.LoadXml(_shipped)
+        config.SelectSingleNode("/VaultServer/AppServerURL").InnerText = Innovator.Url & serverPath
+        config.Save(_config)
+        Restart()
+        ' A download by token has the vault ask the broker beside AppServerURL.
+        Dim broker As String = serverPath.Substring(0, serverPath.LastIndexOf("/"c) + 1) & "AuthenticationBroker.asmx"
+        Dim until As DateTime = DateTime.UtcNow.AddSeconds(60)
+        Do
+            Innovator.LastPath = Nothing
+            Try
+                Site.Send("/Vault/vaultserver.aspx?dbName=probe&fileId=0123456789ABCDEF0123456789ABCDEF&fileName=probe&token=probe").Close()
+            Catch ex As WebException
+                ' A request that meets the restart may be cut off.
+            End Try
+            If Innovator.LastPath = broker Then Return
+            Thread.Sleep(200)
+        Loop While DateTime.UtcNow < until
+        Throw New TimeoutException("The vault did not turn to " & serverPath)
+    End Sub
+
+    Private Shared Sub Restart()
+        File.SetLastWriteTimeUtc(Path.Combine(Site.VaultFolder, "web.config"), DateTime.UtcNow)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        File.WriteAllText(_config, _shipped)
+        Restart()
+        Innovator.Dispose()
+    End Sub
+End Class
+
+<CollectionDefinition("Vault application")>
+Public Class VaultApplicationCollection
+    Implements ICollectionFixture(Of VaultApplication)
+End Class
+
 ''' <summary>Requests to the started vault application at the address the Site setting names.</summary>
 Friend Module Site
+    ''' <summary>The folder the start lays the vault application out in: run/www/Vault.</summary>
+    Friend ReadOnly VaultFolder As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(VaultApplication).Assembly.Location), "..", "..", "..", "..", "..", "run", "www", "Vault"))
+
     Friend Function Send(ByVal path As String, Optional ByVal body As String = Nothing, Optional ByVal headers As WebHeaderCollection = Nothing, Optional ByVal range As Long() = Nothing) As HttpWebResponse
         Dim request As HttpWebRequest = CType(WebRequest.Create(ConfigurationManager.AppSettings("Site") & path), HttpWebRequest)
         If headers IsNot Nothing Then request.Headers.Add(headers)
