@@ -73,3 +73,6 @@ public class InnovatorClientService : System.Web.Services.Protocols.SoapHttpClie
         base.CancelAsync(userState);
     }
 }
+
+[System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42")]
+public delegate void StoreToVersionFileCompletedEventHandler(object sender, System.ComponentModel.AsyncCompletedEventArgs e);

@@ -14,12 +14,16 @@ public class UpdateCheckService : System.Web.Services.Protocols.SoapHttpClientPr
     
     private System.Threading.SendOrPostCallback SecureGetUpdateInfoOperationCompleted;
     
+    // Read before a first proxy exists: under Mono, making one switches the settings to the web's.
+    private static readonly string configuredUrl;
+    static UpdateCheckService() { configuredUrl = System.Configuration.ConfigurationManager.AppSettings["UpdateCheckService"]; }
+
     public UpdateCheckService(string userAgent) {
-        this.Url = "http://updates.example/notifications/updatecheck.asmx";
+        this.Url = configuredUrl;
         this.UserAgent = userAgent;
     }
     
-    public event SecureGetUpdateInfoCompletedEventHandler SecureGetUpdateInfoCompleted;
+    public event UpdateIntercommunicationLayer.GetUpdateInfoCompletedEventHandler SecureGetUpdateInfoCompleted;
     
     [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.aras.com/Notifications/SecureGetUpdateInfo", RequestNamespace="http://www.aras.com/Notifications", ResponseNamespace="http://www.aras.com/Notifications", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
     public Aras.Client.Service.UpdateInfo SecureGetUpdateInfo(string info, string key, string iv) {
