@@ -31,6 +31,15 @@ static class Program
             tabs.AddTab("history", "History");
             tabs.SelectTab("files");
             Console.WriteLine("022 tabs: " + tabs.GetTabOrder(",") + ", selected " + tabs.GetSelectedTab());
+            StructureContainer structure = new StructureContainer();
+            tabs.TabPages["files"].Controls.Add(structure);
+            structure.InitXML("<Item id='1'><keyed_name>Bike</keyed_name><relatedItems><Item id='2' loaded='1'><keyed_name>Wheel</keyed_name></Item></relatedItems></Item>");
+            structure.GetRootItem().AddChildItem("Frame");
+            structure.GetRootItem().Expand(false);
+            Console.WriteLine("024 structure: " + structure.GetStructure().Replace("\n", ""));
+            VaultApplet vault = new VaultApplet { Visible = false };
+            form.Controls.Add(vault);
+            Console.WriteLine("031 vault: menu.xml has " + vault.GetFileSize(Application.StartupPath + "/menu.xml") + " bytes, MD5 " + vault.GetFileChecksum(Application.StartupPath + "/menu.xml"));
             Utils utils = new Utils();
             Console.WriteLine("030 utils: 1.234,5 is a de-DE number: " + utils.IsValueNumber("1.234,5", "de-DE") + ", time zone " + utils.SystemInfo.CurrentTimeZoneName);
 
