@@ -49,6 +49,7 @@ namespace Aras.Web.Server
 			
 			using(CallContext cc = new CallContext(this.Context))
 			{
+				cc.Startup.InnovatorServerPreMain();
 				Response.Write(InnovatorApplication.ServerInfoXmlDom(cc).OuterXml);
 			}
 		}

@@ -83,7 +83,7 @@ namespace Aras.Server.Core
       ActiveDatabases = new Dictionary<InnovatorDatabase, int>();
 
       this.DatabaseName = dbName;
-      this.InnDatabase = this.GetDatabase(3);
+      this.InnDatabase = this.GetDatabase();
     }
 
     /// <summary>
