@@ -175,17 +175,22 @@ End Class
 ''' The started /Vault application pointed at an InnovatorListener: the deployed copy of
 ''' VaultServerConfig.xml gets the listener's address, and a touched web.config restarts the
 ''' application so that it reads it again (it keeps AppServerURL in its application state). The
-''' shipped settings are put back at the end.
+''' shipped settings (web/Vault) are put back at the end.
 ''' </summary>
 Public NotInheritable Class VaultApplication
     Implements IDisposable
 
     Friend ReadOnly Innovator As New InnovatorListener()
     Private ReadOnly _config As String = Path.Combine(Site.VaultFolder, "VaultServerConfig.xml")
-    Private ReadOnly _shipped As String = File.ReadAllText(_config)
+    Private ReadOnly _shipped As String = File.ReadAllText(Path.Combine(Site.VaultFolder, "..", "..", "..", "web", "Vault", "VaultServerConfig.xml"))
 
     Public Sub New()
-        PointAt("/Server/InnovatorServer.aspx")
+        Try
+            PointAt("/Server/InnovatorServer.aspx")
+        Catch
+            Dispose()
+            Throw
+        End Try
     End Sub
 
     ''' <summary>Points the vault at the given path on the listener and waits until its calls arrive there.</summary>
@@ -208,7 +213,7 @@ Public NotInheritable Class VaultApplication
             If Innovator.LastPath = broker Then Return
             Thread.Sleep(200)
         Loop While DateTime.UtcNow < until
-        Throw New TimeoutException("The vault did not turn to " & serverPath)
+        Throw New TimeoutException("The vault did not turn to " & serverPath & " (does " & ConfigurationManager.AppSettings("Site") & " serve " & Site.VaultFolder & "?)")
     End Sub
 
     Private Shared Sub Restart()
