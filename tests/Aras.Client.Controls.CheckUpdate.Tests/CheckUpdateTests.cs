@@ -14,6 +14,7 @@ namespace Aras.Client.Controls.Tests
         // Read before a first web service proxy exists: under Mono, making one switches the
         // settings to the web's.
         private static readonly string ClientUrl = Site.Url("/Client");
+        private static readonly string ServerUrl = Site.Url("/Server/InnovatorServer.aspx");
 
         /// <summary>
         /// A script function as the page hands it in: the helper calls its call method with the
@@ -69,6 +70,18 @@ namespace Aras.Client.Controls.Tests
                 // The client application refuses the unsigned notice (VerificationFails), as its
                 // answer to a well-formed call.
                 helper.RefreshUpdateInfo();
+            }
+        }
+
+        [Fact]
+        public void TheStartedServerRefusesWithoutALicenceSoACheckIsDue()
+        {
+            using (CheckUpdateHelperComWrapper helper = Helper())
+            {
+                helper.SetInnovatorServerConnection(IomFactory.CreateHttpServerConnection(ServerUrl, "InnovatorSolutions", "admin", "innovator"));
+                ScriptFunction callback = new ScriptFunction();
+                helper.BeginIsNeedCheckUpdates(callback, null);
+                Assert.True(helper.EndIsNeedCheckUpdates(callback.Result()));
             }
         }
 
