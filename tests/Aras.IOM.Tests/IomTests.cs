@@ -2,11 +2,10 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Net;
-using System.Net.Sockets;
 using System.Text;
-using System.Threading.Tasks;
 using System.Xml;
 using Aras.IOM;
+using Tests.Shared;
 using Xunit;
 
 namespace Aras.IOM.Tests
@@ -21,40 +20,39 @@ namespace Aras.IOM.Tests
 		/// </summary>
 		private sealed class ServerEndpoint : IDisposable
 		{
-			private readonly HttpListener listener = new HttpListener();
+			private readonly LocalServer server;
 			internal readonly List<(WebHeaderCollection Headers, string Body, string Url)> Requests = new List<(WebHeaderCollection, string, string)>();
 			internal readonly string Url;
 
 			internal ServerEndpoint(params (int Status, string Body)[] answers)
 			{
-				var probe = new TcpListener(IPAddress.Loopback, 0);
-				probe.Start();
-				int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-				probe.Stop();
-				Url = "http://127.0.0.1:" + port + "/Server/InnovatorServer.aspx";
-				listener.Prefixes.Add("http://127.0.0.1:" + port + "/Server/");
-				listener.Start();
-				Task.Run(() =>
+				server = new LocalServer(context =>
 				{
-					foreach (var answer in answers)
+					var headers = new WebHeaderCollection();
+					headers.Add(context.Request.Headers);
+					(int Status, string Body) answer;
+					lock (Requests)
 					{
-						HttpListenerContext context = listener.GetContext();
-						var headers = new WebHeaderCollection();
-						headers.Add(context.Request.Headers);
 						using (var reader = new StreamReader(context.Request.InputStream, Encoding.UTF8))
 							Requests.Add((headers, reader.ReadToEnd(), context.Request.RawUrl));
-						byte[] bytes = Encoding.UTF8.GetBytes(answer.Body);
-						context.Response.StatusCode = answer.Status;
-						context.Response.ContentType = "text/xml";
-						context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-						context.Response.Close();
+						if (Requests.Count > answers.Length)
+						{
+							context.Response.StatusCode = 500;
+							return;
+						}
+						answer = answers[Requests.Count - 1];
 					}
+					byte[] bytes = Encoding.UTF8.GetBytes(answer.Body);
+					context.Response.StatusCode = answer.Status;
+					context.Response.ContentType = "text/xml";
+					context.Response.OutputStream.Write(bytes, 0, bytes.Length);
 				});
+				Url = server.BaseUrl + "Server/InnovatorServer.aspx";
 			}
 
 			public void Dispose()
 			{
-				listener.Close();
+				server.Dispose();
 			}
 		}
 

@@ -1,8 +1,7 @@
 using System;
 using System.IO;
 using System.Net;
-using System.Net.Sockets;
-using System.Threading.Tasks;
+using Tests.Shared;
 using Xunit;
 
 namespace Aras.Net.Tests
@@ -11,28 +10,15 @@ namespace Aras.Net.Tests
     {
         // A local server on a free port of 127.0.0.1: it sets a cookie on the first request and
         // answers each request with the cookie header it received.
-        private static HttpListener StartServer(out Uri baseUri)
+        private static LocalServer StartServer()
         {
-            var probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            baseUri = new Uri("http://127.0.0.1:" + port + "/");
-            var listener = new HttpListener();
-            listener.Prefixes.Add(baseUri.ToString());
-            listener.Start();
-            Task.Run(() =>
+            return new LocalServer(context =>
             {
-                while (listener.IsListening)
-                {
-                    HttpListenerContext context;
-                    try { context = listener.GetContext(); } catch (HttpListenerException) { return; } catch (ObjectDisposedException) { return; }
-                    string received = context.Request.Headers["Cookie"] ?? "";
-                    if (received == "") context.Response.AppendHeader("Set-Cookie", "session=abc123; path=/");
-                    using (var writer = new StreamWriter(context.Response.OutputStream)) writer.Write(received);
-                }
+                string received = context.Request.Headers["Cookie"] ?? "";
+                if (received == "") context.Response.AppendHeader("Set-Cookie", "session=abc123; path=/");
+                byte[] bytes = System.Text.Encoding.UTF8.GetBytes(received);
+                context.Response.OutputStream.Write(bytes, 0, bytes.Length);
             });
-            return listener;
         }
 
         private static string Get(Uri uri, ICookieContainerProvider provider)
@@ -46,27 +32,25 @@ namespace Aras.Net.Tests
         [Fact]
         public void RequestsOfOnePerInstanceProviderShareTheServersCookie()
         {
-            Uri baseUri;
-            using (var listener = StartServer(out baseUri))
+            using (var server = StartServer())
             {
+                var baseUri = new Uri(server.BaseUrl);
                 ICookieContainerProvider provider = CookieContainerProviderFactory.GetPerInstanceCookieContainerProvider();
                 Assert.Equal("", Get(new Uri(baseUri, "login"), provider));
                 Assert.Equal("session=abc123", Get(new Uri(baseUri, "data"), provider));
                 // Another instance starts with no cookies.
                 Assert.Equal("", Get(new Uri(baseUri, "data"), CookieContainerProviderFactory.GetPerInstanceCookieContainerProvider()));
-                listener.Stop();
             }
         }
 
         [Fact]
         public void ContextBasedProvidersAreSharedPerServer()
         {
-            Uri baseUri;
-            using (var listener = StartServer(out baseUri))
+            using (var server = StartServer())
             {
+                var baseUri = new Uri(server.BaseUrl);
                 Assert.Equal("", Get(new Uri(baseUri, "a/login"), CookieContainerProviderFactory.GetContextBasedCookieContainerProvider(new Uri(baseUri, "a/login"))));
                 Assert.Equal("session=abc123", Get(new Uri(baseUri, "b/data"), CookieContainerProviderFactory.GetContextBasedCookieContainerProvider(new Uri(baseUri, "b/data"))));
-                listener.Stop();
             }
         }
     }

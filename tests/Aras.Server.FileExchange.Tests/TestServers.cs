@@ -3,12 +3,12 @@ using System.Collections.Concurrent;
 using System.Diagnostics;
 using System.IO;
 using System.Net;
-using System.Net.Sockets;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Threading;
 using System.Web;
 using System.Web.Hosting;
+using Tests.Shared;
 
 namespace Tests.FileExchange
 {
@@ -17,7 +17,7 @@ namespace Tests.FileExchange
     {
         internal const string User = "fex", Password = "fexpwd";
         internal readonly string Root = Path.Combine(Path.GetTempPath(), "ftps-" + Guid.NewGuid().ToString("N"));
-        internal readonly int Port = FreePort();
+        internal readonly int Port = LocalServer.FreePort();
         internal readonly X509Certificate2 Certificate;
         private readonly Process _process;
 
@@ -44,15 +44,6 @@ namespace Tests.FileExchange
             get { return "ftp://127.0.0.1:" + Port; }
         }
 
-        internal static int FreePort()
-        {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            return port;
-        }
-
         public void Dispose()
         {
             if (!_process.HasExited) _process.Kill();
@@ -66,23 +57,12 @@ namespace Tests.FileExchange
     {
         internal readonly string Url;
         internal readonly BlockingCollection<(string SoapAction, string User, string Body)> Requests = new BlockingCollection<(string, string, string)>();
-        private readonly HttpListener _listener = new HttpListener();
+        private readonly LocalServer _server;
 
         internal InnovatorListener()
         {
-            int port = FtpsServer.FreePort();
-            _listener.Prefixes.Add("http://127.0.0.1:" + port + "/");
-            _listener.Start();
-            Url = "http://127.0.0.1:" + port + "/Server/InnovatorServer.aspx";
-            new Thread(Serve) { IsBackground = true }.Start();
-        }
-
-        private void Serve()
-        {
-            while (_listener.IsListening)
+            _server = new LocalServer(context =>
             {
-                HttpListenerContext context;
-                try { context = _listener.GetContext(); } catch (HttpListenerException) { return; } catch (ObjectDisposedException) { return; }
                 string body = new StreamReader(context.Request.InputStream).ReadToEnd();
                 string action = context.Request.Headers["SOAPAction"];
                 Requests.Add((action, context.Request.Headers["AUTHUSER"], body));
@@ -90,8 +70,8 @@ namespace Tests.FileExchange
                 byte[] answer = Encoding.UTF8.GetBytes("<SOAP-ENV:Envelope xmlns:SOAP-ENV='http://schemas.xmlsoap.org/soap/envelope/'><SOAP-ENV:Body><Result>" + result + "</Result></SOAP-ENV:Body></SOAP-ENV:Envelope>");
                 context.Response.ContentType = "text/xml";
                 context.Response.OutputStream.Write(answer, 0, answer.Length);
-                context.Response.Close();
-            }
+            });
+            Url = _server.BaseUrl + "Server/InnovatorServer.aspx";
         }
 
         /// <summary>The next request with the given SOAP action, within 30 seconds.</summary>
@@ -105,7 +85,7 @@ namespace Tests.FileExchange
 
         public void Dispose()
         {
-            _listener.Close();
+            _server.Dispose();
         }
     }
 

@@ -2,9 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Net;
-using System.Net.Sockets;
 using System.Text;
-using System.Threading.Tasks;
+using Tests.Shared;
 using Xunit;
 
 namespace Aras.Tools.UserNotifications.Tests
@@ -36,31 +35,18 @@ namespace Aras.Tools.UserNotifications.Tests
         /// <summary>Answers each request to the notification server with answer(soapaction, body, cookie).</summary>
         private static string Run(string[] headers, Func<string, string, string, string> answer, List<string> seen)
         {
-            var probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            using (var listener = new HttpListener())
+            using (var server = new LocalServer(context =>
             {
-                listener.Prefixes.Add("http://127.0.0.1:" + port + "/Server/UserNotifications/Auth/");
-                listener.Start();
-                Task.Run(() =>
-                {
-                    while (listener.IsListening)
-                    {
-                        HttpListenerContext context;
-                        try { context = listener.GetContext(); } catch (HttpListenerException) { return; } catch (ObjectDisposedException) { return; }
-                        string body = new StreamReader(context.Request.InputStream, Encoding.Unicode).ReadToEnd();
-                        string action = context.Request.Headers["soapaction"];
-                        lock (seen) seen.Add(context.Request.Url.AbsolutePath + " " + action + " " + body);
-                        if (action == "ValidateUser") context.Response.AppendHeader("Set-Cookie", "ASP.NET_SessionId=srv42; path=/");
-                        byte[] bytes = Encoding.UTF8.GetBytes(answer(action, body, context.Request.Headers["Cookie"]));
-                        context.Response.ContentType = "text/xml";
-                        context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-                        context.Response.Close();
-                    }
-                });
-                return Host.Value.Post(Page, port, headers, Request);
+                string body = new StreamReader(context.Request.InputStream, Encoding.Unicode).ReadToEnd();
+                string action = context.Request.Headers["soapaction"];
+                lock (seen) seen.Add(context.Request.Url.AbsolutePath + " " + action + " " + body);
+                if (action == "ValidateUser") context.Response.AppendHeader("Set-Cookie", "ASP.NET_SessionId=srv42; path=/");
+                byte[] bytes = Encoding.UTF8.GetBytes(answer(action, body, context.Request.Headers["Cookie"]));
+                context.Response.ContentType = "text/xml";
+                context.Response.OutputStream.Write(bytes, 0, bytes.Length);
+            }))
+            {
+                return Host.Value.Post(Page, server.Port, headers, Request);
             }
         }
 

@@ -6,7 +6,7 @@ namespace Tests.Shared
 {
     /// <summary>
     /// An HttpListener on a free port of this machine that answers every request with the given
-    /// handler, for the jobs that fetch over HTTP.
+    /// handler (the response is closed after it), for the jobs that fetch over HTTP.
     /// </summary>
     internal sealed class LocalServer : IDisposable
     {
@@ -14,11 +14,8 @@ namespace Tests.Shared
 
         internal LocalServer(Action<HttpListenerContext> handler)
         {
-            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            BaseUrl = "http://127.0.0.1:" + port + "/";
+            Port = FreePort();
+            BaseUrl = "http://127.0.0.1:" + Port + "/";
             listener.Prefixes.Add(BaseUrl);
             listener.Start();
             listener.BeginGetContext(Answer, handler);
@@ -41,6 +38,18 @@ namespace Tests.Shared
         }
 
         internal string BaseUrl { get; private set; }
+
+        internal int Port { get; private set; }
+
+        /// <summary>A port of 127.0.0.1 that nothing listens on now.</summary>
+        internal static int FreePort()
+        {
+            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
+            probe.Start();
+            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
+            probe.Stop();
+            return port;
+        }
 
         public void Dispose()
         {
