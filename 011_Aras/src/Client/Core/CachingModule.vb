@@ -69,7 +69,7 @@ Namespace Client.Core
     Private Shared Sub SetCacheHeaders(ByVal context As HttpContext)
       Dim cache = context.Response.Cache
       cache.SetCacheability(HttpCacheability.Public)
-      Dim sliding As Long = (System.DateTime.Today.AddYears(1) - System.DateTime.Today).Ticks
+      Dim sliding As Long = (System.DateTime.Now.AddYears(1)).Ticks
       Dim duration As TimeSpan = New System.TimeSpan(sliding)
       cache.SetMaxAge(duration)
       cache.SetExpires(System.DateTime.UtcNow.AddYears(1))

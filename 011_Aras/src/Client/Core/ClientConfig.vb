@@ -219,7 +219,7 @@ Namespace Client.Core
 
     Public ReadOnly Property ConfigFilePath() As String
       Get
-        Return XmlConfigFilePath
+        Return _configFilePath
       End Get
     End Property
 

@@ -10,7 +10,7 @@ Namespace Client.Core
 	''' <summary>
 	''' ScriptService lets ASP.NET AJAX client script call these methods.
 	''' </summary>
-	<WebService(Namespace:="http://www.aras.com/Notifications")> _
+	<WebService(Namespace:="http://www.vendor.example/Notifications")> _
 	<ScriptService()> _
 	Public Class InnovatorClientService
 
