@@ -16,7 +16,6 @@ namespace Aras.Server.Core
 	using Aras.Server.Replication;
 	using Aras.Server.Security;
 	using Aras.VisualBasic.CompilerServices;
-	using Aras.Server.Core;
 
 	public class ApplyItemProxy : CCProxy, IApplyItem
 	{

@@ -4,7 +4,6 @@ using System.Xml;
 using System;
 using System.Text.RegularExpressions;
 using Aras.IOM;
-using Aras.Server.Core;
 using System.Linq;
 
 namespace Aras.Server.Core

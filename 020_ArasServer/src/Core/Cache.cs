@@ -17,10 +17,8 @@ using Aras.Server.Security;
 using Aras.Utils;
 using Aras.VisualBasic.CompilerServices;
 using Microsoft.VisualBasic;
-using Aras.Server.Core;
 using Aras.I18NUtils;
 using Aras.Common;
-using Aras.Server.Core.MetaDataInfo;
 
 #endregion
 

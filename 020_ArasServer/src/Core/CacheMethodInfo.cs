@@ -1,6 +1,5 @@
 using System;
 using System.Xml;
-using Aras.Server.Core;
 using Aras.I18NUtils;
 using Aras.VisualBasic.CompilerServices;
 

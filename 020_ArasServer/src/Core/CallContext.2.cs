@@ -10,7 +10,6 @@ namespace Aras.Server.Core
     using System.Web.Security;
     using System.Xml.XPath;
     using System.Xml.Xsl;
-    using Aras.Server.Core;
     using Aras.Server;
     using Aras.IOM;
     using Aras.Server.Security;

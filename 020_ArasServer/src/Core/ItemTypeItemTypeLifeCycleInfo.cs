@@ -2,7 +2,6 @@
 
 using System;
 using System.Xml;
-using Aras.Server.Core;
 
 #endregion Using directives
 

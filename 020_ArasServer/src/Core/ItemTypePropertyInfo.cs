@@ -3,7 +3,6 @@
 using System;
 using System.Linq;
 using System.Xml;
-using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 
 #endregion Using directives

@@ -1,6 +1,5 @@
 using System;
 using Aras.IOME;
-using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 
 namespace Aras.Server.Core

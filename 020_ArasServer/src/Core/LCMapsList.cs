@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using Aras.IOME;
-using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 
 namespace Aras.Server.Core

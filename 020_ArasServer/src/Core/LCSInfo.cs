@@ -1,8 +1,6 @@
 using Aras.IOME;
-using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 using System;
-using Aras.Server.Core;
 using System.Xml;
 
 namespace Aras.Server.Core

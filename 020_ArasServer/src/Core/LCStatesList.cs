@@ -1,9 +1,7 @@
 using Aras.IOME;
-using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 using System;
 using System.Collections.Generic;
-using Aras.Server.Core;
 
 namespace Aras.Server.Core
 {

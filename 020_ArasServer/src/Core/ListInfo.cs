@@ -1,12 +1,10 @@
 using Aras.IOME;
-using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
 using System.Text;
-using Aras.Server.Core;
 using System.Xml;
 
 namespace Aras.Server.Core

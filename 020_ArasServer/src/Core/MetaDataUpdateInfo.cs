@@ -1,10 +1,6 @@
 using System.Data.SqlClient;
 using Aras.IOME;
-using Aras.Server.Core;
-using Aras.Server.Core;
 using Aras.Server.Security;
-using Aras.Server.Core;
-using Aras.Server.Core;
 
 namespace Aras.Server.Core
 {

@@ -1,5 +1,3 @@
-using Aras.Server.Core;
-using Aras.Server.Core;
 using System.Xml;
 using Aras.IOME;
 using Aras.Server.Core;

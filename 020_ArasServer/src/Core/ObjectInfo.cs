@@ -1,7 +1,5 @@
 using Aras.IOME;
-using Aras.Server.Core;
 using System;
-using Aras.Server.Core;
 
 namespace Aras.Server.Core
 {

@@ -1,6 +1,4 @@
 using System;
-using Aras.Server.Core;
-using Aras.Server.Core;
 using Aras.IOME;
 using Aras.Server.Security;
 

@@ -1,4 +1,3 @@
-using Aras.Server.Core;
 
 namespace Aras.Server.Core
 {

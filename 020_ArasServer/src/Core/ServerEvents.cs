@@ -3,7 +3,6 @@ using System.Linq;
 using System.Xml;
 using Aras.Server.Security;
 using Aras.VisualBasic.CompilerServices;
-using Aras.Server.Core;
 
 namespace Aras.Server.Core
 {

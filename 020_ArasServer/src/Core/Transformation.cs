@@ -19,7 +19,6 @@ namespace Aras.Server.Core
 	using System.Xml.Xsl;
 	using Aras.VisualBasic;
 	using Aras.VisualBasic.CompilerServices;
-	using Aras.Server.Core;
 	using Microsoft.VisualBasic;
 	using File = System.IO.File;
 

@@ -6,8 +6,6 @@ using System.Diagnostics.CodeAnalysis;
 using System.Globalization;
 using System.Linq;
 using System.Xml;
-using Aras.Server.Core;
-using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 using Information = Microsoft.VisualBasic.Information;
 

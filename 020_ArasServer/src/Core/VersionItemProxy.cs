@@ -8,7 +8,6 @@ using System.Linq;
 using System.Text;
 using System.Xml;
 
-using Aras.Server.Core;
 using Aras.VisualBasic.CompilerServices;
 
 #endregion

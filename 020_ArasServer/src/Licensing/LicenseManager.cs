@@ -7,7 +7,6 @@ using System.Collections.Generic;
 using System.Collections.Concurrent;
 using System.Linq;
 using Aras.Server.Core;
-using Aras.Server.Core;
 using Aras.Server.Security;
 
 namespace Aras.Server.Licensing
