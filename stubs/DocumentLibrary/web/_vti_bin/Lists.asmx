@@ -1,1 +1,2 @@
 <%@ WebService Class="DocumentLibrary.Lists" %>
+<%-- Stand-in for the document-library server's Lists service (see stubs/DocumentLibrary/Lists.cs). --%>
