@@ -31,11 +31,17 @@ class LineNumberConverter : IConverter
 
 static class Program
 {
-    static void Main(string[] args)
+    static int Main(string[] args)
     {
+        if (args.Length == 0 || !File.Exists(args[0]))
+        {
+            Console.Error.WriteLine(args.Length == 0 ? "Usage: ConverterExample <file> [<folder>]" : "no such file: " + args[0]);
+            return 2;
+        }
         var context = new ConversionContext(null, new LocalTask { FileID = args[0] }, args.Length > 1 ? args[1] : Path.GetTempPath());
         using (IConverter converter = new LineNumberConverter())
             foreach (FileConversionResult result in converter.Convert(context))
                 Console.WriteLine(result.Kind + ": " + result.FileID);
+        return 0;
     }
 }
