@@ -1,3 +1,8 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Text;
 using System.Xml;
 using Xunit;
 
@@ -35,6 +40,16 @@ namespace Aras.Client.Controls.Converter.Tests
             string node = template.Substring(1, 4);
             Assert.Equal("[[\"Item[@type='Part']/" + node + "\",\"" + node + "\",\"" + back + "\",\"" + condition + "\"] ]",
                 converter.AmlToSimple(Item(aml)));
+        }
+
+        [Fact]
+        public void AnUnknownOperationIsLoggedAndRethrown()
+        {
+            string log = Path.Combine(Path.GetTempPath(), "UnhandledErrors_" + DateTime.Now.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture) + ".log");
+            int before = File.Exists(log) ? File.ReadAllBytes(log).Length : 0;
+            Assert.Throws<KeyNotFoundException>(() => converter.AdvancedToAml("a", "no-such-operation", "name"));
+            byte[] after = File.ReadAllBytes(log);
+            Assert.Contains("KeyNotFoundException", Encoding.UTF8.GetString(after, before, after.Length - before));
         }
 
         [Fact]

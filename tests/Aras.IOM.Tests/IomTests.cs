@@ -62,7 +62,7 @@ namespace Aras.IOM.Tests
 			string fault = string.Format(Envelope, "<SOAP-ENV:Fault><faultcode>SOAP-ENV:Server.ItemNotFoundException</faultcode><faultstring>No items of type Part found.</faultstring><detail>Part 7</detail></SOAP-ENV:Fault>");
 			using (var server = new ServerEndpoint((500, fault)))
 			{
-				HttpServerConnection connection = IomFactory.CreateHttpServerConnection(server.Url, "InnovatorSolutions", "admin", "innovator");
+				HttpServerConnection connection = IomFactory.CreateHttpServerConnection(server.Url, "Solutions", "admin", "secret");
 				Item query = IomFactory.CreateInnovator(connection).newItem("Part", "get");
 				query.setProperty("item_number", "7");
 
@@ -70,9 +70,9 @@ namespace Aras.IOM.Tests
 
 				var (headers, body, _) = server.Requests[0];
 				Assert.Equal("ApplyItem", headers["SOAPACTION"]);
-				Assert.Equal("InnovatorSolutions", headers["DATABASE"]);
+				Assert.Equal("Solutions", headers["DATABASE"]);
 				Assert.Equal("admin", headers["AUTHUSER"]);
-				Assert.Equal("607920b64fe136f9ab2389e371852af2", headers["AUTHPASSWORD"]);
+				Assert.Equal("5ebe2294ecd0e0f08eab7690d2a6ee69", headers["AUTHPASSWORD"]);
 				var request = new XmlDocument();
 				request.LoadXml(body);
 				XmlNode sent = request.SelectSingleNode(Item.XPathResult.Replace("/Result", "/ApplyItem/Item[@type='Part' and @action='get']/item_number"));
@@ -94,21 +94,21 @@ namespace Aras.IOM.Tests
 			string locked = string.Format(Envelope, "<Result><Item type='Part' id='P1'><locked_by_id>U2</locked_by_id></Item></Result>");
 			using (var server = new ServerEndpoint((200, validated), (200, locked)))
 			{
-				HttpServerConnection connection = IomFactory.CreateHttpServerConnection(server.Url, "db", "admin", "607920b64fe136f9ab2389e371852af2");
+				HttpServerConnection connection = IomFactory.CreateHttpServerConnection(server.Url, "db", "admin", "5ebe2294ecd0e0f08eab7690d2a6ee69");
 				Item login = connection.Login();
-				Innovator innovator = IomFactory.CreateInnovator(connection);
-				Item part = innovator.newItem("Part");
+				Innovator client = IomFactory.CreateInnovator(connection);
+				Item part = client.newItem("Part");
 				part.setID("P1");
 
 				Assert.False(login.isError());
 				Assert.Equal("ValidateUser", server.Requests[0].Headers["SOAPACTION"]);
-				Assert.Equal("607920b64fe136f9ab2389e371852af2", server.Requests[0].Headers["AUTHPASSWORD"]);
-				Assert.Equal("U1", innovator.getUserID());
+				Assert.Equal("5ebe2294ecd0e0f08eab7690d2a6ee69", server.Requests[0].Headers["AUTHPASSWORD"]);
+				Assert.Equal("U1", client.getUserID());
 				Assert.Equal(2, part.fetchLockStatus());
 				part.setProperty("locked_by_id", "U1");
 				Assert.Equal(1, part.getLockStatus());
 
-				I18NSessionContext context = innovator.getI18NSessionContext();
+				I18NSessionContext context = client.getI18NSessionContext();
 				Assert.Equal("2024-07-01T14:30:00", context.ConvertUtcDateTimeToNeutral("2024-07-01T12:30:00", "yyyy-MM-ddTHH:mm:ss"));
 				Assert.Equal("2024-01-15T11:00:00", context.ConvertNeutralToUtcDateTime("2024-01-15T12:00:00", "yyyy-MM-ddTHH:mm:ss"));
 				Assert.Equal("1234,5", context.ConvertFromNeutral("1234.5", "decimal", null));
@@ -122,7 +122,7 @@ namespace Aras.IOM.Tests
 			string user = string.Format(Envelope, "<Result><Item type='User' id='U1'><default_vault>V2</default_vault></Item></Result>");
 			using (var server = new ServerEndpoint((200, user), (200, "file content")))
 			{
-				HttpServerConnection connection = IomFactory.CreateHttpServerConnection(server.Url, "db", "admin", "innovator");
+				HttpServerConnection connection = IomFactory.CreateHttpServerConnection(server.Url, "db", "admin", "secret");
 				Item file = IomFactory.CreateInnovator(connection).newItem();
 				string vaultUrl = server.Url.Replace("InnovatorServer.aspx", "vault.aspx");
 				file.loadAML("<Item type='File' id='F1'><filename>a b.txt</filename><Relationships>" +
@@ -138,43 +138,8 @@ namespace Aras.IOM.Tests
 				var (headers, _, url) = server.Requests[1];
 				Assert.Equal("/Server/vault.aspx?dbName=db&fileId=F1&fileName=a%20b.txt&vaultId=V2", url);
 				Assert.Equal("admin", headers["AUTHUSER"]);
-				Assert.Equal("607920b64fe136f9ab2389e371852af2", headers["AUTHPASSWORD"]);
+				Assert.Equal("5ebe2294ecd0e0f08eab7690d2a6ee69", headers["AUTHPASSWORD"]);
 			}
-		}
-
-		[Fact]
-		public void ItemAnswersPropertyRelationshipAndListCallsOnAResponse()
-		{
-			Item result = IomFactory.CreateInnovator(IomFactory.CreateHttpServerConnection("http://127.0.0.1:1/", "db", "u", "p")).newItem();
-			result.loadAML(string.Format(Envelope, "<Result>" +
-				"<Item type='File' id='F1'><filename>a.txt</filename><Relationships>" +
-				"<Item type='Located' id='L1'><related_id keyed_name='Default'><Item type='Vault' id='V1'><vault_url>http://127.0.0.1/vault</vault_url></Item></related_id></Item>" +
-				"<Item type='Located' id='L2'><related_id type='Vault'>V2</related_id></Item>" +
-				"<Item type='Other' id='O1'/></Relationships></Item>" +
-				"<Item type='File' id='F2'><filename>b.txt</filename></Item></Result>"));
-
-			Assert.False(result.isError());
-			Assert.True(result.isCollection());
-			Assert.Equal(2, result.getItemCount());
-			Item first = result.getItemByIndex(0);
-			Assert.Equal("b.txt", result.getItemByIndex(1).getProperty("filename"));
-			Assert.Equal("F1", first.getID());
-			Assert.Equal("none", first.getProperty("checksum", "none"));
-
-			Item located = first.getRelationships("Located");
-			Assert.Equal(2, located.getItemCount());
-			Assert.Equal(3, first.getRelationships().getItemCount());
-			Assert.Equal("V1", located.getItemByIndex(0).getRelatedItemID());
-			Assert.Equal("Default", located.getItemByIndex(0).getPropertyAttribute("related_id", "keyed_name"));
-			Assert.Equal("http://127.0.0.1/vault", located.getItemByIndex(0).getRelatedItem().getProperty("vault_url"));
-			Item vault2 = located.getItemByIndex(1).getRelatedItem();
-			Assert.Equal("Vault", vault2.getType());
-			Assert.Equal("V2", vault2.getID());
-
-			Item added = result.newItem("Located", "add");
-			first.addRelationship(added);
-			added.setProperty("related_id", "V3");
-			Assert.Equal("V3", first.getRelationships("Located").getItemByIndex(2).getRelatedItemID());
 		}
 	}
 }

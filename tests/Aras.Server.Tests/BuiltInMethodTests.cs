@@ -1,7 +1,9 @@
 using System;
+using System.Collections;
 using System.Reflection;
 using System.Xml;
 using Aras.Server.Core;
+using Aras.Server.SSVC;
 using Xunit;
 
 namespace Aras.Server.Tests
@@ -30,10 +32,13 @@ namespace Aras.Server.Tests
         }
 
         [Fact]
-        public void ResettingTheSpecialLicenceCacheAnswersOk()
+        public void ResettingTheSpecialLicenceCacheEmptiesIt()
         {
-            var outDom = Run("ResetSpecialLicenseCache", "<Item type='Method' action='ResetSpecialLicenseCache'/>");
-            Assert.Equal("OK", outDom.SelectSingleNode("//*[local-name()='Result']").InnerText);
+            var cache = (IDictionary)typeof(SSVCManager).GetField("dbToLicenseInfo", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
+            typeof(SSVCManager).GetMethod("GetLicenseInfo", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, new object[] { "Test" });
+            Assert.NotEmpty(cache);
+            Run("ResetSpecialLicenseCache", "<Item type='Method' action='ResetSpecialLicenseCache'/>");
+            Assert.Empty(cache);
         }
     }
 }
