@@ -38,7 +38,7 @@ namespace Aras.Client.Core.Tests
         {
             const string jsInfo = "<js_info><formId>F1</formId><itemTypeId>IT1</itemTypeId><mode>add</mode><languageCode>en</languageCode><database>db</database></js_info>";
             const string form = "<Item type='Form' id='F1'><name>Part</name><Relationships><Item type='Body' id='B1'><Relationships>"
-                + "<Item type='Field' id='FD2'><name>state</name><label>State</label><field_type>text</field_type><sort_order>20</sort_order><propertytype_id is_null='1'/></Item>"
+                + "<Item type='Field' id='FD2'><name>state</name><label>State</label><field_type>text</field_type><display_length>20</display_length><sort_order>20</sort_order><propertytype_id is_null='1'/></Item>"
                 + "<Item type='Field' id='FD1'><name>item_number</name><label>Number</label><field_type>text</field_type><sort_order>10</sort_order><propertytype_id>P1</propertytype_id></Item>"
                 + "</Relationships></Item></Relationships></Item>";
             const string itemType = "<Item type='ItemType' id='IT1'><Relationships><Item type='Property' id='P1'><name>item_number</name><readonly>1</readonly></Item></Relationships></Item>";
@@ -57,6 +57,8 @@ namespace Aras.Client.Core.Tests
             Assert.True(page.Body.IndexOf("Number") < page.Body.IndexOf("State"));
             Assert.Matches("id=\"item_number\" name=\"item_number\"[^>]*readonly", page.Body);
             Assert.DoesNotMatch("id=\"state\"[^>]*readonly", page.Body);
+            // A length without a unit gives the field its width as a size attribute.
+            Assert.Matches("id=\"state\"[^>]* size=\"20\"", page.Body);
             Assert.Contains("max-age=31536000", page.Headers["Cache-Control"]);
             Assert.Equal(404, Site.Send(Form + key, headers: cookie).Status);
         }
@@ -101,8 +103,11 @@ namespace Aras.Client.Core.Tests
         {
             // ServerConfig.xml names the WindowsAuth logon hook; it answers the banner from ClientLogon
             // (80px, winauth_banner.html) instead of UI-Tailoring's 50px banner.
-            var module = Site.Send("/Client/Modules/aras.innovator.core.MainWindow/Banner");
-            Assert.Contains("src=\"../images/winauth_banner.html\" style=\"width: 100%; height: 80px\"", module.Body);
+            const string banner = "/Client/Modules/aras.innovator.core.MainWindow/Banner";
+            var frame = Regex.Match(Site.Send(banner).Body, "src=\"([^\"]+)\" style=\"width: 100%; height: 80px\"").Groups[1].Value;
+            Assert.EndsWith("winauth_banner.html", frame);
+            // The frame's address, resolved from the view's own, opens a page.
+            Assert.Equal(200, Site.Send(new Uri(new Uri(Site.Url(banner)), frame).AbsolutePath).Status);
             Assert.Contains("<title>PM</title>", Site.Send("/Client/Solutions/PM/Index").Body);
 
             var tests = Site.Send("/Client/Tests/Index?testName=BrowserInfoTest").Body;
