@@ -9,7 +9,8 @@ namespace Aras.Server.FileExchange.DorteRo.Tests
     /// <summary>
     /// The Innovator server as the provider reaches it through its connection: items kept in
     /// memory, answering AML get (by id, idlist or property, with Relationships, config_path and
-    /// item-valued selects), add and edit, and the getidentitylist action.
+    /// item-valued selects), add and edit, and the getidentitylist action; it refuses every
+    /// request of a user it does not hold.
     /// </summary>
     internal class InnovatorDouble : ServerConnectionBase
     {
@@ -49,6 +50,11 @@ namespace Aras.Server.FileExchange.DorteRo.Tests
         public override void CallAction(string actionName, XmlDocument inDom, XmlDocument outDom)
         {
             XmlElement result = Envelope(outDom);
+            if (Find(UserId) == null)
+            {
+                Fault(outDom, "Not a valid user: " + UserId);
+                return;
+            }
             if (actionName == "getidentitylist")
             {
                 result.InnerText = IdentityList;

@@ -231,6 +231,15 @@ namespace Aras.Server.FileExchange.DorteRo.Tests
         }
 
         [Fact]
+        public void AServerThatRefusesTheUserGivesTheProvidersOwnMessage()
+        {
+            TruFileExchangeService stranger = Provider("UX");
+
+            var error = Assert.Throws<TruExchangeServiceException>(() => stranger.SetupFileExchangeDownload(Data("<data><txn_id>x</txn_id></data>")));
+            Assert.Contains("no users associated", error.Message);
+        }
+
+        [Fact]
         public void ALicenseTheExchangeServiceDoesNotKnowCannotConnect()
         {
             Assert.Throws<TruExchangeServiceException>(() => new TruFileExchangeService(

@@ -476,8 +476,7 @@ namespace Aras.Server.FileExchange.DorteRo
             Item itmIdentityToTruCoreUsers = _innovator.newItem("IdentityToTruCoreUser", "get");
             Item itmIdentityToTruCoreUserResult = itmIdentityToTruCoreUsers.apply();
 
-            // Only the request item is checked for an error, not the result item.
-            if (itmIdentityToTruCoreUsers.isError())
+            if (itmIdentityToTruCoreUserResult.isError())
             {
                 throw new TruExchangeServiceException("There is no users associated with the Feature License");
             }
