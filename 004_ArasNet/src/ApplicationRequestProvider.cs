@@ -18,7 +18,9 @@ namespace Aras.Net
 
 		public WebRequest GetWebRequest(Uri uri, ICookieContainerProvider cookieContainerProvider)
 		{
-			return GetWebRequest((HttpWebRequest)WebRequest.Create(uri), cookieContainerProvider);
+			WebRequest request = WebRequest.Create(uri);
+			HttpWebRequest httpRequest = request as HttpWebRequest;
+			return httpRequest != null ? GetWebRequest(httpRequest, cookieContainerProvider) : request;
 		}
 
 		/// <summary>

@@ -1,4 +1,7 @@
 using System;
+using System.Drawing;
+using System.Drawing.Imaging;
+using System.IO;
 using System.Text;
 using Tests.Shared;
 using Xunit;
@@ -23,6 +26,17 @@ namespace Aras.Client.Controls.Tests
             public override Uri DocumentBase
             {
                 get { return new Uri(Site + "Client/cbin/"); }
+            }
+        }
+
+        /// <summary>The control installed in a folder, its icons and saved structures beside it.</summary>
+        private sealed class FolderStructure : StructureContainer
+        {
+            internal static string Folder;
+
+            public override Uri DocumentBase
+            {
+                get { return new Uri(Path.Combine(Folder, "cbin") + "/"); }
             }
         }
 
@@ -85,6 +99,27 @@ namespace Aras.Client.Controls.Tests
                 structure.Load("saved.xml");
                 Assert.Equal(saved, structure.GetStructure());
             });
+        }
+
+        [Fact]
+        public void AStructureInAFolderTakesItsIconsAndSavedStructureFromThere()
+        {
+            FolderStructure.Folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(Path.Combine(FolderStructure.Folder, "images"));
+            using (Bitmap icon = new Bitmap(5, 4))
+                icon.Save(Path.Combine(FolderStructure.Folder, "images", "part.png"), ImageFormat.Png);
+            File.WriteAllText(Path.Combine(FolderStructure.Folder, "saved.xml"), "<structure><item label=\"Bell\" enabled=\"1\" /></structure>");
+            FormHost.Run(form =>
+            {
+                StructureContainer structure = new FolderStructure();
+                form.Controls.Add(structure);
+                structure.InitXML("<Item id='P1' type='Part'><keyed_name>Bike</keyed_name><icon>../images/part.png</icon></Item>");
+                using (Image icon = structure.GetImage("../images/part.png"))
+                    Assert.Equal(new Size(5, 4), icon.Size);
+                structure.Load("saved.xml");
+                Assert.Equal("<structure>\n<item label=\"Bell\" enabled=\"1\" />\n</structure>", structure.GetStructure());
+            });
+            Directory.Delete(FolderStructure.Folder, true);
         }
     }
 }
