@@ -1,13 +1,11 @@
-// Stand-in for the maker's update web service (updatecheck.asmx), with the one operation that part
-// 028's UpdateCheckService proxy calls. The maker's service opens the request with its private key
-// and signs its answer with it; this one has neither key. It takes a request in the form the
-// Innovator server writes it (info, key and iv, each in base 64) and answers with the release
-// notice of its data file (the ReleaseNotice setting), unsigned: a store of it is refused, as the
-// client application and the server check the maker's signature.
+// Stand-in for the update web service (updatecheck.asmx), with the one operation that part 028's
+// UpdateCheckService proxy calls. The server sends the request's info encrypted, with its key and
+// iv encrypted to the public key of the real service, which opens them with its private key. That
+// private key is not to be had, so this stand-in opens no request: it checks that info, key and iv
+// are given in base 64 and refuses the request with a SOAP fault that says why.
 using System;
-using System.Configuration;
-using System.IO;
 using System.Web.Services;
+using System.Web.Services.Protocols;
 using Aras.Client.Service;
 
 namespace UpdateCheckStub
@@ -27,10 +25,7 @@ namespace UpdateCheckStub
                     throw new ArgumentException("The request needs info, key and iv.");
                 Convert.FromBase64String(value);
             }
-            UpdateInfo answer = new UpdateInfo();
-            answer.content = File.ReadAllText(Server.MapPath(ConfigurationManager.AppSettings["ReleaseNotice"]));
-            answer.signature = "";
-            return answer;
+            throw new SoapException("The request cannot be opened without the update service's private key, which this stand-in does not have.", SoapException.ServerFaultCode);
         }
     }
 }

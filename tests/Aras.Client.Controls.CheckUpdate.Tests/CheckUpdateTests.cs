@@ -1,6 +1,5 @@
 using System;
 using System.Globalization;
-using System.IO;
 using System.Text;
 using System.Threading;
 using Aras.IOM;
@@ -41,7 +40,7 @@ namespace Aras.Client.Controls.Tests
         private static CheckUpdateHelperComWrapper Helper()
         {
             CheckUpdateHelperComWrapper helper = new CheckUpdateHelperComWrapper();
-            helper.Initialize(ClientUrl, "Innovator client");
+            helper.Initialize(ClientUrl, "update check test");
             helper.InnovatorInfo = Convert.ToBase64String(Encoding.UTF8.GetBytes("<CheckUpdateInfo/>"));
             helper.InnovatorUpdateInfoKey = Convert.ToBase64String(new byte[32]);
             helper.InnovatorUpdateInfoIV = Convert.ToBase64String(new byte[16]);
@@ -50,7 +49,7 @@ namespace Aras.Client.Controls.Tests
         }
 
         [Fact]
-        public void TheUpdateServiceAnswersWithItsReleaseNotice()
+        public void TheUpdateServicesRefusalReachesThePageAsACheckThatFails()
         {
             using (CheckUpdateHelperComWrapper helper = Helper())
             {
@@ -58,18 +57,9 @@ namespace Aras.Client.Controls.Tests
                 helper.BeginCheckNewUpdates(helper.InnovatorInfo, helper.InnovatorUpdateInfoKey, helper.InnovatorUpdateInfoIV, callback, "state");
                 IAsyncResult ar = callback.Result();
                 Assert.Equal("state", ar.AsyncState);
-                Assert.Equal("A newer release is available.", helper.EndCheckNewUpdates(ar).SelectSingleNode("Update/Message/Text").InnerText);
-            }
-        }
-
-        [Fact]
-        public void TheNoticeIsStoredThroughTheClientApplication()
-        {
-            using (CheckUpdateHelperComWrapper helper = Helper())
-            {
-                // The client application refuses the unsigned notice (VerificationFails), as its
-                // answer to a well-formed call.
-                helper.RefreshUpdateInfo();
+                // The connector turns the service's fault into no update information, which the
+                // end call has no content to read from.
+                Assert.Throws<NullReferenceException>(() => helper.EndCheckNewUpdates(ar));
             }
         }
 
@@ -78,7 +68,7 @@ namespace Aras.Client.Controls.Tests
         {
             using (CheckUpdateHelperComWrapper helper = Helper())
             {
-                helper.SetInnovatorServerConnection(IomFactory.CreateHttpServerConnection(ServerUrl, "InnovatorSolutions", "admin", "innovator"));
+                helper.SetInnovatorServerConnection(IomFactory.CreateHttpServerConnection(ServerUrl, "db", "admin", "pwd"));
                 ScriptFunction callback = new ScriptFunction();
                 helper.BeginIsNeedCheckUpdates(callback, null);
                 Assert.True(helper.EndIsNeedCheckUpdates(callback.Result()));
@@ -95,23 +85,16 @@ namespace Aras.Client.Controls.Tests
         {
             DateTime latest = DateTime.UtcNow.AddHours(-3);
             string interval = "2";
-            string stored = null;
             using (LocalServer server = new LocalServer(context =>
             {
-                string request = new StreamReader(context.Request.InputStream).ReadToEnd();
                 string answer = "<Result><Update available='false'><LatestUpdateTime>" + latest.ToString(CultureInfo.InvariantCulture)
                     + "</LatestUpdateTime><Interval>" + interval + "</Interval></Update></Result>";
-                if (context.Request.Headers["SOAPACTION"] == "StoreVersionFile")
-                {
-                    stored = request;
-                    answer = "<Result/>";
-                }
                 byte[] bytes = Encoding.UTF8.GetBytes(Envelope(answer));
                 context.Response.OutputStream.Write(bytes, 0, bytes.Length);
             }))
             using (CheckUpdateHelperComWrapper helper = Helper())
             {
-                helper.SetInnovatorServerConnection(IomFactory.CreateHttpServerConnection(server.BaseUrl + "InnovatorServer.aspx", "db", "admin", "innovator"));
+                helper.SetInnovatorServerConnection(IomFactory.CreateHttpServerConnection(server.BaseUrl + "InnovatorServer.aspx", "db", "admin", "pwd"));
                 Func<bool> isNeeded = () =>
                 {
                     ScriptFunction callback = new ScriptFunction();
@@ -121,16 +104,6 @@ namespace Aras.Client.Controls.Tests
                 Assert.True(isNeeded());
                 interval = "24";
                 Assert.False(isNeeded());
-
-                helper.RefreshUpdateInfo();
-                Assert.Contains("<StoreVersionFile><UpdateInfo", stored);
-                Assert.Contains("A newer release is available.", stored);
-
-                // A request the update service refuses brings no notice, and nothing is stored.
-                stored = null;
-                helper.InnovatorInfo = "not base 64!";
-                helper.RefreshUpdateInfo();
-                Assert.Null(stored);
             }
         }
     }

@@ -1,2 +1,2 @@
 <%@ WebService Language="C#" Class="UpdateCheckStub.UpdateCheckService, UpdateCheckService" %>
-<%-- Stand-in for the maker's update web service (see UpdateCheckService.cs). --%>
+<%-- Stand-in for the update web service (see UpdateCheckService.cs). --%>

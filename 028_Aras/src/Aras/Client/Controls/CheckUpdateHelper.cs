@@ -11,7 +11,7 @@ using Aras.IOM;
 namespace Aras.Client.Controls
 {
 	/// <summary>
-	/// Asks the update service for news of a newer release and keeps the answer on the Innovator
+	/// Asks the update service for news of a newer release and keeps the answer on the
 	/// server: through the server connection when the page gave one, else through the client
 	/// application's web service.
 	/// </summary>

@@ -16,7 +16,7 @@ namespace Aras.Client.Controls
 	}
 
 	/// <summary>
-	/// The Innovator server, which keeps the update information in its version file, and the
+	/// The server, which keeps the update information in its version file, and the
 	/// server's values the update service is asked with.
 	/// </summary>
 	internal interface IInnovatorServerConnector
