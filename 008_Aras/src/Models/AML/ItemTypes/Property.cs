@@ -2,7 +2,6 @@ using System;
 using System.Diagnostics.CodeAnalysis;
 using System.Xml;
 using Models.AML.Fields;
-using System.Diagnostics.CodeAnalysis;
 using System.Xml.Serialization;
 
 
