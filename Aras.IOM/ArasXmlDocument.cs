@@ -29,21 +29,21 @@ namespace Aras.IOM
 
 		public new MSXML2.IXMLDOMNode SelectSingleNode(string xpath)
 		{
-			return ArasXmlNode.Wrap(base.SelectSingleNode(xpath));
+			return DomNode.Wrap(base.SelectSingleNode(xpath));
 		}
 
-		private sealed class ArasXmlNode : MSXML2.IXMLDOMNode
+		private sealed class DomNode : MSXML2.IXMLDOMNode
 		{
 			private readonly XmlNode node;
 
-			private ArasXmlNode(XmlNode node)
+			private DomNode(XmlNode node)
 			{
 				this.node = node;
 			}
 
 			internal static MSXML2.IXMLDOMNode Wrap(XmlNode node)
 			{
-				return node == null ? null : new ArasXmlNode(node);
+				return node == null ? null : new DomNode(node);
 			}
 
 			public MSXML2.IXMLDOMNode SelectSingleNode(string queryString)

@@ -5,7 +5,7 @@ Imports System.Web.Services.Protocols
 Imports System.Xml.Serialization
 
 ''' <summary>
-''' Client of the Innovator server's AuthenticationBroker web service (SOAP 1.1, document/literal,
+''' Client of the server's AuthenticationBroker web service (SOAP 1.1, document/literal,
 ''' the service's default namespace). The vault uses it to check a download token.
 ''' </summary>
 <WebServiceBinding(Name:="AuthenticationBrokerSoap", [Namespace]:="http://tempuri.org/")> _

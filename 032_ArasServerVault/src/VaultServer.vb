@@ -8,7 +8,7 @@ Imports Aras.Server.Vault.Interface
 
 ''' <summary>
 ''' One vault request: its context behind the test interfaces, the application settings from
-''' VaultServer.xml/VaultServerConfig.xml, and the session the vault opens on the Innovator server
+''' VaultServer.xml/VaultServerConfig.xml, and the session the vault opens on the server
 ''' with the caller's AUTHUSER, AUTHPASSWORD and DATABASE headers.
 ''' </summary>
 Public Class VaultServer
@@ -89,7 +89,7 @@ Public Class VaultServer
     End Sub
 
     ''' <summary>
-    ''' Posts the AML with the given SOAP action to the Innovator server in this vault's session,
+    ''' Posts the AML with the given SOAP action to the server in this vault's session,
     ''' with a fresh vault token, and returns the answer.
     ''' </summary>
     Friend Function SendRequestToInnovatorServer(ByVal aml As String, ByVal soapAction As String) As XmlDocument
@@ -145,7 +145,7 @@ Public Class VaultServer
 
     ''' <summary>
     ''' Sends the file named by dbName, fileId and fileName. The request must carry either the
-    ''' replication key made from the id and name (rkey) or a download token that the Innovator
+    ''' replication key made from the id and name (rkey) or a download token that the
     ''' server's AuthenticationBroker accepts for this file.
     ''' </summary>
     Private Sub Download()

@@ -2,7 +2,7 @@
 // InvokeStandardConverter calls through its proxy Aras.ConversionFramework.Proxy.ConversionService:
 // SOAP 1.1 in namespace http://www.aras.com/Conversion, Convert(taskAML), with the headers DB,
 // AUTHUSER and AUTHPASSWORD naming the server user to work as. It logs in to the server that the
-// InnovatorServerUrl setting names and runs its one converter (TextToHtmlConverter) on the task.
+// ServerUrl setting names and runs its one converter (TextToHtmlConverter) on the task.
 using System;
 using System.Collections.Specialized;
 using System.Configuration;
@@ -30,7 +30,7 @@ namespace ConversionServiceStub
         {
             NameValueCollection headers = Context.Request.Headers;
             HttpServerConnection connection = IomFactory.CreateHttpServerConnection(
-                ConfigurationManager.AppSettings["InnovatorServerUrl"], headers["DB"], headers["AUTHUSER"], headers["AUTHPASSWORD"]);
+                ConfigurationManager.AppSettings["ServerUrl"], headers["DB"], headers["AUTHUSER"], headers["AUTHPASSWORD"]);
             Item login = connection.Login();
             if (login.isError())
                 throw new InvalidOperationException("The server refused the login: " + login.getErrorString());

@@ -74,7 +74,7 @@ namespace Aras.Client.Controls.Tests
             {
                 WithVault(vault =>
                 {
-                    vault.SetClientData("DATABASE", "InnovatorSolutions");
+                    vault.SetClientData("DATABASE", "Main");
                     vault.SetPolyClientData("ASP.NET_SessionId", "s42", "Cookie");
                     Assert.True(vault.AddFileToList("F1", first));
                     Assert.True(vault.AddFileToList("F2", second));
@@ -84,7 +84,7 @@ namespace Aras.Client.Controls.Tests
                 });
             }
             Assert.StartsWith("multipart/form-data; boundary=", contentType);
-            Assert.Equal("InnovatorSolutions", header);
+            Assert.Equal("Main", header);
             Assert.Equal("s42", cookie);
             Assert.Contains("name=\"F1\"; filename=\"a.txt\"\r\nContent-Type: application/octet-stream\r\n\r\nfirst file\r\n", body);
             Assert.Contains("name=\"F2\"; filename=\"b.txt\"\r\nContent-Type: application/octet-stream\r\n\r\nsecond file\r\n", body);

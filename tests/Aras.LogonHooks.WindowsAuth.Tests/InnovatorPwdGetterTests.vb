@@ -31,11 +31,11 @@ Public Class InnovatorPwdGetterTests
     <Fact>
     Public Sub PasswordFromTheServerIsHashedUnlessHashIsFalse()
         Dim baseUrl As String = Nothing
-        Using listener = StartServer("<Envelope><Result><password>innovator</password><hash>true</hash></Result></Envelope>", baseUrl)
-            Assert.Equal("607920B64FE136F9AB2389E371852AF2", New InnovatorPwdGetter().GetMD5PasswordForInnovator(baseUrl, "jsmith", "pw"))
+        Using listener = StartServer("<Envelope><Result><password>secret</password><hash>true</hash></Result></Envelope>", baseUrl)
+            Assert.Equal("5EBE2294ECD0E0F08EAB7690D2A6EE69", New InnovatorPwdGetter().GetMD5PasswordForInnovator(baseUrl, "jsmith", "pw"))
         End Using
-        Using listener = StartServer("<Envelope><Result><password>607920B64FE136F9AB2389E371852AF2</password><hash> False </hash></Result></Envelope>", baseUrl)
-            Assert.Equal("607920B64FE136F9AB2389E371852AF2", New InnovatorPwdGetter().GetMD5PasswordForInnovator(baseUrl, "jsmith", "pw"))
+        Using listener = StartServer("<Envelope><Result><password>5EBE2294ECD0E0F08EAB7690D2A6EE69</password><hash> False </hash></Result></Envelope>", baseUrl)
+            Assert.Equal("5EBE2294ECD0E0F08EAB7690D2A6EE69", New InnovatorPwdGetter().GetMD5PasswordForInnovator(baseUrl, "jsmith", "pw"))
         End Using
     End Sub
 

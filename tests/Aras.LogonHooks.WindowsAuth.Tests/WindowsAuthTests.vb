@@ -44,9 +44,9 @@ Public Class WindowsAuthTests
 
     <Fact>
     Public Sub AllowedDirectUserLogsOnWithThePasswordGiven()
-        Dim hook = NewHook(QueryContext("username=Admin&password=innovator"), "<ClientLogon allowed_direct_users='^admin$'/>")
+        Dim hook = NewHook(QueryContext("username=Admin&password=secret"), "<ClientLogon allowed_direct_users='^admin$'/>")
         Assert.Equal("Admin", hook.Client_config("login_username", Nothing))
-        Assert.Equal("innovator", hook.Client_config("login_password", Nothing))
+        Assert.Equal("secret", hook.Client_config("login_password", Nothing))
         Assert.Equal("true", hook.Client_config("hash_password_flag", Nothing))
         Assert.Equal("false", hook.Client_config("login_hide_password", Nothing))
     End Sub

@@ -10,15 +10,15 @@ namespace Aras.Server.FileExchange.DorteRo.Tests
 {
     /// <summary>
     /// The provider's jobs against the TruCore stand-in (stubs/TruCoreService, served by the start
-    /// at the App.config's Telrivex url), with the Innovator server and the vault as doubles.
-    /// Alice (TruCore user 101) sends to Bob (102); both are users of the TRUARAS location.
+    /// at the App.config's Telrivex url), with the server and the vault as doubles.
+    /// Alice (TruCore user 101) sends to Bob (102); both are users of the Home Office location.
     /// </summary>
     public class TruFileExchangeServiceTests : IDisposable
     {
-        private const string License = "<additional_license_data><data>TRUARAS-MAIN-LICENSE</data></additional_license_data>";
+        private const string License = "<additional_license_data><data>HOME-OFFICE-LICENSE</data></additional_license_data>";
         private readonly VaultDouble _vault = new VaultDouble();
-        private readonly InnovatorDouble _server = new InnovatorDouble { UserId = "UA" };
-        private readonly Uri _serverUrl = new Uri("http://127.0.0.1/InnovatorServer/Server/InnovatorServer.aspx");
+        private readonly ServerDouble _server = new ServerDouble { UserId = "UA" };
+        private readonly Uri _serverUrl = new Uri("http://127.0.0.1/Server/InnovatorServer.aspx");
 
         /// <summary>
         /// Outside ASP.NET, Mono's web services switch the process to the web configuration system,
@@ -159,7 +159,7 @@ namespace Aras.Server.FileExchange.DorteRo.Tests
             var error = Assert.Throws<TruExchangeServiceException>(() => alice.StartFileExchangeTxn(txn));
 
             Assert.Contains("V1", error.Message);
-            Assert.Equal("ErrorOccurred", InnovatorDouble.Prop(_server.Find(txn.getID()), "txn_status"));
+            Assert.Equal("ErrorOccurred", ServerDouble.Prop(_server.Find(txn.getID()), "txn_status"));
         }
 
         [Fact]

@@ -52,14 +52,14 @@ namespace Tests.FileExchange
         }
     }
 
-    /// <summary>A local HTTP listener in the place of the Innovator server: records each POST and answers with a SOAP envelope.</summary>
-    internal sealed class InnovatorListener : IDisposable
+    /// <summary>A local HTTP listener in the place of the server: records each POST and answers with a SOAP envelope.</summary>
+    internal sealed class ServerListener : IDisposable
     {
         internal readonly string Url;
         internal readonly BlockingCollection<(string SoapAction, string User, string Body)> Requests = new BlockingCollection<(string, string, string)>();
         private readonly LocalServer _server;
 
-        internal InnovatorListener()
+        internal ServerListener()
         {
             _server = new LocalServer(context =>
             {
@@ -98,15 +98,15 @@ namespace Tests.FileExchange
 
         public override string[][] GetUnknownRequestHeaders()
         {
-            return new[] { new[] { "AUTHUSER", "admin" }, new[] { "AUTHPASSWORD", "607920b64fe136f9ab2389e371852af2" }, new[] { "DATABASE", "InnovatorSolutions" } };
+            return new[] { new[] { "AUTHUSER", "admin" }, new[] { "AUTHPASSWORD", "5ebe2294ecd0e0f08eab7690d2a6ee69" }, new[] { "DATABASE", "Main" } };
         }
 
-        internal static HttpContext Context(string localPath, string innovatorUrl)
+        internal static HttpContext Context(string localPath, string serverUrl)
         {
             var context = new HttpContext(new VaultWorkerRequest(localPath));
             context.Application["LocalPath"] = localPath;
             context.Application["vault_tree_config"] = new[] { "1", "2", "29" };
-            context.Application["AppServerURL"] = innovatorUrl;
+            context.Application["AppServerURL"] = serverUrl;
             context.Application["cache_flush_interval"] = "60";
             return context;
         }

@@ -14,7 +14,7 @@ namespace Aras.Server.FileExchange.Tests
         private static readonly LorreroKeys Community = new LorreroKeys("truaras");
         private static readonly LorreroKeys ServiceUser = new LorreroKeys("42");
         private readonly FtpsServer _ftps = new FtpsServer();
-        private readonly InnovatorListener _innovator = new InnovatorListener();
+        private readonly ServerListener _server = new ServerListener();
         private readonly string _vault = Path.Combine(Path.GetTempPath(), "vault-" + Guid.NewGuid().ToString("N"));
         private readonly byte[] _content = new byte[70000];
 
@@ -27,7 +27,7 @@ namespace Aras.Server.FileExchange.Tests
 
         public void Dispose()
         {
-            _innovator.Dispose();
+            _server.Dispose();
             _ftps.Dispose();
             if (Directory.Exists(_vault)) Directory.Delete(_vault, true);
         }
@@ -46,12 +46,12 @@ namespace Aras.Server.FileExchange.Tests
 
         private void Transfer(XmlDocument request)
         {
-            new TruExchangeService(VaultWorkerRequest.Context(_vault, _innovator.Url), request).TransferFile();
+            new TruExchangeService(VaultWorkerRequest.Context(_vault, _server.Url), request).TransferFile();
         }
 
         private string VaultPath(string fileId, string name)
         {
-            return Path.Combine(_vault, "InnovatorSolutions", fileId.Substring(0, 1), fileId.Substring(1, 2), fileId.Substring(3), name);
+            return Path.Combine(_vault, "Main", fileId.Substring(0, 1), fileId.Substring(1, 2), fileId.Substring(3), name);
         }
 
         private static void Crypt(string dir, string action, string senderKey, string receiverKey, string input, string output)
@@ -80,8 +80,8 @@ namespace Aras.Server.FileExchange.Tests
 
             Transfer(Request("download"));
 
-            Assert.Equal("InProgress", ResultRelationship(_innovator.Next("ProcessFileTransferResult")).SelectSingleNode("status").InnerText);
-            XmlElement result = ResultRelationship(_innovator.Next("ProcessFileTransferResult"));
+            Assert.Equal("InProgress", ResultRelationship(_server.Next("ProcessFileTransferResult")).SelectSingleNode("status").InnerText);
+            XmlElement result = ResultRelationship(_server.Next("ProcessFileTransferResult"));
             Assert.Equal("Success", result.SelectSingleNode("status").InnerText);
             Assert.Equal("text/plain", result.SelectSingleNode("mimetype").InnerText);
             Assert.Equal("FT1", result.SelectSingleNode("file_type").InnerText);
@@ -98,8 +98,8 @@ namespace Aras.Server.FileExchange.Tests
 
             Transfer(Request("upload"));
 
-            Assert.Equal("InProgress", ResultRelationship(_innovator.Next("ProcessFileTransferResult")).SelectSingleNode("status").InnerText);
-            Assert.Equal("Success", ResultRelationship(_innovator.Next("ProcessFileTransferResult")).SelectSingleNode("status").InnerText);
+            Assert.Equal("InProgress", ResultRelationship(_server.Next("ProcessFileTransferResult")).SelectSingleNode("status").InnerText);
+            Assert.Equal("Success", ResultRelationship(_server.Next("ProcessFileTransferResult")).SelectSingleNode("status").InnerText);
             string uploaded = Path.Combine(_ftps.Root, "in", "T100_report 1.txt"), back = Path.Combine(_ftps.Root, "back.bin");
             Assert.NotEqual(_content.Length, new FileInfo(uploaded).Length);
             Crypt(_ftps.Root, "Decryption", "<SENDERPUBLICKEY>" + Community.PublicHex + "</SENDERPUBLICKEY>", "<RECEIVERPRIVATEKEY>" + ServiceUser.PrivateHex + "</RECEIVERPRIVATEKEY>", uploaded, back);
@@ -113,7 +113,7 @@ namespace Aras.Server.FileExchange.Tests
             Assert.Throws<NotSupportedException>(() => Transfer(Request("upload", service: "Other.Service")));
             Assert.Throws<NotSupportedException>(() => Transfer(Request("delete")));
             Assert.Throws<ArgumentException>(() => Transfer(Request("download", fexTxnId: null)));
-            Assert.Equal(0, _innovator.Requests.Count);
+            Assert.Equal(0, _server.Requests.Count);
         }
     }
 }

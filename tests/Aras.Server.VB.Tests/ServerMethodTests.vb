@@ -18,7 +18,7 @@ Public Class ServerMethodTests
             New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         Dim callContext As New CallContext(context)
         callContext.DB.DatabaseName = "Test"
-        callContext.DB.InnDatabase = New InnovatorSQLServerDatabase(XML.CreateNewXMLDocument("<DB-Connection id='Test' database='InnovatorTest' server='127.0.0.1' uid='innovator' pwd='innovator'/>").DocumentElement)
+        callContext.DB.InnDatabase = New InnovatorSQLServerDatabase(XML.CreateNewXMLDocument("<DB-Connection id='Test' database='TestDb' server='127.0.0.1' uid='dbuser' pwd='dbpassword'/>").DocumentElement)
         Return callContext
     End Function
 

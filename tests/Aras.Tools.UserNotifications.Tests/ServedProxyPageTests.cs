@@ -12,8 +12,8 @@ namespace Aras.Tools.UserNotifications.Tests
         {
             var headers = new WebHeaderCollection
             {
-                { "soapaction", "GetNotifications" }, { "authuser", "admin" }, { "authpassword", "607920b64fe136f9ab2389e371852af2" },
-                { "database", "InnovatorSolutions" }, { "locale", "en" }, { "timezone_name", "UTC" }
+                { "soapaction", "GetNotifications" }, { "authuser", "admin" }, { "authpassword", "5ebe2294ecd0e0f08eab7690d2a6ee69" },
+                { "database", "Main" }, { "locale", "en" }, { "timezone_name", "UTC" }
             };
             var r = Site.Send("/Server/UserNotifications/ProxyPageHandler.aspx", "<SOAP-ENV:Envelope xmlns:SOAP-ENV='http://schemas.xmlsoap.org/soap/envelope/'><SOAP-ENV:Body>"
                 + "<GetNotifications><Parameters><CurrentUserID>U1</CurrentUserID><DateTime>2024-05-01T10:00:00</DateTime></Parameters></GetNotifications>"

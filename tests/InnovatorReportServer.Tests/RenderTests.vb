@@ -8,11 +8,11 @@ Imports SharedSessionState
 Imports Xunit
 
 ' Render.aspx of the started report server (/ReportServer), which renders through the reporting
-' service stand-in (/ReportingService) the report /InnovatorSolutions/Parts (parameters State, and
+' service stand-in (/ReportingService) the report /Main/Parts (parameters State, and
 ' Classification with a default).
 Public Class RenderTests
 
-    Private Const Page As String = "/ReportServer/Render.aspx?irs:Folder=InnovatorSolutions&irs:Report="
+    Private Const Page As String = "/ReportServer/Render.aspx?irs:Folder=Main&irs:Report="
 
     ' A session of a user logged in to the server: the values the server's login puts in it,
     ' written to the session store that the server and the report server share.
@@ -22,7 +22,7 @@ Public Class RenderTests
         store.Initialize("SharedFiles", New NameValueCollection())
         Dim data = store.CreateNewStoreData(Nothing, 20)
         data.Items("arasSESSID") = Guid.NewGuid().ToString("N")
-        data.Items("DatabaseName") = "InnovatorSolutions"
+        data.Items("DatabaseName") = "Main"
         store.SetAndReleaseItemExclusive(Nothing, id, data, Nothing, True)
         Return id
     End Function

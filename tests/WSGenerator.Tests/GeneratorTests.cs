@@ -50,7 +50,7 @@ namespace WSGenerator.Tests
         public void GeneratesACompilingServiceWithTheConfiguredMethods(bool compatMode)
         {
             Assembly service = Generate(compatMode);
-            Type type = service.GetType("Aras.Tools.WebServices.InnovatorService");
+            Type type = service.GetType("Aras.Tools.WebServices.GeneratedService");
             Assert.Equal("PartsService", type.GetCustomAttribute<WebServiceAttribute>().Name);
             var methods = type.GetMethods().Where(m => m.GetCustomAttribute<WebMethodAttribute>() != null).Select(m => m.Name).OrderBy(n => n);
             Assert.Equal(new[] {

@@ -1,1 +1,1 @@
-<%@ WebService Language="C#" CodeBehind="~/App_Code/Innovator.asmx.cs" Class="Aras.Tools.WebServices.InnovatorService" %>
+<%@ WebService Language="C#" CodeBehind="~/App_Code/Innovator.asmx.cs" Class="Aras.Tools.WebServices.GeneratedService" %>

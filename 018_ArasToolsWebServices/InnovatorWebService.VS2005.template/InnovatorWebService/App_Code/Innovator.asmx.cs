@@ -11,7 +11,7 @@ namespace Aras.Tools.WebServices
 	/// </summary>
 	[WebService(Namespace = "http://www.aras.com/", Name = "ServiceName")]
 	[WebServiceBinding(ConformsTo = WsiProfiles.BasicProfile1_1)]
-	public class InnovatorService : WebService
+	public class GeneratedService : WebService
 	{
 		#region GENERATED WEB METHODS
 		#endregion
@@ -22,17 +22,17 @@ namespace Aras.Tools.WebServices
 		/// </summary>
 		private Innovator GetInnovator()
 		{
-			Innovator innovator = Session["Innovator"] as Innovator;
+			Innovator innovator = Session["Connection"] as Innovator;
 			if (innovator == null)
 			{
 				HttpServerConnection connection = IomFactory.CreateHttpServerConnection(
-					ConfigurationManager.AppSettings["InnovatorServerUrl"],
-					ConfigurationManager.AppSettings["InnovatorDatabase"],
-					ConfigurationManager.AppSettings["InnovatorUser"],
-					ConfigurationManager.AppSettings["InnovatorPassword"]);
+					ConfigurationManager.AppSettings["ServerUrl"],
+					ConfigurationManager.AppSettings["Database"],
+					ConfigurationManager.AppSettings["UserName"],
+					ConfigurationManager.AppSettings["Password"]);
 				CheckResponse(connection.Login());
 				innovator = IomFactory.CreateInnovator(connection);
-				Session["Innovator"] = innovator;
+				Session["Connection"] = innovator;
 			}
 			return innovator;
 		}

@@ -15,7 +15,7 @@ using Aras.Server;
 namespace Aras.Server.FileExchange.DorteRo
 {
     /// <summary>
-    /// The Innovator side of the TruCore provider: the package's vault files, the FileExchangeTxn
+    /// The server side of the TruCore provider: the package's vault files, the FileExchangeTxn
     /// items and the requests to a vault's Telrivex service page.
     /// </summary>
     internal class Utils

@@ -7,12 +7,12 @@ using Aras.IOM;
 namespace Aras.Server.FileExchange.DorteRo.Tests
 {
     /// <summary>
-    /// The Innovator server as the provider reaches it through its connection: items kept in
+    /// The server as the provider reaches it through its connection: items kept in
     /// memory, answering AML get (by id, idlist or property, with Relationships, config_path and
     /// item-valued selects), add and edit, and the getidentitylist action; it refuses every
     /// request of a user it does not hold.
     /// </summary>
-    internal class InnovatorDouble : ServerConnectionBase
+    internal class ServerDouble : ServerConnectionBase
     {
         private const string Soap = "http://schemas.xmlsoap.org/soap/envelope/";
         private readonly XmlDocument _store = new XmlDocument();
@@ -20,7 +20,7 @@ namespace Aras.Server.FileExchange.DorteRo.Tests
         internal string UserId = "";
         internal string IdentityList = "";
 
-        internal InnovatorDouble()
+        internal ServerDouble()
         {
             _store.LoadXml("<Store/>");
         }
@@ -219,7 +219,7 @@ namespace Aras.Server.FileExchange.DorteRo.Tests
 
         public override string GetDatabaseName()
         {
-            return "InnovatorSolutions";
+            return "Main";
         }
 
         public override string GetValidateUserXmlResult()
