@@ -50,7 +50,7 @@ Friend NotInheritable Class FtpsServer
 
     Friend Sub New()
         Directory.CreateDirectory(Root)
-        Dim cert As String = Path.Combine(Path.GetTempPath(), "aras-vault-tests-ftps.pem")
+        Dim cert As String = Path.Combine(Path.GetTempPath(), "vault-tests-ftps.pem")
         Dim script As String = Path.Combine(Path.GetDirectoryName(GetType(FtpsServer).Assembly.Location), "ftps_server.py")
         _process = Process.Start(New ProcessStartInfo("/usr/bin/python3", String.Join(" ", script, Root, Port, cert, User, Password)) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
@@ -85,10 +85,10 @@ Friend NotInheritable Class FtpsServer
 End Class
 
 ''' <summary>
-''' A local listener in the place of the Innovator server: records each POST to /Server/ and
+''' A local listener in the place of the server: records each POST to /Server/ and
 ''' answers with a SOAP envelope; any other path is not found.
 ''' </summary>
-Friend NotInheritable Class InnovatorListener
+Friend NotInheritable Class ServerListener
     Implements IDisposable
 
     Friend ReadOnly Requests As New BlockingCollection(Of KeyValuePair(Of String, String))()
@@ -97,6 +97,8 @@ Friend NotInheritable Class InnovatorListener
     Friend IssuedToken As KeyValuePair(Of String, String)
     ''' <summary>The path of the last request.</summary>
     Friend LastPath As String
+    ''' <summary>Milliseconds the answer to a transfer's outcome (a report with an error element) waits, as a busy server's would.</summary>
+    Friend Pause As Integer
     Friend ReadOnly Url As String = "http://127.0.0.1:" & FtpsServer.FreePort()
     Private ReadOnly _listener As New HttpListener()
 
@@ -127,8 +129,11 @@ Friend NotInheritable Class InnovatorListener
             If context.Request.Headers("VAULTTOKEN") IsNot Nothing Then VaultTokens.Enqueue(context.Request.Headers("VAULTTOKEN"))
             Dim result As String = "<Result>" & If(action = "GetItem", "<Item type='FileType' id='FT1'><mimetype>text/plain</mimetype></Item>", "<Item/>") & "</Result>"
             If context.Request.Url.AbsolutePath.EndsWith("/AuthenticationBroker.asmx", StringComparison.Ordinal) Then result = Broker(body, context.Response)
+            If body.Contains("<error") Then Thread.Sleep(Pause)
             Dim answer As Byte() = Encoding.UTF8.GetBytes("<soap:Envelope xmlns:soap='http://schemas.xmlsoap.org/soap/envelope/'><soap:Body>" & result & "</soap:Body></soap:Envelope>")
             context.Response.ContentType = "text/xml"
+            ' With its length, as the site answers: the caller's connection stays taken until it closes the answer.
+            context.Response.ContentLength64 = answer.Length
             context.Response.OutputStream.Write(answer, 0, answer.Length)
             context.Response.Close()
         End While
@@ -172,7 +177,7 @@ Friend NotInheritable Class InnovatorListener
 End Class
 
 ''' <summary>
-''' The started /Vault application pointed at an InnovatorListener: the deployed copy of
+''' The started /Vault application pointed at a ServerListener: the deployed copy of
 ''' VaultServerConfig.xml gets the listener's address, and a touched web.config restarts the
 ''' application so that it reads it again (it keeps AppServerURL in its application state). The
 ''' shipped settings (web/Vault) are put back at the end.
@@ -180,7 +185,7 @@ End Class
 Public NotInheritable Class VaultApplication
     Implements IDisposable
 
-    Friend ReadOnly Innovator As New InnovatorListener()
+    Friend ReadOnly Listener As New ServerListener()
     Private ReadOnly _config As String = Path.Combine(Site.VaultFolder, "VaultServerConfig.xml")
     Private ReadOnly _shipped As String = File.ReadAllText(Path.Combine(Site.VaultFolder, "..", "..", "..", "web", "Vault", "VaultServerConfig.xml"))
 
@@ -197,20 +202,20 @@ Public NotInheritable Class VaultApplication
     Friend Sub PointAt(ByVal serverPath As String)
         Dim config As New System.Xml.XmlDocument()
         config.LoadXml(_shipped)
-        config.SelectSingleNode("/VaultServer/AppServerURL").InnerText = Innovator.Url & serverPath
+        config.SelectSingleNode("/VaultServer/AppServerURL").InnerText = Listener.Url & serverPath
         config.Save(_config)
         Restart()
         ' A download by token has the vault ask the broker beside AppServerURL.
         Dim broker As String = serverPath.Substring(0, serverPath.LastIndexOf("/"c) + 1) & "AuthenticationBroker.asmx"
         Dim until As DateTime = DateTime.UtcNow.AddSeconds(60)
         Do
-            Innovator.LastPath = Nothing
+            Listener.LastPath = Nothing
             Try
                 Site.Send("/Vault/vaultserver.aspx?dbName=probe&fileId=0123456789ABCDEF0123456789ABCDEF&fileName=probe&token=probe").Close()
             Catch ex As WebException
                 ' A request that meets the restart may be cut off.
             End Try
-            If Innovator.LastPath = broker Then Return
+            If Listener.LastPath = broker Then Return
             Thread.Sleep(200)
         Loop While DateTime.UtcNow < until
         Throw New TimeoutException("The vault did not turn to " & serverPath & " (does " & ConfigurationManager.AppSettings("Site") & " serve " & Site.VaultFolder & "?)")
@@ -223,7 +228,7 @@ Public NotInheritable Class VaultApplication
     Public Sub Dispose() Implements IDisposable.Dispose
         File.WriteAllText(_config, _shipped)
         Restart()
-        Innovator.Dispose()
+        Listener.Dispose()
     End Sub
 End Class
 

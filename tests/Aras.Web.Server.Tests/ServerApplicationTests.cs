@@ -10,7 +10,7 @@ namespace Aras.Web.Server.Tests
 {
     /// <summary>
     /// The started server application (/Server): its pages, handlers and web services, with the
-    /// configuration that web/Server holds (one database, InnovatorSolutions, and no licence key).
+    /// configuration that web/Server holds (one database, Main, and no licence key).
     /// </summary>
     public class ServerApplicationTests
     {
@@ -20,7 +20,7 @@ namespace Aras.Web.Server.Tests
         {
             return new WebHeaderCollection
             {
-                { "DATABASE", database }, { "AUTHUSER", "admin" }, { "AUTHPASSWORD", Innovator.ScalcMD5("innovator") }
+                { "DATABASE", database }, { "AUTHUSER", "admin" }, { "AUTHPASSWORD", Innovator.ScalcMD5("secret") }
             };
         }
 
@@ -42,7 +42,7 @@ namespace Aras.Web.Server.Tests
             var r = Site.Send("/Server/DbList.aspx");
             Assert.Equal(200, r.Status);
             Assert.StartsWith("text/xml", r.Headers["Content-Type"]);
-            Assert.Equal("<DBList><DB id=\"InnovatorSolutions\" /></DBList>", r.Body);
+            Assert.Equal("<DBList><DB id=\"Main\" /></DBList>", r.Body);
         }
 
         [Fact]
@@ -64,9 +64,9 @@ namespace Aras.Web.Server.Tests
         }
 
         [Fact]
-        public void InnovatorServerRefusesEveryDatabaseWithoutALicenceKey()
+        public void TheServerRefusesEveryDatabaseWithoutALicenceKey()
         {
-            foreach (string database in new[] { "InnovatorSolutions", "Unknown" })
+            foreach (string database in new[] { "Main", "Unknown" })
             {
                 var headers = Login(database);
                 headers.Add("SOAPACTION", "ApplyItem");
@@ -75,6 +75,16 @@ namespace Aras.Web.Server.Tests
                 // The licence is checked before the database is looked up.
                 Assert.Equal(Refusal, FaultString(r.Body));
             }
+        }
+
+        [Fact]
+        public void TheGetFormTakesItsRequestFromTheQueryAndIsRefusedLikeThePost()
+        {
+            var headers = Login("Main");
+            headers.Add("SOAPACTION", "ApplyItem");
+            var r = Site.Send("/Server/InnovatorServer.aspx?REQUESTDOM=" + System.Uri.EscapeDataString("<Item type='User' action='get'/>"), headers: headers);
+            Assert.Equal(200, r.Status);
+            Assert.Equal(Refusal, FaultString(r.Body));
         }
 
         [Fact]
@@ -89,7 +99,7 @@ namespace Aras.Web.Server.Tests
         [Fact]
         public void TheDedicatedUserOfADocumentLibraryIsAskedOfTheServerAndRefused()
         {
-            var headers = Login("InnovatorSolutions");
+            var headers = Login("Main");
             headers.Add("SP-Action", "GetDocumentLibraries");
             headers.Add("SP-Url", Site.Url("/DocumentLibrary"));
             headers.Add("SP-DocTypeName", "Document");
@@ -110,7 +120,7 @@ namespace Aras.Web.Server.Tests
 
             string Call(string service, string ns, string body)
             {
-                var headers = Login("InnovatorSolutions");
+                var headers = Login("Main");
                 headers.Add("SOAPAction", "\"" + ns + Xml(body).DocumentElement.LocalName + "\"");
                 var r = Site.Send("/Server/" + service + ".asmx", "<soap:Envelope xmlns:soap='http://schemas.xmlsoap.org/soap/envelope/'><soap:Body>"
                     + body + "</soap:Body></soap:Envelope>", "text/xml; charset=utf-8", headers);
@@ -123,7 +133,7 @@ namespace Aras.Web.Server.Tests
                 "<CheckForConflicts xmlns='http://www.vendor.example/'><configurationElement><Item type='Part'/></configurationElement><rules/></CheckForConflicts>"));
             // Without a database the broker finds no permissions to check the file against.
             Assert.Contains("Unknown exception on AuthenticationBroker", Call("AuthenticationBroker", "http://tempuri.org/",
-                "<GetFileDownloadToken xmlns='http://tempuri.org/'><param><fileId>F1</fileId><dbName>InnovatorSolutions</dbName></param></GetFileDownloadToken>"));
+                "<GetFileDownloadToken xmlns='http://tempuri.org/'><param><fileId>F1</fileId><dbName>Main</dbName></param></GetFileDownloadToken>"));
         }
 
         [Fact]
@@ -133,16 +143,16 @@ namespace Aras.Web.Server.Tests
             // application's temp folder.
             Site.Send("/Server/ServerInfo.aspx");
             var watch = Stopwatch.StartNew();
-            var log = Site.Send("/Server/temp/error.replication.InnovatorSolutions.log");
+            var log = Site.Send("/Server/temp/error.replication.Main.log");
             while (log.Status != 200 && watch.ElapsedMilliseconds < 30000)
             {
                 Thread.Sleep(500);
-                log = Site.Send("/Server/temp/error.replication.InnovatorSolutions.log");
+                log = Site.Send("/Server/temp/error.replication.Main.log");
             }
             Assert.Contains(Refusal, log.Body);
 
-            // The conversion cycle's login (web.config: database InnovatorSolutions, user vadmin).
-            var cycle = IomFactory.CreateHttpServerConnection(Site.Url("/Server/InnovatorServer.aspx"), "InnovatorSolutions", "vadmin", "vadmin");
+            // The conversion cycle's login (web.config: database Main, user vadmin).
+            var cycle = IomFactory.CreateHttpServerConnection(Site.Url("/Server/InnovatorServer.aspx"), "Main", "vadmin", "vadmin");
             Item login = cycle.Login();
             Assert.True(login.isError());
             Assert.Equal(Refusal, login.getErrorString());

@@ -1,1 +1,1 @@
-<%@ Page Language="C#" Inherits="Aras.Web.Server.InnovatorServer" %>
+<%@ Page Language="C#" ValidateRequest="false" Inherits="Aras.Web.Server.InnovatorServer" %>
