@@ -207,16 +207,21 @@ Public NotInheritable Class VaultApplication
         Restart()
         ' A download by token has the vault ask the broker beside AppServerURL.
         Dim broker As String = serverPath.Substring(0, serverPath.LastIndexOf("/"c) + 1) & "AuthenticationBroker.asmx"
-        Dim until As DateTime = DateTime.UtcNow.AddSeconds(60)
+        ' The host may lose a request that meets the restart, or restart twice: until three probes in a row reach the broker.
+        Dim until As DateTime = DateTime.UtcNow.AddSeconds(120), turned As Integer = 0
         Do
             Listener.LastPath = Nothing
+            Dim probe As HttpWebRequest = CType(WebRequest.Create(ConfigurationManager.AppSettings("Site") & "/Vault/vaultserver.aspx?dbName=probe&fileId=0123456789ABCDEF0123456789ABCDEF&fileName=probe&token=probe"), HttpWebRequest)
+            probe.Timeout = 5000
             Try
-                Site.Send("/Vault/vaultserver.aspx?dbName=probe&fileId=0123456789ABCDEF0123456789ABCDEF&fileName=probe&token=probe").Close()
+                probe.GetResponse().Close()
             Catch ex As WebException
-                ' A request that meets the restart may be cut off.
+                ' A refusal, or a request that met the restart and was cut off.
+                If ex.Response IsNot Nothing Then ex.Response.Close()
             End Try
-            If Listener.LastPath = broker Then Return
-            Thread.Sleep(200)
+            turned = If(Listener.LastPath = broker, turned + 1, 0)
+            If turned = 3 Then Return
+            Thread.Sleep(300)
         Loop While DateTime.UtcNow < until
         Throw New TimeoutException("The vault did not turn to " & serverPath & " (does " & ConfigurationManager.AppSettings("Site") & " serve " & Site.VaultFolder & "?)")
     End Sub
