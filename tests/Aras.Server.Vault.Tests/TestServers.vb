@@ -211,13 +211,10 @@ Public NotInheritable Class VaultApplication
         Dim until As DateTime = DateTime.UtcNow.AddSeconds(120), turned As Integer = 0
         Do
             Listener.LastPath = Nothing
-            Dim probe As HttpWebRequest = CType(WebRequest.Create(ConfigurationManager.AppSettings("Site") & "/Vault/vaultserver.aspx?dbName=probe&fileId=0123456789ABCDEF0123456789ABCDEF&fileName=probe&token=probe"), HttpWebRequest)
-            probe.Timeout = 5000
             Try
-                probe.GetResponse().Close()
+                Site.Send("/Vault/vaultserver.aspx?dbName=probe&fileId=0123456789ABCDEF0123456789ABCDEF&fileName=probe&token=probe", timeout:=5000).Close()
             Catch ex As WebException
-                ' A refusal, or a request that met the restart and was cut off.
-                If ex.Response IsNot Nothing Then ex.Response.Close()
+                ' A request that meets the restart may be cut off, or left unanswered.
             End Try
             turned = If(Listener.LastPath = broker, turned + 1, 0)
             If turned = 3 Then Return
@@ -247,8 +244,9 @@ Friend Module Site
     ''' <summary>The folder the start lays the vault application out in: run/www/Vault.</summary>
     Friend ReadOnly VaultFolder As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(VaultApplication).Assembly.Location), "..", "..", "..", "..", "..", "run", "www", "Vault"))
 
-    Friend Function Send(ByVal path As String, Optional ByVal body As String = Nothing, Optional ByVal headers As WebHeaderCollection = Nothing, Optional ByVal range As Long() = Nothing) As HttpWebResponse
+    Friend Function Send(ByVal path As String, Optional ByVal body As String = Nothing, Optional ByVal headers As WebHeaderCollection = Nothing, Optional ByVal range As Long() = Nothing, Optional ByVal timeout As Integer = 0) As HttpWebResponse
         Dim request As HttpWebRequest = CType(WebRequest.Create(ConfigurationManager.AppSettings("Site") & path), HttpWebRequest)
+        If timeout > 0 Then request.Timeout = timeout
         If headers IsNot Nothing Then request.Headers.Add(headers)
         If range IsNot Nothing Then request.AddRange(range(0), range(1))
         If body IsNot Nothing Then
