@@ -63,8 +63,9 @@ namespace Aras.Net
 			{
 				doc.Load(xtr);
 			}
-			// RemoveAll also drops the node's attributes, not just its children.
-			xmlNode.RemoveAll();
+			// Only the children are removed; the node's attributes stay.
+			while (xmlNode.HasChildNodes)
+				xmlNode.RemoveChild(xmlNode.FirstChild);
 			foreach (XmlNode child in doc.DocumentElement.ChildNodes)
 			{
 				// Nodes must be imported into the target's owner document before they can be
