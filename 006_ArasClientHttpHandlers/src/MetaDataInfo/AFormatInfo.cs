@@ -34,7 +34,10 @@ namespace Aras.Client.HttpHandlers.MetaDataInfo
             AFormatInfo formatInfo = GetFormatInfoFromJson("root");
             // The root file is applied first and more specific locales override it. For "fi-fi"
             // the order is root, then "fi", then "fi-fi".
-            Mixin(formatInfo);
+            if (formatInfo != null)
+            {
+                Mixin(formatInfo);
+            }
 
             //2. Mixin with locale-dojo.js if exists
             string[] localeArr = locale.Split('-');
