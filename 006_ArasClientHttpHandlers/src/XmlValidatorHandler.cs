@@ -97,6 +97,7 @@ namespace Aras.Client.HttpHandlers
                 // The XPath has no prefix, so it matches only "schema" elements in no namespace,
                 // at any depth.
                 var nodes = dom.SelectNodes("//schema");
+                _shemaSet.XmlResolver = null;
                 for (int i = 0; i < nodes.Count; i++)
                 {
                     XmlElement node = (XmlElement)nodes.Item(i);
@@ -123,7 +124,16 @@ namespace Aras.Client.HttpHandlers
                 XmlDocument doc = new XmlDocument();
                 doc.XmlResolver = null;
                 doc.Schemas = _shemaSet;
-                doc.LoadXml(_xml);
+                try
+                {
+                    doc.LoadXml(_xml);
+                }
+                catch (XmlException e)
+                {
+                    _isValid = false;
+                    _errorMessage = e.Message;
+                    return _isValid;
+                }
                 // With a handler attached, validation problems are reported instead of thrown.
                 // Each one overwrites the message, so only the last is kept.
                 ValidationEventHandler eventHandler = new ValidationEventHandler(ValidationEventHandler);
