@@ -145,7 +145,7 @@ namespace Aras.Client.Core
         {
             var UITailoringElem = (XmlElement)xmlConfig.SelectSingleNode(@"/Innovator/UI-Tailoring");
 
-            string height = UITailoringElem.GetAttribute("banner_height");
+            string height = UITailoringElem?.GetAttribute("banner_height");
             // The banner height defaults to 50 when the attribute is missing or empty. Non-numeric
             // text throws.
             if (string.IsNullOrEmpty(height))
@@ -157,7 +157,7 @@ namespace Aras.Client.Core
                 _bannerHeight = int.Parse(height, CultureInfo.InvariantCulture);
             }
 
-            _bannerUrl = UITailoringElem.GetAttribute("banner_url");
+            _bannerUrl = UITailoringElem?.GetAttribute("banner_url") ?? string.Empty;
         }
 
 
