@@ -322,7 +322,7 @@ namespace Models.Helpers
                 // The counter goes up even when the event has no method code, so numbering can
                 // have gaps.
                 var functionName = "func$" + field.Id + "$_" + eventName + functionsCount++;
-                if (evt.RelatedId != null && !string.IsNullOrEmpty(evt.RelatedId.Item.MethodCode)) {
+                if (evt.RelatedId != null && evt.RelatedId.Item != null && !string.IsNullOrEmpty(evt.RelatedId.Item.MethodCode)) {
                     var methodContent = evt.RelatedId.Item.MethodCode;
 	                methodContent = PrepareEventHandlerCode(evt.RelatedId.Item.Name, methodContent, false);
                     var newContent =
