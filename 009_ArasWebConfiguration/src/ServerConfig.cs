@@ -106,7 +106,7 @@ namespace Aras.Web.Configuration {
 			XmlNode configFilePathNode = xmlDoc.SelectSingleNode("/ConfigFilePath/@value[.!='']");
 			if (configFilePathNode != null) {
 				// but also a particular configuration file with an unique name
-				ConfigFilePath = configFilePathNode.InnerText;
+				ConfigFilePath = GetAbsoluteConfigFilePath(configFilePathNode.InnerText);
 			}
 		}
 
