@@ -56,9 +56,16 @@ namespace Aras.ConversionFramework.Utilities
                 // above fetched with their vault URLs.
                 file.setAttribute("__aras_file_has_all_located__", "1");
                 var newFileName = GetPathInFolder(_tempFolder, file.getProperty("filename"));
+                // A file whose name an earlier file of this call already took goes into a folder
+                // named by its id, so two files with the same filename stay separate on disk.
+                if (files.Values.Any(f => String.Equals(f.FullName, newFileName, StringComparison.OrdinalIgnoreCase)))
+                {
+                    var fileFolder = GetPathInFolder(_tempFolder, file.getID());
+                    Directory.CreateDirectory(fileFolder);
+                    newFileName = GetPathInFolder(fileFolder, file.getProperty("filename"));
+                }
                 var fileInfo = new FileInfo(newFileName);
-                // The final argument allows overwriting, so two files with the same filename end
-                // up as one file on disk, the last download winning.
+                // The final argument allows overwriting a file of that name already in the folder.
                 _serverConnection.DownloadFile(file, fileInfo.FullName, true);
                 files.Add(file.getID(), fileInfo);
             }
