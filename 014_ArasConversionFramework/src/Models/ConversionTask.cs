@@ -187,7 +187,12 @@ namespace Aras.ConversionFramework.Models {
 						eventHandler => eventHandler.EventType == ConversionTaskEventType.OnConvert
 					).Single();
 			Apply("lock");
-			handler.Apply("lock");
+			try {
+				handler.Apply("lock");
+			} catch {
+				Apply("unlock");
+				throw;
+			}
 			try {
 				if (result.Error != null) {
 					Status = ConversionTaskStatusType.Failed;
