@@ -112,6 +112,7 @@ namespace Aras.ConversionFramework.Models
 		/// </summary>
 		internal bool Execute(ConversionTask task)
 		{
+			bool waiting = false;
 			try
 			{
                 
@@ -135,17 +136,23 @@ namespace Aras.ConversionFramework.Models
 						// A failed handler is not retried until the delay has passed since its
 						// last finish.
 						if (finishedOn.AddMinutes(task.Rule.Delay) > DateTime.Now)
+						{
+							waiting = true;
                             return false;
+						}
 					}
                     
 
 					// Check Timeout
 					if (EventType == ConversionTaskEventType.OnConvert && Status == ConversionTaskHandlerStatusType.InProgress)
 					{
-                        // While an OnConvert handler is waiting, FinishedOn holds the last poll
-                        // time, so the timeout is counted from that time.
+                        // While an OnConvert handler is waiting, FinishedOn holds the time of its
+                        // last invocation, so the timeout is counted from that time.
                         if (FinishedOn.AddMinutes(task.Rule.Timeout) > DateTime.Now)
+                        {
+                            waiting = true;
                             return false;
+                        }
                         
                         throw new TimeoutExpiredException("OnConvert handler wasn't completed in specified timeout.");
                     }
@@ -208,8 +215,9 @@ namespace Aras.ConversionFramework.Models
 			}
 			finally
 			{
-			    // Runs on success, waiting or throwing, so FinishedOn always marks the last check.
-			    FinishedOn = DateTime.Now;
+			    // Runs on success or throwing, but not while waiting, so FinishedOn marks the last run.
+			    if (!waiting)
+			        FinishedOn = DateTime.Now;
 			}
 		}
 	}
