@@ -66,13 +66,13 @@ namespace Aras.ConversionFramework.Processing {
 						AND
 						ceventhandler.EVENT_TYPE = 'OnConvert'
 						AND
-						ceventhandler.STATUS = 'Succeeded' 
+						(ceventhandler.STATUS = 'Succeeded' 
 						OR
 						(
 							ceventhandler.STATUS = 'InProgress' 
 							AND 
 							DATEADD(MINUTE, crule.TIMEOUT, ceventhandler.FINISHED_ON) &lt; GETUTCDATE()
-						)
+						))
 					)
 					OR
 					(
