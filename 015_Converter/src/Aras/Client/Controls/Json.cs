@@ -18,16 +18,18 @@ namespace Aras.Client.Controls
         {
             char[] toEscape = new char[] { '\"', '\n', '\r', '\a', '\b', '\f', '\t', '\v' };
             StringBuilder builder = new StringBuilder(str);
-            char replace;
+            string replace;
             foreach (char ch in toEscape)
             {
-                replace = ch;
-                // Characters with no letter mapping here (\a, \b, \v) become a backslash followed
-                // by the raw character.
-                if (ch == '\n') replace = 'n';
-                else if (ch == '\r') replace = 'r';
-                else if (ch == '\t') replace = 't';
-                else if (ch == '\f') replace = 'f';
+                replace = ch.ToString();
+                // Characters with no letter mapping in JSON (\a, \v) become a \u escape.
+                if (ch == '\n') replace = "n";
+                else if (ch == '\r') replace = "r";
+                else if (ch == '\t') replace = "t";
+                else if (ch == '\f') replace = "f";
+                else if (ch == '\b') replace = "b";
+                else if (ch == '\a') replace = "u0007";
+                else if (ch == '\v') replace = "u000b";
                 builder.Replace(ch.ToString(), "\\" + replace);
             }
             return builder.ToString();
