@@ -72,7 +72,7 @@ namespace Converter.AmlMode
 							if (isEmpty)
 							{
 								Token close_tag = new Token("close_tag", "");
-								close_tag.Text = reader.Name;
+								close_tag.Text = token.Text;
 								tokens.Add(close_tag);
 							}
 							break;
