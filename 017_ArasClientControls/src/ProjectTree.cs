@@ -693,9 +693,9 @@ namespace Aras.Client.Controls
         protected override void OnLoad(EventArgs e)
         {
             base.OnLoad(e);
-            // Loads from the XML property when the form first loads, then raises OnStart. Host
-            // code should set XML before then, or call Load itself.
-            Load(XMLVar);
+            // Loads from the XML property, if it is set, when the form first loads, then raises
+            // OnStart. Host code should set XML before then, or call Load itself.
+            if (!String.IsNullOrEmpty(XMLVar)) Load(XMLVar);
             if (onStart != null) onStart();
         }
 
