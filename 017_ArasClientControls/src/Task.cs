@@ -865,9 +865,9 @@ namespace Aras.Client.Controls
         private DateTime NextDate(ref DateTime d, int days)
         {
             // The duration is scaled by the timeline unit. A week delta multiplies the days by 7,
-            // a quarter delta multiplies the months by 3 and a year delta by 12. The result is
-            // then multiplied again by quadDay and quadMonth, which InitInstance also set from the
-            // delta.
+            // a quarter delta multiplies the months by 3 and a year delta by 12. quadDay and
+            // quadMonth, which InitInstance also set from the delta, then select whether the day
+            // count or the month count applies.
             int daysVal = days;
             int monthVal = days;
             if (this.delta == Times_Fields.WEEK)
@@ -882,8 +882,8 @@ namespace Aras.Client.Controls
             {
                 monthVal *= 12;
             }
-            DateTime newDate = d.AddMonths(this.quadMonth * monthVal);
-            newDate = newDate.AddDays(this.quadDay * daysVal);
+            DateTime newDate = d.AddMonths(this.quadMonth != 0 ? monthVal : 0);
+            newDate = newDate.AddDays(this.quadDay != 0 ? daysVal : 0);
             return newDate;
         }
         /// <summary>
