@@ -211,8 +211,15 @@ namespace Aras.Tools.WebServices
 							ditc = new ItemTypeConfig(dtypename, daliasname, cprops);
 						}
 						_types.Add(dtypename, ditc);
+					} else if (isassocref) {
+						if (daliasname != null) {
+							ditc.Alias = daliasname;
+						}
 					} else {
 						ditc.Update(daliasname, cprops);
+					}
+					if (!isassocref) {
+						RegisterTypesForItemProperties(ditc);
 					}
 
 					if (fullPath.Length > 0) {
@@ -244,6 +251,7 @@ namespace Aras.Tools.WebServices
 							RegisterTypesForItemProperties(aitc);
 						} else {
 							aitc.Update(aaname, cprops);
+							RegisterTypesForItemProperties(aitc);
 						}
 
 						// With cprops "name:string, qty:integer", this gives "related_id( name,
