@@ -415,7 +415,7 @@ namespace Aras.Tools.WebServices
                     sw.WriteLine("\t\t\t\t\t{");
                     // Generated code: dates are sent in a sortable, culture-independent form
                     // without a time zone, e.g. "2020-01-31T08:05:00".
-                    sw.WriteLine("\t\t\t\t\t\taml += string.Format(CultureInfo.InvariantCulture, \"" + string.Format(CultureInfo.InvariantCulture, "<{0}>", p.Name) + "{0}" + string.Format(CultureInfo.InvariantCulture, "</{0}>\", this.{1}.Value.ToString(\"yyyy-MM-ddTHH:mm:ss\"));", p.Name, p.FieldName));
+                    sw.WriteLine("\t\t\t\t\t\taml += string.Format(CultureInfo.InvariantCulture, \"" + string.Format(CultureInfo.InvariantCulture, "<{0}>", p.Name) + "{0}" + string.Format(CultureInfo.InvariantCulture, "</{0}>\", this.{1}.Value.ToString(\"yyyy-MM-ddTHH:mm:ss\", CultureInfo.InvariantCulture));", p.Name, p.FieldName));
                     sw.WriteLine("\t\t\t\t\t}");
                 }
                 else
@@ -749,7 +749,7 @@ namespace Aras.Tools.WebServices
             string array_suffix = (return_array) ? "[]" : string.Empty;
 
             sw.WriteLine("\t\t[WebMethod(EnableSession = true, Description=\"{0} item.\")]", method_name);
-            sw.WriteLine("\t\tpublic {0}{1} {2}{3}( {3} request )", return_type, array_suffix, method_name, itc.TypeName, req_type);
+            sw.WriteLine("\t\tpublic {0}{1} {2}{3}( {4} request )", return_type, array_suffix, method_name, itc.TypeName, req_type);
             sw.WriteLine("\t\t{");
             // The custom action name sent to the server is the sanitized method name (spaces
             // replaced by underscores), not the raw configured text.
@@ -824,7 +824,7 @@ namespace Aras.Tools.WebServices
             {
                 // The whole template root is copied into the output directory. The working project
                 // is therefore output_dir/InnovatorWebService, which _template points to.
-                FileSystem.CopyDirectory(_root.FullName, _adir.FullName);
+                FileSystem.CopyDirectory(_root.FullName, _adir.FullName, true);
             }
             catch (Exception exc)
             {
