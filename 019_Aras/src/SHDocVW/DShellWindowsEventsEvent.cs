@@ -9,7 +9,9 @@ namespace SHDocVW
     [ComImport, InterfaceType(ComInterfaceType.InterfaceIsDual), Guid("125E7431-EEE4-4142-8AA9-B7E15AFD5A69")]
     internal interface IDShellWindowsEvents  // DShellWindowsEvents
     {
+        [DispId(200)]
         void WindowRegistered(Int32 lCookie);
+        [DispId(201)]
         void WindowRevoked(Int32 lCookie);
     }
 
@@ -89,7 +91,7 @@ namespace SHDocVW
                         if (m_SinkHelper.m_WindowRegisteredDelegate != null)
                         {
                             m_SinkHelper.m_WindowRegisteredDelegate -= value;
-                            if (m_SinkHelper.m_WindowRegisteredDelegate == null)
+                            if (m_SinkHelper.m_WindowRegisteredDelegate == null && m_SinkHelper.m_WindowRevokedDelegate == null)
                             {
                                 m_ConnectionPoint.Unadvise(m_SinkHelper.Cookie);
                                 m_NeedsAdvise = true;
@@ -130,7 +132,7 @@ namespace SHDocVW
                         if (m_SinkHelper.m_WindowRevokedDelegate != null)
                         {
                             m_SinkHelper.m_WindowRevokedDelegate -= value;
-                            if (m_SinkHelper.m_WindowRevokedDelegate == null)
+                            if (m_SinkHelper.m_WindowRevokedDelegate == null && m_SinkHelper.m_WindowRegisteredDelegate == null)
                             {
                                 m_ConnectionPoint.Unadvise(m_SinkHelper.Cookie);
                                 m_NeedsAdvise = true;
@@ -407,7 +409,7 @@ namespace SHDocVW
                         if (m_SinkHelper.m_StatusTextChangeDelegate != null)
                         {
                             m_SinkHelper.m_StatusTextChangeDelegate -= value;
-                            if (m_SinkHelper.m_StatusTextChangeDelegate == null)
+                            if (m_SinkHelper.m_StatusTextChangeDelegate == null && m_SinkHelper.m_PropertyChangeDelegate == null)
                             {
                                 m_ConnectionPoint.Unadvise(m_SinkHelper.Cookie);
                                 m_NeedsAdvise = true;
@@ -447,7 +449,7 @@ namespace SHDocVW
                         if (m_SinkHelper.m_PropertyChangeDelegate != null)
                         {
                             m_SinkHelper.m_PropertyChangeDelegate -= value;
-                            if (m_SinkHelper.m_PropertyChangeDelegate == null)
+                            if (m_SinkHelper.m_PropertyChangeDelegate == null && m_SinkHelper.m_StatusTextChangeDelegate == null)
                             {
                                 m_ConnectionPoint.Unadvise(m_SinkHelper.Cookie);
                                 m_NeedsAdvise = true;
