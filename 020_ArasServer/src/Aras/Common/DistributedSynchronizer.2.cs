@@ -25,7 +25,7 @@ namespace Aras.Common
 
         /// <summary>
         /// Shared by all actions on this instance, so it records only whether the most recent
-        /// StartDbUpdate opened the transaction that Release commits.
+        /// StartDbUpdate opened a transaction.
         /// </summary>
         private bool ownDbTransaction;
 
@@ -96,6 +96,7 @@ namespace Aras.Common
                         // Release uses this to choose update over insert and to skip work for
                         // UseExisting.
                         locker[action].Operation = VariableOperation.Update;
+                        locker[action].OwnDbTransaction = !cco.DB.InnDatabase.HasActiveTransaction;
                         this.StartDbUpdate(cco, varName);
                         return null;
                     }
@@ -106,6 +107,7 @@ namespace Aras.Common
                     locker[action].Operation = operation;
                     if (operation == VariableOperation.Update)
                     {
+                        locker[action].OwnDbTransaction = !cco.DB.InnDatabase.HasActiveTransaction;
                         this.StartDbUpdate(cco, varName);
                     }
                     return result;
@@ -113,6 +115,7 @@ namespace Aras.Common
 
                 // No stored value yet, so Release inserts instead of updating.
                 locker[action].Operation = VariableOperation.Create;
+                locker[action].OwnDbTransaction = !cco.DB.InnDatabase.HasActiveTransaction;
                 this.StartDbUpdate(cco, varName);
             }
             finally
@@ -153,7 +156,7 @@ namespace Aras.Common
                 parameters.Add("@NAME", InnovatorDataType.string_, varName);
                 cco.DB.InnDatabase.ExecuteSQL("exec sp_releaseapplock @name", parameters);
                 // A transaction started by the caller is left for the caller to commit.
-                if (this.ownDbTransaction && cco.DB.InnDatabase.HasActiveTransaction)
+                if (locker[action].OwnDbTransaction && cco.DB.InnDatabase.HasActiveTransaction)
                 {
                     cco.DB.InnDatabase.CommitTransaction();
                 }
@@ -228,11 +231,10 @@ namespace Aras.Common
         {
             this.ClearCache(key, context);
             DateTime actual;
-            var value = Utilities.GetVarValue(
-                ((CallContext)context.GetCallContext()).Cache,
+            var value = this.GetVariable(
+                (CallContext)context.GetCallContext(),
                 key,
                 VarNameToId(key),
-                null,
                 out actual);
             if (!ActualSince.ContainsKey(key) || actual > ActualSince[key])
             {
@@ -274,6 +276,8 @@ namespace Aras.Common
         private class VariableOperationHolder
         {
             public VariableOperation Operation { get; set; }
+
+            public bool OwnDbTransaction { get; set; }
         }
     }
 
@@ -356,11 +360,11 @@ namespace Aras.Common
         }
 
         /// <summary>
-        /// Removes by the key itself, not the mapped id that SetVarValue caches under.
+        /// Removes by the mapped id that SetVarValue caches under.
         /// </summary>
         internal override void ClearCache(string key, IStorage context)
         {
-            context.RemoveObject(key);
+            context.RemoveObject(VarNameToId(key));
         }
     }
 
