@@ -155,7 +155,7 @@ namespace Aras.Workflow
                 // Methods run in the SEQUENCE order of the query; once an exception is thrown, the
                 // remaining methods are not run.
                 if (!applyItem.ExecuteMethodByNameInternal(oDom, oResDom, strMethodName) &&
-                   XML.HasZeroFault(oResDom))
+                   XML.HasNonZeroFault(oResDom))
                 {
                     throw new InnovatorServerException(oResDom);
                 }
