@@ -658,7 +658,7 @@ ORDER  BY wpp.[NAME] ";
                 int outgoingIndex = 0;
                 ActivityValidationWrap outgoingActivity = null;
                 List<WorkflowProcessPath> outgoingPaths = this.FindOutgoingPaths(startActivity);
-                for (int i = 0; i <= outgoingPaths.Count - 1; i++)
+                for (int i = 0; outgoingPaths != null && i <= outgoingPaths.Count - 1; i++)
                 {
                     if (outgoingPaths[i].IsComplete)
                     {
@@ -696,7 +696,7 @@ ORDER  BY wpp.[NAME] ";
             WorkflowProcessActivity clonedActivity = null;
             List<WorkflowProcessPath> iterationPaths = null;
             List<WorkflowProcessActivity> activitiesToClone = this.FindRestorationCandidates(fromActivities);
-            foreach (WorkflowProcessActivity clonableActivity in activitiesToClone)
+            foreach (WorkflowProcessActivity clonableActivity in activitiesToClone ?? new List<WorkflowProcessActivity>())
             {
                 iterationPaths = this.FindIncomingPaths(clonableActivity);
                 if (iterationPaths != null)
