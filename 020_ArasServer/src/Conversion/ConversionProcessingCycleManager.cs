@@ -69,20 +69,21 @@ namespace Aras.Server.Conversion
                 return original_url;
 
             string url = string.Empty;
-            if (original_url.AbsoluteUri.EndsWith(".aspx", StringComparison.OrdinalIgnoreCase))
+            string path = original_url.GetLeftPart(UriPartial.Path);
+            if (path.Substring(path.LastIndexOf("/", StringComparison.OrdinalIgnoreCase) + 1).Contains("."))
             {
-                int length = original_url.AbsoluteUri.LastIndexOf("/", StringComparison.OrdinalIgnoreCase);
-                url = original_url.AbsoluteUri.Substring(0, length + 1) + "InnovatorServer.aspx";
+                int length = path.LastIndexOf("/", StringComparison.OrdinalIgnoreCase);
+                url = path.Substring(0, length + 1) + "InnovatorServer.aspx";
             }
             else
             {
-                if (!original_url.AbsoluteUri.EndsWith("/", StringComparison.OrdinalIgnoreCase))
+                if (!path.EndsWith("/", StringComparison.OrdinalIgnoreCase))
                 {
-                    url = original_url.AbsoluteUri + "/";
+                    url = path + "/";
                 }
                 else
                 {
-                    url = original_url.AbsoluteUri;
+                    url = path;
                 }
 
                 url = url + "InnovatorServer.aspx";
