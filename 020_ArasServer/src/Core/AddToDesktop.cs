@@ -1,3 +1,4 @@
+using System.Security;
 using System.Xml;
 
 namespace Aras.Server.Core
@@ -20,7 +21,7 @@ namespace Aras.Server.Core
             // Throws if the type name is not in the cache, because itemType would be null.
             inDom.LoadXml("<Item type='" + "Desktop" + "' action='add'>" + 
                           "<source_type>" + itemType.Id + "</source_type>" +
-                          "<source_id>" + item.GetAttribute("id") +"</source_id>" +
+                          "<source_id>" + SecurityElement.Escape(item.GetAttribute("id")) +"</source_id>" +
                           "<related_id>" + this.CCO.Variables.GetUserID() + "</related_id>" + 
                           "<x_pos>0</x_pos>" + 
                           "<y_pos>0</y_pos>" +
