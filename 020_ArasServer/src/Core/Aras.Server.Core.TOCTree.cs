@@ -346,7 +346,8 @@ ORDER  BY mysort,
 
                             itNamePrev = Conversions.ToString(recordSet["name", ""]);
                         }
-                        while (Operators.CompareString(itName, itNamePrev, false) == 0);
+                        while (Operators.CompareString(itName, itNamePrev, false) == 0
+                               && Operators.CompareString(Conversions.ToString(recordSet["category_value", ""]), categoryValue, false) == 0);
                         // Moves from the item type's Relationships up to its Tree Node. Line 323
                         // can then climb three levels the same way as in the case with no saved
                         // search.
@@ -699,9 +700,8 @@ ORDER  BY mysort,
                 {
                     xpath = xpath + "/Relationships/Item/related_id";
                 }
-                // The value is placed inside single quotes without escaping. A value holding an
-                // apostrophe makes the XPath invalid.
-                xpath = xpath + "/Item[name='" + paths[i] + "']";
+                // The value is written as an XPath string literal that may hold quote characters.
+                xpath = xpath + "/Item[name=" + ToXPathLiteral(paths[i]) + "]";
             }
             if (index >= 0)
             {
@@ -710,6 +710,19 @@ ORDER  BY mysort,
                 xpath = xpath + "[classification='Tree Node/TocCategory']";
             }
             return xpath;
+        }
+
+        private static string ToXPathLiteral(string value)
+        {
+            if (value.IndexOf('\'') < 0)
+            {
+                return "'" + value + "'";
+            }
+            if (value.IndexOf('"') < 0)
+            {
+                return "\"" + value + "\"";
+            }
+            return "concat('" + value.Replace("'", "',\"'\",'") + "')";
         }
     }
 }
