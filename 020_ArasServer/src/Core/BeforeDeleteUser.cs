@@ -32,11 +32,12 @@ namespace Aras.Server.Core
             var dbParams = new InnovatorDBCommandParameterCollection(criteria);
 
             var rs = db.ExecuteSelectCommand(query, dbParams);
-            // The loop has no MoveNext, and returning on an empty alias list ends processing for
-            // all matched users.
+            // The cursor advances right after each id is read, and users without aliases are
+            // skipped so the remaining matched users are still processed.
             while (!rs.Eof)
             {
                 var userId = (string)rs["id"];
+                rs.MoveNext();
 
                 //as we are deleting the user, we need to delete all the identities that related to the user
                 //so we are deleting all the memberships of the user
@@ -44,7 +45,7 @@ namespace Aras.Server.Core
 
                 if (allIdentities.Count() == 0)
                 {
-                    return;
+                    continue;
                 }
 
                 criteria = new ItemCriteria(CCO.ErrorLookup, "[RELATED_ID]", allIdentities.ToList());
