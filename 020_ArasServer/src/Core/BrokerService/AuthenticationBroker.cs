@@ -403,7 +403,7 @@ namespace Aras.Server.Core.BrokerService
             {
                 throw new WrongTokenFormatException(ex.Message, ex.InnerException);
             }
-            string part = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0}'{1}'{2}'{3}", DateTime.Now.ToString("MM.dd.yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture), parts[UserIdIndex], parts[PasswordIndex], parts[UserNameIndex]);
+            string part = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0}'{1}'{2}'{3}'{4}", DateTime.Now.ToString("MM.dd.yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture), parts[FileIdIndex], parts[UserIdIndex], parts[PasswordIndex], parts[UserNameIndex]);
             return HttpServerUtility.UrlTokenEncode(Aras.Common.Cryptography.SymmetricAlgorithms.EncryptString(Aras.Common.DistributedSynchronizerHelper.GetStorage(_callContext), part));
         }
 
