@@ -562,10 +562,10 @@ namespace Aras.Server.Core
 							string itemTocheckId = Conversions.ToString(rs["id"]);
 							string itemTocheckType = Conversions.ToString(rs["reltypename"]);
 							string instanceDataTableName = Conversions.ToString(rs["reltablename"]);
-							// The shared collection is cleared inside the row loop. The union
-							// query has already run, so it no longer needs its name parameters.
-							cmdPars.Clear();
-							cmdPars.Add("@id",	InnovatorDataType.item_, itemTocheckId);
+							// The update uses its own parameter collection, so the shared one
+							// keeps @id for the union queries of later data-source ids.
+							var updatePars = new InnovatorDBCommandParameterCollection();
+							updatePars.Add("@id",	InnovatorDataType.item_, itemTocheckId);
 							// A relationship that is itself being deleted has its related_id
 							// cleared, so the row removed later no longer points at this item. Any
 							// other relationship that points at the item blocks the deletion.
@@ -573,7 +573,7 @@ namespace Aras.Server.Core
 							{
 								sqlText = " UPDATE " + InnDatabase.GetTableName(instanceDataTableName) + " SET [RELATED_ID] = NULL " + 
 									" WHERE [ID] = @id";
-								conn.ExecuteSQL(sqlText, cmdPars);
+								conn.ExecuteSQL(sqlText, updatePars);
 							}
 							else
 							{
