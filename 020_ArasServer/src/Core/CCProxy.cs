@@ -153,7 +153,7 @@ namespace Aras.Server.Core
 CallContext.Cache, CallContext.Variables, CallContext.ErrorLookup, itemTypeInfo,
 new string[] { "keyed_name" },
 new ItemCriteria(CallContext.ErrorLookup, "id", new[] { id }));
-            return Conversions.ToString(itemDataSet["id"]);
+            return Conversions.ToString(itemDataSet["keyed_name"]);
         }
 
         [SuppressMessage("Microsoft.Naming", "CA1709:IdentifiersShouldBeCasedCorrectly", MessageId = "ID")]
