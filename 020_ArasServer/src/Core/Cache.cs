@@ -776,9 +776,9 @@ namespace Aras.Server.Core
         }
 
         /// <summary>
-        /// An empty event name drops every entry tied to sourceId. A named event drops only the
-        /// three-element key [GetEventFromCache, sourceId, eventName], which carries no language
-        /// code.
+        /// An empty event name drops every entry tied to sourceId. A named event drops the
+        /// three-element key [GetEventFromCache, sourceId, eventName] and also every entry tied to
+        /// sourceId, so the cached per-type event list is reloaded in all languages.
         /// </summary>
         public void ClearServerEventsCache(string sourceId, string eventName)
         {
@@ -794,6 +794,7 @@ namespace Aras.Server.Core
             key.Add(sourceId);
             key.Add(eventName);
             cache.Remove(key);
+            cache.RemoveAllItems(sourceId);
         }
 
         /// <summary>
