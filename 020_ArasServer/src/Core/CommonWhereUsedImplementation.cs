@@ -241,9 +241,18 @@ namespace Aras.Server.Core
                 if (i == dataSet.RowsNumber || !sourceId.Equals(sourceTable, StringComparison.Ordinal) && !string.IsNullOrEmpty(sourceId))
                 {
                     // Federated types whose table does not exist are skipped, and the properties
-                    // gathered for them are discarded with the next group.
+                    // gathered for them are discarded.
                     if (string.Equals("federated", implType, StringComparison.Ordinal) && !connection.TableExists(curSourceTable))
                     {
+                        whereSectionList.Clear();
+                        if (i == dataSet.RowsNumber)
+                        {
+                            break;
+                        }
+                        sourceId = sourceTable;
+                        curSourceTable = Conversions.ToString(dataSet["instance_data"]);
+                        implType = Conversions.ToString(dataSet["implementation_type"]);
+                        whereSectionList.Add(Conversions.ToString(dataSet["prop_name"]) + " = @id");
                         dataSet.MoveNext();
                         continue;
                     }
