@@ -1046,7 +1046,7 @@ namespace Aras.Server.Core
 										nameDataSet = dbConnection.ExecuteSelectCommand(dataSource, nameParameters);
 									}
 
-									newKeyedPropValue = DB.EscapeString(newName + newKeyedPropValue);
+									newKeyedPropValue = newName + newKeyedPropValue;
 									parameters.Add(paramKeyedNameProp, dataType, newKeyedPropValue);
 									newPropValue = paramKeyedNameProp;
 								}
@@ -1448,7 +1448,7 @@ namespace Aras.Server.Core
 			// by default, variable name will consist of type name + name
 			if(!string.IsNullOrEmpty(varName))
 			{
-				varName = itemTypeName + "_" +  varName;
+				varName = itemTypeName + "_" +  KeyedNameReplaceRegex.Replace(varName, "_");
 			}
 			else
 			{
@@ -1708,8 +1708,8 @@ namespace Aras.Server.Core
 							newDom.DocumentElement.SetAttribute("select", select);
 						}
 
-						CCO.GetItem.GetItemForExport(outDom.DocumentElement, -1, 0, newDom);
-						if (XML.HasAnyFault(newDom))
+						CCO.GetItem.GetItemForExport(newDom.DocumentElement, -1, 0, outDom);
+						if (XML.HasAnyFault(outDom))
 						{
 							return;
 						}
@@ -1717,7 +1717,7 @@ namespace Aras.Server.Core
 						// The reference id is replaced by a nested create item carrying the
 						// required and keyed properties.
 						XML.SetItemProperty(nextItem, propName, "");
-						nextItem.SelectSingleNode(propName).InsertBefore(nextItem.OwnerDocument.ImportNode(CCO.XML.GetNotNullResponseItem(newDom), true), nextItem.SelectSingleNode(propName).FirstChild);
+						nextItem.SelectSingleNode(propName).InsertBefore(nextItem.OwnerDocument.ImportNode(CCO.XML.GetNotNullResponseItem(outDom), true), nextItem.SelectSingleNode(propName).FirstChild);
 					}
 				}
 			}
@@ -1938,6 +1938,10 @@ WHERE  id IN (SELECT related_id
 			{
 				// use the default vault
 				vaultId = GetUserDefaultVault(authorFaultDetailDOM, true);
+				if (XML.HasAnyFault(authorFaultDetailDOM))
+				{
+					throw new InnovatorServerException(authorFaultDetailDOM);
+				}
 			}
 
 			string fileId = item.GetAttribute("id");
