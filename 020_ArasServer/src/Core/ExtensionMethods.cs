@@ -28,9 +28,8 @@ namespace Aras.Server.Core
 		{
 			using (var md5 = new System.Security.Cryptography.MD5CryptoServiceProvider())
 			{
-				// ASCII encoding turns each non-ASCII character into a question mark, so different
-				// such strings can give the same hash; a null input throws.
-				var encoding = new ASCIIEncoding();
+				// A null input throws.
+				var encoding = new UTF8Encoding();
 				var bytes = encoding.GetBytes(input);
 				var hash = md5.ComputeHash(bytes);
 				return Convert.ToBase64String(hash);
@@ -46,7 +45,7 @@ namespace Aras.Server.Core
 		{
 			using (var md5 = new System.Security.Cryptography.MD5CryptoServiceProvider())
 			{
-				var encoding = new ASCIIEncoding();
+				var encoding = new UTF8Encoding();
 				var bytes = encoding.GetBytes(input);
 				var hash = md5.ComputeHash(bytes);
 				// MD5 gives 16 bytes, each written as two uppercase hex digits, so the result has
