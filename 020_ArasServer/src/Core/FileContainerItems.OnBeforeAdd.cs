@@ -51,7 +51,7 @@ namespace Aras.Server.Core
 			string aml = "<AML>\r\n";
 			foreach (var propertyName in propertiesToCheck)
 			{
-				aml += string.Format(System.Globalization.CultureInfo.InvariantCulture, "<Item type='File' action='get' id='{0}' />\r\n", CCO.XML.GetItemProperty(item, propertyName));
+				aml += string.Format(System.Globalization.CultureInfo.InvariantCulture, "<Item type='File' action='get' id='{0}' />\r\n", System.Security.SecurityElement.Escape(CCO.XML.GetItemProperty(item, propertyName)));
 			}
 
 			aml += "</AML>";
