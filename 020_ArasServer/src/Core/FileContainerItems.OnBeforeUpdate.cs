@@ -85,7 +85,7 @@ namespace Aras.Server.Core
 			string aml = "<AML>";
 			foreach (var propertyName in propertiesToCheck)
 			{
-				aml += string.Format(System.Globalization.CultureInfo.InvariantCulture, "<Item type='File' action='get' id='{0}' />", CCO.XML.GetItemProperty(item, propertyName));
+				aml += string.Format(System.Globalization.CultureInfo.InvariantCulture, "<Item type='File' action='get' id='{0}' />", System.Security.SecurityElement.Escape(CCO.XML.GetItemProperty(item, propertyName)));
 			}
 
 			aml += "</AML>";
