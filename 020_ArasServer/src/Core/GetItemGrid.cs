@@ -160,9 +160,9 @@ namespace Aras.Server.Core
             XmlDocument tmpDataDom = CreateXMLDocument();
             XmlDocument tmpRelatedDom = CreateXMLDocument();
 
-            inRequestDom.LoadXml("<Item type='" + relTypeName + "' action='get' related_expand='0' pagesize='" + Conversions.ToString(page_size) + "' page='" + Conversions.ToString(page_num) + "' select='" + select + "'>" +
+            inRequestDom.LoadXml("<Item type='" + relTypeName + "' action='get' related_expand='0' pagesize='" + Conversions.ToString(page_size) + "' page='" + Conversions.ToString(page_num) + "' select='" + CCO.XML.EscapeXmlAttribute(select) + "'>" +
                 "  <source_id>" +
-                "    <Item type='" + type + "' id='" + itemID + "' action='get' select='id' />" +
+                "    <Item type='" + CCO.XML.EscapeXmlAttribute(type) + "' id='" + CCO.XML.EscapeXmlAttribute(itemID) + "' action='get' select='id' />" +
                 "  </source_id>" +
             	"</Item>");
 
@@ -245,7 +245,7 @@ namespace Aras.Server.Core
                 select = select.Substring(0, select.Length - 1);
 
                 inRequestDom.LoadXml(
-                    "<Item type='" + relatedTypeName + "' action='get' source_id='" + itemID + "' relationship_type='" + relTypeTableName + "' select='" + select + "'  />");
+                    "<Item type='" + relatedTypeName + "' action='get' source_id='" + CCO.XML.EscapeXmlAttribute(itemID) + "' relationship_type='" + relTypeTableName + "' select='" + CCO.XML.EscapeXmlAttribute(select) + "'  />");
 
                 if (!String.IsNullOrEmpty(select))
                 {
@@ -487,7 +487,7 @@ namespace Aras.Server.Core
             XmlDocument resHolder1 = CreateXMLDocument();
             XmlDocument resHolder2 = CreateXMLDocument();
 
-            inDom1.LoadXml("<Item type='" + type + "' id='" + itemID + "' action='get' relas_only='1'>" +
+            inDom1.LoadXml("<Item type='" + CCO.XML.EscapeXmlAttribute(type) + "' id='" + CCO.XML.EscapeXmlAttribute(itemID) + "' action='get' relas_only='1'>" +
                 "  <Relationships>" +
                 "    <Item type='" + relTypeName + "' related_expand='0' " +
                 "        pagesize='" + Conversions.ToString(psize) + "' page='" + Conversions.ToString(page) + "' />" +
@@ -510,7 +510,7 @@ namespace Aras.Server.Core
             I18NSessionContext i18nContext = innovator.getI18NSessionContext();
             if (isRelated && relationships.Count > 0)
             {
-                inDom1.LoadXml("<Item type='" + relatedTypeName + "' action='get' source_id='" + itemID + "' relationship_type='" + relTypeTableName + "' />");
+                inDom1.LoadXml("<Item type='" + relatedTypeName + "' action='get' source_id='" + CCO.XML.EscapeXmlAttribute(itemID) + "' relationship_type='" + relTypeTableName + "' />");
                 resHolder2.LoadXml("<Empty />");
                 GetItemInternal(inDom1, resHolder2);
                 foreach (XmlElement nodeRelationship_loopVariable in relationships)
@@ -1200,7 +1200,7 @@ namespace Aras.Server.Core
 		    string relTypeID = relType.Relationship_id;
 		    string relatedTypeId = relType.Related_id;
 		    string relatedInstanceData = relType.Related_instance_data;
-		    string relatedItemtypeName = relType.Parent_itemtype_name;
+		    string relatedItemtypeName = relType.Related_itemtype_name;
 		    string IS_DEPENDENT = "false";
 
             if (!string.IsNullOrEmpty(relatedTypeId))
