@@ -147,9 +147,8 @@ namespace Aras.Server.Core
             }
 
             
-            // CanGetCheckClause stays empty when permissions are ignored, so this block then adds
-            // no permission condition.
-            if (queryDataInfo.CanGetCheckClause.Count > 0)
+            // When permissions are ignored this block adds no permission condition.
+            if (!ignorePermissions && queryDataInfo.CanGetCheckClause.Count > 0)
             {
                 if (queryDataInfo.WhereConditions.Count > 0)
                     queryDataInfo.FromTables.Append(" AND ");
@@ -302,12 +301,11 @@ namespace Aras.Server.Core
                 else if (Operators.CompareString(queryType, "Effective", false) == 0)
                     columnNm = "effective_date";
 
-                // "Released" without queryDate keeps DateTime's default value; "Effective" without
-                // a date uses the current UTC time.
+                // "Released" and "Effective" without a queryDate use the current UTC time.
                 var queryDateAsDt = new DateTime();
                 if (!String.IsNullOrEmpty(queryDate))
                     queryDateAsDt = utilities.ParseDate(itemType, item, itemId, columnNm, queryDate);
-                else if (string.Equals(queryType, "Effective", StringComparison.Ordinal))
+                else
                     queryDateAsDt = DateTime.UtcNow;
 
                 string queryDateParamName = innovatorDatabase.GetUniqueParameterName(tableName, columnNm, dbParams);
@@ -582,8 +580,7 @@ namespace Aras.Server.Core
             // item type of the relationship type named in the request is used.
             if (relatedType.Length > 0)
             {
-                // Type and id are spliced into markup, so a quote in either breaks LoadXml.
-                getItemDom.LoadXml("<Item type='" + relatedType + "' action='get' id='" + relatedId + "'></Item>");
+                getItemDom.LoadXml("<Item type='" + CCO.XML.EscapeXmlAttribute(relatedType) + "' action='get' id='" + CCO.XML.EscapeXmlAttribute(relatedId) + "'></Item>");
                 CCO.GetItem.GetItemInternal(getItemDom, responseDom);
             }
             else
@@ -611,7 +608,7 @@ namespace Aras.Server.Core
 
                 if (relTypeIdOrName.Length > 0)
                 {
-                    getItemDom.LoadXml("<Item type='" + relTypeIdOrName + "' action='get' id='" + relatedId + "'></Item>");
+                    getItemDom.LoadXml("<Item type='" + relTypeIdOrName + "' action='get' id='" + CCO.XML.EscapeXmlAttribute(relatedId) + "'></Item>");
                     CCO.GetItem.GetItemInternal(getItemDom, responseDom);
                 }
             }
@@ -1259,6 +1256,8 @@ namespace Aras.Server.Core
                 if (propItemType.Implementation_type == ImplementationType.Polymorphic)
                 {
                     var itemTypeIds = GetDistinctItemTypeIdsForPolymorphic(propItemType, sourceIds);
+                    if (itemTypeIds.Length == 0)
+                        continue;
 
                     if (itemTypeIds.Count() > 1)
                     {
@@ -1270,14 +1269,14 @@ namespace Aras.Server.Core
 
                             mustDoDeepExpand = false;
                             var childRelIdResult = relatedIdsDoc.SelectNodes("/*[local-name()='Envelope' and (namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]/*[local-name()='Body' and (namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]/Result/Item");
-                            foreach (XmlNode thisNode in childRelIdResult)
+                            foreach (XmlNode thisNode in childRelIdResult.Cast<XmlNode>().ToList())
                                 relIdsElem.AppendChild(thisNode);
                         }
                     }
                     else
                     {
                         // GetDistinctItemTypeIdsForPolymorphic returns an empty array when no id
-                        // exists, so indexing [0] throws there.
+                        // exists; that case is skipped above, so [0] is present here.
                         polyChildItemTypeInfo = CCO.Cache.GetItemTypeFromCache(CriteriaType.Id, itemTypeIds[0]);
                         relIdNdToExpand.SetAttribute("type", polyChildItemTypeInfo.Name);
                     }
