@@ -696,7 +696,7 @@ WHERE  " + itemCriteria.SqlClause;
 			XML.SetItemProperty(newHistoryItemElem, "sort_order", "0");
 			//ensure that history items from one request will have history items with various values in created_on_tick
 			var newTime = DateTime.UtcNow.Ticks;
-			if (_lastHistoryCreatedOnTick == newTime)
+			if (_lastHistoryCreatedOnTick >= newTime)
 			{
 				_lastHistoryCreatedOnTick++;
 			}
