@@ -22,14 +22,14 @@ namespace Aras.Server.Core
         protected int InnCurrentTable;
 
 		/// <summary>
-		/// This resets both the table index and the row index to i. NextRecordset therefore starts
-		/// the next table at row i, not row 0. It throws if table i does not exist, including for
+		/// This sets the table index to i and resets the row index to 0. NextRecordset therefore starts
+		/// the next table at row 0. It throws if table i does not exist, including for
 		/// an empty DataSet at construction.
 		/// </summary>
 		private void InitVariables(int i)
 		{
             InnCurrentTable = i;
-			this.InnCurrentRow = i;
+			this.InnCurrentRow = 0;
 			this.InnCurrentDataRow = null;
 			this.InnDataTable = this.InnDataSet.Tables[this.InnCurrentTable];
 			this.InnDataRowCollection = this.InnDataTable.Rows;
