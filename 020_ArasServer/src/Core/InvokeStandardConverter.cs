@@ -104,7 +104,7 @@ namespace Aras.Server.Core
 		
 		/// <summary>
 		/// Reports the result back whether the conversion succeeded or failed. After a failure has
-		/// been reported, the exception is rethrown.
+		/// been reported, the exception is passed to the unhandled error handler.
 		/// </summary>
 		private void ConvertCallback(IAsyncResult ar)
 		{
@@ -120,7 +120,7 @@ namespace Aras.Server.Core
 			catch (Exception ex)
 			{
 				HandleConversionResult(asyncState, new ConversionResult(ex));
-				throw;
+				UnhandledErrorHandler.HandleException(ex);
 			}
 		}
 		
@@ -143,9 +143,9 @@ namespace Aras.Server.Core
 				var conversionTask = new ConversionTask{Item = tempItem};
 				var onConvertCompleted = new OnConvertCompleteHandler(conversionTask.OnConvertCompleted);
 
-				// The completion handler runs asynchronously. Its exceptions reach
+				// The completion handler is waited for before the logout below. Its exceptions reach
 				// ConvertCompletedCallback through EndInvoke.
-				onConvertCompleted.BeginInvoke(result, ConvertCompletedCallback, onConvertCompleted);
+				ConvertCompletedCallback(onConvertCompleted.BeginInvoke(result, null, onConvertCompleted));
 			}
 			finally
 			{
