@@ -70,7 +70,7 @@ namespace Aras.Server.Core {
       while (!resBefore_rs.Eof) {
         string mIT = Conversions.ToString(resBefore_rs["name"]);
         string mPN = Conversions.ToString(resBefore_rs["name2"]);
-        req_it_info = CCO.Cache.GetItemTypeFromCache(CriteriaType.Id, mIT);
+        req_it_info = CCO.Cache.GetItemTypeFromCache(CriteriaType.Name, mIT);
         string mtableName = InnDatabase.GetTableName(req_it_info.Instance_data);
         cmd_clw = "\r\nSELECT [ID] \r\nFROM   " + mtableName + "\r\nWHERE  " + mPN + " = @id";
         parameterCollection[0].Value = id;
