@@ -743,9 +743,9 @@ WHERE  [SOURCE_ID] = @lc_map_id
 				List<string> idList = idList2LifeCycleStateId[newLifeCycleState];
 
 				SetItemState(itemTypeDef, idList, null, newLifeCycleState, new SetItemStateInstructions());
-				// This inner loop runs over every item for each state group, so with several
-				// groups an item gets several history entries.
-				foreach (string id in idList2Info.Keys)
+				// This inner loop runs over the items of this state group only, so each item
+				// gets one history entry.
+				foreach (string id in idList)
 				{
 					ResetDefaultLifecycleInfo info = idList2Info[id];
 
