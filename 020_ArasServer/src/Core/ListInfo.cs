@@ -130,9 +130,9 @@ namespace Aras.Server.Core
 			result._MVList = new MVListInfo(result);
 
 			Params.Clear();
-			// The child queries bind criteria again as an item id. For a Name lookup that is the
-			// list name, not its id.
-			Params.Add("@id", InnovatorDataType.item_, criteria);
+			// The child queries bind the list id read from the row above, for both Id and Name
+			// lookups.
+			Params.Add("@id", InnovatorDataType.item_, result._id);
 			// The label falls back to the default-language column when the localized column is
 			// null.
 			string labelColumn = string.Format(CultureInfo.InvariantCulture, "{0}({1}, {2})",
@@ -285,7 +285,7 @@ namespace Aras.Server.Core
 					XmlElement rel = result[i];
 					bool found = false;
 					//remove not asked properties - items may be passed from cache
-					foreach (XmlNode child in rel.SelectNodes("*"))
+					foreach (XmlNode child in rel.SelectNodes("*").Cast<XmlNode>().ToList())
 					{
 						found = false;
 						for (j = 0; j <= askedProps.Length - 1; j++)
