@@ -751,7 +751,7 @@ namespace Aras.Server.Core
 					return false;
 				}
 
-				relatedItemType = cache.GetRelTypeInfoFromCache(CriteriaForRelationshipType.Name, itemType.Id);
+				relatedItemType = cache.GetRelTypeInfoFromCache(CriteriaForRelationshipType.Name, itemType.Name);
 				relatedItemTypeName = relatedItemType.Parent_itemtype_name;
 
 				// A relationship type with no parent item type name is treated as locked.
@@ -776,8 +776,8 @@ namespace Aras.Server.Core
 				while (!dataSet.Eof)
 				{
 					// The value passed as relatedSourceTypeName is the relationship item type's
-					// id. AnySourceIsLocked looks it up by name.
-					relatedSourceTypeName = Conversions.ToString(dataSet["id"]);
+					// name. AnySourceIsLocked looks it up by name.
+					relatedSourceTypeName = Conversions.ToString(dataSet["source_type"]);
 					relatedInstanceTableName = Conversions.ToString(dataSet["instance_data"]);
 
 					if (this.AnySourceIsLocked(innovatorDatabase, cache, variables, errorLookup, relatedSourceTypeName, relatedInstanceTableName, itemId))
@@ -868,9 +868,10 @@ namespace Aras.Server.Core
 				}
 
 				relTypeInfo = cache.GetRelTypeInfoFromCache(CriteriaForRelationshipType.RelationshipType, itemType.Name);
-				// The next pass checks the relationship type record itself, which is an item of
+				itemResult = DB.GetItemInfoFromDatabase(InnDatabase, CCO.ErrorLookup, itemType, new string[] { "source_id" }, new ItemCriteria(CCO.ErrorLookup, "id", new string[] { itemId }));
+				// The next pass checks the relationship's source item, which is an item of
 				// the source type. The loop stops when Source_id is empty.
-				itemId = relTypeInfo.Id;
+				itemId = Conversions.ToString(itemResult["source_id", ""]);
 				itemTypeId = relTypeInfo.Source_id;
 			} while (!String.IsNullOrEmpty(itemTypeId));
 
