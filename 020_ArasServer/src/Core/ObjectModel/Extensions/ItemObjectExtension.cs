@@ -16,8 +16,13 @@ namespace Aras.Server.Core.ObjectModel.Extensions
             String propertyName = null;
             Expression bodyExpression = expression.Body;
 
-            // Only a bare member access is accepted; a call, cast or constant body has no single
-            // member name to use.
+            // Only a member access is accepted, after unwrapping the boxing conversion added for
+            // value-typed properties; a call or constant body has no single member name to use.
+            if (bodyExpression.NodeType == ExpressionType.Convert)
+            {
+                bodyExpression = ((UnaryExpression)bodyExpression).Operand;
+            }
+
             if (bodyExpression.NodeType != ExpressionType.MemberAccess)
             {
                 throw new InvalidExpressionException();
