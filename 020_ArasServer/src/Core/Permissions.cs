@@ -647,6 +647,7 @@ WHERE  id = @id ";
 
                     permisionsFromTableQry = qry + "WHERE ";
                     selectNum = 0;
+                    continue;
                 }
                 else
                 {
@@ -772,7 +773,7 @@ WHERE  id = @id ";
                 }
                 else
                 {
-                    string sValue = varInfo.Name;
+                    string sValue = varInfo.Value;
                     if (Operators.CompareString(sValue, "on", false) == 0)
                     {
                         CCO.SessionII["relationshipLevelAccessControl"] = "on";
@@ -1354,6 +1355,11 @@ SET    modified_by_id = @modified_by_id,
                     queryList.Add(" SELECT [ID], \r\n        [SOURCE_ID], \r\n        " + paramName + " AS relship_idx \r\n" +
                                    " FROM " + connection.GetTableName(relDef.Instance_data));
                 }
+            }
+
+            if (queryList.Count == 0)
+            {
+                return;
             }
 
             string qry = "SELECT a.id, \r\n       a.relship_idx \r\nFROM   (" + string.Join(" UNION ALL ", queryList.ToArray()) + ") AS A ";
