@@ -115,7 +115,8 @@ namespace Aras.Server.Core
         public override void EmitResponse(object context)
         {
             CallContext CCO = this.InitContext(context);
-            XmlDocumentToResponse(this.Response, CCO.Response);
+            if (CCO.Response.StatusCode != 304)
+                XmlDocumentToResponse(this.Response, CCO.Response);
         }
 
         protected override CallContext InitContext(object context)
@@ -143,7 +144,7 @@ namespace Aras.Server.Core
                 return newContext;
             }
 
-            // A matching ETag sends 304, but the body is still written by EmitResponse.
+            // A matching ETag sends 304, and EmitResponse then writes no body.
             newContext.Response.StatusCode = 304;
             return newContext;
         }
