@@ -14,12 +14,12 @@ namespace Aras.Server.Core
     private CallContext CCO;
 
     /// <summary>
-    /// Reusable means one instance can serve several requests, and CCO is overwritten by each call
+    /// Not reusable, so each instance serves one request and CCO is set only by that request's call
     /// to ProcessRequest.
     /// </summary>
     public bool IsReusable
     {
-      get { return true; }
+      get { return false; }
     }
 
     public void Dispose()
