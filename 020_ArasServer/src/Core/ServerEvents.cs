@@ -152,9 +152,13 @@ namespace Aras.Server.Core
                         XmlDocument getDom = XML.CreateNewXMLDocument();
                         XmlElement nodeElm = node as XmlElement;
 
-                        // Type and id are concatenated into the AML unescaped, so a quote in
-                        // either breaks the query.
-                        getDom.LoadXml("<Item type='" + nodeElm.GetAttribute("type") + "' id='" + nodeElm.GetAttribute("id") + "' action='get' />");
+                        // Type and id are set as attribute values, so they are escaped by the DOM
+                        // and cannot change the structure of the query.
+                        XmlElement getItemElm = getDom.CreateElement("Item");
+                        getItemElm.SetAttribute("type", nodeElm.GetAttribute("type"));
+                        getItemElm.SetAttribute("id", nodeElm.GetAttribute("id"));
+                        getItemElm.SetAttribute("action", "get");
+                        getDom.AppendChild(getItemElm);
 
                         bool grantFileAdmins = false;
                         Identity fileAdminIdentity = null;
