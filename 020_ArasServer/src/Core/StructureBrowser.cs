@@ -489,9 +489,9 @@ namespace Aras.Server.Core
 				return new string[] { itemTypeId };
 			}
 
-			// Entries in this array are overwritten with null below, on the array that
-			// Morphae_related_ids returns.
-			string[] morphaeIDs = itemType.Morphae_related_ids;
+			// Entries are overwritten with null below, on a copy, so the cached item type keeps
+			// its member list.
+			string[] morphaeIDs = (string[])itemType.Morphae_related_ids.Clone();
 
 			string[] polyItemTypes = null;
 			if (!polyItemSourcesToSelect.TryGetValue(itemType.Name, out polyItemTypes))
@@ -502,9 +502,9 @@ namespace Aras.Server.Core
 			for (int i = 0; i <= morphaeIDs.Length - 1; i++)
 			{
 				itemType = CCO.Cache.GetItemTypeFromCache(CriteriaType.ByID, morphaeIDs[i]);
-				// Member types listed in polyItemSourcesToSelect are removed from the result, not
-				// kept.
-				if (Array.IndexOf(polyItemTypes, itemType.Name) != -1)
+				// Member types listed in polyItemSourcesToSelect are kept in the result, all
+				// others are removed.
+				if (Array.IndexOf(polyItemTypes, itemType.Name) == -1)
 				{
 					morphaeIDs[i] = null;
 				}
