@@ -171,7 +171,7 @@ namespace Aras.Server.Core
                 + "    <id condition='in'>{1}</id>"
                 + "    <managed_by_id condition='in'>{2}</managed_by_id>"
                 + "  </OR>"
-                + "  <proj_num condition='in'>'" + string.Join("','", projectNumbers) + "'</proj_num>"
+                + "  <proj_num condition='in'>'" + string.Join("','", Array.ConvertAll(projectNumbers, p => (p ?? "").Replace("'", "''").EscapeXml())) + "'</proj_num>"
                 + "</Item>", stateList,
                 "(SELECT SOURCE_ID FROM " + connection.GetTableName("activity2_assignment") + " WHERE related_id IN ("
                 + identitiesList + ") AND STATE != 'Complete')", identitiesList);
@@ -183,9 +183,13 @@ namespace Aras.Server.Core
                 + "/*[local-name()='Body' and "
                 + "(namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]"
                 + "/Result/Item[@type='Activity2']");
-            if (XML.HasNonZeroFault(innovatorResultDomSecurity) || act2Nodes.Count == 0)
+            if (XML.HasNonZeroFault(innovatorResultDomSecurity))
             {
                 XML.SetErrorMessage(responseDom, FaultCodes.Aras_GeneralServerFault, "No items of type Activity2 found");
+                return "";
+            }
+            if (act2Nodes.Count == 0)
+            {
                 return "";
             }
 
@@ -322,7 +326,7 @@ namespace Aras.Server.Core
             }
             action_Search = action_Search.apply();
 
-            if (action_Search.isError() && action_Search.isEmpty())
+            if (action_Search.isError() && !action_Search.isEmpty())
             {
                 XML.SetErrorMessage(responseDom, FaultCodes.Aras_GeneralServerFault, action_Search.getErrorString());
                 return "";
@@ -342,6 +346,7 @@ namespace Aras.Server.Core
                 Item item = action_Search.getItemByIndex(i);
                 source_type = "";
                 source_id = "";
+                part_number = "";
 
                 if (item.getProperty("milestone_actual_date") == null)
                 {
@@ -476,7 +481,7 @@ namespace Aras.Server.Core
                         IdentityInfo ownerIdentity = cache.GetIdentityInfoFromCache(CriteriaType.Id, item.getProperty("owned_by_id"));
                         responseStr.Append("<td><![CDATA[" + Convert.ToString(ownerIdentity == null ? "" : ownerIdentity.KeyedName) + "]]></td>");
                         
-                        responseStr.Append("<userdata key=\"actionSourceName\"   value=\"" + keyed_name + "\" />");
+                        responseStr.Append("<userdata key=\"actionSourceName\"   value=\"" + keyed_name.EscapeXml() + "\" />");
                         responseStr.Append("<userdata key=\"actionSourceType\"   value=\"" + source_type + "\" />");
                         responseStr.Append("<userdata key=\"actionSourceID\"     value=\"" + source_id + "\" />");
                         responseStr.Append("<userdata key=\"assignmentType\"     value=\"action\" />");
