@@ -782,9 +782,10 @@ namespace Aras.Server.Core
                 // source that got no net new default permission is skipped.
                 if (checkValue > 0)
                 {
-                    // The key holds "sourceId:ItemTypeName", and it is passed whole as the @id
-                    // parameter.
-                    string id = sourceIdAndIsDefault.Key;
+                    // The key holds "sourceId:ItemTypeName", and only the source id part is passed
+                    // as the @id parameter.
+                    string id = sourceIdAndIsDefault.Key.Substring(
+                        0, sourceIdAndIsDefault.Key.IndexOf(':'));
                     string sql = "SELECT COUNT(*) \r\n"
                         + "FROM   " + innDatabase.GetTableName("ALLOWED_PERMISSION")
                         + "\r\n"
