@@ -94,7 +94,7 @@ namespace Aras.Server.Core
 			}
 			else
 			{
-				qry.LoadXml("<Item type='Variable' > <name>" + val + "</name></Item>");
+				qry.LoadXml("<Item type='Variable' > <name>" + ExtensionMethods.EscapeXml(val) + "</name></Item>");
 				getItem.GetItemInternal(qry, res);
 				node = null;
 				if (XML.HasAnyFault(res) == false)
