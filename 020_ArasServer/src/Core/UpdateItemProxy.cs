@@ -131,6 +131,7 @@ namespace Aras.Server.Core {
 
                 bool isReleased = info.set_is_released;
                 bool changePermission = false;
+                permissionIdModified = false;
                 string futherNewPermId = null;
                 var headRelationshipsPermUpdates = new Dictionary<string, string>();
                 bool classificationChanged = false;
@@ -300,7 +301,7 @@ namespace Aras.Server.Core {
                     var PropertNameIsCorrect = true;
 
                     //if this element has is_null="0" as well as empty string element then this element is wrong
-                    if (item.SelectSingleNode(xpath + "[@is_null='0' and string(propXPath)='']") != null) {
+                    if (item.SelectSingleNode(xpath + "[@is_null='0' and string(.)='']") != null) {
                         PropertNameIsCorrect = false;
                     }
                     if (PropertNameIsCorrect) {
