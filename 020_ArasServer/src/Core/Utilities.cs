@@ -1301,7 +1301,7 @@ namespace Aras.Server.Core
         {
             try
             {
-                using (FileStream stream = new FileStream(fileName, FileMode.OpenOrCreate, FileAccess.Write))
+                using (FileStream stream = new FileStream(fileName, FileMode.Create, FileAccess.Write))
                 {
                     BinaryWriter writer = new BinaryWriter(stream);
                     //Write the data
