@@ -637,6 +637,10 @@ namespace Aras.Server.Core
         Cache cache = callContext.Cache;
         //this is the ordered childless chain of parents starting with parent itself.
         List<ItemTypeInfo> parentsChain = GetParentTypesChain(cache, itemType);
+        if (parentsChain == null)
+        {
+          return result;
+        }
         // The last chain entry is the topmost non-relationship parent; its lifecycle decides which
         // states count as released.
         ItemTypeInfo superNearestItemTypeParent = parentsChain[parentsChain.Count - 1];
