@@ -174,7 +174,7 @@ namespace Aras.Server.Core
 
 			InnovatorDataSet ds = InnDatabase.ExecuteSelectCommand(sqlQuery, parms);
 
-			if (!ds.Eof)
+			for (; !ds.Eof; ds.MoveNext())
 				if (Aras.VisualBasic.CompilerServices.Conversions.ToLong(ds[2]) < 1 || Aras.VisualBasic.CompilerServices.Conversions.ToLong(ds[3]) < 1)
 				{
 					XmlDocument responseDom = XML.CreateNewXMLDocument();
@@ -2326,7 +2326,8 @@ ORDER  BY [SORT_ORDER]";
                 string itemIceId = Aras.VisualBasic.CompilerServices.Conversions.ToString(rs["itemid"]);
                 if (itemIdList.Contains(itemIceId))
                 {
-                    var activityNode = activityNodesMap[actid];
+                    XmlNode activityNode;
+                    activityNodesMap.TryGetValue(actid, out activityNode);
                     if (activityNode != null)
                     {
                         XmlElement newNode = (XmlElement)newDoc.AppendChild(newDoc.OwnerDocument.ImportNode(activityNode, true));
@@ -3377,7 +3378,7 @@ ORDER  BY x,
 			mainReq.AppendChild(mainReq.ImportNode(mainItem, true));
 			CCO.ApplyItem.ApplyItemInternal(mainReq, responseDom);
 			if (XML.HasNonZeroFault(responseDom))
-				return;
+				throw new InnovatorServerException(responseDom);
 
 			if (string.Equals(isDefaultWfCase, "1", StringComparison.Ordinal))
 			{
