@@ -298,7 +298,7 @@ namespace Aras.Server.Replication {
 				, txn.getProperty("replication_status")
 				, txn.getProperty("start_time")
 				, txn.getProperty("end_time")
-				, txn.getProperty("error_msg", "")
+				, global::System.Security.SecurityElement.Escape(txn.getProperty("error_msg", ""))
                 , txn.getPropertyItem("replication_rule").getID()
                 , txn.getProperty("execution_attempt")
 			);
