@@ -29,8 +29,8 @@ namespace Aras.Server.Replication
 
     public static void QueueProcessingMain(Object httpContext)
     {
-      // The request context is kept in a static and reused by every worker thread, which later
-      // copies cookies from it.
+      // The request context is kept in a static. The worker threads copy the cookies taken from
+      // it when they are started.
       cntx = (HttpContext)httpContext;
       Uri url = cntx.Request.Url;
 
@@ -52,6 +52,7 @@ namespace Aras.Server.Replication
           return;
         }
 
+        startupCookies = Aras.Utils.HttpUtilities.GetCookieCollectionFromRequest(cntx.Request, true);
         string physicalPath = cntx.Server.MapPath(".");
         if (!physicalPath.EndsWith(Path.DirectorySeparatorChar.ToString(), StringComparison.OrdinalIgnoreCase))
         {
@@ -202,6 +203,8 @@ namespace Aras.Server.Replication
 
     private static readonly object LockObj = new object();
 
+    private static CookieCollection startupCookies;
+
     /// <summary>
     /// Each call uses a fresh cookie container seeded with the startup request's cookies, and logs
     /// off after the queue request.
@@ -211,7 +214,7 @@ namespace Aras.Server.Replication
       // Get new cookie container
       ICookieContainerProvider ccProvider = CookieContainerProviderFactory.GetPerInstanceCookieContainerProvider();
       ccProvider.CookieContainer.Add(
-          Aras.Utils.HttpUtilities.GetCookieCollectionFromRequest(cntx.Request, true)
+          startupCookies
           );
 
       // Build AML
@@ -382,7 +385,7 @@ namespace Aras.Server.Replication
     {
       // Each database has its own log file under RootPath\temp. Errors without a node go to
       // "error.replication..log".
-      string logName = (data.Rnode != null) ? data.Rnode.Attributes["db"].Value + ".log" : ".log";
+      string logName = (data.Rnode != null) ? ((XmlElement)data.Rnode).GetAttribute("db") + ".log" : ".log";
       var filename = String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0}temp{1}error.replication.{2}", data.RootPath, Path.DirectorySeparatorChar, logName);
       DateTime dt = DateTime.Now;
       var error = String.Format(System.Globalization.CultureInfo.InvariantCulture, "[{0} {1}] : {2}", dt.ToShortDateString(), dt.ToShortTimeString(), err);
