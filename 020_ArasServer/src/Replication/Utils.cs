@@ -145,10 +145,10 @@ namespace Aras.Server.Replication
 
             //By default vault processing sums the current and original execution attempts, but we need only original execution attempt 
             //so we provide it as it was fetched when transaction was queued.
-            string execAttemptStr = aTxn.getProperty("locked_by_id");
+            string execAttemptStr = aTxn.getProperty("execution_attempt");
             if ((!(string.IsNullOrEmpty(execAttemptStr))))
             {
-                txn.setProperty("locked_by_id", execAttemptStr);
+                txn.setProperty("execution_attempt", execAttemptStr);
             }
 
             if ((!String.IsNullOrEmpty(startTime)))
