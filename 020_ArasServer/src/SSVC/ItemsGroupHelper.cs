@@ -34,9 +34,9 @@ namespace Aras.Server.SSVC
                 foreach (XmlNode itemsFeed in itemsFeeds)
                 {
                     var itemConfigId = callContext.XML.GetItemProperty(itemsFeed, "item_config_id");
-                    // The path starts with "//", so it searches the whole document, not just this
-                    // definition.
-                    var feedsNodes = itemsFeed.SelectNodes(@"//Item/Relationships/Item[@type='Feed']");
+                    // The path is relative, so it searches only this definition, not the whole
+                    // document.
+                    var feedsNodes = itemsFeed.SelectNodes(@"Relationships/Item[@type='Feed']");
                     var singleItem = aggrItems.FirstOrDefault(x => x.ConfigId == itemConfigId);
                     itemsGroups.Add
                         (new AggregationItemsGroup
