@@ -298,10 +298,9 @@ namespace Aras.Server.SSVC
 								{
 									aggData.InitialItemIds.Add(initialItemId);
 									aggData.FeedList.Add(feedItem);
-									// The new entry shares the feed's selector collection, so
-									// later additions to this item also show up in other items
-									// that got the same collection.
-									aggData.FileSelectors = groupFileSelContainer;
+									// The new entry gets its own copy of the feed's selector
+									// collection, so later additions to this item stay with it.
+									aggData.FileSelectors = new Collection<FileselectorItem>(groupFileSelContainer.ToList());
 									aggrDataDict.Add(itemId, aggData);
 								}
 								// The last returned node for an id is kept, so the output shows
@@ -325,7 +324,8 @@ namespace Aras.Server.SSVC
 		{
 			//at first we take selection depth for item itself. if there is a requirement for some fs or item selection depth - we can take it from item type
 			string itemQuery = "\t<Item type='DiscussionDefinition' select='id,file_selection_depth,item_selection_depth,item_config_id' action='get' {0}>\t\t<item_config_id>{1}</item_config_id>\t\t{2}\t</Item>";
-			ProcessSelectionDepthRequest(itemQuery, "", CallContext.XML.GetItemProperty(node, "id"), "", ref fileSelDepth, ref itemSelDepth);
+			string nodeConfigId = CallContext.XML.GetItemProperty(node, "config_id");
+			ProcessSelectionDepthRequest(itemQuery, "", string.IsNullOrEmpty(nodeConfigId) ? CallContext.XML.GetItemProperty(node, "id") : nodeConfigId, "", ref fileSelDepth, ref itemSelDepth);
 
 			//if some of values is not defined in item we search it in it's item type.
 			if (!fileSelDepth.HasValue ||! itemSelDepth.HasValue)
@@ -1244,9 +1244,11 @@ namespace Aras.Server.SSVC
                                         {
                                             throw new ArgumentException(string.Format(CultureInfo.InvariantCulture, CallContext.ErrorLookup.Lookup("SSVC_FileSelectedMoreThanOnce"), CallContext.XML.GetItemProperty(markupItem, "keyed_name"), allFileSelectors[id].MarkupHolderKeyedName, allFileSelectors[id].Reference, itemHolder.MarkupHolderKeyedName, itemHolder.Reference));
                                         }
-                                        // Generations are compared as ordinal strings, so "10"
-                                        // sorts before "9".
-                                        if (string.Compare(allFileSelectors[id].MarkupHolderVersion, itemHolder.MarkupHolderVersion, StringComparison.Ordinal) < 0)
+                                        // Generations are compared as numbers, so the highest
+                                        // generation is kept.
+                                        int.TryParse(allFileSelectors[id].MarkupHolderVersion, NumberStyles.Integer, CultureInfo.InvariantCulture, out int keptGeneration);
+                                        int.TryParse(itemHolder.MarkupHolderVersion, NumberStyles.Integer, CultureInfo.InvariantCulture, out int newGeneration);
+                                        if (keptGeneration < newGeneration)
                                         {
                                             allFileSelectors[id] = itemHolder;
                                         }
