@@ -310,10 +310,12 @@ namespace Aras.Client.Controls {
         }
 
         for (int step = 0; step < ContextMenu.MenuItems.Count; step++) {
-          IMenuElement me = (IMenuElement)ContextMenu.MenuItems[step];
-          // Every subitem must implement IMenuElement with a non-null id. A plain
-          // ToolStripSeparator, as added by AddSeparatorItem, fails the cast with
-          // InvalidCastException.
+          IMenuElement me = ContextMenu.MenuItems[step] as IMenuElement;
+          // Every IMenuElement subitem must have a non-null id. Subitems that do not implement
+          // IMenuElement, such as a plain ToolStripSeparator added by AddSeparatorItem, are skipped.
+          if (me == null) {
+            continue;
+          }
           if (me.GetId().Equals(id)) {
             return MenuItemHelper.ConvertToBaseComIncoming(me);
           }
@@ -338,7 +340,10 @@ namespace Aras.Client.Controls {
         }
 
         for (int step = 0; step < ContextMenu.MenuItems.Count; step++) {
-          IMenuElement me = (IMenuElement)ContextMenu.MenuItems[step];
+          IMenuElement me = ContextMenu.MenuItems[step] as IMenuElement;
+          if (me == null) {
+            continue;
+          }
           // This comparison is case-sensitive and ordinal. A subitem whose label is null throws
           // NullReferenceException instead of being skipped.
           if (me.GetItemName().Equals(name)) {
