@@ -118,9 +118,9 @@ using Aras.Diagnostics;
     /// <returns>items count</returns>
     public int GetItemsCount() {
       try {
-        // This counts Controls, not Items, so it can differ from the number of ToolStrip items
+        // This counts Items, the ToolStrip items
         // shown on the bar.
-        return this.Controls.Count; 
+        return this.Items.Count; 
       } catch (Exception exception) {
  	      UnhandledErrorHandler.HandleException(exception);
         throw;
@@ -187,9 +187,9 @@ using Aras.Diagnostics;
     /// <returns>submenu</returns>
     public IMenuElementBaseComIncoming GetItemAt(int num) {
       try {
-        // num must be a valid index into Controls, or the indexer throws. The element must also
+        // num must be a valid index into Items, or the indexer throws. The element must also
         // implement IMenuElement, or the cast throws InvalidCastException.
-        return MenuItemHelper.ConvertToBaseComIncoming((IMenuElement)this.Controls[num]); 
+        return MenuItemHelper.ConvertToBaseComIncoming((IMenuElement)this.Items[num]); 
       } catch (Exception exception) {
  	      UnhandledErrorHandler.HandleException(exception);
         throw;
@@ -203,12 +203,12 @@ using Aras.Diagnostics;
     /// <returns>item object or null if not found</returns>
     public IMenuElementBaseComIncoming FindItem(string id) {
       try {
-        // This is a linear scan in Controls order, and the first match wins. A null id on an
+        // This is a linear scan in Items order, and the first match wins. A null id on an
         // element is skipped rather than compared.
-        for (int step = 0; step < this.Controls.Count; step++) {
-          string versionStr = ((IMenuElement)this.Controls[step]).GetId();
+        for (int step = 0; step < this.Items.Count; step++) {
+          string versionStr = ((IMenuElement)this.Items[step]).GetId();
           if (versionStr != null && versionStr.Equals(id)) {
-            return MenuItemHelper.ConvertToBaseComIncoming((IMenuElement)this.Controls[step]);
+            return MenuItemHelper.ConvertToBaseComIncoming((IMenuElement)this.Items[step]);
           }
         }
         return null; 
@@ -228,10 +228,10 @@ using Aras.Diagnostics;
         // A child that refuses GetItemName with MenuException ends the whole search, and the
         // method returns null rather than failing.
         try {
-          for (int step = 0; step < this.Controls.Count; step++) {
-            string versionStr = ((IMenuElement)this.Controls[step]).GetItemName();
+          for (int step = 0; step < this.Items.Count; step++) {
+            string versionStr = ((IMenuElement)this.Items[step]).GetItemName();
             if (versionStr != null && versionStr.Equals(name)) {
-              return MenuItemHelper.ConvertToBaseComIncoming((IMenuElement)this.Controls[step]);
+              return MenuItemHelper.ConvertToBaseComIncoming((IMenuElement)this.Items[step]);
             }
           }
         }
@@ -321,12 +321,11 @@ using Aras.Diagnostics;
     /// <param name="id">item unique id</param>
     public virtual void DeleteItem(string id) {
       try {
-        Control[] items = new Control[this.Controls.Count];
-        this.Controls.CopyTo(items, 0);
-        IMenuElement[] items2 = (IMenuElement[])items;
-        for (int i = 0; i < items2.Length; i++) {
-          if (items2[i].GetId().Equals(id)) {
-            this.Controls.RemoveAt(i);
+        ToolStripItem[] items = new ToolStripItem[this.Items.Count];
+        this.Items.CopyTo(items, 0);
+        for (int i = 0; i < items.Length; i++) {
+          if (((IMenuElement)items[i]).GetId().Equals(id)) {
+            this.Items.Remove(items[i]);
           }
         }
       } catch (Exception exception) {
@@ -341,8 +340,8 @@ using Aras.Diagnostics;
     /// <param name="pos">item position to delete from</param>
     public virtual void DeleteItemAt(int pos) {
       try {
-        // pos must be within Controls, or RemoveAt throws ArgumentOutOfRangeException.
-        this.Controls.RemoveAt(pos);
+        // pos must be within Items, or RemoveAt throws ArgumentOutOfRangeException.
+        this.Items.RemoveAt(pos);
       } catch (Exception exception) {
  	      UnhandledErrorHandler.HandleException(exception);
         throw;
