@@ -552,6 +552,17 @@ namespace Aras.Client.Controls
                     }
                 }
 
+                // Taking a page out can move the selection, so the selected tab is selected again.
+                TabPage selectedTab = SelectedTab;
+                for (int i = 0; i < tabPages.Count; i++)
+                {
+                    TabPage page = (TabPage)tabPages[i];
+                    TabPages.Remove(page);
+                    TabPages.Insert(Math.Min(i, TabPages.Count), page);
+                }
+                if (selectedTab != null)
+                    SelectedTab = selectedTab;
+
                 this.Invalidate();
             }
             catch (Exception ex)
@@ -807,6 +818,17 @@ namespace Aras.Client.Controls
                         }
                     }
                 }
+
+                // Taking a page out can move the selection, so the selected tab is selected again.
+                TabPage selectedTab = SelectedTab;
+                for (int i = 0; i < tabPages.Count; i++)
+                {
+                    TabPage page = (TabPage)tabPages[i];
+                    TabPages.Remove(page);
+                    TabPages.Insert(Math.Min(i, TabPages.Count), page);
+                }
+                if (selectedTab != null)
+                    SelectedTab = selectedTab;
 
                 Invalidate();
             }
