@@ -255,6 +255,9 @@ namespace Aras.Tools
 				case "IS":
 					ProcessIsCondition(amlCurrentNode, camlCurrentNode, amlFieldDef);
 					break;
+				case "IS NOT":
+					InsertOperAndValue("IsNotNull", camlCurrentNode, amlFieldDef, null);
+					break;
 				case "IS NULL":
 					ProcessIsNullCondition(amlCurrentNode, camlCurrentNode, amlFieldDef);
 					break;
@@ -346,9 +349,9 @@ namespace Aras.Tools
 			string valueFrom = amlValue.Substring(0, andPos).Trim();
 			string valueTo = amlValue.Substring(andPos + 3).Trim();
 
-			XmlNode andNode = AddChildElement(camlCurrentNode, "And");
-			InsertOperAndValue("Lt", andNode, amlFieldDef, valueFrom);
-			InsertOperAndValue("Gt", andNode, amlFieldDef, valueTo);
+			XmlNode orNode = AddChildElement(camlCurrentNode, "Or");
+			InsertOperAndValue("Lt", orNode, amlFieldDef, valueFrom);
+			InsertOperAndValue("Gt", orNode, amlFieldDef, valueTo);
 		}
 
 		private static void ProcessInCondition(XmlNode amlCurrentNode, XmlNode camlCurrentNode, XmlNode amlFieldDef)
@@ -425,7 +428,7 @@ namespace Aras.Tools
 			fieldValueNode.SetAttribute("Type", spFieldType);
 
 			//To work around an issue when the local server is NOT on Pacific time, we need to set the IncludeTimeValue attribute
-			if (spFieldType == "DateTime" && IncludeTimeValue(fieldValue))
+			if (spFieldType == "DateTime" && fieldValue != null && IncludeTimeValue(fieldValue))
 				fieldValueNode.SetAttribute("IncludeTimeValue", "TRUE");
 
 			if (spFieldType == "DateTime")
