@@ -40,7 +40,7 @@ namespace Aras.Tools
 
         public ArrayList GetAllFields() {
             if(_allFields == null) {
-                _allFields = new ArrayList();
+                ArrayList fields = new ArrayList();
 
                 using(Lists lists = new Lists(this.ParentSite.Url)) {
                     lists.Credentials = this.ParentSite.Credentials;
@@ -49,10 +49,11 @@ namespace Aras.Tools
                     
                     if(fieldsNodeList != null) {
                         foreach(XmlNode fieldDef in fieldsNodeList) {
-                            _allFields.Add(new SPField(fieldDef));
+                            fields.Add(new SPField(fieldDef));
                         }
                     }
                 }
+                _allFields = fields;
             }
 
             return _allFields;
