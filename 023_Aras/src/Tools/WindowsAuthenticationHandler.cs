@@ -12,9 +12,14 @@ namespace Aras.Tools
         {
             WindowsImpersonationContext impersonationContext = Context.Request.LogonUserIdentity.Impersonate();
 
-            base.SPHandler_Load(sender, e);
-
-            impersonationContext.Undo();
+            try
+            {
+                base.SPHandler_Load(sender, e);
+            }
+            finally
+            {
+                impersonationContext.Undo();
+            }
         }
 
         [SuppressMessage("Microsoft.Globalization", "CA1303:Do not pass literals as localized parameters")]
