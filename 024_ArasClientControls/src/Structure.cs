@@ -460,7 +460,7 @@ namespace Aras.Client.Controls
         }
         internal void AddImage(string id, string imageName)
         {
-            images[id] = GetImage(id);
+            images[id] = GetImage(imageName);
         }
         internal Image GetImage(string id)
         {
@@ -472,7 +472,7 @@ namespace Aras.Client.Controls
         {
             if (popupMenu == null)
                 popupMenu = new ContextMenuStrip();
-            popupMenu.Items.Add(label, null, new System.EventHandler(OnMenuClick));
+            popupMenu.Items.Add(label, null, new System.EventHandler(OnMenuClick)).Name = label;
         }
         internal void ShowPopupMenu(Point p)
         {
