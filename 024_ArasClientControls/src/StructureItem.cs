@@ -554,7 +554,7 @@ namespace Aras.Client.Controls
         string xml = "";
         for (StructureItem item = this; item != null; item = item.i_next)
         {
-          string label = "label=\"" + item.label + "\" enabled=\"" + (item.enabled ? "1" : "0") + "\"";
+          string label = "label=\"" + System.Security.SecurityElement.Escape(item.label) + "\" enabled=\"" + (item.enabled ? "1" : "0") + "\"";
           xml += "\n<item " + label;
           if (item.i_child != null)
           {
