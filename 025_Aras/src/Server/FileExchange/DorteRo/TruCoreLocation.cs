@@ -286,7 +286,7 @@ namespace Aras.Server.FileExchange.DorteRo
             }
 
             // Set user to Active.
-            ChangeStatus(adminid, true);
+            ChangeStatus(result1.Id, true, adminid);
 
             // assign the subscription(s) to the users that were added
             var subscriptions = TruCoreService.GetAvailableSubscriptionsForUser(_locationName.CompanyId);
@@ -343,7 +343,7 @@ namespace Aras.Server.FileExchange.DorteRo
         /// <exception cref="System.Web.Services.Protocols.SoapException">If request parameters are not valid.</exception>
         public void EnableUser(int userId, bool isEnableUser)
         {
-            ChangeStatus(userId, isEnableUser);
+            ChangeStatus(userId, isEnableUser, userId);
         }
 
         /// <summary>
@@ -490,11 +490,12 @@ namespace Aras.Server.FileExchange.DorteRo
         /// <summary>
         /// Changes the status of a TelriVex Core user.
         /// </summary>
-        /// <param name="adminId">The admin id - admin id is the current user's id (CurrentUserID for Aras).</param>
+        /// <param name="userId">The ID of the user whose status changes.</param>
         /// <param name="isActive">If set to <c>true</c> the user will be enabled, otherwise the user will be disabled.</param>
+        /// <param name="adminId">The admin id - admin id is the current user's id (CurrentUserID for Aras).</param>
         /// <exception cref="TruCoreLocationException">When Aras Innovator can't do operations.</exception>
         /// <exception cref="System.Web.Services.Protocols.SoapException">If request parameters are not valid.</exception> 
-        private void ChangeStatus(int adminId, bool isActive)
+        private void ChangeStatus(int userId, bool isActive, int adminId)
         {
             // These exact strings are the status values the service accepts.
             string str = isActive ? "Active" : "Disable";
@@ -502,9 +503,7 @@ namespace Aras.Server.FileExchange.DorteRo
 
             try
             {
-                // The same ID is sent both as the user whose status changes and as the admin
-                // performing the change.
-                result = TruCoreService.UpdateUserStatus(adminId, str, adminId);
+                result = TruCoreService.UpdateUserStatus(userId, str, adminId);
             }
             catch (Exception exc)
             {
@@ -512,7 +511,7 @@ namespace Aras.Server.FileExchange.DorteRo
                 // exception, while a non-zero return code is reported separately below.
                 throw new TruCoreLocationException(string.Format(CultureInfo.InvariantCulture, 
                     "Error: failed to update status of the user with ID='{0}' to '{1}'", 
-                    adminId, str), exc);
+                    userId, str), exc);
             }
 
             // Only zero counts as success for a status update.
