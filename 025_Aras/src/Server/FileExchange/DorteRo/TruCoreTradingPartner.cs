@@ -62,7 +62,7 @@ namespace Aras.Server.FileExchange.DorteRo
                     case (int)RecipientType.User:
                         return _partner.UserId;
                     case (int)RecipientType.Location:
-                        return _partner.LocationID;
+                        return LocationId;
                     case (int)RecipientType.Company:
                         return _partner.CompanyID;
                     default:
