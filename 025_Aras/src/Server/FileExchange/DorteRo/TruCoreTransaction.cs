@@ -101,7 +101,7 @@ namespace Aras.Server.FileExchange.DorteRo
             if (_transactionType == FileExchangeTxnType.Download)
             {
                 notes = notes ?? String.Empty;
-                string telrivexStatus = status.ToString().ToUpper(CultureInfo.CurrentCulture);
+                string telrivexStatus = status.ToString().ToUpper(CultureInfo.InvariantCulture);
                 int result = TruCoreService.UpdateTransRecipientStatus(Id, telrivexStatus, _user.Id, notes);
                 // The service returns -1 on success. Any other value is an error code and throws.
                 if (result != -1)
