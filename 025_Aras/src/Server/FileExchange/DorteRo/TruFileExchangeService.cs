@@ -760,9 +760,18 @@ namespace Aras.Server.FileExchange.DorteRo
             Item vaultServerItem = _innovator.newItem();
             foreach (var tempFile in dictFiles)
             {
-                // The URL pattern comes from the first file's first Located relationship. Every
+                // The URL pattern comes from the first file's first non-stale vault. Every
                 // entry in dictFiles shares the vault it was grouped under.
-                vaultServerItem = tempFile.Value.getRelationships("Located").getItemByIndex(0).getRelatedItem();
+                Item located = tempFile.Value.getRelationships("Located");
+                string groupVaultId = Utils.GetFirstNotStaleVault(tempFile.Value, located);
+                for (int i = 0; i < located.getItemCount(); i++)
+                {
+                    if (located.getItemByIndex(i).getRelatedItemID() == groupVaultId)
+                    {
+                        vaultServerItem = located.getItemByIndex(i).getRelatedItem();
+                        break;
+                    }
+                }
                 vaultUrlSearchPattern = vaultServerItem.getProperty("vault_url_pattern");
                 break;
             }
