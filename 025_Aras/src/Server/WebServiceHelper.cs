@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Net;
 using System.Text;
+using System.Threading;
 using System.Xml;
 using Aras.Net;
 
@@ -103,7 +104,8 @@ namespace Aras.Server
 				callback = new AsyncCallback(EndRequestStreamCallback);
 			}
 			
-			webRequest.BeginGetRequestStream(callback, asyncRequestState);
+			IAsyncResult streamResult = webRequest.BeginGetRequestStream(callback, asyncRequestState);
+			RegisterTimeout(streamResult, webRequest);
             
 			return callback;
 		}
@@ -276,7 +278,7 @@ namespace Aras.Server
 
 		/// <summary>
 		/// Default continuation: writes the stored bytes, closes the stream, then asks for the
-		/// response. An exception here is not turned into a fault.
+		/// response. An exception here is turned into a fault.
 		/// </summary>
 		private static void EndRequestStreamCallback(IAsyncResult asyncResult)
 		{
@@ -288,6 +290,11 @@ namespace Aras.Server
 
 				stream.Write(ars.Xml, 0, ars.Xml.Length);
 			}
+			catch (Exception expt)
+			{
+				SendFault(ars, expt);
+				return;
+			}
 			finally
 			{
 				if (stream != null)
@@ -296,7 +303,31 @@ namespace Aras.Server
 				}
 			}
 			// Called after the finally block so the body is complete before waiting for the reply.
-			ars.WebRequest.BeginGetResponse(new AsyncCallback(ResponseCallback), ars);
+			try
+			{
+				IAsyncResult responseResult = ars.WebRequest.BeginGetResponse(new AsyncCallback(ResponseCallback), ars);
+				RegisterTimeout(responseResult, ars.WebRequest);
+			}
+			catch (Exception expt)
+			{
+				SendFault(ars, expt);
+			}
+		}
+
+		private static void SendFault(AsyncRequestState ars, Exception expt)
+		{
+			if (ars.ResponseCallback != null)
+			{
+				ars.ResponseCallback(new AsyncResponseState(ars.Data, MakeFault(expt.Message, false), Encoding.UTF8.GetString(ars.Xml)));
+			}
+		}
+
+		private static void RegisterTimeout(IAsyncResult result, HttpWebRequest request)
+		{
+			if (request.Timeout != Timeout.Infinite)
+			{
+				ThreadPool.RegisterWaitForSingleObject(result.AsyncWaitHandle, (state, timedOut) => { if (timedOut) { ((HttpWebRequest)state).Abort(); } }, request, request.Timeout, true);
+			}
 		}
 
 		/// <summary>
