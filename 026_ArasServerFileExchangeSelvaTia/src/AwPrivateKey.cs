@@ -60,7 +60,8 @@ namespace Aras.Server.FileExchange.SelvaTia
 					D = BCrt.Exponent.ToByteArrayUnsigned(),
 					Exponent = BCrt.PublicExponent.ToByteArrayUnsigned()
 				};
-			using (RSACryptoServiceProvider PK = new RSACryptoServiceProvider()) {
+			RSACryptoServiceProvider PK = new RSACryptoServiceProvider();
+			{
 				PK.ImportParameters(Rrt);
 				try {
 					Parametrs=parametrs;
