@@ -50,7 +50,7 @@ namespace Aras.Server.FileExchange.SelvaTia
 				Modulus = BCrt.Modulus.ToByteArrayUnsigned(),
 				Exponent = BCrt.Exponent.ToByteArrayUnsigned()
 			};
-			using (RSACryptoServiceProvider PK = new RSACryptoServiceProvider()) {
+			RSACryptoServiceProvider PK = new RSACryptoServiceProvider(); {
 				PK.ImportParameters(Rrt);
 				try {
 					Parametrs = parametrs;
