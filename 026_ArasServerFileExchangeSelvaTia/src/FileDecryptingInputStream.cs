@@ -310,6 +310,7 @@ namespace Aras.Server.FileExchange.SelvaTia
                     {
 						Console.WriteLine (e.ToString());
 						Console.Write (e.StackTrace);
+						throw;
                     }
                     _doneVerify = true;
                     return 0;
@@ -324,6 +325,7 @@ namespace Aras.Server.FileExchange.SelvaTia
 	            {
 					Console.WriteLine(e.ToString());
 					Console.Write(e.StackTrace);
+					throw;
 	            }
 				if (numOfBytesRead <= 0) {
                     _numDecryptedBytes = _aesCipher.DoFinal (_decryptedBuffer, 0);

@@ -144,10 +144,12 @@ namespace Aras.Server.FileExchange.SelvaTia
                         using (FileStream fs = tempZipFile.Create())
                         {
                             byte[] buffer = new byte[4096];
+                            int data;
 
-                            while (fs_tmp.Position != fs_tmp.Length)
+                            // Read to the end, so that the last block is deciphered and the footer
+                            // and signature are checked.
+                            while ((data = fs_tmp.Read(buffer, 0, buffer.Length)) != 0)
                             {
-                                int data = fs_tmp.Read(buffer, 0, buffer.Length);
                                 fs.Write(buffer, 0, data);
                             }                          
                         }                                                                     
