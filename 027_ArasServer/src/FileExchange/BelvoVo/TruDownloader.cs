@@ -130,20 +130,17 @@ namespace Aras.Server.FileExchange.BelvoVo
 
       /// <summary>
       /// Copies the response body to disk, appending when a partial file exists so that a resumed
-      /// transfer continues it. WebExceptions are recorded on the state rather than thrown.
+      /// transfer continues it. Errors are recorded on the state rather than thrown.
       /// </summary>
       private static void BeginGetResponseCallback(IAsyncResult ar)
       {
          FtpState state = (FtpState) ar.AsyncState;
          try
          {
-            FtpWebResponse response = (FtpWebResponse) state.Request.GetResponse();
+            FtpWebResponse response = (FtpWebResponse) state.Request.EndGetResponse(ar);
 
             using (Stream responseStream = response.GetResponseStream())
             {
-               // Any response resets the attempt counter, so up to five retries are allowed after
-               // each failure that follows progress.
-               state.AttemptNumber = 1;
                byte[] buffer = new byte[BufferSize];
                FileMode fileMode = FileMode.Create;
                FileInfo specialFileInfo = new FileInfo(state.TruFileInfo.FilePath);
@@ -158,15 +155,23 @@ namespace Aras.Server.FileExchange.BelvoVo
                   {
                      bytesRead = responseStream.Read(buffer, 0, BufferSize);
                      fileStream.Write(buffer, 0, bytesRead);
+                     // Progress resets the attempt counter, so the retries start over after each
+                     // failure that follows progress.
+                     state.AttemptNumber = 1;
                   } while (bytesRead != 0);
                } //fileStream
             } //responseStream
 
             state.OperationException = null;
             state.OperationComplete.Set();
-            state.Request.EndGetResponse(ar);
+            response.Close();
          }
          catch (WebException ex)
+         {
+            state.OperationException = ex;
+            state.OperationComplete.Set();
+         }
+         catch (Exception ex)
          {
             state.OperationException = ex;
             state.OperationComplete.Set();
