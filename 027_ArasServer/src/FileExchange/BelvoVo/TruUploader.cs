@@ -138,7 +138,21 @@ namespace Aras.Server.FileExchange.BelvoVo
                UploadFile(state.Uri, state.TruFileInfo, "APPE", sizeOnFtp, ++state.AttemptNumber);
                return;
             }
+            if (sizeOnFtp == fileInfo.Length)
+            {
+               state.OperationException = null;
+               break;
+            }
          } while (stopwatch.ElapsedMilliseconds < TimeoutForLockedFileOnFtp);
+
+         try
+         {
+            SendResultToInnovatorServer(FileExchangeTxnType.Upload, state.TruFileInfo, state.OperationException);
+         }
+         finally
+         {
+            OnFileTransferCompletedHandler();
+         }
       }
 
       private void EndGetStreamCallback(IAsyncResult asyncResult)
@@ -175,6 +189,19 @@ namespace Aras.Server.FileExchange.BelvoVo
             state.OperationComplete.Set();
             ResumeUpload(state);
          }
+         catch (IOException ex)
+         {
+            state.OperationException = ex;
+            state.OperationComplete.Set();
+            try
+            {
+               SendResultToInnovatorServer(FileExchangeTxnType.Upload, state.TruFileInfo, state.OperationException);
+            }
+            finally
+            {
+               OnFileTransferCompletedHandler();
+            }
+         }
       }
 
       private void EndGetResponseCallback(IAsyncResult ar)
@@ -194,6 +221,7 @@ namespace Aras.Server.FileExchange.BelvoVo
          {
             state.OperationException = ex;
             state.OperationComplete.Set();
+            SendResultToInnovatorServer(FileExchangeTxnType.Upload, state.TruFileInfo, state.OperationException);
          }
          finally
          {
