@@ -112,7 +112,7 @@ namespace Aras.Server.FileExchange.BelvoVo
          }
          else
          {
-            mimeType = item.SelectSingleNode("mimetype").InnerText;
+            mimeType = item.SelectSingleNode("mimetype") == null ? null : item.SelectSingleNode("mimetype").InnerText;
 
             typeId = item.GetAttribute("id");
 
