@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Net;
 using System.Text;
+using System.Threading;
 using System.Xml;
 
 using Aras.Net;
@@ -105,7 +106,7 @@ namespace Aras.Server {
 			}
 			// The returned callback is whatever handles the request stream, so callers can tell
 			// whether the default chain was used.
-			httpRequest.BeginGetRequestStream(callback, state);
+			RegisterTimeout(httpRequest.BeginGetRequestStream(callback, state), httpRequest);
 			return callback;
 		}
 
@@ -234,6 +235,12 @@ namespace Aras.Server {
 			try {
 				newStream = rs.WebRequest.EndGetRequestStream(asyncResult);
 				newStream.Write(rs.Xml, 0, rs.Xml.Length);
+			} catch (Exception ex) {
+				if (rs.ResponseCallback != null) {
+					var ars = new AsyncResponseState(rs.Data, MakeFault(ex.Message, false), Encoding.UTF8.GetString(rs.Xml));
+					rs.ResponseCallback(ars);
+				}
+				return;
 			} finally {
 				if (newStream != null)
 					newStream.Close();
@@ -241,7 +248,17 @@ namespace Aras.Server {
 
 			// The response is read on another callback, so this method returns before the server
 			// answers.
-			rs.WebRequest.BeginGetResponse(ResponseCallback, rs);
+			RegisterTimeout(rs.WebRequest.BeginGetResponse(ResponseCallback, rs), rs.WebRequest);
+		}
+
+		/// <summary>
+		/// An asynchronous request does not heed its Timeout, so it is aborted once the Timeout
+		/// passes without the step completing.
+		/// </summary>
+		internal static void RegisterTimeout(IAsyncResult result, HttpWebRequest request) {
+			if (request.Timeout != Timeout.Infinite) {
+				ThreadPool.RegisterWaitForSingleObject(result.AsyncWaitHandle, (state, timedOut) => { if (timedOut) { ((HttpWebRequest)state).Abort(); } }, request, request.Timeout, true);
+			}
 		}
 
 		internal static void ResponseCallback(IAsyncResult asyncResult) {
