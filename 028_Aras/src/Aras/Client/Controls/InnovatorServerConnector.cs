@@ -49,6 +49,8 @@ namespace Aras.Client.Controls
             }
             Connection.CallAction(action, doc, res);
             global::MSXML2.IXMLDOMNode fault = res.SelectSingleNode("*[local-name()='Envelope' and (namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]/*[local-name()='Body' and (namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]/*[local-name()='Fault' and (namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]");
+            if (fault != null)
+                throw new SoapException(fault.InnerText, SoapException.ServerFaultCode);
         }
 
         /// <summary>
