@@ -47,11 +47,11 @@ namespace Aras.Client.Logging
 				CultureInfo.InvariantCulture,
 				message,
 				parameters);
-			// The timestamp is prepended to the already formatted text, so braces in parameter
-			// values are formatted a second time here.
+			// The timestamp is prepended to the already formatted text, which is passed as a
+			// parameter and is not formatted a second time here.
 			Write(severity, String.Format(
 				CultureInfo.InvariantCulture,
-				String.Concat(DateTime.Now, " -> ", logMessage)));
+				"{0} -> {1}", DateTime.Now, logMessage));
 		}
 
 		[SuppressMessage("Microsoft.Performance", "CA1811")]
