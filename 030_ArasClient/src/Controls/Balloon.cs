@@ -310,7 +310,7 @@ namespace Aras.Client.Controls
                     SWP_NOSIZE | SWP_NOMOVE);
 
                 IntPtr ptrTI = Marshal.AllocHGlobal(Marshal.SizeOf(this.ti));
-                Marshal.StructureToPtr(this.ti, ptrTI, (bool)true);
+                Marshal.StructureToPtr(this.ti, ptrTI, (bool)false);
                 // The tooltip reads the TOOLINFO during the send, so the unmanaged copy must stay
                 // allocated until after this call. It is read back so Display sends the same data.
                 NativeMethods.SendMessage(this.m_tool.Handle, TTM_ADDTOOL, new IntPtr(0), ptrTI);
