@@ -71,7 +71,7 @@ namespace Aras.Client.Controls
 
 		public override int GetHashCode()
 		{
-		   return base.GetHashCode();
+		   return m_keyCode.GetHashCode() ^ (m_modifier.GetHashCode() << 16);
 		}
 	}
 }
