@@ -44,7 +44,7 @@ namespace Aras.Client.Controls.Drag
 
         /// <summary>
         /// Reads in chunks of at most 1024 bytes until cb bytes arrive or the source returns 0. The
-        /// count is written as 64 bits to pcbRead, so pcbRead must be non-null.
+        /// count is written as 32 bits to pcbRead, so pcbRead must be non-null.
         /// </summary>
         public void Read(byte[] pv, int cb, IntPtr pcbRead)
         {
@@ -65,7 +65,7 @@ namespace Aras.Client.Controls.Drag
                 temp_pv.CopyTo(pv, readCount);
                 readCount += iterations;
             }
-            Marshal.WriteInt64(pcbRead, readCount);
+            Marshal.WriteInt32(pcbRead, readCount);
         }
 
         public void Revert()
