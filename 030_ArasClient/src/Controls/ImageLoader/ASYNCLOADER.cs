@@ -72,18 +72,26 @@ namespace Aras.Client.Controls.ImageLoader
 				imageOnLoadHandlers[imgUrl] = imageOnLoad;
 				
 				if (loadIsRequired)
-					LoadAsync(imgUrl);
+					System.Threading.ThreadPool.QueueUserWorkItem(new System.Threading.WaitCallback(LoadAsync), imgUrl);
 			}
 		}
 		
 		/// <summary>
-		/// Despite the name this runs on the caller's thread and blocks inside the lock taken by
+		/// Runs on a thread-pool thread, outside the lock taken by
 		/// LoadImage.
 		/// </summary>
 		private static void LoadAsync(Object imgUrlParam)
 		{
 			string imgUrl = imgUrlParam.ToString();
-			InternalUtils.GetImageR(imgUrl);
+			try
+			{
+				InternalUtils.GetImageR(imgUrl);
+			}
+			catch (Exception ex)
+			{
+				// A failed load leaves the image out of the cache; the handlers below still run.
+				UnhandledErrorHandler.HandleException(ex);
+			}
 			
 			lock(imageOnLoadHandlers)
 			{
