@@ -88,8 +88,9 @@ namespace Aras.Client.Controls
             MSXML2.IXMLDOMNode node = supportedLangs.SelectSingleNode("//Result/Item[@type='Language' and code='" + languageCode + "']");
             if (node != null)
             {
-                // A matching Item without a direction child throws here.
-                string directionTemp = node.SelectSingleNode("direction").InnerText;
+                // A matching Item without a direction child keeps the default.
+                MSXML2.IXMLDOMNode directionNode = node.SelectSingleNode("direction");
+                string directionTemp = directionNode != null ? directionNode.InnerText : null;
                 if (!string.IsNullOrEmpty(directionTemp))
                 {
                     direction = directionTemp;
