@@ -34,6 +34,14 @@ namespace Aras.Client.Controls
         /// </summary>
         static Dictionary<string, byte[]> s_hImages = new Dictionary<string,byte[]>();
 
+        private static bool _tryGetCachedImage(string url, out byte[] data)
+        {
+            lock (s_hImages)
+            {
+                return s_hImages.TryGetValue(url, out data);
+            }
+        }
+
         /// <summary>
         /// Looks in the cache first, then embedded resources, then the server or vault. Returns a
         /// new Bitmap on every call, which the caller owns. Returns null for a null or blank path,
@@ -54,7 +62,7 @@ namespace Aras.Client.Controls
 
             byte[] data;
             Image myImage = null;
-			if (!s_hImages.TryGetValue(url, out data))
+			if (!_tryGetCachedImage(url, out data))
 			{
                 Stream resourceStream = EmbeddedResourceImage.GetResourceImage(url);
                 if (resourceStream == null)
@@ -119,7 +127,7 @@ namespace Aras.Client.Controls
                 }
 				// Re-read the cache, because the read above stores the bytes instead of returning
 				// them. If another caller stored the url first, that caller's bytes are used.
-				s_hImages.TryGetValue(url, out data);
+				_tryGetCachedImage(url, out data);
 			}
 
             if (data!=null)
@@ -143,7 +151,10 @@ namespace Aras.Client.Controls
                         {
                             // Bytes that do not decode are dropped, so the next call loads from
                             // the source again.
-                            s_hImages.Remove(url);
+                            lock (s_hImages)
+                            {
+                                s_hImages.Remove(url);
+                            }
                         }
                     }
                 }
@@ -233,7 +244,7 @@ namespace Aras.Client.Controls
 			Image myImage = null;
 
             byte[] data;
-			if (s_hImages.TryGetValue(absoluteUrl, out data))
+			if (_tryGetCachedImage(absoluteUrl, out data))
 			{
                 byte[] res = new byte[data.Length];
                 data.CopyTo(res, 0);
@@ -248,7 +259,10 @@ namespace Aras.Client.Controls
                     }
                     catch (ArgumentException)
                     {
-                        s_hImages.Remove(absoluteUrl);
+                        lock (s_hImages)
+                        {
+                            s_hImages.Remove(absoluteUrl);
+                        }
                     }
                 }
 			}
