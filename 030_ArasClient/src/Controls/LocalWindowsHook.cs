@@ -200,7 +200,7 @@ namespace Aras.Client.Controls
 			bool ifMessageIsNotHandled = false;
 			if (!toHideMouseInput)
 				ifMessageIsNotHandled = true;
-			IntPtr returnValue = NativeMethods.CallNextHookEx(this.m_hhook, code, wParam, lParam);
+			IntPtr returnValue = ifMessageIsNotHandled ? NativeMethods.CallNextHookEx(this.m_hhook, code, wParam, lParam) : IntPtr.Zero;
 		
 			NativeStructures.MouseHookStruct mh = (NativeStructures.MouseHookStruct)Marshal.PtrToStructure(lParam,typeof(NativeStructures.MouseHookStruct));
 			if (ifMessageIsNotHandled)
