@@ -23,6 +23,8 @@ namespace Aras.Client.Controls
 
         private ModalDialogLoop syncloop = new ModalDialogLoop();
 
+        private Exception workerException;
+
         public override void open(string method, string url, object async, object user, object password)
         {
             this.bstrMethod = method;
@@ -47,9 +49,16 @@ namespace Aras.Client.Controls
         /// </summary>
         public override void send(object varBody)
         {
+            this.workerException = null;
             this.syncloop.Synchronize();
             ThreadPool.QueueUserWorkItem(new WaitCallback(WorkerMethod), varBody);
             this.syncloop.StartLoop();
+            Exception ex = this.workerException;
+            this.workerException = null;
+            if (ex != null)
+            {
+                throw ex;
+            }
         }
 
         private void WorkerMethod(Object varBody)
@@ -78,6 +87,10 @@ namespace Aras.Client.Controls
                         actual_object.Dispose();
                     }
                 }
+            }
+            catch (Exception ex)
+            {
+                this.workerException = ex;
             }
             finally
             {
