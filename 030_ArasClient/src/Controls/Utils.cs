@@ -77,7 +77,7 @@ namespace Aras.Client.Controls
                     string token = t.Trim().ToUpperInvariant();
                     string[] parts = token.Split('=');
                     token = parts[0];
-                    string value = parts[1];
+                    string value = parts.Length > 1 ? parts[1] : "YES";
 
                     switch (token)
                     {
@@ -420,12 +420,18 @@ namespace Aras.Client.Controls
 
         private void ClosePopupWindowsInNewThread()
         {
+            const int GW_HWNDFIRST = 0;
+            const int GW_OWNER = 4;
             const int GW_HWNDNEXT = 6;
-            IntPtr childHWnd = NativeMethods.GetWindow(mainHWnd, GW_HWNDNEXT);
+            IntPtr childHWnd = NativeMethods.GetWindow(mainHWnd, GW_HWNDFIRST);
             while (childHWnd != IntPtr.Zero)
             {
-                CloseWindow(childHWnd);
-                childHWnd = NativeMethods.GetWindow(mainHWnd, GW_HWNDNEXT);
+                IntPtr nextHWnd = NativeMethods.GetWindow(childHWnd, GW_HWNDNEXT);
+                if (childHWnd != mainHWnd && NativeMethods.GetWindow(childHWnd, GW_OWNER) == mainHWnd)
+                {
+                    CloseWindow(childHWnd);
+                }
+                childHWnd = nextHWnd;
             }
 
             //Finally, close the root
