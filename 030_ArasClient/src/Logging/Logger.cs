@@ -29,7 +29,7 @@ namespace Aras.Client.Logging
         public static void WriteToLog(Logger.Severity severity, string message, params object[] parameters)
         {
             string formattedMessage = String.Format(CultureInfo.InvariantCulture, message, parameters);
-            Logger.Write(severity, String.Format(CultureInfo.InvariantCulture, DateTime.Now + " -> " + formattedMessage));
+            Logger.Write(severity, DateTime.Now + " -> " + formattedMessage);
         }
 
         [System.Diagnostics.CodeAnalysis.SuppressMessage("Microsoft.Performance", "CA1811")]
