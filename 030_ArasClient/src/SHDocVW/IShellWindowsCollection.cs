@@ -34,7 +34,7 @@ namespace SHDocVW
         /// DispId -4 is the standard new-enumerator id, so foreach over the collection uses the
         /// component's own enumerator.
         /// </summary>
-        [return: MarshalAs(UnmanagedType.CustomMarshaler, MarshalType="")]
+        [return: MarshalAs(UnmanagedType.CustomMarshaler, MarshalTypeRef=typeof(System.Runtime.InteropServices.CustomMarshalers.EnumeratorToEnumVariantMarshaler))]
         [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime)]
         [DispId(-4)]
         new IEnumerator GetEnumerator();
