@@ -307,14 +307,14 @@ namespace Aras.Client.Controls
 		}
 
 		/// <summary>
-		/// Loads the values of the WSAction list once per process. If the query throws, the field
-		/// is already non-null, so later calls return whatever was added before the failure.
+		/// Loads the values of the WSAction list once per process. If the query throws, nothing
+		/// is cached, so the next call runs the query again.
 		/// </summary>
 		public static ActionInfo[] GetItemTypeActions()
 		{
 			if (_itemtypeActions == null)
 			{
-				_itemtypeActions = new ArrayList(0);
+				ArrayList actions = new ArrayList(0);
 				Aras.IOM.Item listItem = MyIomFactory.CreateItem("List", "get");
 				listItem.setProperty("name", "WSAction");
 
@@ -335,9 +335,10 @@ namespace Aras.Client.Controls
 					// Entries labelled "Custom" are excluded.
 					if (actionInfo.Label != "Custom")
 					{
-						_itemtypeActions.Add(actionInfo);
+						actions.Add(actionInfo);
 					}
 				}
+				_itemtypeActions = actions;
 			}
 			// Copies into a new array each time, so callers cannot change the cached list.
 			return (ActionInfo[])_itemtypeActions.ToArray(typeof(ActionInfo));
