@@ -78,8 +78,11 @@ namespace Aras.Client.Controls.error_list
                 DataSet ds = (DataSet)_error_list_flat;
                 {
 			        DataTable tbl = ds.Tables["error_flat"];
-                    foreach (ResultType rt in _result.Items)
+                    foreach (object item in _result.Items ?? new object[0])
                     {
+                        ResultType rt = item as ResultType;
+                        if (rt == null)
+                            continue;
 
                         if (rt.error != null)
                         {
@@ -98,6 +101,8 @@ namespace Aras.Client.Controls.error_list
                         {
                             foreach (ResultTypeProperty prop in rt.property)
                             {
+                                if (prop.error == null)
+                                    continue;
                                 foreach (error err in prop.error)
                                 {
                                     DataRow newRow = tbl.NewRow();
@@ -128,6 +133,8 @@ namespace Aras.Client.Controls.error_list
 
         private void dataGridView_error_list_CellDoubleClick(object sender, System.Windows.Forms.DataGridViewCellEventArgs e)
         {
+            if (e.RowIndex < 0)
+                return;
             WscEditor.ErrorLookup.Lookup(
                 (string)dataGridView_error_list.Rows[e.RowIndex].Cells[0].Value,
                 dataGridView_error_list.Rows[e.RowIndex].Cells[1].Value as string);
