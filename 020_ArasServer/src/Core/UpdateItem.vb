@@ -393,7 +393,7 @@ Public Class UpdateItem
                             'property can't be updated
                         Else
                             'skip property which is explicitly not null but has no value
-                            Dim skipProperty As Boolean = requestNode.SelectSingleNode(propXPath + "[@is_null='0' and string(propXPath)='']") IsNot Nothing
+                            Dim skipProperty As Boolean = requestNode.SelectSingleNode(propXPath + "[@is_null='0' and string(.)='']") IsNot Nothing
                             If skipProperty Then
                                 Continue For
                             End If
