@@ -5,6 +5,7 @@ using System.Linq;
 using System.Threading;
 using System.Xml;
 using Aras.ConversionFramework.Converter;
+using Aras.ConversionFramework.Exceptions;
 using Aras.ConversionFramework.Models;
 using Aras.ConversionFramework.Processing;
 using Aras.IOM;
@@ -137,6 +138,20 @@ namespace Aras.ConversionFramework.Tests
 		}
 
 		[Fact]
+		public void AWaitingHandlerKeepsItsFinishTimeSoThatItsDelayAndTimeoutRunOut()
+		{
+			foreach (string status in new[] { "Failed", "InProgress" })
+			{
+				string task = Task(status, Handler("H1", "OnConvert", 1, "Convert", status, 1, 60, 2));
+
+				var server = Run(task);
+
+				Assert.Empty(Methods(server));
+				Assert.Contains("<finished_on>" + HandlerValue(Saved(server), "H1", "finished_on") + "</finished_on>", task);
+			}
+		}
+
+		[Fact]
 		public void AHandlerPastTheCutoffDiscardsTheTask()
 		{
 			var server = Run(Task("Failed", Handler("H1", "OnBeforeConvert", 1, "Check", "Failed", 3, 25 * 60, 10)));
@@ -190,6 +205,17 @@ namespace Aras.ConversionFramework.Tests
 			Assert.Equal("Failed", Saved(server)["status"].InnerText);
 			Assert.Equal("Failed", HandlerValue(Saved(server), "H1", "status"));
 			Assert.Contains("The converter crashed", HandlerError(server));
+		}
+
+		[Fact]
+		public void AConversionResultWhoseHandlerCannotBeLockedLeavesTheTaskUnlocked()
+		{
+			var server = new AmlConnection(("id=\"H1\" action=\"lock\"", "Fault:Locked by another user"));
+
+			Assert.Throws<ItemErrorException>(() => Load(server, Task("InProgress", Handler("H1", "OnConvert", 1, "Convert", "InProgress", 1, 5, 1)))
+				.OnConvertCompleted(new ConversionResult(new[] { new FileConversionResult("F2", "pdf") })));
+
+			Assert.Equal("ConversionTask:unlock", server.Calls.Last());
 		}
 
 		[Fact]

@@ -5,6 +5,7 @@ using System.Linq;
 using System.Xml;
 using Aras.ConversionFramework.Converter;
 using Aras.ConversionFramework.Management;
+using Aras.ConversionFramework.Utilities;
 using Xunit;
 
 namespace Aras.ConversionFramework.Tests
@@ -62,6 +63,26 @@ namespace Aras.ConversionFramework.Tests
 			Assert.Equal(upload.GetAttribute("id"), result.FileID);
 			Assert.Equal("upper", result.Kind);
 			Assert.Equal("PLAIN TEXT", System.IO.File.ReadAllText(Path.Combine(folder, "notes.upper.txt")));
+		}
+
+		[Fact]
+		public void TwoFilesWithTheSameNameAreDownloadedApart()
+		{
+			string folder = NewFolder();
+			var server = new AmlConnection(("type=\"File\" action=\"get\"",
+				"<Item type='File' id='F1'><filename>notes.txt</filename></Item><Item type='File' id='F2'><filename>notes.txt</filename></Item>"));
+			foreach (string id in new[] { "F1", "F2" })
+			{
+				server.Files[id] = Path.Combine(NewFolder(), "vault-copy");
+				System.IO.File.WriteAllText(server.Files[id], "text of " + id);
+			}
+
+			IDictionary<string, FileInfo> files;
+			using (var vault = new VaultManager(server, folder))
+				files = vault.DownloadFiles(new[] { "F1", "F2" });
+
+			Assert.Equal(new[] { "text of F1", "text of F2" }, new[] { "F1", "F2" }.Select(id => System.IO.File.ReadAllText(files[id].FullName)));
+			Assert.All(files.Values, file => Assert.Equal("notes.txt", file.Name));
 		}
 
 		[Fact]
