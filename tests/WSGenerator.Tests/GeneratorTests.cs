@@ -1,5 +1,6 @@
 using System;
 using System.CodeDom.Compiler;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -25,20 +26,20 @@ namespace WSGenerator.Tests
             return Path.Combine(dir.FullName, "018_ArasToolsWebServices");
         }
 
-        /// <summary>Runs GenerateWS into a fresh folder and compiles what it wrote.</summary>
-        private static Assembly Generate(bool compatMode)
+        /// <summary>Runs GenerateWS into a fresh folder and compiles what it wrote; configPath goes before Part's own.</summary>
+        private static Assembly Generate(bool compatMode, string configPath = "")
         {
             string output = Path.Combine(Path.GetTempPath(), "wsgen-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(output);
             string config = Path.Combine(output, "service.config");
             File.WriteAllText(config, File.ReadAllText(Path.Combine(Part018, "service.config"))
-                .Replace("compatmode=\"false\"", compatMode ? "compatmode=\"true\"" : "compatmode=\"false\""));
+                .Replace("compatmode=\"false\"", compatMode ? "compatmode=\"true\"" : "compatmode=\"false\"").Replace("<config_path ", configPath + "<config_path "));
             typeof(Aras.Tools.WebServices.WSGenerator).GetMethod("Main", BindingFlags.NonPublic | BindingFlags.Static)
                 .Invoke(null, new object[] { new[] { output, config, Part018, "PartsService" } });
 
             string appCode = Path.Combine(output, "InnovatorWebService", "App_Code");
             var options = new CompilerParameters(new[] { "System.dll", "System.Xml.dll", "System.Web.dll", "System.Web.Services.dll", "System.Configuration.dll", typeof(Item).Assembly.Location })
-            { OutputAssembly = Path.Combine(output, "PartsService.dll") };
+            { OutputAssembly = Path.Combine(output, Path.GetFileName(output) + ".dll") };
             CompilerResults results = new CSharpCodeProvider().CompileAssemblyFromFile(options, Directory.GetFiles(appCode, "*.cs"));
             Assert.Empty(results.Errors.Cast<CompilerError>().Where(e => !e.IsWarning).Select(e => e.ToString()));
             return results.CompiledAssembly;
@@ -94,6 +95,33 @@ namespace WSGenerator.Tests
             var documents = (Array)part.GetField("part_document").GetValue(p);
             object related = documents.GetValue(0).GetType().GetProperty("Related_id").GetValue(documents.GetValue(0));
             Assert.Equal("Spec", related.GetType().GetProperty("Name").GetValue(related));
+        }
+
+        [Fact]
+        public void AnItemPropertyOfAConfigPathGetsItsTargetType()
+        {
+            Assembly service = Generate(false, "<config_path path=\"Part BOM\" properties=\"quantity:integer,created_by_id:User\"/>");
+            Assert.Equal("User", service.GetType("Aras.Tools.WebServices.Part_BOM").GetProperty("Created_by_id").PropertyType.Name);
+        }
+
+        [Fact]
+        public void DatesAreSentInTheInvariantCalendarWhateverTheCulture()
+        {
+            Type part = Generate(false).GetType("Aras.Tools.WebServices.Part");
+            Innovator innovator = IomFactory.CreateInnovator(IomFactory.CreateHttpServerConnection("http://127.0.0.1:1/", "db", "user", "password"));
+            object request = Activator.CreateInstance(part);
+            part.GetProperty("Effective_date").SetValue(request, (DateTime?)new DateTime(2020, 1, 31, 8, 5, 0));
+            CultureInfo culture = CultureInfo.CurrentCulture;
+            try
+            {
+                CultureInfo.CurrentCulture = new CultureInfo("th-TH");
+                var item = (Item)part.GetMethod("ConvertToItem").Invoke(request, new object[] { innovator, "add", 0 });
+                Assert.Equal("2020-01-31T08:05:00", item.node.SelectSingleNode("effective_date").InnerText);
+            }
+            finally
+            {
+                CultureInfo.CurrentCulture = culture;
+            }
         }
     }
 }
