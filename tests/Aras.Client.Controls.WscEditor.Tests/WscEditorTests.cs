@@ -1,4 +1,5 @@
 using System.Linq;
+using System.Reflection;
 using System.Windows.Forms;
 using System.Xml;
 using Aras.Client.Controls.error_list;
@@ -34,6 +35,24 @@ namespace Aras.Client.Controls.Tests
                 Assert.Empty(errors.GetPropertyErrors("Part", "name"));
                 errors.Clear();
                 Assert.Empty(errors.GetTypeErrors("Part"));
+            });
+        }
+
+        [Fact]
+        public void TheErrorListPassesOverWhatNamesNoErrorOfAType()
+        {
+            FormHost.Run(form =>
+            {
+                errorListPanelMngr errors = new errorListPanelMngr { Dock = DockStyle.Fill };
+                form.Controls.Add(errors);
+                // An error outside any type, and a property without errors.
+                errors.LoadXML("<Result><error code='1'/><type name='Part'><property name='name'/><property name='cost'><error code='2'/></property></type></Result>");
+                Assert.Equal(new[] { ErrorCode.DifferentDataSource }, errors.GetTypeErrors("Part"));
+                errors.LoadXML("<Result/>");
+                Assert.Empty(errors.GetTypeErrors("Part"));
+                // A double click on a column header, which is no row.
+                typeof(errorListPanelMngr).GetMethod("dataGridView_error_list_CellDoubleClick", BindingFlags.NonPublic | BindingFlags.Instance)
+                    .Invoke(errors, new object[] { null, new DataGridViewCellEventArgs(0, -1) });
             });
         }
 
