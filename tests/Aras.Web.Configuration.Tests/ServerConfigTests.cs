@@ -69,5 +69,26 @@ namespace Aras.Web.Configuration.Tests
             Assert.Equal(Path.GetFullPath(main), Path.GetFullPath(config.MainFile));
             Assert.Equal("local", config.Name);
         }
+
+        [Fact]
+        public void ARelativeRedirectNamesAFileInTheApplicationFolder()
+        {
+            string folder = NewFolder();
+            string basic = Path.Combine(folder, "innovator.xml");
+            File.WriteAllText(basic, "<ConfigFilePath value='ServerConfigTests-redirected.xml'/>");
+            File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ServerConfigTests-redirected.xml"), "<Innovator name='redirected'/>");
+
+            // As under a web host, the working directory is not the application folder.
+            string workingDirectory = Environment.CurrentDirectory;
+            Environment.CurrentDirectory = folder;
+            try
+            {
+                Assert.Equal("redirected", SiteConfig.Get(basic, "ServerConfig.xml").Name);
+            }
+            finally
+            {
+                Environment.CurrentDirectory = workingDirectory;
+            }
+        }
     }
 }
