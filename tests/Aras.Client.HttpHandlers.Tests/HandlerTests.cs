@@ -26,6 +26,14 @@ namespace Aras.Client.HttpHandlers.Tests
         }
 
         [Fact]
+        public void XmlValidatorReportsAMalformedTargetDocument()
+        {
+            var r = Site.Send("/Client/scripts/XmlValidatorHandler.ashx", "<x>" + Schema + "<targetXml><![CDATA[<a>5</b>]]></targetXml></x>");
+            Assert.Equal(200, r.Status);
+            Assert.StartsWith("<Result><isvalid>false</isvalid><errorMessage>", r.Body);
+        }
+
+        [Fact]
         public void LocalizationDataMergesTheCldrFilesWithTheCultureData()
         {
             var r = Site.Send("/Client/LocalizationDataFormatHandler.ashx?type=Date&locale=ru-ru");
