@@ -81,10 +81,10 @@ Public Class ServerConfig
         XmlConfigFilePath = GetAbsoluteConfigFilePath(configFileName)
         Dim xmlBasicConfig As XmlDocument = CreateXmlDocument()
         xmlBasicConfig.Load(BasicConfigFilePath)
-        ' Only a non-empty value attribute on the root element replaces the default main path. It
-        ' is used as written and not joined to the application folder.
+        ' Only a non-empty value attribute on the root element replaces the default main path. A
+        ' relative path is joined to the application folder.
         Dim xmlPath As XmlNode = xmlBasicConfig.SelectSingleNode("/ConfigFilePath/@value[.!='']")
-        If xmlPath IsNot Nothing Then XmlConfigFilePath = xmlPath.InnerText
+        If xmlPath IsNot Nothing Then XmlConfigFilePath = System.IO.Path.Combine(AppDomain.CurrentDomain.SetupInformation.ApplicationBase, xmlPath.InnerText)
     End Sub
     Protected Shared Function GetAbsoluteConfigFilePath(ByVal configFileName As String) As String
         ' Plain string concatenation with no separator added.
