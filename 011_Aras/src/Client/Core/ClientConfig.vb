@@ -107,8 +107,8 @@ Namespace Client.Core
         End If
       End If
 
-      ' Both sections are parsed after the base class and the hook, and /Innovator/UI-Tailoring
-      ' must exist because it is read with no null check.
+      ' Both sections are parsed after the base class and the hook. Without /Innovator/UI-Tailoring
+      ' the banner keeps its defaults.
       ParseUITailoringSection(xmlConfig)
       ParseIeClientSection(xmlConfig)
     End Sub
@@ -117,7 +117,7 @@ Namespace Client.Core
       Const bannerHeightDefaultValue As Integer = 50
 
       Dim uiTailoringNode As XmlElement = CType(xmlConfig.SelectSingleNode("/Innovator/UI-Tailoring"), XmlElement)
-      Dim bannerHeightStr As String = uiTailoringNode.GetAttribute("banner_height")
+      Dim bannerHeightStr As String = uiTailoringNode?.GetAttribute("banner_height")
       ' A missing or empty banner_height means 50, and a non-numeric value throws.
       If String.IsNullOrEmpty(bannerHeightStr) Then
         _bannerHeight = bannerHeightDefaultValue
@@ -125,7 +125,7 @@ Namespace Client.Core
         _bannerHeight = Integer.Parse(bannerHeightStr, System.Globalization.CultureInfo.InvariantCulture)
       End If
 
-      _bannerUrl = uiTailoringNode.GetAttribute("banner_url")
+      _bannerUrl = If(uiTailoringNode?.GetAttribute("banner_url"), String.Empty)
     End Sub
 
     Private Sub ParseIeClientSection(ByVal xmlConfig As XmlDocument)
