@@ -123,7 +123,7 @@ namespace Aras.Server.Core
 			string itemType = reqItemElem.GetAttribute("type");
 
 			XmlDocument newItemDom = CreateXMLDocument();
-			newItemDom.LoadXml("<Item type='" + itemType + "' id='" + itemId + "' language='*' levels='1' />");
+			newItemDom.LoadXml("<Item type='" + CCO.XML.EscapeXmlAttribute(itemType) + "' id='" + CCO.XML.EscapeXmlAttribute(itemId) + "' language='*' levels='1' />");
 			GetItemInternal(newItemDom, responseDom);
 			if (XML.HasAnyFault(responseDom))
 			{
