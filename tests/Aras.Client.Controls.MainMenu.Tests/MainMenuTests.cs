@@ -49,6 +49,24 @@ namespace Aras.Client.Controls.Tests
         }
 
         [Fact]
+        public void TheMenuBarAndAMenuWithASeparatorFindTheirItems()
+        {
+            WithMenu(menu =>
+            {
+                IMenuContainerComIncoming file = (IMenuContainerComIncoming)menu.FindMenu("file");
+                // Autosave lies after the separator.
+                Assert.Equal("autosave", file.FindItemName("Autosave").GetId());
+                IMenuContainerComIncoming bar = (IMenuContainerComIncoming)file.GetParentItem();
+                Assert.Equal(2, bar.GetItemsCount());
+                Assert.Equal("file", bar.GetItemAt(0).GetId());
+                Assert.Equal("help", bar.FindItem("help").GetId());
+                Assert.Equal("help", bar.FindItemName("Help").GetId());
+                bar.DeleteItem("file");
+                Assert.Equal(1, bar.GetItemsCount());
+            });
+        }
+
+        [Fact]
         public void ClicksReachTheHostAsSelectAndCheck()
         {
             WithMenu(menu =>

@@ -64,6 +64,18 @@ namespace Aras.Client.Controls.Tests
         }
 
         [Fact]
+        public void AProjectLoadedBeforeTheControlIsShownStays()
+        {
+            FormHost.Run(form =>
+            {
+                ProjectTree tree = new ProjectTree();
+                tree.Load(ProjectXml.Replace("PRED", "1"));
+                form.Controls.Add(tree);
+                Assert.Equal(",W1,T1,T2,W2,T3,", tree.GetVisibleItemsIds());
+            });
+        }
+
+        [Fact]
         public void CollapseAllLeavesTheWorkPackagesAndExpandAllShowsTheTasksAgain()
         {
             WithTree(tree =>

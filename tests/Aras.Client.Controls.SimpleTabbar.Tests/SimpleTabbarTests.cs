@@ -48,6 +48,20 @@ namespace Aras.Client.Controls.Tests
         }
 
         [Fact]
+        public void TheHostReordersTheTabsByIdOrLabel()
+        {
+            WithTabs(tabs =>
+            {
+                tabs.SelectTab("b");
+                tabs.SetTabOrder("c|a|b", "|");
+                Assert.Equal("c,a,b", tabs.GetTabOrder(null));
+                tabs.SetTabOrderByLabel("Alpha,Gamma,Beta");
+                Assert.Equal("a,c,b", tabs.GetTabOrder(null));
+                Assert.Equal("b", tabs.GetSelectedTab());
+            });
+        }
+
+        [Fact]
         public void ADisabledTabIsNotSelected()
         {
             WithTabs(tabs =>

@@ -102,6 +102,19 @@ namespace Aras.Client.Controls.Tests
         }
 
         [Fact]
+        public void ALabelWithMarkupCharactersIsWrittenAsXml()
+        {
+            WithTree(structure =>
+            {
+                structure.GetRootItem().AddChildItem("Nuts & <Bolts>");
+                string written = structure.GetStructure();
+                Assert.Contains("label=\"Nuts &amp; &lt;Bolts&gt;\"", written);
+                structure.Load("javascript:" + written);
+                Assert.Equal(written, structure.GetStructure());
+            });
+        }
+
+        [Fact]
         public void AStructureInAFolderTakesItsIconsAndSavedStructureFromThere()
         {
             FolderStructure.Folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));

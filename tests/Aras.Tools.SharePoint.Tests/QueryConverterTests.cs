@@ -52,5 +52,16 @@ namespace Aras.Tools.SharePoint.Tests
             Assert.Throws<FormatException>(() => Converter.FromAmlToCaml(Load("<Item><not><name condition='like'>Spec*</name></not></Item>")));
             Assert.Null(Converter.FromAmlToCaml(Load("<Item/>")));
         }
+
+        [Fact]
+        public void ConvertsNotBetweenIsNotAndNullDates()
+        {
+            XmlDocument caml = Converter.FromAmlToCaml(Load(
+                "<Item><name condition='not between'>A and M</name><not><name condition='is'>null</name></not>"
+                + "<modified_on condition='is null'></modified_on></Item>"));
+            Assert.Equal("<Where><And><Or>" + Field("Lt", "FileLeafRef", "File", "A") + Field("Gt", "FileLeafRef", "File", "M") + "</Or>"
+                + "<IsNotNull><FieldRef Name=\"FileLeafRef\" /><Value Type=\"File\" /></IsNotNull>"
+                + Field("IsNull", "Modified", "DateTime", "<Now />") + "</And></Where>", caml.OuterXml);
+        }
     }
 }
