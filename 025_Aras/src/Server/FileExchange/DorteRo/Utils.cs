@@ -266,7 +266,7 @@ namespace Aras.Server.FileExchange.DorteRo
                 {
                     stream.Write(state.Xml, 0, state.Xml.Length);
                 }
-                state.WebRequest.BeginGetResponse(RequestHelper.ResponseCallback, state);
+                RequestHelper.RegisterTimeout(state.WebRequest.BeginGetResponse(RequestHelper.ResponseCallback, state), state.WebRequest);
             }
             catch (Exception e)
             {
