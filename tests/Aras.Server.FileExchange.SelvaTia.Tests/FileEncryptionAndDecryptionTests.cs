@@ -68,5 +68,18 @@ namespace Aras.Server.FileExchange.SelvaTia.Tests
             var error = Assert.Throws<ArgumentException>(() => FileEncryptionAndDecryption.FileEncryptOrDecrypt(DecryptConfig(sealedFile, other.PrivateHex)));
             Assert.Contains("destinations in common", error.Message);
         }
+
+        [Fact]
+        public void AFileWithADamagedFooterIsRefused()
+        {
+            string sealedFile = Encrypt(new byte[] { 1, 2, 3, 4, 5 });
+            byte[] bytes = File.ReadAllBytes(sealedFile);
+            // The footer's cookie and length come before the signature, 128 bytes for a 1024-bit key.
+            bytes[bytes.Length - 128 - 8] ^= 0xFF;
+            File.WriteAllBytes(sealedFile, bytes);
+
+            var error = Assert.Throws<IOException>(() => FileEncryptionAndDecryption.FileEncryptOrDecrypt(DecryptConfig(sealedFile, Receiver.PrivateHex)));
+            Assert.Contains("footer cookie", error.Message);
+        }
     }
 }

@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Threading.Tasks;
 using System.Xml;
 using Aras.Server.FileExchange.BelvoVo;
 using Aras.Server.FileExchange.SelvaTia;
@@ -88,6 +89,22 @@ namespace Aras.Server.FileExchange.Tests
             string newId = result.SelectSingleNode("file_id").InnerText;
             Assert.Equal(_content, File.ReadAllBytes(VaultPath(newId, "report 1.txt")));
             Assert.Equal(Aras.Utils.EasyFileInfo.GetFileChecksum(VaultPath(newId, "report 1.txt")), result.SelectSingleNode("file_checksum").InnerText);
+        }
+
+        [Fact]
+        public void ADownloadThatCannotBeWrittenLocallyIsReportedAsFailed()
+        {
+            string plain = Path.Combine(_ftps.Root, "plain.bin");
+            File.WriteAllBytes(plain, _content);
+            Crypt(_ftps.Root, "Encryption", "<SENDERPRIVATEKEY>" + Community.PrivateHex + "</SENDERPRIVATEKEY>", "<PUBLICKEY>" + Community.PublicHex + "</PUBLICKEY>",
+                plain, Path.Combine(_ftps.Root, "out", "T100_report 1.txt"));
+            // A folder in the place of the downloaded file makes every local write fail.
+            Directory.CreateDirectory(Path.Combine(_vault, "Telrivex", "download.tmp", "T100_report 1.txt"));
+
+            Assert.True(Task.Run(() => Transfer(Request("download"))).Wait(TimeSpan.FromSeconds(90)), "The download did not end");
+
+            Assert.Equal("InProgress", ResultRelationship(_server.Next("ProcessFileTransferResult")).SelectSingleNode("status").InnerText);
+            Assert.Equal("ErrorOccurred", ResultRelationship(_server.Next("ProcessFileTransferResult")).SelectSingleNode("status").InnerText);
         }
 
         [Fact]
