@@ -310,7 +310,7 @@ namespace Aras.Client.Controls
                     SWP_NOSIZE | SWP_NOMOVE);
 
                 IntPtr ptrTI = Marshal.AllocHGlobal(Marshal.SizeOf(this.ti));
-                Marshal.StructureToPtr(this.ti, ptrTI, (bool)false);
+                Marshal.StructureToPtr(this.ti, ptrTI, false);
                 // The tooltip reads the TOOLINFO during the send, so the unmanaged copy must stay
                 // allocated until after this call. It is read back so Display sends the same data.
                 NativeMethods.SendMessage(this.m_tool.Handle, TTM_ADDTOOL, new IntPtr(0), ptrTI);
@@ -352,7 +352,7 @@ namespace Aras.Client.Controls
                 // wParam -1 (true) activates tracking and 0 hides it. The TOOLINFO identifies
                 // which tool, so it is marshalled afresh on each call.
                 IntPtr ptrTI = Marshal.AllocHGlobal(Marshal.SizeOf(this.ti));
-                Marshal.StructureToPtr(this.ti, ptrTI, (bool)false);
+                Marshal.StructureToPtr(this.ti, ptrTI, false);
 
                 NativeMethods.SendMessage(this.m_tool.Handle, TTM_TRACKACTIVATE, new IntPtr(show), ptrTI);
                 Marshal.FreeHGlobal(ptrTI);
