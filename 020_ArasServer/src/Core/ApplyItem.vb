@@ -996,7 +996,7 @@ Public Class ApplyItem
             Dim curID As String = idList(i)
             If doUnlock Then
                 'in case when item already locked by other user met issue "can not create other user object"
-                'Reslove in checkin error. Issue 19310
+                'Reslove in checkin error.
                 ItemDomToLock.LoadXml(reqItem.CloneNode(True).OuterXml)
                 ItemDomToLock.DocumentElement.SetAttribute("id", curID)
                 CCO.LockUnlock.UnlockItem(typeInfo, curID, ItemDomToLock)
