@@ -206,8 +206,8 @@ using Aras.Diagnostics;
         // This is a linear scan in Items order, and the first match wins. A null id on an
         // element is skipped rather than compared.
         for (int step = 0; step < this.Items.Count; step++) {
-          string versionStr = ((IMenuElement)this.Items[step]).GetId();
-          if (versionStr != null && versionStr.Equals(id)) {
+          string itemId = ((IMenuElement)this.Items[step]).GetId();
+          if (itemId != null && itemId.Equals(id)) {
             return MenuItemHelper.ConvertToBaseComIncoming((IMenuElement)this.Items[step]);
           }
         }
@@ -229,8 +229,8 @@ using Aras.Diagnostics;
         // method returns null rather than failing.
         try {
           for (int step = 0; step < this.Items.Count; step++) {
-            string versionStr = ((IMenuElement)this.Items[step]).GetItemName();
-            if (versionStr != null && versionStr.Equals(name)) {
+            string itemName = ((IMenuElement)this.Items[step]).GetItemName();
+            if (itemName != null && itemName.Equals(name)) {
               return MenuItemHelper.ConvertToBaseComIncoming((IMenuElement)this.Items[step]);
             }
           }
