@@ -73,12 +73,12 @@ namespace Aras.Webservices.TruCore {
         private void OnGetStandardsOperationCompleted(object arg) {
             // With no handler attached, the result and any error of the call are dropped without
             // notice.
-            if ((this.al != null)) {
+            if ((this.GetStandardsCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
                 // The error and cancelled flags are passed along unchanged. Reading the result
                 // from the event args when Error is set throws, so handlers should check Error
                 // first.
-                this.al(this, new GetStandardsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetStandardsCompletedEvent(this, new GetStandardsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -125,9 +125,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetStandardLinkOperationCompleted(object arg) {
-            if ((this.am != null)) {
+            if ((this.GetStandardLinkCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.am(this, new GetStandardLinkCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetStandardLinkCompletedEvent(this, new GetStandardLinkCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -170,9 +170,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetEmergencySendLinkOperationCompleted(object arg) {
-            if ((this.an != null)) {
+            if ((this.GetEmergencySendLinkCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.an(this, new GetEmergencySendLinkCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetEmergencySendLinkCompletedEvent(this, new GetEmergencySendLinkCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -214,9 +214,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetOEMCompaniesOperationCompleted(object arg) {
-            if ((this.ao != null)) {
+            if ((this.GetOEMCompaniesCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.ao(this, new GetOEMCompaniesCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetOEMCompaniesCompletedEvent(this, new GetOEMCompaniesCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -261,9 +261,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetOEMCompanyUsersOperationCompleted(object arg) {
-            if ((this.ap != null)) {
+            if ((this.GetOEMCompanyUsersCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.ap(this, new GetOEMCompanyUsersCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetOEMCompanyUsersCompletedEvent(this, new GetOEMCompanyUsersCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -307,9 +307,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetOEMCompDepartmentsOperationCompleted(object arg) {
-            if ((this.aq != null)) {
+            if ((this.GetOEMCompDepartmentsCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.aq(this, new GetOEMCompDepartmentsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetOEMCompDepartmentsCompletedEvent(this, new GetOEMCompDepartmentsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -356,9 +356,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetOEMCompDepartUsersOperationCompleted(object arg) {
-            if ((this.ar != null)) {
+            if ((this.GetOEMCompDepartUsersCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.ar(this, new GetOEMCompDepartUsersCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetOEMCompDepartUsersCompletedEvent(this, new GetOEMCompDepartUsersCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -408,9 +408,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetOEMCompLocationDetailsOperationCompleted(object arg) {
-            if ((this.at != null)) {
+            if ((this.GetOEMCompLocationDetailsCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.at(this, new GetOEMCompLocationDetailsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetOEMCompLocationDetailsCompletedEvent(this, new GetOEMCompLocationDetailsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -452,9 +452,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetCommonVNForLocationOperationCompleted(object arg) {
-            if ((this.au != null)) {
+            if ((this.GetCommonVNForLocationCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.au(this, new GetCommonVNForLocationCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetCommonVNForLocationCompletedEvent(this, new GetCommonVNForLocationCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -499,9 +499,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetRecipientVNDetailsOperationCompleted(object arg) {
-            if ((this.av != null)) {
+            if ((this.GetRecipientVNDetailsCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.av(this, new GetRecipientVNDetailsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetRecipientVNDetailsCompletedEvent(this, new GetRecipientVNDetailsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -544,9 +544,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnGetTransactionReferenceNumberOperationCompleted(object arg) {
-            if ((this.aw != null)) {
+            if ((this.GetTransactionReferenceNumberCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.aw(this, new GetTransactionReferenceNumberCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetTransactionReferenceNumberCompletedEvent(this, new GetTransactionReferenceNumberCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -593,11 +593,11 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnUpdateDepartmentOperationCompleted(object arg) {
-            if ((this.ax != null)) {
+            if ((this.UpdateDepartmentCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
                 // Void operations raise the plain AsyncCompletedEventArgs, which carries only
                 // error, cancellation and state.
-                this.ax(this, new System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.UpdateDepartmentCompletedEvent(this, new System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -654,9 +654,9 @@ namespace Aras.Webservices.TruCore {
         }
         
         private void OnAddDepartmentToCompanyOperationCompleted(object arg) {
-            if ((this.ay != null)) {
+            if ((this.AddDepartmentToCompanyCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.ay(this, new AddDepartmentToCompanyCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.AddDepartmentToCompanyCompletedEvent(this, new AddDepartmentToCompanyCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         

@@ -118,11 +118,11 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnGetCommunitiesOperationCompleted(object arg) {
-            // Every operation has its own event field, so a handler on x only ever sees results of
+            // Every operation has its own event field, so a handler on GetCommunitiesCompletedEvent only ever sees results of
             // GetCommunities.
-            if ((this.x != null)) {
+            if ((this.GetCommunitiesCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.x(this, new GetCommunitiesCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetCommunitiesCompletedEvent(this, new GetCommunitiesCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -165,11 +165,11 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnGetPublicKeyOperationCompleted(object arg) {
-            // The same rule applies here: with no handler on y, the public key result and any
+            // The same rule applies here: with no handler on GetPublicKeyCompletedEvent, the public key result and any
             // error are discarded.
-            if ((this.y != null)) {
+            if ((this.GetPublicKeyCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.y(this, new GetPublicKeyCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetPublicKeyCompletedEvent(this, new GetPublicKeyCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -211,10 +211,10 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnGetServiceUserIdOperationCompleted(object arg) {
-            // A null z means the outcome of GetServiceUserIdAsync is never reported.
-            if ((this.z != null)) {
+            // A null GetServiceUserIdCompletedEvent means the outcome of GetServiceUserIdAsync is never reported.
+            if ((this.GetServiceUserIdCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.z(this, new GetServiceUserIdCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetServiceUserIdCompletedEvent(this, new GetServiceUserIdCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -252,11 +252,11 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnGetServiceUserPublicKeyOperationCompleted(object arg) {
-            // Completion for GetServiceUserPublicKey reports only through aa. A null aa loses both
+            // Completion for GetServiceUserPublicKey reports only through GetServiceUserPublicKeyCompletedEvent. A null GetServiceUserPublicKeyCompletedEvent loses both
             // the key and any fault.
-            if ((this.aa != null)) {
+            if ((this.GetServiceUserPublicKeyCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.aa(this, new GetServiceUserPublicKeyCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetServiceUserPublicKeyCompletedEvent(this, new GetServiceUserPublicKeyCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -306,10 +306,10 @@ namespace Aras.Webservices.TruCore
         
         private void OnUpdatePublicKeyOperationCompleted(object arg) {
             // The result of UpdatePublicKeyAsync, its status code included, reaches the caller
-            // only through ab.
-            if ((this.ab != null)) {
+            // only through UpdatePublicKeyCompletedEvent.
+            if ((this.UpdatePublicKeyCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.ab(this, new UpdatePublicKeyCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.UpdatePublicKeyCompletedEvent(this, new UpdatePublicKeyCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -352,11 +352,11 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnGetTransactionStatusOperationCompleted(object arg) {
-            // With no handler on ac, a finished GetTransactionStatusAsync call produces nothing
+            // With no handler on GetTransactionStatusCompletedEvent, a finished GetTransactionStatusAsync call produces nothing
             // visible.
-            if ((this.ac != null)) {
+            if ((this.GetTransactionStatusCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.ac(this, new GetTransactionStatusCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetTransactionStatusCompletedEvent(this, new GetTransactionStatusCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -402,10 +402,10 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnGetTransRecipientsStatusOperationCompleted(object arg) {
-            // The recipient status from the async call is reported through ad alone.
-            if ((this.ad != null)) {
+            // The recipient status from the async call is reported through GetTransRecipientsStatusCompletedEvent alone.
+            if ((this.GetTransRecipientsStatusCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.ad(this, new GetTransRecipientsStatusCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetTransRecipientsStatusCompletedEvent(this, new GetTransRecipientsStatusCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -451,10 +451,10 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnGetTransRecipientsOperationCompleted(object arg) {
-            // The recipient array from GetTransRecipientsAsync reaches the caller only through ae.
-            if ((this.ae != null)) {
+            // The recipient array from GetTransRecipientsAsync reaches the caller only through GetTransRecipientsCompletedEvent.
+            if ((this.GetTransRecipientsCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.ae(this, new GetTransRecipientsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetTransRecipientsCompletedEvent(this, new GetTransRecipientsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -503,10 +503,10 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnGetSenderTransStatusOperationCompleted(object arg) {
-            // af must be set before GetSenderTransStatusAsync, or its result is dropped.
-            if ((this.af != null)) {
+            // GetSenderTransStatusCompletedEvent must be set before GetSenderTransStatusAsync, or its result is dropped.
+            if ((this.GetSenderTransStatusCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.af(this, new GetSenderTransStatusCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetSenderTransStatusCompletedEvent(this, new GetSenderTransStatusCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -558,11 +558,11 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnUpdateTransRecipientStatusOperationCompleted(object arg) {
-            // ag must be set before UpdateTransRecipientStatusAsync to learn the outcome of that
+            // UpdateTransRecipientStatusCompletedEvent must be set before UpdateTransRecipientStatusAsync to learn the outcome of that
             // update.
-            if ((this.ag != null)) {
+            if ((this.UpdateTransRecipientStatusCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.ag(this, new UpdateTransRecipientStatusCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.UpdateTransRecipientStatusCompletedEvent(this, new UpdateTransRecipientStatusCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
 
@@ -628,11 +628,11 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnCreateNewTransactionOperationCompleted(object arg) {
-            // If ah is null, the new transaction id from the async create is lost. The transaction
+            // If CreateNewTransactionCompletedEvent is null, the new transaction id from the async create is lost. The transaction
             // still exists on the server, but the caller has no id to reach it.
-            if ((this.ah != null)) {
+            if ((this.CreateNewTransactionCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.ah(this, new CreateNewTransactionCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.CreateNewTransactionCompletedEvent(this, new CreateNewTransactionCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -677,10 +677,10 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnGetAvailableTransactionsOperationCompleted(object arg) {
-            // The transaction list from the async call is delivered only through ai.
-            if ((this.ai != null)) {
+            // The transaction list from the async call is delivered only through GetAvailableTransactionsCompletedEvent.
+            if ((this.GetAvailableTransactionsCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.ai(this, new GetAvailableTransactionsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.GetAvailableTransactionsCompletedEvent(this, new GetAvailableTransactionsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -735,10 +735,10 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnUploadFileFTPOperationCompleted(object arg) {
-            // The upload results from UploadFileFTPAsync reach the caller only through aj.
-            if ((this.aj != null)) {
+            // The upload results from UploadFileFTPAsync reach the caller only through UploadFileFTPCompletedEvent.
+            if ((this.UploadFileFTPCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
-                this.aj(this, new UploadFileFTPCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.UploadFileFTPCompletedEvent(this, new UploadFileFTPCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -790,13 +790,13 @@ namespace Aras.Webservices.TruCore
         }
         
         private void OnAsyncUploadFileFTPOperationCompleted(object arg) {
-            // ak is the only way to learn that AsyncUploadFileFTPAsync failed, because this
+            // AsyncUploadFileFTPCompletedEvent is the only way to learn that AsyncUploadFileFTPAsync failed, because this
             // operation returns no value.
-            if ((this.ak != null)) {
+            if ((this.AsyncUploadFileFTPCompletedEvent != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
                 // A plain AsyncCompletedEventArgs is used because this operation has no result to
                 // carry, only error, cancellation and user state.
-                this.ak(this, new System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+                this.AsyncUploadFileFTPCompletedEvent(this, new System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
     }
