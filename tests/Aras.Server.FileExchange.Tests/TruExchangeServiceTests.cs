@@ -105,6 +105,8 @@ namespace Aras.Server.FileExchange.Tests
 
             Assert.Equal("InProgress", ResultRelationship(_server.Next("ProcessFileTransferResult")).SelectSingleNode("status").InnerText);
             Assert.Equal("ErrorOccurred", ResultRelationship(_server.Next("ProcessFileTransferResult")).SelectSingleNode("status").InnerText);
+            // The log-off follows the report; the listener stays until it has come.
+            _server.Next("Logoff");
         }
 
         [Fact]
