@@ -9,6 +9,7 @@ using Aras.Net;
 
 // 025's provider (Aras.Server.FileExchange.DorteRo.dll) builds on these helpers and the DorteRo types.
 [assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Aras.Server.FileExchange.DorteRo")]
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Aras.Server.Vault")]
 
 namespace Aras.Server {
 	internal class AsyncResponseState {

@@ -183,7 +183,7 @@ Friend Class UtilsImplementation
         shcallback(wReq, data)
 
         Dim reqState As AsyncRequestState = New AsyncRequestState(wReq, bs, responseCallback, data)
-        RegisterTimeout(wReq.BeginGetRequestStream(New AsyncCallback(AddressOf EndRequestStreamCallback), reqState), wReq)
+        Global.Aras.Server.RequestHelper.RegisterTimeout(wReq.BeginGetRequestStream(New AsyncCallback(AddressOf EndRequestStreamCallback), reqState), wReq)
     End Sub
 
     Friend Sub DownloadFile(ByVal url As System.Uri, ByVal vf As [Interface].IVaultFile, ByVal shcallback As SetHttpHeadersCallback, ByVal data As Object) Implements IUtilsImplementation.DownloadFile
@@ -285,20 +285,7 @@ Friend Class UtilsImplementation
             End If
         End Try
 
-        RegisterTimeout(reqState.WReq.BeginGetResponse(New AsyncCallback(AddressOf ResponseCallback), reqState), reqState.WReq)
-    End Sub
-
-    ''' <summary>
-    ''' An asynchronous request does not heed its Timeout, so it is aborted once the Timeout passes
-    ''' without the step completing.
-    ''' </summary>
-    Private Shared Sub RegisterTimeout(ByVal result As IAsyncResult, ByVal wReq As System.Net.HttpWebRequest)
-        If wReq.Timeout <> System.Threading.Timeout.Infinite Then
-            System.Threading.ThreadPool.RegisterWaitForSingleObject(result.AsyncWaitHandle,
-                Sub(state As Object, timedOut As Boolean)
-                    If timedOut Then DirectCast(state, System.Net.HttpWebRequest).Abort()
-                End Sub, wReq, wReq.Timeout, True)
-        End If
+        Global.Aras.Server.RequestHelper.RegisterTimeout(reqState.WReq.BeginGetResponse(New AsyncCallback(AddressOf ResponseCallback), reqState), reqState.WReq)
     End Sub
 
     Private Sub ResponseCallback(ByVal asyncResult As IAsyncResult)
