@@ -1,5 +1,3 @@
-using System;
-using System.IO;
 using Aras.IOME;
 using Aras.Server.Core;
 using Xunit;
@@ -13,15 +11,10 @@ namespace Aras.Server.Tests
     {
         private static string Run(string code)
         {
-            string bin = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bin");
-            Directory.CreateDirectory(bin);
-            foreach (string dll in new[] { "Aras.IOM.dll", "Aras.Server.dll" })
-                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, dll), Path.Combine(bin, dll), true);
-            var method = new CacheMethodInfo("M2", "Label Method", "", "C#", code, code.Md5String16(), "");
             var outDom = XML.CreateNewXMLDocument();
             XML.MakeBordersImplementation(outDom);
-            new Evaluator(Server.NewCallContext()).DoEval(method,
-                XML.CreateNewXMLDocument("<Item type='Part' action='Label Method'/>"), outDom, EventSpecificData.None, null);
+            new Evaluator(Server.NewCallContext()).DoEval(MethodConfigTests.Method(code),
+                XML.CreateNewXMLDocument("<Item type='Part' action='Test Method'/>"), outDom, EventSpecificData.None, null);
             return outDom.SelectSingleNode("//Result/Item[@type='Part']/name").InnerText;
         }
 

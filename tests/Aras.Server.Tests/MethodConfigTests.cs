@@ -13,7 +13,7 @@ namespace Aras.Server.Tests
     /// </summary>
     public class MethodConfigTests
     {
-        private static CacheMethodInfo Method(string code)
+        internal static CacheMethodInfo Method(string code)
         {
             string bin = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bin");
             Directory.CreateDirectory(bin);
