@@ -552,16 +552,7 @@ namespace Aras.Client.Controls
                     }
                 }
 
-                // Taking a page out can move the selection, so the selected tab is selected again.
-                TabPage selectedTab = SelectedTab;
-                for (int i = 0; i < tabPages.Count; i++)
-                {
-                    TabPage page = (TabPage)tabPages[i];
-                    TabPages.Remove(page);
-                    TabPages.Insert(Math.Min(i, TabPages.Count), page);
-                }
-                if (selectedTab != null)
-                    SelectedTab = selectedTab;
+                ApplyTabOrder(tabPages);
 
                 this.Invalidate();
             }
@@ -742,6 +733,21 @@ namespace Aras.Client.Controls
                 TabPages.Add(TabToInsert);
         }
 
+        //puts the given pages first, in the given order
+        private void ApplyTabOrder(ArrayList tabPages)
+        {
+            // Taking a page out can move the selection, so the selected tab is selected again.
+            TabPage selectedTab = SelectedTab;
+            for (int i = 0; i < tabPages.Count; i++)
+            {
+                TabPage page = (TabPage)tabPages[i];
+                TabPages.Remove(page);
+                TabPages.Insert(Math.Min(i, TabPages.Count), page);
+            }
+            if (selectedTab != null)
+                SelectedTab = selectedTab;
+        }
+
         private void RemoveTabById(string id)
         {
             foreach (TabPage tabPage in TabPages)
@@ -819,16 +825,7 @@ namespace Aras.Client.Controls
                     }
                 }
 
-                // Taking a page out can move the selection, so the selected tab is selected again.
-                TabPage selectedTab = SelectedTab;
-                for (int i = 0; i < tabPages.Count; i++)
-                {
-                    TabPage page = (TabPage)tabPages[i];
-                    TabPages.Remove(page);
-                    TabPages.Insert(Math.Min(i, TabPages.Count), page);
-                }
-                if (selectedTab != null)
-                    SelectedTab = selectedTab;
+                ApplyTabOrder(tabPages);
 
                 Invalidate();
             }
