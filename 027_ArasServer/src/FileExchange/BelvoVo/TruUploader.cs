@@ -145,6 +145,14 @@ namespace Aras.Server.FileExchange.BelvoVo
             }
          } while (stopwatch.ElapsedMilliseconds < TimeoutForLockedFileOnFtp);
 
+         ReportUploadAndComplete(state);
+      }
+
+      /// <summary>
+      /// Reports the upload's outcome and releases its transfer slot, also when the report fails.
+      /// </summary>
+      private void ReportUploadAndComplete(FtpState state)
+      {
          try
          {
             SendResultToInnovatorServer(FileExchangeTxnType.Upload, state.TruFileInfo, state.OperationException);
@@ -193,14 +201,7 @@ namespace Aras.Server.FileExchange.BelvoVo
          {
             state.OperationException = ex;
             state.OperationComplete.Set();
-            try
-            {
-               SendResultToInnovatorServer(FileExchangeTxnType.Upload, state.TruFileInfo, state.OperationException);
-            }
-            finally
-            {
-               OnFileTransferCompletedHandler();
-            }
+            ReportUploadAndComplete(state);
          }
       }
 
