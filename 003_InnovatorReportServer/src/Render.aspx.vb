@@ -37,6 +37,9 @@ Public Class Render
                 Using rs As New Microsoft.ReportingService2005.ReportExecutionService()
                     rs.Credentials = New NetworkCredential(rsConfig.User, rsConfig.Password, rsConfig.Domain)
                     Dim sServUrl As String = rsConfig.ReportServer
+                    If sServUrl Is Nothing Then
+                        Throw New InvalidOperationException("Report server is not configured.")
+                    End If
                     If Not sServUrl.EndsWith("/", StringComparison.Ordinal) Then
                         sServUrl += "/"
                     End If
