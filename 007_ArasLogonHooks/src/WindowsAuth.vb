@@ -289,7 +289,7 @@ Public Class WindowsAuth
         Dim denied_domain_users As String = GetCfg("denied_domain_users")
         Dim reg2 As System.Text.RegularExpressions.Regex = New System.Text.RegularExpressions.Regex(denied_domain_users, Text.RegularExpressions.RegexOptions.IgnoreCase)
 
-        If (reg2.IsMatch(domain_user)) Then
+        If (denied_domain_users <> "" AndAlso reg2.IsMatch(domain_user)) Then
 
             context.Trace.Write("Aras.LogonHooks.WindowsAuth", "not allowed domain user access")
             Me.login_username = "Denied user " & Suser

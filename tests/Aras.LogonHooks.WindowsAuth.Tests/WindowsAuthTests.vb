@@ -43,6 +43,12 @@ Public Class WindowsAuthTests
     End Sub
 
     <Fact>
+    Public Sub WithoutDeniedUsersDomainUserLogsOn()
+        Dim hook = NewHook(New HttpContext(New DomainRequest("CORP\JSmith")), "<ClientLogon shared_secret='s3cret'/>")
+        Assert.Equal("JSmith", hook.Client_config("login_username", Nothing))
+    End Sub
+
+    <Fact>
     Public Sub AllowedDirectUserLogsOnWithThePasswordGiven()
         Dim hook = NewHook(QueryContext("username=Admin&password=secret"), "<ClientLogon allowed_direct_users='^admin$'/>")
         Assert.Equal("Admin", hook.Client_config("login_username", Nothing))
