@@ -12,11 +12,11 @@ Namespace Client.Core
 #Region "State"
 
     ''' <summary>
-    ''' Matches a path segment "/X-salt=&lt;word characters&gt;&lt;four dot-separated number
+    ''' Matches a path segment "/X-salt=&lt;word characters, dots or hyphens&gt;&lt;four dot-separated number
     ''' groups&gt;-X/". This is the shape of SaltForCachedUrls, "filesRevision_a.b.c.d", so a
-    ''' revision with other characters still matches through \w+.
+    ''' revision with dots or hyphens still matches through [\w.\-]+.
     ''' </summary>
-    Private Shared saltRegex As New Regex("\/X-salt=\w+(\d{1,}\.){3}\d{1,}-X\/", RegexOptions.Compiled)
+    Private Shared saltRegex As New Regex("\/X-salt=[\w.\-]+(\d{1,}\.){3}\d{1,}-X\/", RegexOptions.Compiled)
 #End Region
 
 #Region "HTTP handlers"
@@ -42,6 +42,7 @@ Namespace Client.Core
         If (requestPath.ToUpperInvariant().Contains("LOGIN.ASPX")) Or (requestPath.ToUpperInvariant().Contains("IOMLOGIN.ASPX")) Then
           context.Response.Status = "307 Temporary Redirect"
           context.Response.AddHeader("Location", newPath)
+          httpApplication.CompleteRequest()
         Else
           context.RewritePath(newPath)
         End If
