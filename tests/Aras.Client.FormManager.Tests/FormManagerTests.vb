@@ -44,7 +44,7 @@ Public Class FormManagerTests
         Dim reply = Send(Page, user)
         Assert.Equal(200, reply.Item1)
         Assert.Equal("<form>&lt;div id='F1'&gt;&lt;/div&gt;</form>", reply.Item2)
-        Assert.Equal("public, max-age=31536000", reply.Item3)
+        Assert.Equal("private, max-age=31536000", reply.Item3)
         Dim again = Send(Page, user)
         Assert.Equal(404, again.Item1)
         Assert.Equal("<form />", again.Item2)

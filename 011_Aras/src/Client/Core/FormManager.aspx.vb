@@ -67,7 +67,7 @@ Namespace Client.Core
                 .ContentEncoding = System.Text.Encoding.UTF8
                 .ContentType = "text/xml"
                 Dim caching = .Cache
-                caching.SetCacheability(HttpCacheability.Public)
+                caching.SetCacheability(HttpCacheability.Private)
                 ' 365 * 24 * 60 * 60 = 31,536,000 seconds, one year.
                 caching.AppendCacheExtension(String.Format(System.Globalization.CultureInfo.InvariantCulture, "max-age={0}", 365 * 24 * 60 * 60))
               End With
