@@ -348,12 +348,14 @@ Namespace Client.Core
         End Sub
 
 		Private Shared ReadOnly RwLock As New ReaderWriterLock()
+		Private Shared ReadOnly StoreLock As New Object()
 
 		Friend Shared Sub StoreToVersionFile(ByVal updateInfo As UpdateInfo, ByVal serverVersion As Version)
 			If Not RSACryptoHelper.Verify(updateInfo) Then
 				Return
 			End If
 
+			SyncLock StoreLock
 			Dim storedVersionDataContainer As UpdateInfoContent = VersionConfig.LoadFromVersionFile()
 			Dim additionalVersionData As New UpdateInfoContent(serverVersion)
 			additionalVersionData.Load(updateInfo)
@@ -372,6 +374,7 @@ Namespace Client.Core
 			Finally
 				RwLock.ReleaseWriterLock()
 			End Try
+			End SyncLock
 		End Sub
 
 		''' <summary>
