@@ -333,6 +333,9 @@ Namespace Aras.Server.Core
         'write - generate the new row to put in -----
         Dim rowInfo As InnovatorDBCommandParameterCollection
         rowInfo = Me.GenerateRowInfoForInsert(itemType, item, itemId, AdditionalItemInfo, inDom, outDom, relatedItemDom)
+        If rowInfo Is Nothing Then
+          Return
+        End If
         ' Only a primary key violation, such as a supplied id that already exists, becomes a fault
         ' here; other exceptions are not caught.
         Try
@@ -1039,8 +1042,8 @@ FinishStartProcessingProps:
       Next
       'check that value set for multilanguage property
       If String.Equals(ct.Name, "Property") AndAlso _
-        String.Equals(CStr(rowParams("@data_type").Value), "ml_string", StringComparison.Ordinal) AndAlso _
-        rowParams("@data_type") IsNot Nothing Then
+        rowParams("@data_type") IsNot Nothing AndAlso _
+        String.Equals(TryCast(rowParams("@data_type").Value, String), "ml_string", StringComparison.Ordinal) Then
         I18NHelper.HandleUnchangebleProps(rowParams)
       End If
 
@@ -1935,7 +1938,7 @@ FinishStartProcessingProps:
       ' A decimal column first gets a user-defined type named "DATA_TYPE_" plus the Property id,
       ' built from prec and scale with NULL or NOT NULL.
       If PropertyDataType = InnovatorDataType.decimal_ Then
-        SqlType = InnDatabase.GetSQLType(PropertyDataType, Nothing, prec_prop, CInt(scale_prop))
+        SqlType = InnDatabase.GetSQLType(PropertyDataType, Nothing, prec_prop, If(String.IsNullOrEmpty(scale_prop), 0, CInt(scale_prop)))
         Dim nullStr As String
         If nullFlag Then
           nullStr = " NULL"
