@@ -399,9 +399,9 @@ Public Class ApplyItem
 
                 Dim eventDom As XmlDocument = CreateXMLDocument()
                 If CCO.Cache.GetEventFromCache(typeId, action).Count > 0 Then
+                    outDom.LoadXml("<empty />")
                     ExecuteServerEvent(inDom, outDom, typeId, action)
                     If XML.HasAnyFault(outDom) Then Return
-                    outDom.LoadXml("<empty />")
                 Else
                     outDom.LoadXml("<empty />")
 
@@ -880,7 +880,7 @@ Public Class ApplyItem
             Return
         End If
         Dim borders As XmlElement = MakeBorders(responseDom)
-        borders.AppendChild(CCO.XML.GetNotNullResponseItem(tmpDom))
+        borders.AppendChild(responseDom.ImportNode(CCO.XML.GetNotNullResponseItem(tmpDom), True))
     End Sub
 
     Friend Sub SkipItem(ByVal inDom As XmlDocument, ByVal outDom As XmlDocument)
