@@ -366,6 +366,8 @@ Public Class EMail : Inherits CCProxy
                     ' exception thrown, so a failed send aborts the caller's work.
                     exp = exp.GetBaseException()
                     CCO.Utilities.RollbackTransactionsAndThrowException(exp.Message)
+                Finally
+                    smtp.Dispose()
                 End Try
         End Select
     End Sub
