@@ -644,13 +644,13 @@ Namespace Aras.Server.Core
 
         Dim relTypeInfo = CCO.Cache.GetRelTypeInfoFromCache(searchMethod, reltype_name, True)
 
-        If relTypeInfo.Parent_itemtype_name = "" Then
+        If relTypeInfo.Related_itemtype_name = "" Then
           Dim faultString = CCO.ErrorLookup.Lookup("GetItem_NoItemsFound", reltype_name)
           XML.SetErrorMessage(responseDom, FaultCodes.Aras_GeneralServerFault, faultString)
           Return
         End If
 
-        itemtype = relTypeInfo.Parent_itemtype_name
+        itemtype = relTypeInfo.Related_itemtype_name
 
         If itemtype.Length > 0 Then
           inputDom.LoadXml("<Item type='" & itemtype & "' action='get' id='" & id & "'></Item>")
@@ -825,7 +825,7 @@ Namespace Aras.Server.Core
           XML.CopyXmlDocument(cdoRel_doc, relationshipNode)
           GetItem(cdoRel_doc, relationships_domNew)
           If XML.HasNonZeroFault(relationships_domNew) Then
-            outDom = relationships_domNew
+            XML.CopyXmlDocument(outDom, relationships_domNew)
             Return
           End If
           Dim sourceIDList = relationships_domNew.SelectNodes(
@@ -1868,7 +1868,7 @@ Namespace Aras.Server.Core
                 tmpSB.Append(" condition='")
                 tmpSB.Append(propCond)
                 tmpSB.Append("'>")
-                tmpSB.Append(propValue)
+                tmpSB.Append(Global.System.Security.SecurityElement.Escape(propValue))
                 tmpSB.Append("</")
                 tmpSB.Append(fEentSource_property.Name)
                 tmpSB.Append(">")
@@ -2223,7 +2223,9 @@ Namespace Aras.Server.Core
           New FailedItemDetails(itemTypeValue, CriteriaType.Id, id))
       End If
       ' now that we know the id of the current generation, run the original query with it
-      GetSingleItem(itemTypeValue, CStr(rs("id")), responseDom)
+      Dim lastVersionDom As XmlDocument = CType(itemDom.Clone(), XmlDocument)
+      CCO.XML.GetNotNullRequestItem(lastVersionDom).SetAttribute("id", CStr(rs("id")))
+      GetItem(lastVersionDom, responseDom)
     End Sub
 
     Public Sub GetSingleItem(itemTypeName As String, itemID As String, ByRef outDom As XmlDocument)
