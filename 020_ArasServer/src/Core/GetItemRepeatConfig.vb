@@ -97,6 +97,9 @@ Namespace Aras.Server.Core
 
             Dim getItemResultDom As New XmlDocument()
             CCO.GetItem.GetItem(getItemQueryTemplate, getItemResultDom)
+            If getItemResultDom.SelectSingleNode("/*[local-name()='Envelope']/*[local-name()='Body']/*[local-name()='Fault']") IsNot Nothing Then
+                Return getItemResultDom
+            End If
 
             ' Envelope and Body are accepted in the SOAP 1.1 envelope namespace or with no
             ' namespace. Result itself must be unqualified.
