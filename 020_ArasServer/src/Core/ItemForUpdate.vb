@@ -108,6 +108,7 @@ Namespace Aras.Server.Core
 
             classificationElem = result.CreateElement(classificationPropertyName)
             classificationElem.SetAttribute("condition", "is not null")
+            orElem.AppendChild(classificationElem)
             classificationElem = result.CreateElement(classificationPropertyName)
             classificationElem.SetAttribute("condition", "ne")
 
@@ -357,8 +358,8 @@ Namespace Aras.Server.Core
         End Sub
 
         ''' <summary>
-        ''' Returns the new path of the first change whose old path starts with all segments of
-        ''' currPath, e.g. "A/B" matches "A/B" and "A/B/C" but not "A". An empty string means no
+        ''' Returns the new path of the first change whose old path has exactly the segments of
+        ''' currPath, e.g. "A/B" matches "A/B" but not "A/B/C" or "A". An empty string means no
         ''' rewrite.
         ''' </summary>
         Private Function GetPathForUpdate(ByVal currPath As String) As String
@@ -370,7 +371,7 @@ Namespace Aras.Server.Core
                 If changeItem.OldPathList IsNot Nothing Then
                     Dim oldNodeList As String() = changeItem.OldPathList.Split("/".ToCharArray())
 
-                    If currNodeList.Length <= oldNodeList.Length Then
+                    If currNodeList.Length = oldNodeList.Length Then
                         Dim isPathsEquivalent As Boolean = True
 
                         For index As Integer = 0 To currNodeList.Length - 1
