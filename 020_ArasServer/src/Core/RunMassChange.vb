@@ -135,7 +135,7 @@ Namespace Aras.Server.Core
                   If xpath.IndexOf("/", StringComparison.Ordinal) = -1 Then
                     xpath = "."
                   Else
-                    xpath = Microsoft.VisualBasic.Strings.Left(xpath, xpath.LastIndexOf("/", StringComparison.Ordinal))
+                    xpath = Microsoft.VisualBasic.Strings.Right(xpath, xpath.Length - xpath.IndexOf("/", StringComparison.Ordinal) - 1)
                   End If
                   '
                   ' Find relationships element. If element not found
@@ -160,10 +160,10 @@ Namespace Aras.Server.Core
                   'to get recently created relationship item below
                   'this node used
                   '
-                  ' search item with xpath = "Relationships/Item[@type=" & xpathItem & "]
-                  ' from children nodes of parent item
+                  ' select only the item just created, not existing
+                  ' relationships of the same type
                   '
-                  Items2 = parentNode.SelectNodes("Relationships/Item[@type='" & rel_itemtype & "']")
+                  Items2 = tempItem.SelectNodes(".")
 
                   ' Counts one add per template node for each root item.
                   itemsAddedCount = itemsAddedCount + 1
@@ -190,10 +190,10 @@ Namespace Aras.Server.Core
               For Each Node3 In Node2.SelectNodes("*")
                 Dim replacementString As String = Node3.GetAttribute("replace")
                 Dim PropertyNode As XmlNode = item_node.SelectSingleNode(Node3.LocalName)
+                If PropertyNode Is Nothing AndAlso Action = "add" Then PropertyNode = item_node.AppendChild(item_node.OwnerDocument.CreateElement(Node3.LocalName))
                 If PropertyNode Is Nothing Then
-                  ' Edits skip properties the target lacks. For adds an empty element is created,
-                  ' but it is not set or logged.
-                  If Action = "add" Then PropertyNode = item_node.AppendChild(item_node.OwnerDocument.CreateElement(Node3.LocalName))
+                  ' Edits skip properties the target lacks. For adds an element is created above,
+                  ' then set and logged below.
                 Else
                   ' With replace="A" and text "B", "AxA" becomes "BxB". Without replace the whole
                   ' value is overwritten.
