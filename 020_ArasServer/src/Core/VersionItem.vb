@@ -464,7 +464,7 @@ Namespace Aras.Server.Core
       For i = 0 To propsCount - 1
         Dim prop = propertiesToUpdate(i)
         Dim tableAliase = "cte_" & i
-        sqlColumns(i + 1) = typeNameToUpdate & "." & prop
+        sqlColumns(i + 1) = tableAliase & ".new_id AS " & prop
         fromClauseSb.Append(" LEFT JOIN cte AS ")
         fromClauseSb.Append(tableAliase)
         fromClauseSb.Append(" ON ")
@@ -1042,15 +1042,15 @@ Namespace Aras.Server.Core
 
     ''' <summary>
     ''' Applies only to idlist criteria: puts the rows into the order of the ids in the
-    ''' comma-separated parameter value. Assumes each listed id matched exactly one row, so the
-    ''' result keeps the same length.
+    ''' comma-separated parameter value. A listed id that matched no row is left out of the
+    ''' result.
     ''' </summary>
     Private Shared Sub OrderVersionItemsProperties(ByRef container As ListDictionary(), ByVal itemCriteria As ItemCriteria)
       If ItemCriteriaType.idlist <> itemCriteria.CriteriaType Then
         Return
       End If
       Dim targetItemIds = itemCriteria.ParamValue()
-      Dim orderedContainer(container.Length - 1) As ListDictionary
+      Dim orderedContainer As New List(Of ListDictionary)(container.Length)
 
       Dim items = targetItemIds.Split(","c)
       For i = 0 To items.Length - 1
@@ -1059,13 +1059,13 @@ Namespace Aras.Server.Core
           Dim item As ListDictionary = container(j)
           Dim currentId As String = CStr(item("id"))
           If String.Equals(searchId, currentId, StringComparison.Ordinal) Then
-            orderedContainer(i) = item
+            orderedContainer.Add(item)
             Exit For
           End If
         Next
       Next
 
-      container = orderedContainer
+      container = orderedContainer.ToArray()
     End Sub
 
     ''' <summary>
