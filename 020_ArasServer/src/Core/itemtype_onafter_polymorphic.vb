@@ -143,6 +143,10 @@ Friend Class itemtype_onafter_polymorphic
                     If XML.HasAnyFault(outDom) Then
                         Exit Sub
                     End If
+                    CCO.LockUnlock.UnlockItem(tResultsforlist, outDom)
+                    If XML.HasAnyFault(outDom) Then
+                        Exit Sub
+                    End If
                     'update reference to it's name
                     relElem = CType(propElem.SelectSingleNode("data_source"), XmlElement)
                     ' The ItemType is saved again so its itemtype property points at the renamed
@@ -417,10 +421,14 @@ Friend Class itemtype_onafter_polymorphic
     'If error occured -> error  generates in outDom.
     Private Sub create_polyitem_events(ByVal inDom As XmlDocument, ByVal outDom As XmlDocument)
         Dim item_event As String
-        ' All seven events are processed even if one fails. Only the final check looks at the
-        ' fault.
+        ' All seven events are processed even if one fails. The first nonzero fault is kept in
+        ' outDom.
         For Each item_event In New String() {"onBeforeDelete", "onBeforeLock", "onBeforeUnlock", "onBeforeVersion", "onBeforeUpdate", "onBeforeAdd", "onBeforeCopy"}
-            Me.create_polyitem_event(inDom, outDom, item_event)
+            Dim eventDom As XmlDocument = Me.CCO.XML.CreateXMLDocument()
+            Me.create_polyitem_event(inDom, eventDom, item_event)
+            If Not XML.HasNonZeroFault(outDom) Then
+                XML.CopyXmlDocument(outDom, eventDom)
+            End If
         Next
         If XML.HasNonZeroFault(outDom) Then
             Exit Sub
