@@ -404,7 +404,7 @@ Friend Class DiskFile
        End Sub
 
        ''' <summary>
-       ''' The target is emptied before the source is checked. Cleaning can delete the now-empty
+       ''' Unless it is the source folder, the target is emptied before the source is checked. Cleaning can delete the now-empty
        ''' target folder, so it must be recreated before the move. If the source then holds more
        ''' than one file, the target has already been emptied when the IOException is thrown.
        ''' </summary>
@@ -412,7 +412,9 @@ Friend Class DiskFile
            Dim targetPath As String = EnsureWithinDirectory(targetDirectory.FullName, Path.Combine(targetDirectory.FullName, targetName))
 
            'Clean the folder for target file
-           Clean(targetDirectory, ContainerCleanMode.All)
+           If Not String.Equals(sourceDirectory.FullName, targetDirectory.FullName, StringComparison.OrdinalIgnoreCase) Then
+               Clean(targetDirectory, ContainerCleanMode.All)
+           End If
 
            'Create folder for target file
            CreateDirectoryIfNeeded(targetDirectory)
@@ -425,7 +427,7 @@ Friend Class DiskFile
                Throw New IOException(String.Format(CultureInfo.InvariantCulture, "Move file: source directory '{0}' contains more than one file.", sourceDirectory.FullName))
            End If
            For Each file As IFileInfo In source
-               file.MoveTo(targetPath)
+               If file.FullName <> targetPath Then file.MoveTo(targetPath)
            Next
        End Sub
 
@@ -499,8 +501,9 @@ Friend Class DiskFile
                ' Reports the size of the first file in the current container, which need not be
                ' _fileName. It returns 0 when there is no name, no container or no file.
                Dim container As IDirectoryInfo = GetContainerFromEnumeration(_currentLocation)
+               If ([String].IsNullOrEmpty(_fileName) OrElse Not container.Exists) Then Return 0
                Dim targetFile As IFileInfo = GetFileFromDirectory(container)
-               If ([String].IsNullOrEmpty(_fileName) OrElse Not container.Exists OrElse targetFile Is Nothing) Then Return 0
+               If targetFile Is Nothing Then Return 0
                Return If(targetFile.Exists, targetFile.Length, 0L)
            End Get
        End Property
@@ -524,6 +527,7 @@ Friend Class DiskFile
            Get
                If [String].IsNullOrEmpty(_fileName) Then Return False
                Dim container As IDirectoryInfo = GetContainerFromEnumeration(_currentLocation)
+               If Not container.Exists Then Return False
                Dim targetFile As IFileInfo = GetFileFromDirectory(container)
                Dim filePath As String = GetFilePath(container)
                ' True only when the first file in the container is the named one.
@@ -554,7 +558,8 @@ Friend Class DiskFile
            Dim readerStream As Stream = Nothing
            Dim writerStream As Stream = Nothing
            Try
-               writerStream = GetFileStream(StreamMode.Write)
+               CreateDirectoryIfNeeded(_container)
+               writerStream = _fileStreamFactory.GetFileStream(GetFilePath(_container), FileMode.Create, FileAccess.Write)
                readerStream = vf.GetFileStream(StreamMode.Read)
 
                ' Read before copying. If the byte total differs from it, the copy counts as
@@ -634,7 +639,7 @@ Friend Class DiskFile
            Dim targetDirectory As IDirectoryInfo = GetContainerFromEnumeration(targetContainer)
            ' A file in the recycle bin is restored instead of moved, and the rest of the
            ' recycle-bin contents are deleted.
-           If _currentLocation = VaultFileContainer.RecycleBin Then
+           If _currentLocation = VaultFileContainer.RecycleBin AndAlso targetContainer <> VaultFileContainer.RecycleBin Then
                RestoreFile(targetDirectory)
            Else
                MoveFile(sourceDirectory, targetDirectory, _fileName)

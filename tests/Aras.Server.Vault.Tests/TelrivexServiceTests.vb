@@ -116,6 +116,14 @@ Public Class TelrivexServiceTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AFileNotInTheVaultIsNotFound()
+        Dim fileId As String = Guid.NewGuid().ToString("N").ToUpperInvariant()
+        Using response As HttpWebResponse = Site.Send(DownloadUrl(fileId, "gone.txt", New UtilsImplementation().GenerateDownloadKey(fileId, "gone.txt")))
+            Assert.Equal(HttpStatusCode.NotFound, response.StatusCode)
+        End Using
+    End Sub
+
     ''' <summary>With the server slow to record an outcome, the vault's reports on the uploaded files overlap, each making its log-off call while its own answer is still open.</summary>
     <Fact>
     Public Sub SeveralFilesAreDownloadedAndUploadedWithinSecondsAndTheVaultStillAnswers()
