@@ -13,6 +13,8 @@ Friend Class FileExchangeProcessor
 	Private ReadOnly _httpContext As HttpContext
        Private _asyncDelegate As AsyncTaskDelegate
 	Private ReadOnly _inDom As XmlDocument
+	''' <summary>What the transfer threw; the page answers it as a fault (a throw on the pool thread would end the host).</summary>
+	Friend TransferError As Exception
 
        Public Sub New(httpContext As HttpContext, xmlDoc As XmlDocument)
            _httpContext = httpContext
@@ -28,6 +30,7 @@ Friend Class FileExchangeProcessor
                belvoVo.TransferFile()
            Catch ex As Exception
                System.Diagnostics.Trace.Write("Error transferring files: " + ex.Message)
+               TransferError = ex
            End Try
        End Sub
 

@@ -117,6 +117,16 @@ Public Class TelrivexServiceTests
     End Sub
 
     <Fact>
+    Public Sub ARequestTheTransferRefusesIsAnsweredWithAFault()
+        Dim answer As New XmlDocument()
+        Using response As HttpWebResponse = Site.Send("/Vault/TelrivexService.aspx", "<FileExchange service='Aras.Other' action='download' fex_txn_id='FEX8'/>", Headers())
+            answer.Load(response.GetResponseStream())
+        End Using
+        Assert.Null(answer.SelectSingleNode("//Result"))
+        Assert.Contains("not supported", answer.SelectSingleNode("//faultstring").InnerText)
+    End Sub
+
+    <Fact>
     Public Sub AFileNotInTheVaultIsNotFound()
         Dim fileId As String = Guid.NewGuid().ToString("N").ToUpperInvariant()
         Using response As HttpWebResponse = Site.Send(DownloadUrl(fileId, "gone.txt", New UtilsImplementation().GenerateDownloadKey(fileId, "gone.txt")))
