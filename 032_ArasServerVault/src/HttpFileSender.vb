@@ -82,6 +82,7 @@ Friend Module HttpFileSender
                 Throw New HttpException(500, ex.Message)
             End Try
         End If
+        Return status
     End Function
 
     Private Function ParseRequestRange(ByVal request As IHttpRequest, ByVal fileLength As Long, _
@@ -117,7 +118,7 @@ Friend Module HttpFileSender
                 End If
 
                 If minBound = -1 Then
-                    If maxBound >= 0 Then
+                    If maxBound > 0 Then
                         If maxBound >= (fileLength - 1) Then
                             maxBound = fileLength - 1
                             minBound = 0
