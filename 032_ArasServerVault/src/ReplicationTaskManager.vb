@@ -96,6 +96,7 @@ Friend Class ReplicationTaskManager
             Dim msg As String = String.Format(CultureInfo.InvariantCulture, _
                                               "Failed to send request to Innovator - '{0}'. Error: {1}", _
                                               aml, innirResult.OuterXml)
+            _vaultServer.CloseInnovatorSession(True)
             Throw New ReplicationException(msg)
         End If
         _vaultServer.CloseInnovatorSession(True)
