@@ -73,9 +73,14 @@ Public Class SoapFaultException
 
     Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
         MyBase.New(info, context)
+        _status = CType(info.GetInt32("Status"), HttpStatusCode)
+        Dim xml As String = info.GetString("XmlDoc")
+        If xml IsNot Nothing Then _xmlDoc = New XPathDocument(New System.IO.StringReader(xml))
     End Sub
 
     Public Overrides Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext)
         MyBase.GetObjectData(info, context)
+        info.AddValue("Status", CInt(_status))
+        info.AddValue("XmlDoc", If(_xmlDoc Is Nothing, Nothing, _xmlDoc.CreateNavigator().OuterXml))
     End Sub
 End Class
