@@ -23,6 +23,7 @@ Public Class TelrivexService
             Exit Sub
         End If
 
+        Dim failed As Boolean = False
         Try
 Dim processor As FileExchangeProcessor = New FileExchangeProcessor(Context, dom)
 
@@ -33,14 +34,17 @@ Dim processor As FileExchangeProcessor = New FileExchangeProcessor(Context, dom)
                         Nothing, True)
             Page.RegisterAsyncTask(myTask)
             Page.ExecuteRegisteredAsyncTasks()
+            If processor.TransferError IsNot Nothing Then Throw processor.TransferError
 
         Catch ex As Exception
+            failed = True
             Dim fault As XmlDocument = XmlUtils.MakeFault(ex.Message, True)
             Dim faultText As String = fault.OuterXml
             Trace.Write(faultText)
             Response.Write(faultText)
             Response.End()
         Finally
+            If Not failed Then
             Dim outdoc As XmlDocument = XmlUtils.CreateXmlDocument()
             Dim outbody As XmlElement = XmlUtils.MakeBody(outdoc)
             Dim outresponse As XmlNode = outbody.AppendChild(outdoc.CreateElement("Response"))
@@ -50,6 +54,7 @@ Dim processor As FileExchangeProcessor = New FileExchangeProcessor(Context, dom)
             Trace.Write(outText)
             Response.Write(outText)
             Response.End()
+            End If
         End Try
     End Sub
 
