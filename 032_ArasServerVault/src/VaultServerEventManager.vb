@@ -54,7 +54,7 @@ Friend Class VaultServerEventManager
 
         ' The ids are joined with commas. The event attribute is the enum member name, for
         ' example "onDemand".
-        Dim body As String = [String].Format(System.Globalization.CultureInfo.InvariantCulture, xmlTemplate, String.Join(",", idlist), notificationType, vaultId)
+        Dim body As String = [String].Format(System.Globalization.CultureInfo.InvariantCulture, xmlTemplate, String.Join(",", idlist), notificationType, System.Security.SecurityElement.Escape(vaultId))
         Dim cookieContainerProvider As ICookieContainerProvider = CookieContainerProviderFactory.GetPerInstanceCookieContainerProvider()
 
         ' Sent asynchronously. The completion callback reuses the same cookie container to log
