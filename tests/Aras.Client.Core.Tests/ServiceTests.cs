@@ -23,6 +23,24 @@ namespace Aras.Client.Core.Tests
         }
 
         [Fact]
+        public void SaltWithDotsAndHyphensInTheRevisionIsRemoved()
+        {
+            Assert.StartsWith("function BrowserInfo()", Site.Send("/Client/X-salt=2.1-beta_1.0.0.0-X/javascript/BrowserInfo.js").Body);
+        }
+
+        [Fact]
+        public void SaltedLoginPageIsRedirectedToTheUnsaltedUrl()
+        {
+            var request = (HttpWebRequest)WebRequest.Create(Site.Url(Salt + "login.aspx"));
+            request.AllowAutoRedirect = false;
+            using (var response = (HttpWebResponse)request.GetResponse())
+            {
+                Assert.Equal(307, (int)response.StatusCode);
+                Assert.Equal("/Client/login.aspx", response.Headers["Location"]);
+            }
+        }
+
+        [Fact]
         public void IncludeBundlesAClassAfterItsDependencyOnce()
         {
             var r = Site.Send("/Client/javascript/include.aspx?classes=XmlDocument&files=BrowserInfo");

@@ -43,6 +43,7 @@ namespace Aras.Client.Core
                         context.Response.Status = "307 Temporary Redirect";
                         context.Response.AddHeader("Location", url);
                         context.Items.Add("noCache", false);
+                        application.CompleteRequest();
                     }
                     else
                     {
@@ -94,6 +95,6 @@ namespace Aras.Client.Core
             return SaltRegex.Replace(path, @"/");
         }
 
-        private static readonly Regex SaltRegex = new Regex(@"\/X-salt=\w+(\d{1,}\.){3}\d{1,}-X\/", RegexOptions.Compiled);
+        private static readonly Regex SaltRegex = new Regex(@"\/X-salt=[\w.\-]+(\d{1,}\.){3}\d{1,}-X\/", RegexOptions.Compiled);
     }
 }
