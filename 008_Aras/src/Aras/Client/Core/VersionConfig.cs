@@ -26,6 +26,7 @@ namespace Aras.Client.Core
         /// Guards the version file so readers share access while a writer holds it alone.
         /// </summary>
         private static readonly ReaderWriterLock RwLock = new ReaderWriterLock();
+        private static readonly object StoreLock = new object();
 
 		#endregion
 
@@ -47,8 +48,8 @@ namespace Aras.Client.Core
                 return StatusCode.VerificationFails;
             }
 
-            // The stored file is read and merged before the write lock is taken, so two concurrent
-            // calls can each merge into the same old content and the later write wins.
+            lock (StoreLock)
+            {
             var updateInfoContent = LoadFromVersionFile();
             var additional_info = new UpdateInfoContent(serverVersion);
             additional_info.Load(updateInfo);
@@ -75,6 +76,7 @@ namespace Aras.Client.Core
             finally
             {
                 RwLock.ReleaseWriterLock();
+            }
             }
         }
         
