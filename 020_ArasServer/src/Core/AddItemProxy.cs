@@ -1018,8 +1018,8 @@ namespace Aras.Server.Core
             }
 
             if (string.Equals(itemType.Name, "Property", StringComparison.Ordinal) &&
-                string.Equals(Conversions.ToString(innovatorDBCommandParameters["@data_type"].Value), "ml_string", StringComparison.Ordinal) &&
-                                                                   innovatorDBCommandParameters["@data_type"] != null)
+                innovatorDBCommandParameters["@data_type"] != null &&
+                string.Equals(innovatorDBCommandParameters["@data_type"].Value as string, "ml_string", StringComparison.Ordinal))
             {
                 I18NHelper.HandleUnchangebleProps(innovatorDBCommandParameters);
             }
@@ -1211,7 +1211,7 @@ namespace Aras.Server.Core
             } else {
                 if(dataType == InnovatorDataType.decimal_) {
                     string compositeDataType = InnDatabase.GetSQLType(dataType, null, precision,
-                        Conversions.ToInteger(scale));
+                        string.IsNullOrEmpty(scale) ? 0 : Conversions.ToInteger(scale));
                     string compositeDataTypeLast = null;
                     if (nullable) {
                         compositeDataTypeLast = " NULL";

@@ -481,8 +481,8 @@ namespace Aras.Server.Core
 
 			if (CCO.Cache.GetEventFromCache(itemType1.Id, action).Count > 0)
 			{
-				CCO.ServerEvents.Execute(itemType1, action, EventSpecificData.None, @params, true);
 				outDom.LoadXml("<empty />");
+				CCO.ServerEvents.Execute(outDom, itemType1, action, EventSpecificData.None, @params, true, MetaDataInfo.ServerEventVersion.All);
 			}
 			else
 			{
@@ -1225,7 +1225,7 @@ namespace Aras.Server.Core
 				else
 				{
 					var resultNode = MakeBordersInternal(responseDom);
-					resultNode.AppendChild(CCO.XML.GetNotNullResponseItem(relDom));
+					resultNode.AppendChild(responseDom.ImportNode(CCO.XML.GetNotNullResponseItem(relDom), true));
 				}
 			}
 		}
