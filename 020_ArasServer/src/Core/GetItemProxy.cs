@@ -576,7 +576,7 @@ namespace Aras.Server.Core
             string relatedType = relatedIdItem.GetAttribute("type");
             string relatedId = relatedIdItem.InnerText;
 
-            // When related_id carries a type, that type is fetched directly; otherwise the parent
+            // When related_id carries a type, that type is fetched directly; otherwise the related
             // item type of the relationship type named in the request is used.
             if (relatedType.Length > 0)
             {
@@ -595,16 +595,16 @@ namespace Aras.Server.Core
                     criteriaType = CriteriaForRelationshipType.Id;
                 }
                 RelationshipTypeInfo relTypeInfo = CCO.Cache.GetRelTypeInfoFromCache(criteriaType, relTypeIdOrName);
-                // A relationship type with no parent item type ends in a fault in the response
+                // A relationship type with no related item type ends in a fault in the response
                 // rather than an exception.
-                if (Operators.CompareString(relTypeInfo.Parent_itemtype_name, "", false) == 0)
+                if (Operators.CompareString(relTypeInfo.Related_itemtype_name, "", false) == 0)
                 {
                     string errorDetail = CCO.ErrorLookup.Lookup("GetItem_NoItemsFound", relTypeIdOrName);
                     XML.SetErrorMessage(responseDom, FaultCodes.Aras_GeneralServerFault, errorDetail);
                     return;
                 }
                 else
-                    relTypeIdOrName = relTypeInfo.Parent_itemtype_name;
+                    relTypeIdOrName = relTypeInfo.Related_itemtype_name;
 
                 if (relTypeIdOrName.Length > 0)
                 {
@@ -1798,7 +1798,11 @@ namespace Aras.Server.Core
             ItemTypeInfo itemType = CCO.Cache.GetItemTypeFromCache(criteriaItem);
             string itemId = CCO.XML.GetNotEmptyId(criteriaItem);
 
-            GetItemLastVersionInternal(itemType, itemId, null, responseDom);
+            // The request itself runs on the current generation's id, with its select, levels and
+            // the user's permissions.
+            XmlDocument lastVersionDom = (XmlDocument)itemDom.Clone();
+            CCO.XML.GetNotNullRequestItem(lastVersionDom).SetAttribute("id", GetItemVersions(itemType, itemId, true)[0]);
+            GetItemInternal(lastVersionDom, responseDom);
         }
 
         internal void GetItemLastVersionInternal(ItemTypeInfo itemTypeInfo, string itemId, string selectProperties, XmlDocument responseDom)
