@@ -143,6 +143,7 @@ namespace Aras.Server.Core {
             XmlElement orElement = request.CreateElement("OR");
             XmlElement condition = request.CreateElement(classificationPropertyName);
             condition.SetAttribute("condition", "is not null");
+            orElement.AppendChild(condition);
             condition = request.CreateElement(classificationPropertyName);
             condition.SetAttribute("condition", "ne");
             orElement.AppendChild(condition);
@@ -321,8 +322,8 @@ namespace Aras.Server.Core {
         }
 
         /// <summary>
-        /// A change applies when every segment of the current path equals the leading segments of
-        /// its old path. So "A" matches a change from "A/B" as well as one from "A". The first
+        /// A change applies when the current path has exactly the segments of its old path. So "A"
+        /// matches a change from "A" but not one from "A/B". The first
         /// matching change in list order wins. An empty result means no change applies, or the node
         /// was deleted.
         /// </summary>
@@ -331,7 +332,7 @@ namespace Aras.Server.Core {
             foreach (ChangeStructure change in listOfChanges) {
                 if (change.OldPathList != null) {
                     string[] oldParts = change.OldPathList.Split("/".ToCharArray());
-                    if (currParts.Length <= oldParts.Length) {
+                    if (currParts.Length == oldParts.Length) {
                         bool matches = true;
                         for (int index = 0; index < currParts.Length; index++) {
                             if (!string.Equals(currParts[index], oldParts[index], StringComparison.Ordinal)) {

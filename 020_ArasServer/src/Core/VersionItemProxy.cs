@@ -1152,8 +1152,7 @@ FROM   {0} AS t1
 
 		/// <summary>
 		/// For an idlist criteria the rows are returned in the order the ids appear in the
-		/// parameter value, so callers can match rows by position. An id with no matching row
-		/// leaves a null entry in the result.
+		/// parameter value. An id with no matching row is left out of the result.
 		/// </summary>
 		private static ListDictionary[] OrderVersionItemsProperties(ListDictionary[] container, ItemCriteria itemCriteria)
 		{
@@ -1167,7 +1166,7 @@ FROM   {0} AS t1
 			//ref: Function GetItemsToVersion
 
 			var orderedIds = itemCriteria.ParamValue.Split(Conversions.ToChar(","));
-			var result = new ListDictionary[orderedIds.Length];
+			var result = new List<ListDictionary>(orderedIds.Length);
 
 			for (var i = 0; i <= orderedIds.Length - 1; i++)
 			{
@@ -1177,13 +1176,13 @@ FROM   {0} AS t1
 					var currContext = container[j];
 					if (string.Equals(currSearchId, Conversions.ToString(currContext["id"]), StringComparison.Ordinal))
 					{
-						result[i] = currContext;
+						result.Add(currContext);
 						break;
 					}
 				}
 			}
 
-			return result;
+			return result.ToArray();
 		}
 
 		internal void VersionItem(XmlDocument itemDom, XmlDocument responseDom)
