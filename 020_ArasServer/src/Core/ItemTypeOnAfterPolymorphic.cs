@@ -128,6 +128,12 @@ namespace Aras.Server.Core
 						{
 							return;
 						}
+						CCO.LockUnlock.UnlockItem(CCO.DB.InnDatabase, CCO.XML, CCO.Cache, CCO.Variables,
+							CCO.ErrorLookup, CCO.ServerEvents, CCO.GetItem, CCO.DeleteItem, listResult, outDom);
+						if (XML.HasAnyFault(outDom))
+						{
+							return;
+						}
 						// set the name of the data source to the new polymorphic item name
 						XmlElement dataSourceElement = (XmlElement)propertyItem.SelectSingleNode("data_source");
 						dataSourceElement.SetAttribute("keyed_name", name);
@@ -442,7 +448,10 @@ namespace Aras.Server.Core
 			
 			foreach (string eventName in eventNames)
 			{
-				create_polyitem_event(inDom, outDom, eventName);
+				XmlDocument eventDom = XML.CreateNewXMLDocument();
+				create_polyitem_event(inDom, eventDom, eventName);
+				if (!XML.HasNonZeroFault(outDom))
+					XML.CopyXmlDocument(outDom, eventDom);
 			}
 			XML.HasNonZeroFault(outDom);
 		}
