@@ -57,7 +57,7 @@ Friend Class ReplicationTaskManager
                 data.SoapAction = soapAction
                 Dim reqData As String = String.Format(CultureInfo.InvariantCulture, _
                                                       "{0}<{1}><Item type='File' action='{1}' id='{2}' /></{1}>{3}", _
-                                                      "<SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://schemas.xmlsoap.org/soap/envelope/""><SOAP-ENV:Body>", soapAction, fileId, "</SOAP-ENV:Body></SOAP-ENV:Envelope>")
+                                                      "<SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://schemas.xmlsoap.org/soap/envelope/""><SOAP-ENV:Body>", soapAction, System.Security.SecurityElement.Escape(fileId), "</SOAP-ENV:Body></SOAP-ENV:Envelope>")
                 Dim cookieProvider As ICookieContainerProvider = CookieContainerProviderFactory.GetPerInstanceCookieContainerProvider()
                 Dim respDoc As XmlDocument = _
                         Utils.SendSyncRequest(requestUrl, reqData, cookieProvider, AddressOf SetHeaders, data)
@@ -90,7 +90,7 @@ Friend Class ReplicationTaskManager
         End If
         Dim aml As String = String.Format(CultureInfo.InvariantCulture, "<Item type='ReplicationTxn' id='{0}'>" & vbTab & _
                 "<replication_status>{1}</replication_status>" & vbTab & _
-                "<error_msg>{2}</error_msg></Item>", txn_id, status, System.Security.SecurityElement.Escape(status_comment))
+                "<error_msg>{2}</error_msg></Item>", System.Security.SecurityElement.Escape(txn_id), status, System.Security.SecurityElement.Escape(status_comment))
         Dim innirResult As XmlDocument = _vaultServer.SendRequestToInnovatorServer(aml, "ReplicationExecutionResult")
         If XmlUtils.HasFault(innirResult, False) Then
             Dim msg As String = String.Format(CultureInfo.InvariantCulture, _
