@@ -509,17 +509,17 @@ namespace Aras.Server.Core
             string parentTypeName = addItemInfo.TypeNameOfParentItem;
             if (string.IsNullOrEmpty(parentTypeName))
             {
-                bool flag = XML.IsItemPropertyNullInternal(item, "source_id");
-                string str = CCO.XML.GetRelId(item, "source_id");
+                bool sourceIdIsNull = XML.IsItemPropertyNullInternal(item, "source_id");
+                string sourceId = CCO.XML.GetRelId(item, "source_id");
 
                 // For a RelationshipType row, source_id holds an ItemType id, and that ItemType's
                 // name becomes the parent name. For any other relationship, the parent name comes
                 // from the cached relationship type.
                 if (string.Equals(ct.Name, "RelationshipType", StringComparison.Ordinal))
                 {
-                    if (!string.IsNullOrEmpty(str) && !flag)
+                    if (!string.IsNullOrEmpty(sourceId) && !sourceIdIsNull)
                     {
-                        ItemTypeInfo perhapsItemTypeInfo = CCO.Cache.TryGetItemTypeFromCache(CriteriaType.Id, str);
+                        ItemTypeInfo perhapsItemTypeInfo = CCO.Cache.TryGetItemTypeFromCache(CriteriaType.Id, sourceId);
                         if (perhapsItemTypeInfo != null)
                             parentTypeName = perhapsItemTypeInfo.Name;
                     }
@@ -1311,15 +1311,15 @@ namespace Aras.Server.Core
 
 
             string relatedItemId = null;
-            // flag1 records whether related_id was sent as an explicit null. It decides later
-            // whether related_id is removed from the response or written back into it.
-            bool flag1 = XML.IsItemPropertyNullInternal(relationship, "related_id");
+            // relatedItemIdIsNull records whether related_id was sent as an explicit null. It decides
+            // later whether related_id is removed from the response or written back into it.
+            bool relatedItemIdIsNull = XML.IsItemPropertyNullInternal(relationship, "related_id");
             XmlElement elementRelatedItem = (XmlElement)relationship.SelectSingleNode("related_id/Item");
 
             var addItemInfo = new AddItemImplementationAdditionalInfo();
             if (elementRelatedItem == null) {
             
-                if (flag1) {
+                if (relatedItemIdIsNull) {
                     relatedItemId = null;
                 } else {
                     relatedItemId = GetItemProperty(relationship, "related_id");
@@ -1327,7 +1327,7 @@ namespace Aras.Server.Core
                     // null.
                     if (string.IsNullOrEmpty(relatedItemId)) {
                         relatedItemId = null;
-                        flag1 = true;
+                        relatedItemIdIsNull = true;
                     }
                 }
                 
@@ -1442,7 +1442,7 @@ namespace Aras.Server.Core
             }else{
                 if (relatedItemId != null)
                 {
-                    if (flag1)
+                    if (relatedItemIdIsNull)
                     {
                         XML.RemoveItemProperty(relationship, "related_id");
                     }else{
@@ -1452,7 +1452,7 @@ namespace Aras.Server.Core
             }
 
             UpdateValueOrRelatedIdAndPermission(innDb, relationshipTypeInfo, relationshipItemType, sourceItemTypeInfo, relatedItemId, newBehavior, sourceId, relationship, itemId);
-            UpdateValueOfRelatedIdInDbAndCache(innDb, relationshipTypeInfo, relatedItemId, flag1, itemId);
+            UpdateValueOfRelatedIdInDbAndCache(innDb, relationshipTypeInfo, relatedItemId, relatedItemIdIsNull, itemId);
 
 
             
