@@ -184,9 +184,8 @@ namespace Aras.Server.Core
 				}
 			}
 			XmlElement listRelationships = (XmlElement) listRequestItem.SelectSingleNode("Relationships");
-			foreach (var obj2 in morphaeItems)
+			foreach (XmlElement morphItem in morphaeItems)
 			{
-			    XmlElement morphItem = (XmlElement) obj2;
 				string morphId = morphItem.GetAttribute("id");
 				// Cache is cleared so label and name come from the member type's current state.
 				CCO.Cache.ClearCacheByID("", morphId);
