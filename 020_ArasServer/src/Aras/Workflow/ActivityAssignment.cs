@@ -82,13 +82,13 @@ public class ActivityAssignment
   internal void Create(Aras.Server.Core.InnovatorDataSet rs)
   {
     this._id = Conversions.ToString(rs["id"]);
-    this._path = Conversions.ToString(rs["path", (object) null]);
-    this._isDisabled = Conversions.ToBoolean(rs["is_disabled", (object) false]);
-    this._isRequired = Conversions.ToBoolean(rs["is_required", (object) false]);
-    this._lockedById = Conversions.ToString(rs["locked_by_id", (object) null]);
-    this._relatedId = Conversions.ToString(rs["related_id", (object) null]);
-    this._closedOn = Conversions.ToString(rs["closed_on", (object) null]);
-    this._votingWeight = Conversions.ToString(rs["voting_weight", (object) null]);
+    this._path = Conversions.ToString(rs["path", null]);
+    this._isDisabled = Conversions.ToBoolean(rs["is_disabled", false]);
+    this._isRequired = Conversions.ToBoolean(rs["is_required", false]);
+    this._lockedById = Conversions.ToString(rs["locked_by_id", null]);
+    this._relatedId = Conversions.ToString(rs["related_id", null]);
+    this._closedOn = Conversions.ToString(rs["closed_on", null]);
+    this._votingWeight = Conversions.ToString(rs["voting_weight", null]);
   }
 
   /// <summary>
@@ -108,14 +108,14 @@ public class ActivityAssignment
     // value stays as it was.
     if (disableAssignment)
       sql += "       [is_disabled] = @is_disabled, \r\n";
-    string str = sql + "       [comments] = @comments \r\nWHERE  [id] = @id ";
+    sql += "       [comments] = @comments \r\nWHERE  [id] = @id ";
     Aras.Server.Core.InnovatorDBCommandParameterCollection parameters = new Aras.Server.Core.InnovatorDBCommandParameterCollection();
-    parameters.Add("@id", Aras.Server.Core.InnovatorDataType.item_, (object) this.Id);
-    parameters.Add("@closed_by", Aras.Server.Core.InnovatorDataType.item_, (object) innovatorVariables.GetUserID());
+    parameters.Add("@id", Aras.Server.Core.InnovatorDataType.item_, this.Id);
+    parameters.Add("@closed_by", Aras.Server.Core.InnovatorDataType.item_, innovatorVariables.GetUserID());
     // This parameter is always added, even when the SQL has no @is_disabled placeholder.
-    parameters.Add("@is_disabled", Aras.Server.Core.InnovatorDataType.boolean_, (object) "1");
-    parameters.Add("@path", Aras.Server.Core.InnovatorDataType.string_, (object) pathName);
-    parameters.Add("@comments", Aras.Server.Core.InnovatorDataType.string_, (object) comments);
-    innovatorDatabase.ExecuteSQL(str, parameters);
+    parameters.Add("@is_disabled", Aras.Server.Core.InnovatorDataType.boolean_, "1");
+    parameters.Add("@path", Aras.Server.Core.InnovatorDataType.string_, pathName);
+    parameters.Add("@comments", Aras.Server.Core.InnovatorDataType.string_, comments);
+    innovatorDatabase.ExecuteSQL(sql, parameters);
   }
 }
