@@ -166,11 +166,11 @@ Public Class Render
 
         Dim paramList As System.Collections.ArrayList = New ArrayList
 
-        For Each tempStr As String In Request.QueryString.AllKeys
-            If tempStr.StartsWith("np:", StringComparison.Ordinal) Then
+        For Each key As String In Request.QueryString.AllKeys
+            If key.StartsWith("np:", StringComparison.Ordinal) Then
                 Dim parameter As New Microsoft.ReportingService2005.ParameterValue
-                parameter.Name = tempStr.Substring(3, tempStr.Length - 3)
-                parameter.Value = Request.QueryString(tempStr)
+                parameter.Name = key.Substring(3, key.Length - 3)
+                parameter.Value = Request.QueryString(key)
                 If (parameter.Value <> "") Then
                     paramList.Add(parameter)
                 End If
