@@ -50,7 +50,6 @@ Public Class PasswordAuth
   End Function
 
   Public Function GetJSHandlerForMainWindow() As String Implements Aras.LogonHooks.ILogonHooks.GetJSHandlerForMainWindow
-    Dim js As String = ""
-    Return js
+    Return ""
   End Function
 End Class

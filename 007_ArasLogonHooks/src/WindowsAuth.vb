@@ -170,8 +170,7 @@ Public Class WindowsAuth
     End Function
 
     Public Function GetJSHandlerForMainWindow() As String Implements ILogonHooks.GetJSHandlerForMainWindow
-        Dim data As String = "aras.registerEventHandler('AfterLogout', window , aras.browserHelper.winAuthLogout);"
-        Return data
+        Return "aras.registerEventHandler('AfterLogout', window , aras.browserHelper.winAuthLogout);"
     End Function
 
     Private Sub Setup()

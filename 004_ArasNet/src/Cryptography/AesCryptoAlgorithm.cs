@@ -97,8 +97,7 @@ namespace Aras.Net.Cryptography
 				encrypted = msEncrypt.ToArray();
 			}
 
-			var result = System.Convert.ToBase64String(encrypted);
-			return result;
+			return System.Convert.ToBase64String(encrypted);
 		}
 
 		public string Decrypt(string input)
