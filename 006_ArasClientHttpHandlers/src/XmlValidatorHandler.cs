@@ -35,14 +35,14 @@ namespace Aras.Client.HttpHandlers
 
         #endregion
 
-        private static string ShapeResponseXml(bool hasError, string errorMessage)
+        private static string ShapeResponseXml(bool isValid, string errorMessage)
         {
             XmlDocument xmlDom = new XmlDocument();
 
             XmlElement resultElem = xmlDom.CreateElement("Result");
             XmlElement isValidElem = (XmlElement)resultElem.AppendChild(xmlDom.CreateElement("isvalid"));
 
-            if (!hasError)
+            if (!isValid)
             {
                 XmlElement errorMessageElem = (XmlElement)resultElem.AppendChild(xmlDom.CreateElement("errorMessage"));
                 errorMessageElem.InnerText = errorMessage;

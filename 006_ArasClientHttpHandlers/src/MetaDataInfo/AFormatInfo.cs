@@ -92,9 +92,9 @@ namespace Aras.Client.HttpHandlers.MetaDataInfo
         public object Clone()
         {
             // Activator needs a parameterless constructor it can reach on the concrete type.
-            var obj = (AFormatInfo)Activator.CreateInstance(this.GetType());
-            obj.Mixin(this);
-            return obj;
+            var clone = (AFormatInfo)Activator.CreateInstance(this.GetType());
+            clone.Mixin(this);
+            return clone;
         }
         #endregion
 
@@ -107,12 +107,12 @@ namespace Aras.Client.HttpHandlers.MetaDataInfo
 
         /* serializes an object to the json string
          */
-        private static string SerializeToJson(AFormatInfo obj)
+        private static string SerializeToJson(AFormatInfo formatInfo)
         {
-            var ser = new System.Runtime.Serialization.Json.DataContractJsonSerializer(obj.GetType());
+            var ser = new System.Runtime.Serialization.Json.DataContractJsonSerializer(formatInfo.GetType());
             using (var ms = new MemoryStream())
             {
-                ser.WriteObject(ms, obj);
+                ser.WriteObject(ms, formatInfo);
                 return Encoding.UTF8.GetString(ms.ToArray());
             }
         }
