@@ -62,8 +62,7 @@ namespace Controllers
 		private HttpCookie CreateTokenCookie(string hashId)
 		{
 			string cookieName = String.Format(CultureInfo.InvariantCulture, "{0}_{1}", TokenCookieNameTemplate, SecureGuid.NewGuid().ToString("N"));
-			HttpCookie tokenCookie = new HttpCookie(cookieName, ComputeKeyHash(hashId)) {HttpOnly = true};
-			return tokenCookie;
+			return new HttpCookie(cookieName, ComputeKeyHash(hashId)) {HttpOnly = true};
 		}
 
 		private static void SetCookieExpired(HttpCookie tokenCookie)

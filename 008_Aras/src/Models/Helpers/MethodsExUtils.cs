@@ -395,9 +395,9 @@ namespace Models.Helpers
             if (additionalEvents != null)
             {
                 // combine additionalEvents and generatedEvents
-                foreach (var addick in additionalEvents)
+                foreach (var additionalEvent in additionalEvents)
                 {
-                    ecount = AssignFieldEventExHelper(addick.EventName, addick.EventHandler, ecount, addToContent);
+                    ecount = AssignFieldEventExHelper(additionalEvent.EventName, additionalEvent.EventHandler, ecount, addToContent);
                 }
             }
 

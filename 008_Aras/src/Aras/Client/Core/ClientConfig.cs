@@ -227,8 +227,7 @@ namespace Aras.Client.Core
         {
             get
             {
-                int val = (int)Invoke_Client_Config("banner_height", _bannerHeight);
-                return val;
+                return Invoke_Client_Config("banner_height", _bannerHeight);
             }
         }
 

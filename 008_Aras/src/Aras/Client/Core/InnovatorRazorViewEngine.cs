@@ -41,8 +41,7 @@ namespace Aras.Client.Core
 
             // The remapped name starts with "~", so MVC treats it as a full path and skips the
             // usual location formats.
-            ViewEngineResult res = base.FindPartialView(controllerContext, newPartialViewName, useCache);
-            return res;
+            return base.FindPartialView(controllerContext, newPartialViewName, useCache);
         }
 
         public override ViewEngineResult FindView(
@@ -76,8 +75,7 @@ namespace Aras.Client.Core
                     break;
             }
 
-            ViewEngineResult res = base.FindView(controllerContext, newViewName, masterName, useCache);
-            return res;
+            return base.FindView(controllerContext, newViewName, masterName, useCache);
         }
 
         /// <summary>
@@ -88,8 +86,7 @@ namespace Aras.Client.Core
         {
             string solutionName = (string)controllerContext.RouteData.Values["solution"];
             const string viewLocationFormat = @"~/Solutions/{0}/Views/{1}.cshtml";
-            string newViewName = string.Format(CultureInfo.InvariantCulture, viewLocationFormat, new object[] { solutionName, viewName });
-            return newViewName;
+            return string.Format(CultureInfo.InvariantCulture, viewLocationFormat, new object[] { solutionName, viewName });
         }
 
         /// <summary>
@@ -100,8 +97,7 @@ namespace Aras.Client.Core
         {
             string moduleName = (string)controllerContext.RouteData.Values["module"];
             const string viewLocationFormat = @"~/Modules/{0}/Views/{1}.cshtml";
-            string newViewName = string.Format(CultureInfo.InvariantCulture, viewLocationFormat, new object[] { moduleName, viewName });
-            return newViewName;
+            return string.Format(CultureInfo.InvariantCulture, viewLocationFormat, new object[] { moduleName, viewName });
         }
 
         /// <summary>
@@ -111,8 +107,7 @@ namespace Aras.Client.Core
         private static string GetPathToViewForTests(string viewName)
         {
             const string viewLocationFormat = @"~/Tests/CommonFiles/{0}.cshtml";
-            string result = string.Format(CultureInfo.InvariantCulture, viewLocationFormat, new object[] { viewName });
-            return result;
+            return string.Format(CultureInfo.InvariantCulture, viewLocationFormat, new object[] { viewName });
         }
     }
 }

@@ -96,7 +96,7 @@ namespace Aras.Client.Core
         /// <returns>true if two objects are equal to each other</returns>
         public static bool operator ==(Message objA, Message objB)
         {
-            return Message.Equals((object)objA, (object)objB);
+            return Message.Equals(objA, objB);
         }
 
         /// <summary>
@@ -107,7 +107,7 @@ namespace Aras.Client.Core
         /// <returns>true if two objects are not equal to each other</returns>
         public static bool operator !=(Message objA, Message objB)
         {
-            return !Message.Equals((object)objA, (object)objB);
+            return !Message.Equals(objA, objB);
         }
     }
 

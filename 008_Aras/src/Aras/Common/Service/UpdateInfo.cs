@@ -46,8 +46,7 @@ namespace Aras.Common.Service
 		{
 			using (StringReader streamReader = new StringReader(xml))
 			{
-				UpdateInfo updateInfo = (UpdateInfo)serializer.Deserialize(streamReader);
-				return updateInfo;
+				return (UpdateInfo)serializer.Deserialize(streamReader);
 			}
 		}
 

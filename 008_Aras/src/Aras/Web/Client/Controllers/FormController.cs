@@ -101,8 +101,7 @@ namespace Aras.Web.Client.Controllers
 					ResourceInfo = JsonDictionary<string>.ParseDictionary(arguments.ResourceInfo)
 				};
 			var field = new Models.Helpers.FieldToDraw(fieldInfo.FieldType, 0, 0, fieldInfo, itemType, props, mode, fieldCommonInfo);
-			ViewResult viewResult = View("Partial/FieldMain", field);
-			return viewResult;
+			return View("Partial/FieldMain", field);
 		}
 
 
@@ -112,11 +111,10 @@ namespace Aras.Web.Client.Controllers
 			{
 				throw new ArgumentNullException("arguments");
 			}
-			var result = string.Format(CultureInfo.InvariantCulture, "{0};{1};{2};{3};{4};{5};{6}",
+			return string.Format(CultureInfo.InvariantCulture, "{0};{1};{2};{3};{4};{5};{6}",
 																arguments.FormId, arguments.Mode, arguments.ItemTypeId,
 																arguments.LanguageCode, arguments.DataBase, arguments.FormLastModifiedDate,
 																arguments.ItemTypeLastModifiedDate);
-			return result;
 		}
 
 		[ValidateInput(false)]
