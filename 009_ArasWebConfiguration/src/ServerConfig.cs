@@ -42,8 +42,7 @@ namespace Aras.Web.Configuration {
 
 			ServerConfig serverConfig = null;
 
-			// A timeout of -1 waits without limit for the lock.
-			Readerlock.AcquireReaderLock(-1);
+			Readerlock.AcquireReaderLock(Timeout.Infinite);
 			try {
 				//Get cached instance
 				serverConfig = (ServerConfig)HttpRuntime.Cache.Get(cachedInstanceKey);
@@ -57,7 +56,7 @@ namespace Aras.Web.Configuration {
 				// Parsing runs before the writer lock is taken, so a slow or failing parse never
 				// blocks readers; if it throws, nothing is cached and the next call tries again.
 				serverConfig.ParseXmlConfig();
-				Readerlock.AcquireWriterLock(-1);
+				Readerlock.AcquireWriterLock(Timeout.Infinite);
 				try {					
 					// Cache.Add leaves an existing entry in place, so when two requests both miss
 					// and build an instance, the one cached first stays and later lookups get that
