@@ -87,8 +87,8 @@ Namespace Client.Core
       End Using
     End Sub
 
-    Private Shared Sub AppendParameter(ByRef reply As String, ByVal formId As String)
-      reply += formId
+    Private Shared Sub AppendParameter(ByRef reply As String, ByVal value As String)
+      reply += value
     End Sub
   End Class
 End Namespace
