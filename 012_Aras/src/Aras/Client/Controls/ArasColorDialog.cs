@@ -80,14 +80,14 @@ namespace Aras.Client.Controls
             // to the base dialog.
             if (showCustomCombo)
             {
-                Panel _userControl = null;
+                Panel userControl = null;
                 try
                 {
-                    _userControl = new Panel();
-                    _userControl.BorderStyle = BorderStyle.None;
+                    userControl = new Panel();
+                    userControl.BorderStyle = BorderStyle.None;
                     {
                         _colorCombo = new ComboBox();
-                        _userControl.Controls.Add(_colorCombo);
+                        userControl.Controls.Add(_colorCombo);
                         _colorCombo.Dock = DockStyle.Fill;
                         _colorCombo.DropDownStyle = ComboBoxStyle.DropDownList;
                         _colorCombo.Items.Add("#000000");
@@ -117,14 +117,14 @@ namespace Aras.Client.Controls
                             }
                         }                       
                     }                   
-                    this._userControl = _userControl;
+                    this._userControl = userControl;
                     // Ownership moves to the field here; the finally block disposes the panel only
                     // if setup threw before this point.
-                    _userControl = null;
+                    userControl = null;
                 }
                 finally
                 {
-                    if (_userControl != null) { _userControl.Dispose(); }
+                    if (userControl != null) { userControl.Dispose(); }
                 }
             }
         }
@@ -171,11 +171,10 @@ namespace Aras.Client.Controls
                     }
                 }
             }
-            var message = msg;
-            if (message != WindowMessage.WM_SETCURSOR)
+            if (msg != WindowMessage.WM_SETCURSOR)
             {
                 // Sets up the combo once, when the dialog first initializes.
-                if (message == WindowMessage.WM_INITDIALOG && !_dialogInitFinished)
+                if (msg == WindowMessage.WM_INITDIALOG && !_dialogInitFinished)
                 {
                     NativeMethods.SetParent(_userControl.Handle, hWnd);
 
