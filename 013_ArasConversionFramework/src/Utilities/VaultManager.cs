@@ -103,14 +103,14 @@ namespace Aras.ConversionFramework.Utilities
             var resultFileIDTracer = new Dictionary<FileInfo, string>();
             foreach (var file in listOfFileForUpload)
             {
-                var uploadResult = _innovator.newItem("File", "add");
-                uploadResult.setProperty("filename", file.Name);
-                uploadResult.attachPhysicalFile(file.FullName);
-                var upload = uploadResult.apply();
-                if (upload.isError())
-                    throw new ItemErrorException(upload);
+                var fileItem = _innovator.newItem("File", "add");
+                fileItem.setProperty("filename", file.Name);
+                fileItem.attachPhysicalFile(file.FullName);
+                var result = fileItem.apply();
+                if (result.isError())
+                    throw new ItemErrorException(result);
 
-                resultFileIDTracer[file] = upload.getID();
+                resultFileIDTracer[file] = result.getID();
             }
 
             return resultFileIDTracer;

@@ -48,8 +48,7 @@ namespace Aras.ConversionFramework.Models.DAL
 
 		internal LockStatus GetLockStatus()
 		{
-			var status = Item.fetchLockStatus();
-			return (LockStatus) status;
+			return (LockStatus) Item.fetchLockStatus();
 		}
 
 		internal string ConfigID
