@@ -19,25 +19,24 @@ namespace Converter.AdvancedMode
 
 		public string ToAml(params object[] parameters)
 		{
-			string result;
 			MemberInfo[] matches = GetType().GetMember("ToAml");
 
 			foreach (MethodInfo method in matches)
 			{
-				ParameterInfo[] methodInfo = method.GetParameters();
+				ParameterInfo[] methodParameters = method.GetParameters();
 
 				// An overload with more parameters than supplied arguments can never match.
-				if (parameters.Length < methodInfo.Length)
+				if (parameters.Length < methodParameters.Length)
 					continue;
 
 				List<object> invokeParameter = new List<object>();
 				bool isMathcingParameter = true;
 
-				for (int i = 0; i < methodInfo.Length; i++)
+				for (int i = 0; i < methodParameters.Length; i++)
 				{
 					// Exact type match only: a null argument throws here, and a derived type does
 					// not match its base parameter.
-					if (methodInfo[i].ParameterType != parameters[i].GetType())
+					if (methodParameters[i].ParameterType != parameters[i].GetType())
 					{
 						isMathcingParameter = false;
 						break;
@@ -51,8 +50,7 @@ namespace Converter.AdvancedMode
 				// takes one object[] and so never matches.
 				if (isMathcingParameter)
 				{
-					result = (string)GetType().InvokeMember("ToAml", BindingFlags.InvokeMethod, null, this, invokeParameter.ToArray(), CultureInfo.CurrentCulture);
-					return result;
+					return (string)GetType().InvokeMember("ToAml", BindingFlags.InvokeMethod, null, this, invokeParameter.ToArray(), CultureInfo.CurrentCulture);
 				}
 			}
 

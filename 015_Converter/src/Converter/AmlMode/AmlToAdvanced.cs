@@ -71,7 +71,6 @@ namespace Converter.AmlMode
 			DataXmlNode item = new DataXmlNode("", "");
 			StringBuilder value = new StringBuilder();
 			List<string> keys = new List<string>();
-			string attributeValue;
 
 			for (int i = 0; i < node.Childs.Count; i++)
 			{
@@ -83,8 +82,7 @@ namespace Converter.AmlMode
 				{
 					foreach (KeyValuePair<string, string> attr in curItem.Attributes)
 					{
-						attributeValue = attr.Value;
-						item.Attributes[attr.Key] = attributeValue;
+						item.Attributes[attr.Key] = attr.Value;
 					}
 				}
 

@@ -66,7 +66,7 @@ namespace Converter.AmlMode
 			string key;
 			DataXmlNode reducedNode;
 			DataXmlNode tmpNode;
-			List<DataXmlNode> anotherResult;
+			List<DataXmlNode> reducedNodes;
 
 			foreach (DataXmlNode item in node.Childs)
 			{
@@ -91,7 +91,7 @@ namespace Converter.AmlMode
 				}
 			}
 			
-			anotherResult = new List<DataXmlNode>();
+			reducedNodes = new List<DataXmlNode>();
 			foreach (KeyValuePair<string, DataXmlNode> item in result)
 			{
 				tmpNode = item.Value;
@@ -100,9 +100,9 @@ namespace Converter.AmlMode
 				if (node.Parent.Name != itemName)
 					tmpNode.Value = string.Format(CultureInfo.CurrentCulture, "({0})", item.Value.Value);
 				
-				anotherResult.Add(tmpNode);
+				reducedNodes.Add(tmpNode);
 			}
-			return anotherResult;
+			return reducedNodes;
 		}
 
 		private static DataXmlNode ReduceOROperation(DataXmlNode node)
@@ -110,7 +110,6 @@ namespace Converter.AmlMode
 			DataXmlNode item = new DataXmlNode("", "");
 			StringBuilder value = new StringBuilder();
 			List<string> keys = new List<string>();
-			string attributeValue;
 
 			// Same bracketing rule as AND: nested OR values become "(a|b)".
 			if(node.Parent.Name != itemName)
@@ -126,8 +125,7 @@ namespace Converter.AmlMode
 				{
 					foreach (KeyValuePair<string, string> attr in curItem.Attributes)
 					{
-						attributeValue = attr.Value;
-						item.Attributes[attr.Key] = attributeValue;
+						item.Attributes[attr.Key] = attr.Value;
 					}
 				}
 

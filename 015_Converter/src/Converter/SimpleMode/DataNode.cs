@@ -38,7 +38,7 @@ namespace Converter.SimpleMode
         /// </summary>
         public override object GetValue()
         {
-            XmlNode orNode = null;
+            XmlNode combinedNode = null;
             XmlNode rootNode = null;
             XmlNode leftNode = null;
             XmlNode rightNode = null;
@@ -57,66 +57,66 @@ namespace Converter.SimpleMode
                 {
                     case Operation.Or:
                         {
-                            orNode = _doc.CreateNode(XmlNodeType.Element, "OR", "");
+                            combinedNode = _doc.CreateNode(XmlNodeType.Element, "OR", "");
                             // A nested OR child is flattened into this OR, so "a|b|c" gives one OR
                             // with three children rather than nested ORs.
                             if (leftNode.Name == "OR")
                             {
                                 foreach (XmlNode node in leftNode.ChildNodes)
                                 {
-                                    orNode.AppendChild(node.Clone());
+                                    combinedNode.AppendChild(node.Clone());
                                 }
                             }
                             else
                             {
-                                orNode.AppendChild(leftNode.Clone());
+                                combinedNode.AppendChild(leftNode.Clone());
                             }
 
                             if (rightNode.Name == "OR")
                             {
                                 foreach (XmlNode node in rightNode.ChildNodes)
                                 {
-                                    orNode.AppendChild(node.Clone());
+                                    combinedNode.AppendChild(node.Clone());
                                 }
                             }
                             else
                             {
-                                orNode.AppendChild(rightNode.Clone());
+                                combinedNode.AppendChild(rightNode.Clone());
                             }
-                            return orNode;
+                            return combinedNode;
                         }
 
                     case Operation.And:
                         {
                             // Same flattening as OR, for AND; a child of the other kind stays
                             // nested, keeping precedence.
-                            orNode = _doc.CreateNode(XmlNodeType.Element, "AND", "");
+                            combinedNode = _doc.CreateNode(XmlNodeType.Element, "AND", "");
                             if (leftNode.Name == "AND")
                             {
 
                                 foreach (XmlNode node in leftNode.ChildNodes)
                                 {
-                                    orNode.AppendChild(node.Clone());
+                                    combinedNode.AppendChild(node.Clone());
                                 }
                             }
                             else
                             {
-                                orNode.AppendChild(leftNode.Clone());
+                                combinedNode.AppendChild(leftNode.Clone());
                             }
 
                             if (rightNode.Name == "AND")
                             {
                                 foreach (XmlNode node in rightNode.ChildNodes)
                                 {
-                                    orNode.AppendChild(node.Clone());
+                                    combinedNode.AppendChild(node.Clone());
                                 }
                             }
                             else
                             {
-                                orNode.AppendChild(rightNode.Clone());
+                                combinedNode.AppendChild(rightNode.Clone());
                             }
 
-                            return orNode;
+                            return combinedNode;
                         }
                 }
                 // Reached only for an Operation value outside Or and And.

@@ -52,8 +52,7 @@ namespace Converter.SimpleMode
 
             top.SetXmlParameterRecursive(doc, xmlTemplateNode);
 
-            XmlNode root = (XmlNode)top.GetValue();
-            return root;
+            return (XmlNode)top.GetValue();
         }
 
         public void DispatchReducedRule(Rule rule)

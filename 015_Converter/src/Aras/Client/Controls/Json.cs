@@ -14,10 +14,10 @@ namespace Aras.Client.Controls
         /// Only the listed control characters and the double quote are escaped; a backslash in the
         /// input is left as is.
         /// </summary>
-        static string Escape(string str)
+        static string Escape(string value)
         {
             char[] toEscape = new char[] { '\"', '\n', '\r', '\a', '\b', '\f', '\t', '\v' };
-            StringBuilder builder = new StringBuilder(str);
+            StringBuilder builder = new StringBuilder(value);
             string replace;
             foreach (char ch in toEscape)
             {
@@ -52,8 +52,7 @@ namespace Aras.Client.Controls
                     // A null value is written as an empty quoted string, "".
                     if (value != null)
                     {
-                        string value_escape = Escape(value);
-                        stringBuilder.Append(value_escape);
+                        stringBuilder.Append(Escape(value));
                     }
                     else
                     {
