@@ -266,39 +266,39 @@ namespace Aras.Client.Controls
                     value = "day";
                 }
                 value = value.Trim().ToLower(CultureInfo.InvariantCulture);
-                Times_Fields f = Times_Fields.DAY;
+                Times_Fields delta = Times_Fields.DAY;
                 if (value == "day")
                 {
-                    f = Times_Fields.DAY;
+                    delta = Times_Fields.DAY;
                 }
                 else if (value == "week")
                 {
-                    f = Times_Fields.WEEK;
+                    delta = Times_Fields.WEEK;
                 }
                 else if (value == "month")
                 {
-                    f = Times_Fields.MONTH;
+                    delta = Times_Fields.MONTH;
                 }
                 else if (value == "quarter")
                 {
-                    f = Times_Fields.QUARTER;
+                    delta = Times_Fields.QUARTER;
                 }
                 else if (value == "year")
                 {
-                    f = Times_Fields.YEAR;
+                    delta = Times_Fields.YEAR;
                 }
                 else
                 {
-                    f = Times_Fields.DAY;
+                    delta = Times_Fields.DAY;
                     System.Console.Error.WriteLine("setDelta: \"" + value + "\" is not supported. Defaults to \"day\".");
                 }
                 if (project != null)
                 {
-                    project.SetDelta(f);
+                    project.SetDelta(delta);
                 }
                 if (ganttchart != null)
                 {
-                    ganttchart.SetDelta(f);
+                    ganttchart.SetDelta(delta);
                 }
                 SetupHeaderHeight();
             }

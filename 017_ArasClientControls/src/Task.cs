@@ -700,7 +700,7 @@ namespace Aras.Client.Controls
             try
             {
                 // This returns the first dependency, and it throws when the task has none.
-                return (IDependencyComIncoming)this.GetDependency(0);
+                return this.GetDependency(0);
             }
             catch (Exception ex)
             {
@@ -1102,7 +1102,7 @@ namespace Aras.Client.Controls
         {
             try
             {
-                return (IDependencyComIncoming)this.AddDependency((Task)t);
+                return this.AddDependency((Task)t);
             }
             catch (Exception ex)
             {
@@ -1177,9 +1177,9 @@ namespace Aras.Client.Controls
         {
             // The later and earlier dates are put in order first, so the span is never negative
             // and the result does not depend on argument order.
-            DateTime d = (d1 > d2 ? d1 : d2);
-            DateTime D = (d1 < d2 ? d1 : d2);
-            TimeSpan ts = d - D;
+            DateTime later = (d1 > d2 ? d1 : d2);
+            DateTime earlier = (d1 < d2 ? d1 : d2);
+            TimeSpan ts = later - earlier;
             switch (this.delta)
             {
                 case Times_Fields.DAY: return ts.Days < 1;
@@ -1406,7 +1406,7 @@ namespace Aras.Client.Controls
         {
             try
             {
-                return (IDependencyComIncoming)this.GetDependency(id);
+                return this.GetDependency(id);
             }
             catch (Exception ex)
             {
@@ -1745,13 +1745,13 @@ namespace Aras.Client.Controls
                     // Bound keeps the true width, even when that width is zero. The dependency
                     // links and the OnDraw subscribers read it later.
                     Bound = new Rectangle(x0, y0, x1 - x0, y1 - y0);
-                    int xx = x1 - x0;
+                    int fillWidth = x1 - x0;
                     // A zero-width fill is widened to 1 pixel so a zero-length bar still shows.
-                    if (xx == 0)
+                    if (fillWidth == 0)
                     {
-                        xx = 1;
+                        fillWidth = 1;
                     }
-                    g.FillRectangle(taskColor, x0, y0, xx, (y1 - y0));
+                    g.FillRectangle(taskColor, x0, y0, fillWidth, (y1 - y0));
                     g.DrawRectangle(taskPen, Bound);
                 }
             }
