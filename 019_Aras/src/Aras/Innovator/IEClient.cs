@@ -249,8 +249,7 @@ namespace Aras.Innovator
 	{
 		internal override bool RestartIsRequired(int HWND)
 		{
-			var res = RestartIsRequired("Frame Tab", HWND);
-			return res;
+			return RestartIsRequired("Frame Tab", HWND);
 		}
 	}
 
