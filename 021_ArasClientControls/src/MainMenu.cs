@@ -146,9 +146,8 @@ namespace Aras.Client.Controls
       private void ParseSubMenus(IMenuContainerComIncoming CurMC, XmlNode CurNd, bool IsTopLevel)
       {
         XmlNodeList childNodes = CurNd.SelectNodes("*");
-        foreach (XmlElement obj in childNodes)
+        foreach (XmlElement node in childNodes)
         {
-          XmlElement node = obj;
 
           //Get the id
           String newId = node.GetAttribute("id");
@@ -163,7 +162,7 @@ namespace Aras.Client.Controls
           bool visible = node.GetAttribute("visible") == "0" ? false : true;
 
           //Get the type
-          String TagName = obj.LocalName;
+          String TagName = node.LocalName;
 
           //New subitem, submenu, checkbox or separator
           if (TagName == "menu")
@@ -184,7 +183,7 @@ namespace Aras.Client.Controls
           }
           else if (TagName == "item")
           {
-            IMenuElement mi = (IMenuElement)CurMC.AddItem(newName, newId, enabled, -1);
+            IMenuElement mi = CurMC.AddItem(newName, newId, enabled, -1);
             if (!visible)
             {
               if (IsTopLevel)
@@ -199,7 +198,7 @@ namespace Aras.Client.Controls
             //Is the menu item checked at startup?
             bool isChecked = node.GetAttribute("checked") != "";
 
-            IMenuElement mi = (IMenuElement)CurMC.AddCheckItem(newName, newId, isChecked, enabled, -1);
+            IMenuElement mi = CurMC.AddCheckItem(newName, newId, isChecked, enabled, -1);
             if (!visible)
             {
               if (IsTopLevel)

@@ -654,10 +654,10 @@ namespace Aras.Client.Controls
                 {
                     //try to find it in HiddenTabs
                     for (int i = 0; i < HiddenTabs.Count; i++)
-                        if (((TabPage)HiddenTabs[i]).Name.Equals(Id, StringComparison.Ordinal))
+                        if (HiddenTabs[i].Name.Equals(Id, StringComparison.Ordinal))
                         {
                             //insert it back in correct order
-                            InsertTabByInitialIndex((TabPage)HiddenTabs[i]);
+                            InsertTabByInitialIndex(HiddenTabs[i]);
 
                             //remove from the temp list
                             HiddenTabs.RemoveAt(i);
@@ -723,7 +723,7 @@ namespace Aras.Client.Controls
             int i = 0;
 
             //find the index to insert at based on InitialTabOrder
-            while (i < TabPages.Count && ToInsertIndex > FindInitialIndex(((TabPage)TabPages[i]).Name))
+            while (i < TabPages.Count && ToInsertIndex > FindInitialIndex(TabPages[i].Name))
                 i++;
 
             //check for end of the tab pages            
