@@ -142,11 +142,11 @@ namespace Aras.Tools
                     String.Format(CultureInfo.CurrentCulture, "Unexpected format of the 'GetListItems' response:\n {0}",res.OuterXml));
             }
             // ItemCount drives the loop; XPath positions are 1-based, hence i + 1.
-            int col_cnt = int.Parse(dataNode.Attributes["ItemCount"].Value, CultureInfo.InvariantCulture);
+            int itemCount = int.Parse(dataNode.Attributes["ItemCount"].Value, CultureInfo.InvariantCulture);
            
             // Each row must carry an ID attribute, otherwise the SPDocument constructor throws
             // FormatException.
-            for(int i=0; i<col_cnt; i++) {
+            for(int i=0; i<itemCount; i++) {
                 result.Add(new SPDocument(this, (XmlElement) dataNode.SelectSingleNode(
                     String.Format(CultureInfo.InvariantCulture, "*[{0}]", i + 1)), fieldDefinitions));
             }
