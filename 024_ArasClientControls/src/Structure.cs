@@ -280,7 +280,7 @@ namespace Aras.Client.Controls
         protected override void OnClick(EventArgs e)
         {
             base.OnClick(e);
-            StructureItem r = (prunes.Count > 0) ? ((StructureItem)prunes[prunes.Count-1]) : root;
+            StructureItem r = (prunes.Count > 0) ? prunes[prunes.Count-1] : root;
             if (r == null)
                 return;
             MouseEventArgs m = GetMouseEventArgs(e);
@@ -386,7 +386,7 @@ namespace Aras.Client.Controls
         }
         private void DrawStructure(Graphics g)
         {
-            StructureItem r = (prunes.Count > 0) ? (StructureItem)prunes[prunes.Count - 1] : root;
+            StructureItem r = (prunes.Count > 0) ? prunes[prunes.Count - 1] : root;
             if (r == null)
                 return;
             if (this.scroll_to_selected_item)

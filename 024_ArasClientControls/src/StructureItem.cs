@@ -84,7 +84,7 @@ namespace Aras.Client.Controls
     internal Point GetParentPlusPoint()
     {
       Point p = this.parentLinkPoint;
-      if (this.structure.layout >= 6)
+      if (this.structure.layout >= Structure.LAYOUT_VTOP)
       {
         p.X += structure.properties.plus_width/2;
         p.Y -= this.structure.properties.plus_width / 2;
@@ -96,7 +96,7 @@ namespace Aras.Client.Controls
 
     internal Point GetChildPlusPoint()
     {
-      Point p = this.structure.layout < 6 ? childLinkPoint :
+      Point p = this.structure.layout < Structure.LAYOUT_VTOP ? childLinkPoint :
         new Point(this.location.X + this.structure.properties.plus_width * 3 / 2 + this.size.Width + this.structure.properties.plus_indent * 2,
           this.location.Y + this.size.Height / 2 + this.structure.properties.plus_width / 2);
       p.X -= this.structure.properties.plus_width / 2;
@@ -123,7 +123,7 @@ namespace Aras.Client.Controls
         Size itemSize = item.GetSize();
         // Layouts 0-5 place children side by side below the parent. Layouts 6-11 stack children
         // vertically beside the parent.
-        if (this.structure.layout < 6)
+        if (this.structure.layout < Structure.LAYOUT_VTOP)
         {
           childrenSize.Width += itemSize.Width + this.structure.properties.hindent;
           childrenSize.Height = Math.Max(childrenSize.Height, itemSize.Height);
@@ -138,7 +138,7 @@ namespace Aras.Client.Controls
       // Room for the two plus boxes and their indents. For example, plus_width 9 and plus_indent 2
       // give 9*2 + 2*2 = 22.
       int plus_size = this.structure.properties.plus_width * 2 + this.structure.properties.plus_indent * 2;
-      if (this.structure.layout < 6)
+      if (this.structure.layout < Structure.LAYOUT_VTOP)
       {
         // Every child adds a trailing hindent, and the last one is removed here. For example,
         // children 50 and 70 wide with hindent 10 give 50+10+70+10-10 = 130.
@@ -153,7 +153,7 @@ namespace Aras.Client.Controls
 
         // Layouts 7 and 10 put children to the right of the parent, centred on it. The other
         // vertical layouts put children below the parent, offset by half the image width.
-        if (structure.layout == 7 || structure.layout == 10)
+        if (structure.layout == Structure.LAYOUT_VCENTER || structure.layout == Structure.LAYOUT_VACENTER)
         {
           this.maxWidth = this.size.Width + plus_size + childrenSize.Width;
           // Each stacked child added a trailing vvindent, and this subtraction takes the last one
@@ -799,19 +799,19 @@ namespace Aras.Client.Controls
         {
           StructureItem prev = GetPrevVisibleItem();
           this.location = new System.Drawing.Point(0, 0);
-          if (structure.layout < 6)
+          if (structure.layout < Structure.LAYOUT_VTOP)
           {
             location.Y = i_parent.location.Y + i_parent.size.Height + structure.properties.vindent;
             if (prev == null)
             {
               switch (structure.layout)
               {
-                case 0:
-                case 3:
+                case Structure.LAYOUT_HLEFT:
+                case Structure.LAYOUT_HALEFT:
                   location.X = i_parent.location.X;
                   break;
-                case 1:
-                case 4:
+                case Structure.LAYOUT_HCENTER:
+                case Structure.LAYOUT_HACENTER:
                   // Centred layouts: the child's subtree is centred under its own box. The first
                   // child starts where the parent's subtree starts. For example, parent maxWidth
                   // 200, width 60 and child maxWidth 100, width 40 give X = parentX - 70 + 30.
@@ -819,8 +819,8 @@ namespace Aras.Client.Controls
                   int delta2 = (this.maxWidth - this.size.Width) / 2;
                   location.X = i_parent.location.X - delta1 + delta2;
                   break;
-                case 2:
-                case 5:
+                case Structure.LAYOUT_HRIGHT:
+                case Structure.LAYOUT_HARIGHT:
                   // Right-aligned layouts shift by the full difference instead of half of it.
                   var diff1 = (i_parent.maxWidth - i_parent.size.Width);
                   var diff2 = (this.maxWidth - this.size.Width);
@@ -832,18 +832,18 @@ namespace Aras.Client.Controls
             {
               switch (structure.layout)
               {
-                case 0:
-                case 3: 
+                case Structure.LAYOUT_HLEFT:
+                case Structure.LAYOUT_HALEFT: 
                   location.X = prev.location.X + prev.maxWidth + structure.properties.hindent;
                   break;
-                case 1:
-                case 4:
+                case Structure.LAYOUT_HCENTER:
+                case Structure.LAYOUT_HACENTER:
                   int delta1 = (prev.maxWidth - prev.size.Width) / 2;
                   int delta2 = (this.maxWidth - this.size.Width) / 2;
                   location.X = prev.location.X - delta1 + delta2 + prev.maxWidth + structure.properties.hindent;
                   break;
-                case 2:
-                case 5:
+                case Structure.LAYOUT_HRIGHT:
+                case Structure.LAYOUT_HARIGHT:
                   var diff = (this.maxWidth - this.size.Width);
                   location.X = prev.location.X + diff + prev.size.Width + structure.properties.hindent;
                   break;
@@ -860,17 +860,17 @@ namespace Aras.Client.Controls
             {
               switch (structure.layout)
               {
-                case 6:
-                case 9:
+                case Structure.LAYOUT_VTOP:
+                case Structure.LAYOUT_VATOP:
                   location.Y = i_parent.location.Y + i_parent.size.Height + structure.properties.vvindent;
                   break;
-                case 7:
-                case 10:
+                case Structure.LAYOUT_VCENTER:
+                case Structure.LAYOUT_VACENTER:
                   location.X = i_parent.location.X + i_parent.size.Width + structure.properties.vhindent;
                   location.Y = i_parent.location.Y - (i_parent.maxHeight - i_parent.size.Height) / 2 + (this.maxHeight - this.size.Height) / 2;
                   break;
-                case 8:
-                case 11:
+                case Structure.LAYOUT_VBOTTOM:
+                case Structure.LAYOUT_VABOTTOM:
                   location.Y = i_parent.location.Y + i_parent.size.Height - i_parent.maxHeight + this.maxHeight - this.size.Height;
                   break;
               }
@@ -879,17 +879,17 @@ namespace Aras.Client.Controls
             {
               switch (structure.layout)
               {
-                case 6:
-                case 9:
+                case Structure.LAYOUT_VTOP:
+                case Structure.LAYOUT_VATOP:
                   location.Y = prev.location.Y + prev.maxHeight + structure.properties.vvindent;
                   break;
-                case 7:
-                case 10:
+                case Structure.LAYOUT_VCENTER:
+                case Structure.LAYOUT_VACENTER:
                   location.X = i_parent.location.X + i_parent.size.Width + structure.properties.vhindent;
                   location.Y = prev.location.Y + (prev.maxHeight + prev.size.Height) / 2 + (this.maxHeight - this.size.Height)/2 + structure.properties.vvindent;
                   break;
-                case 8:
-                case 11:
+                case Structure.LAYOUT_VBOTTOM:
+                case Structure.LAYOUT_VABOTTOM:
                   location.Y = prev.location.Y + prev.size.Height + structure.properties.vvindent + this.maxHeight - this.size.Height;
                   break;
               }
@@ -934,7 +934,7 @@ namespace Aras.Client.Controls
 
     private void UpdateClientRectangle()
     {
-      if (structure.layout < 6)
+      if (structure.layout < Structure.LAYOUT_VTOP)
       {
         clientRectangle = new Rectangle(
           this.location.X,
@@ -956,7 +956,7 @@ namespace Aras.Client.Controls
 
     private void CalculateParentLinkPoint()
     {
-      if (structure.layout < 6)
+      if (structure.layout < Structure.LAYOUT_VTOP)
         parentLinkPoint = new Point(
           this.location.X+this.size.Width/2,
           this.location.Y);
@@ -972,25 +972,25 @@ namespace Aras.Client.Controls
     /// </summary>
     private Point CalculateChildLinkPoint()
     {
-      if (structure.layout < 6)
+      if (structure.layout < Structure.LAYOUT_VTOP)
       {
         this.childLinkPoint = new Point(
           this.location.X + this.size.Width / 2, 
           this.location.Y + this.size.Height + structure.properties.plus_width * 2 + structure.properties.plus_indent * 2);
       }
-      else if (structure.layout == 6 || structure.layout == 9)
+      else if (structure.layout == Structure.LAYOUT_VTOP || structure.layout == Structure.LAYOUT_VATOP)
       {
         this.childLinkPoint = new Point(
           this.location.X + structure.properties.plus_width + imageWidth / 2, 
           this.location.Y + this.size.Height);
       }
-      else if (structure.layout == 7 || structure.layout == 10)
+      else if (structure.layout == Structure.LAYOUT_VCENTER || structure.layout == Structure.LAYOUT_VACENTER)
       {
         this.childLinkPoint = new Point(
           this.location.X + structure.properties.plus_width * 2 + structure.properties.plus_indent * 2 + this.size.Width, 
           this.location.Y + this.size.Height / 2);
       }
-      else if (structure.layout == 8 || structure.layout == 11)
+      else if (structure.layout == Structure.LAYOUT_VBOTTOM || structure.layout == Structure.LAYOUT_VABOTTOM)
       {
         this.childLinkPoint = new Point(
           this.location.X + structure.properties.plus_width + imageWidth / 2, 
@@ -1028,7 +1028,7 @@ namespace Aras.Client.Controls
         if (w > -1) imageHeight = w;
       }
 
-      if (structure.layout < 6)
+      if (structure.layout < Structure.LAYOUT_VTOP)
       {
         this.size.Width = Math.Max(textWidth, imageWidth);
         this.size.Height = textHeight + imageHeight + structure.properties.text_vindent;
@@ -1059,15 +1059,15 @@ namespace Aras.Client.Controls
       {
         Point point1 = i_parent.childLinkPoint;
         Point point2 = parentLinkPoint;
-        if (structure.layout < 6 || structure.layout == 6 || structure.layout == 9)
+        if (structure.layout < Structure.LAYOUT_VTOP || structure.layout == Structure.LAYOUT_VTOP || structure.layout == Structure.LAYOUT_VATOP)
         {
           point1.Y += 1; // To avoid gap between points because of zooming.
         }
-        else if (structure.layout == 8 || structure.layout == 11)
+        else if (structure.layout == Structure.LAYOUT_VBOTTOM || structure.layout == Structure.LAYOUT_VABOTTOM)
         {
            point1.Y -= 1;
         }
-        else if (structure.layout == 7 || structure.layout == 10)
+        else if (structure.layout == Structure.LAYOUT_VCENTER || structure.layout == Structure.LAYOUT_VACENTER)
         {
           point1.X += 1;
         }
@@ -1088,19 +1088,19 @@ namespace Aras.Client.Controls
 
       // Layouts 3-5 draw a vertical-horizontal-vertical elbow. Layouts 9 and 11 draw an L shape,
       // layout 10 a horizontal elbow, and all others a straight line.
-      if (structure.layout == 3 || structure.layout == 4 || structure.layout == 5)
+      if (structure.layout == Structure.LAYOUT_HALEFT || structure.layout == Structure.LAYOUT_HACENTER || structure.layout == Structure.LAYOUT_HARIGHT)
       {
         int mid = (p0.Y + p1.Y) / 2;
         g.DrawLine(drawing_pen, p0.X, p0.Y, p0.X, mid);
         g.DrawLine(drawing_pen, p0.X, mid, p1.X, mid);
         g.DrawLine(drawing_pen, p1.X, mid, p1.X, p1.Y);
       }
-      else if (structure.layout == 9 || structure.layout == 11)
+      else if (structure.layout == Structure.LAYOUT_VATOP || structure.layout == Structure.LAYOUT_VABOTTOM)
       {
         g.DrawLine(drawing_pen, p0.X, p0.Y, p0.X, p1.Y);
         g.DrawLine(drawing_pen, p0.X, p1.Y, p1.X, p1.Y);
       }
-      else if (structure.layout == 10)
+      else if (structure.layout == Structure.LAYOUT_VACENTER)
       {
         int mid = (p0.X + p1.X) / 2;
         g.DrawLine(drawing_pen, p0.X, p0.Y, mid, p0.Y);
@@ -1162,7 +1162,7 @@ namespace Aras.Client.Controls
       // Layouts 0-5 centre the text under the parent link point, and its baseline is at the given
       // Y. The text is drawn upward from that point, so the highlight rectangle spans Y -
       // textHeight to Y.
-      if (structure.layout < 6)
+      if (structure.layout < Structure.LAYOUT_VTOP)
       {
         point = parentLinkPoint;
         point.X -= textWidth / 2;
@@ -1200,7 +1200,7 @@ namespace Aras.Client.Controls
       if (image != null)
       {
         Point point = new Point(new System.Drawing.Size(location));
-        if (structure.layout < 6)
+        if (structure.layout < Structure.LAYOUT_VTOP)
         {
           point.X += (size.Width - imageWidth) / 2;
           point.Y += structure.properties.plus_width + structure.properties.plus_indent + textHeight + structure.properties.text_vindent;
@@ -1226,7 +1226,7 @@ namespace Aras.Client.Controls
       {
         //  Draw empty rect image is empty
         Point point = new Point(new System.Drawing.Size(location));
-        if (structure.layout < 6)
+        if (structure.layout < Structure.LAYOUT_VTOP)
         {
           point.Y += structure.properties.plus_width + structure.properties.plus_indent + textHeight + structure.properties.text_vindent;
         }
@@ -1335,7 +1335,7 @@ namespace Aras.Client.Controls
         // over the drawn text.
         Point point = new Point(new System.Drawing.Size(location));
 
-        if (structure.layout < 6)
+        if (structure.layout < Structure.LAYOUT_VTOP)
         {
           point = parentLinkPoint;
           point.X -= textWidth / 2;
@@ -1380,9 +1380,9 @@ namespace Aras.Client.Controls
         item = item.i_child;
         while(item != null)
         {
-          StructureItem item2 = item.GetItem(id);
-          if(item2 != null)
-            return item2;
+          StructureItem found = item.GetItem(id);
+          if(found != null)
+            return found;
           item = item.i_next;
         }
         return null;
