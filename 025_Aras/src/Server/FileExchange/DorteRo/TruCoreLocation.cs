@@ -17,7 +17,7 @@ namespace Aras.Server.FileExchange.DorteRo
         /// <summary>
         /// Holds values of the corresponding TelriVex Core location.
         /// </summary>
-        private readonly Aras.Webservices.TruCore.LocationBE _locationName;
+        private readonly Aras.Webservices.TruCore.LocationBE _locationDetails;
 
         /// <summary>
         /// Initializes a new instance of the <see cref="TruCoreLocation"/> class. 
@@ -28,7 +28,7 @@ namespace Aras.Server.FileExchange.DorteRo
             // The location details are fetched once, when the object is constructed. The
             // properties below read and write this local copy, and only Update sends changes back
             // to the service.
-            _locationName = TruCoreService.GetLocationDetails();
+            _locationDetails = TruCoreService.GetLocationDetails();
         }
 
         #region Interface TruCoreLocation Implementation
@@ -40,7 +40,7 @@ namespace Aras.Server.FileExchange.DorteRo
         { 
             get 
             { 
-                return _locationName.LocationID; 
+                return _locationDetails.LocationID; 
             } 
         }
 
@@ -51,12 +51,12 @@ namespace Aras.Server.FileExchange.DorteRo
         {
             get
             {
-                return _locationName.LocationName;
+                return _locationDetails.LocationName;
             }
 
             set
             {
-                _locationName.LocationName = value;
+                _locationDetails.LocationName = value;
             }
         }
 
@@ -67,12 +67,12 @@ namespace Aras.Server.FileExchange.DorteRo
         {
             get
             {
-                return _locationName.CountryId;
+                return _locationDetails.CountryId;
             }
 
             set
             {
-                _locationName.CountryId = value;
+                _locationDetails.CountryId = value;
             }
         }
 
@@ -83,12 +83,12 @@ namespace Aras.Server.FileExchange.DorteRo
         {
             get
             {
-                return _locationName.StateId;
+                return _locationDetails.StateId;
             }
 
             set
             {
-                _locationName.StateId = value;
+                _locationDetails.StateId = value;
             }
         }
 
@@ -99,12 +99,12 @@ namespace Aras.Server.FileExchange.DorteRo
         {
             get
             {
-                return _locationName.AddressLine1;
+                return _locationDetails.AddressLine1;
             }
 
             set
             {
-                _locationName.AddressLine1 = value;
+                _locationDetails.AddressLine1 = value;
             }
         }
 
@@ -115,12 +115,12 @@ namespace Aras.Server.FileExchange.DorteRo
         {
             get
             {
-                return _locationName.City;
+                return _locationDetails.City;
             }
 
             set
             {
-                _locationName.City = value;
+                _locationDetails.City = value;
             }
         }
 
@@ -131,12 +131,12 @@ namespace Aras.Server.FileExchange.DorteRo
         {
             get
             {
-                return _locationName.ZipCode;
+                return _locationDetails.ZipCode;
             }
 
             set
             {
-                _locationName.ZipCode = value;
+                _locationDetails.ZipCode = value;
             }
         }
 
@@ -148,7 +148,7 @@ namespace Aras.Server.FileExchange.DorteRo
         /// <exception cref="System.Web.Services.Protocols.SoapException">If request parameters are not valid.</exception>
         public void Update()
         {
-            int result = TruCoreService.UpdateLocationDetails(_locationName);
+            int result = TruCoreService.UpdateLocationDetails(_locationDetails);
             // Any non-zero result is reported as a duplicate company, whatever code the service
             // actually returned.
             if (result != 0)
@@ -204,7 +204,7 @@ namespace Aras.Server.FileExchange.DorteRo
             // Adding users is limited to the one company whose name matches "TRUARAS", ignoring
             // case under the current culture. Every other location is rejected before any remote
             // call.
-            if (!_locationName.CompanyName.Equals("TRUARAS", StringComparison.CurrentCultureIgnoreCase))
+            if (!_locationDetails.CompanyName.Equals("TRUARAS", StringComparison.CurrentCultureIgnoreCase))
             {
                 throw new TruCoreLocationException("The operation is allowed only for 'TRUARAS' company");
             }
@@ -276,20 +276,20 @@ namespace Aras.Server.FileExchange.DorteRo
 
             // The new user is found again by its generated name, because the add call returns only
             // a status code and not the user's ID.
-            TruCoreUser result1 = GetUser(userName);
+            TruCoreUser newUser = GetUser(userName);
 
             // An admin ID of -1 means the new user acts as its own administrator for the status
             // change and the subscription assignment below.
             if (adminid == -1)
             {
-                adminid = result1.Id;
+                adminid = newUser.Id;
             }
 
             // Set user to Active.
-            ChangeStatus(result1.Id, true, adminid);
+            ChangeStatus(newUser.Id, true, adminid);
 
             // assign the subscription(s) to the users that were added
-            var subscriptions = TruCoreService.GetAvailableSubscriptionsForUser(_locationName.CompanyId);
+            var subscriptions = TruCoreService.GetAvailableSubscriptionsForUser(_locationDetails.CompanyId);
             // A null or empty subscription list is an error. The user has already been added and
             // activated at this point.
             if (subscriptions == null || subscriptions.Length == 0)
@@ -308,7 +308,7 @@ namespace Aras.Server.FileExchange.DorteRo
                     // The subscription call takes the user ID as an invariant-culture string,
                     // while the location ID and admin ID are passed as integers.
                     TruCoreService.AssignUsersToSubsription(
-                        result1.Id.ToString(CultureInfo.InvariantCulture),
+                        newUser.Id.ToString(CultureInfo.InvariantCulture),
                         subscription.SubscriptionIDValue,
                         Id,
                         subscription.ProductID,
@@ -331,7 +331,7 @@ namespace Aras.Server.FileExchange.DorteRo
                     "All available subscriptions have exceeded number of users that could be assigned to them. Please report the problem to Aras Corp. support");
             }
 
-            return result1;
+            return newUser;
         }
 
         /// <summary>
@@ -498,12 +498,12 @@ namespace Aras.Server.FileExchange.DorteRo
         private void ChangeStatus(int userId, bool isActive, int adminId)
         {
             // These exact strings are the status values the service accepts.
-            string str = isActive ? "Active" : "Disable";
+            string status = isActive ? "Active" : "Disable";
             int result;
 
             try
             {
-                result = TruCoreService.UpdateUserStatus(userId, str, adminId);
+                result = TruCoreService.UpdateUserStatus(userId, status, adminId);
             }
             catch (Exception exc)
             {
@@ -511,7 +511,7 @@ namespace Aras.Server.FileExchange.DorteRo
                 // exception, while a non-zero return code is reported separately below.
                 throw new TruCoreLocationException(string.Format(CultureInfo.InvariantCulture, 
                     "Error: failed to update status of the user with ID='{0}' to '{1}'", 
-                    userId, str), exc);
+                    userId, status), exc);
             }
 
             // Only zero counts as success for a status update.
@@ -519,7 +519,7 @@ namespace Aras.Server.FileExchange.DorteRo
             {
                 throw new TruCoreLocationException(string.Format(CultureInfo.InvariantCulture, 
                     "Error: the result returned from the web service method 'UpdateUserStatus(admin_id='{0}', status='{1}') was '{2}'", 
-                    adminId, str, result));
+                    adminId, status, result));
             }
         }
         #endregion

@@ -568,8 +568,7 @@ namespace Aras.Server.FileExchange.DorteRo
                     filesByVaults.Add(vaultID, new List<Item>());
                 }
 
-                List<Item> lst = filesByVaults[vaultID];
-                lst.Add(file);
+                filesByVaults[vaultID].Add(file);
             }
 
             //Go through the created vault server list and send send files to them
@@ -583,13 +582,13 @@ namespace Aras.Server.FileExchange.DorteRo
                 var dictFiles = new Dictionary<string,Item>();
                 foreach (Item file in filesInVault)
                 {
-                    string val;
+                    string stateId;
                     string fileID = file.getID();
                     // innLinks maps vault file id to FileExchangeTxnState id. The state id becomes
                     // the key here and is sent as rel_file_id, so the vault can report per-state
                     // results.
-                    innLinks.TryGetValue(fileID, out val);
-                    dictFiles.Add(val, file);
+                    innLinks.TryGetValue(fileID, out stateId);
+                    dictFiles.Add(stateId, file);
                 }
                 try
                 {
