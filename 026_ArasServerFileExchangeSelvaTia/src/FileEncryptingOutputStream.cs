@@ -164,7 +164,7 @@ namespace Aras.Server.FileExchange.SelvaTia
                     base.Write(encryptedSessionKeyData, 0, encryptedSessionKeyData.Length);
                 }
 
-                EncryptionUtil.short_to_big_endian(unchecked((int)0xD0A), fileHeader, 0);
+                EncryptionUtil.short_to_big_endian(0xD0A, fileHeader, 0);
                 EncryptionUtil.short_to_big_endian(bytesInSymmetricKeyData, fileHeader, 2);
                 base.Write(fileHeader, 0, 4);
 

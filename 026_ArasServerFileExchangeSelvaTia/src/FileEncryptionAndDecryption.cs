@@ -45,8 +45,7 @@ namespace Aras.Server.FileExchange.SelvaTia
                 }
                 else if (childNode1.Name.Equals("SENDERPUBLICKEY"))
                 {
-                    string hexParameter1 = childNode2.Value;
-                    byte[] hexData1 = GetHexParameter(hexParameter1);
+                    byte[] hexData1 = GetHexParameter(childNode2.Value);
 
                     if (hexData1 == null)
                     {
@@ -57,8 +56,7 @@ namespace Aras.Server.FileExchange.SelvaTia
                 }
                 else if (childNode1.Name.Equals("SENDERPRIVATEKEY"))
                 {
-                    string hexParameter1 = childNode2.Value;
-                    byte[] hexData1 = GetHexParameter(hexParameter1);
+                    byte[] hexData1 = GetHexParameter(childNode2.Value);
 
                     if (hexData1 == null)
                     {
@@ -94,8 +92,7 @@ namespace Aras.Server.FileExchange.SelvaTia
                             }
                             else if (childNodeRoot2.Name.Equals("PUBLICKEY"))
                             {
-                                string hexParameter = childNode.Value;
-                                byte[] hexData = GetHexParameter(hexParameter);
+                                byte[] hexData = GetHexParameter(childNode.Value);
 
                                 if (hexData == null)
                                 {
@@ -106,8 +103,7 @@ namespace Aras.Server.FileExchange.SelvaTia
                             }
                             else if (childNodeRoot2.Name.Equals("RECEIVERPRIVATEKEY"))
                             {
-                                string hexParameter = childNode.Value;
-                                byte[] hexData = GetHexParameter(hexParameter);
+                                byte[] hexData = GetHexParameter(childNode.Value);
 
                                 if (hexData == null)
                                 {
