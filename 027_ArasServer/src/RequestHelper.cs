@@ -92,8 +92,8 @@ namespace Aras.Server {
 			httpRequest.KeepAlive = false;
 			// A timeout of -1 disables the timeout; zero or any other negative value leaves the
 			// request's default in place.
-			if (timeout == -1) {
-				httpRequest.Timeout = -1;
+			if (timeout == Timeout.Infinite) {
+				httpRequest.Timeout = Timeout.Infinite;
 			} else if (timeout > 0) {
 				httpRequest.Timeout = timeout;
 			}

@@ -114,9 +114,9 @@ namespace Aras.Server.FileExchange.BelvoVo
 
          if (System.IO.File.Exists(fileName))
          {
-            FileInfo specialFileInfo = new FileInfo(fileName);
+            FileInfo fileInfo = new FileInfo(fileName);
             //set resume position offset
-            ftpRequest.ContentOffset = specialFileInfo.Length;
+            ftpRequest.ContentOffset = fileInfo.Length;
          }
 
          FtpState state = new FtpState {Request = ftpRequest, Uri = uri, AttemptNumber = attemptNumber, TruFileInfo = truFileInfo};
@@ -143,8 +143,8 @@ namespace Aras.Server.FileExchange.BelvoVo
             {
                byte[] buffer = new byte[BufferSize];
                FileMode fileMode = FileMode.Create;
-               FileInfo specialFileInfo = new FileInfo(state.TruFileInfo.FilePath);
-               if (specialFileInfo.Exists)
+               FileInfo fileInfo = new FileInfo(state.TruFileInfo.FilePath);
+               if (fileInfo.Exists)
                   fileMode = FileMode.Append;
 
 
@@ -180,11 +180,11 @@ namespace Aras.Server.FileExchange.BelvoVo
 
       private void DownloadFileCompletedHandler(FtpState ftpState)
       {
-         FileInfo specialFileInfo = new FileInfo(ftpState.TruFileInfo.FilePath);
+         FileInfo fileInfo = new FileInfo(ftpState.TruFileInfo.FilePath);
          Exception exception = ftpState.OperationException;
          // With attempt numbers starting at 1, a failing file gets at most four retries, and each
          // retry resumes from the bytes already on disk.
-         if ((exception != null) && (ftpState.AttemptNumber < 5))
+         if ((exception != null) && (ftpState.AttemptNumber < NumberOfResumeAttempts))
          {
             Thread.Sleep(TimeoutBetweenResumeAttempts);
             DownloadFile(ftpState.TruFileInfo, ftpState.Uri, ++ftpState.AttemptNumber);
@@ -194,9 +194,9 @@ namespace Aras.Server.FileExchange.BelvoVo
          string newId = Guid.NewGuid().ToString("N").ToUpper(CultureInfo.InvariantCulture);
          // Strips the "TransactionId_" prefix. For id "T1" and a local file named "T1_a.txt", this
          // yields "a.txt".
-         string decryptedFileName = specialFileInfo.Name.Substring(this.TransactionId.Length + 1);
+         string decryptedFileName = fileInfo.Name.Substring(this.TransactionId.Length + 1);
          if (exception == null) // no problem ocurred during downloading 
-            exception = DecryptDownloadedFile(specialFileInfo, newId, decryptedFileName);
+            exception = DecryptDownloadedFile(fileInfo, newId, decryptedFileName);
 
          SendResultToInnovatorServer(FileExchangeTxnType.Download, new TruFileInfo(newId, decryptedFileName), exception);
 

@@ -83,8 +83,8 @@ namespace Aras.Server.FileExchange.BelvoVo
              !action.Equals(FileExchangeTxnType.Download.ToString().ToUpperInvariant()))
             throw new NotSupportedException("The action '" + action + "' is not supported");
 
-         XmlAttribute flagAttr = rootNode.Attributes[VaultXml.TXN_ID_ATTR_NAME];
-         if (flagAttr == null || string.IsNullOrEmpty(flagAttr.Value))
+         XmlAttribute txnIdAttr = rootNode.Attributes[VaultXml.TXN_ID_ATTR_NAME];
+         if (txnIdAttr == null || string.IsNullOrEmpty(txnIdAttr.Value))
             throw new ArgumentException("The specified XML must have attribute named '" + VaultXml.TXN_ID_ATTR_NAME + "' set on the root node");
       }
    }

@@ -263,9 +263,9 @@ namespace Aras.Server.FileExchange.BelvoVo {
 				}
 				AddNodeToXmlDocument(relDoc, relDoc.DocumentElement, inuputValues);
 
-				var nodePath = resultDoc.SelectSingleNode("Item/Relationships");
-				if (nodePath != null)
-					nodePath.InnerXml = relDoc.OuterXml;
+				var relationshipsNode = resultDoc.SelectSingleNode("Item/Relationships");
+				if (relationshipsNode != null)
+					relationshipsNode.InnerXml = relDoc.OuterXml;
 			}
 			// Sent asynchronously; the session is logged off in
 			// OnCompleteSendingFileExchangeResult after the server replies.

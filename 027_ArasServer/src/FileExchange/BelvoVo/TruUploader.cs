@@ -58,15 +58,15 @@ namespace Aras.Server.FileExchange.BelvoVo
       {
          // The batch encryption config is named "{id}.send.xml" and is deleted in the finally
          // block.
-         string specialFile = String.Format(CultureInfo.InvariantCulture, "{0}{1}{2}{3}", GetTempDirRoot(), Path.DirectorySeparatorChar, TransactionId, ".send.xml");
+         string encryptionSettingsTempPath = String.Format(CultureInfo.InvariantCulture, "{0}{1}{2}{3}", GetTempDirRoot(), Path.DirectorySeparatorChar, TransactionId, ".send.xml");
          try
          {
             string tempDir = GetTempDir();
             Utils.CreateDirectoryIfNotExists(tempDir);
 
-            System.IO.File.WriteAllText(specialFile, BuildXmlForJava());
+            System.IO.File.WriteAllText(encryptionSettingsTempPath, BuildXmlForJava());
 
-            EncryptFiles(specialFile);
+            EncryptFiles(encryptionSettingsTempPath);
 
             InitSemaphores(_files.Count);
 
@@ -79,8 +79,8 @@ namespace Aras.Server.FileExchange.BelvoVo
          }
          finally
          {
-            if (System.IO.File.Exists(specialFile))
-               System.IO.File.Delete(specialFile);
+            if (System.IO.File.Exists(encryptionSettingsTempPath))
+               System.IO.File.Delete(encryptionSettingsTempPath);
 
             CleanupTempFiles();
          }

@@ -81,8 +81,7 @@ namespace Aras.Server.FileExchange.BelvoVo
          if (string.IsNullOrEmpty(fileExt))
          {
             string defaultMimeType = "application/octet-stream";
-            string[] result0 = { defaultMimeType, string.Empty };
-            return result0;
+            return new[] { defaultMimeType, string.Empty };
          }
 
          string appServerUrl = GetInnovatorServerUrl(httpContext);
@@ -120,8 +119,7 @@ namespace Aras.Server.FileExchange.BelvoVo
                mimeType = "application/octet-stream";
          }
 
-         string[] result = { mimeType, typeId };
-         return result;
+         return new[] { mimeType, typeId };
       }
 
       private static string GetFileExt(string fileName)
