@@ -65,7 +65,7 @@ namespace Aras.Tools
 		protected virtual void UserNotificationsHandler_Load(object sender, EventArgs e)
 		{
 			// Requests with any other soapaction get no output from this handler.
-			if ((string)Request.Headers["soapaction"] != "GetNotifications") return;
+			if (Request.Headers["soapaction"] != "GetNotifications") return;
 
 			UriBuilder uri_builder = new UriBuilder(Request.Url);
 			uri_builder.Path = this.Page.ResolveUrl("~/UserNotifications/Auth/NotificationServer.aspx");

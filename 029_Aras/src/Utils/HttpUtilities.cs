@@ -10,7 +10,7 @@ namespace Aras.Utils
 	{
 		internal static CookieCollection GetCookieCollectionFromRequest(HttpRequest request, bool ignoreAspSession)
 		{
-			CookieCollection cok = new CookieCollection();
+			CookieCollection cookies = new CookieCollection();
 			HttpCookieCollection cookieCollection = request.Cookies;
 			// Cookies are copied only when the host is a name rather than a literal IP address and
 			// an SMSESSION cookie is present; otherwise the result is empty.
@@ -35,11 +35,11 @@ namespace Aras.Utils
 						cookieObject.Path = cookie.Path;
 						cookieObject.Secure = cookie.Secure;
 						cookieObject.Value = cookie.Value;
-						cok.Add(cookieObject);
+						cookies.Add(cookieObject);
 					}
 				}
 			}
-			return cok;
+			return cookies;
 		}
 
 		private static bool IsHostIP(string host)
