@@ -126,34 +126,34 @@ namespace Aras.Client.Controls
             private const int WM_LBUTTONDOWN = 0x0201;
 
 
-            private DeActivateEventHandler f;
+            private DeActivateEventHandler deActivateHandler;
             #endregion Fields
 
             #region Events
             public event DeActivateEventHandler DeActivate
             {
                 // Lock-free add: retries Combine with CompareExchange until no other thread
-                // changed f in between.
+                // changed deActivateHandler in between.
                 add
                 {
                     DeActivateEventHandler m;
-                    DeActivateEventHandler temp = f;
+                    DeActivateEventHandler temp = deActivateHandler;
                     do
                     {
                         m = temp;
                         DeActivateEventHandler n = (DeActivateEventHandler)Delegate.Combine(m, value);
-                        temp = System.Threading.Interlocked.CompareExchange<DeActivateEventHandler>(ref f, n, m);
+                        temp = System.Threading.Interlocked.CompareExchange<DeActivateEventHandler>(ref deActivateHandler, n, m);
                     } while ((object)temp != (object)m);
                 }
                 remove
                 {
                     DeActivateEventHandler m;
-                    DeActivateEventHandler temp = f;
+                    DeActivateEventHandler temp = deActivateHandler;
                     do
                     {
                         m = temp;
                         DeActivateEventHandler n = (DeActivateEventHandler)Delegate.Remove(m, value);
-                        temp = System.Threading.Interlocked.CompareExchange<DeActivateEventHandler>(ref f, n, m);
+                        temp = System.Threading.Interlocked.CompareExchange<DeActivateEventHandler>(ref deActivateHandler, n, m);
                     } while ((object)temp != (object)m);
                 }
             }
@@ -164,9 +164,9 @@ namespace Aras.Client.Controls
             {
                 // The handler runs before default processing, so Hide destroys the handle while
                 // this message is still being handled.
-                if ((m.Msg == WM_LBUTTONDOWN) && (f != null))
+                if ((m.Msg == WM_LBUTTONDOWN) && (deActivateHandler != null))
                 {
-                    f();
+                    deActivateHandler();
                 }
 
                 base.WndProc(ref m);

@@ -421,8 +421,7 @@ namespace Aras.Client.Controls
 
 		public static string ParseFromDate(DateTime dt, string format, IFormatProvider formatProvider)
 		{
-			string res = dt.ToString(format, formatProvider);
-			return res;
+			return dt.ToString(format, formatProvider);
 		}
 
 		/// <summary>

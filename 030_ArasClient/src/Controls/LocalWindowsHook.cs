@@ -315,7 +315,7 @@ namespace Aras.Client.Controls
 									NativeStructures.HookType.WH_CALLWNDPROC,
 									focusFilterFunc,
 									IntPtr.Zero,
-									(m_is_procId_installed == true) ? m_procId : (Int32)System.Threading.Thread.CurrentThread.ManagedThreadId);
+									(m_is_procId_installed == true) ? m_procId : System.Threading.Thread.CurrentThread.ManagedThreadId);
 				// A zero handle means the focus hook was not installed.
 				if (focusHook == IntPtr.Zero)
 				{
@@ -330,7 +330,7 @@ namespace Aras.Client.Controls
 							this.m_hookType,
 							m_filterFunc,
 							IntPtr.Zero,
-							(m_is_procId_installed == true) ? m_procId : (Int32)System.Threading.Thread.CurrentThread.ManagedThreadId);
+							(m_is_procId_installed == true) ? m_procId : System.Threading.Thread.CurrentThread.ManagedThreadId);
 		}
 
 

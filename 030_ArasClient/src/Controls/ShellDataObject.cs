@@ -158,11 +158,11 @@ namespace Aras.Client.Controls
 
 		private static bool GetTymedUseable(TYMED tymed)
 		{
-			for (int temp = 0; temp < ALLOWED_TYMEDS.Length; ++temp)
+			for (int i = 0; i < ALLOWED_TYMEDS.Length; ++i)
 			{
 				// Bitwise test: a request for TYMED_HGLOBAL | TYMED_FILE passes because HGLOBAL is
 				// in the list.
-				if ((tymed & ALLOWED_TYMEDS[temp]) != 0)
+				if ((tymed & ALLOWED_TYMEDS[i]) != 0)
 				{
 					return true;
 				}

@@ -374,14 +374,14 @@ namespace Aras.Client.Controls
                     throw new ArgumentException("The window object cannot be null");
                 }
 
-                object dummy = childWindow.GetType().InvokeMember("document",
+                object document = childWindow.GetType().InvokeMember("document",
                     BindingFlags.GetProperty,
                     null,
                     childWindow,
                     null,
                     CultureInfo.InvariantCulture);
 
-                IOleWindow oleWindow = (IOleWindow)dummy;
+                IOleWindow oleWindow = (IOleWindow)document;
 
                 IntPtr hw = oleWindow.GetWindow();
 
@@ -507,14 +507,14 @@ namespace Aras.Client.Controls
                     throw new ArgumentException("The window object cannot be null");
                 }
 
-                object dummy = window.GetType().InvokeMember("document",
+                object document = window.GetType().InvokeMember("document",
                     BindingFlags.GetProperty,
                     null,
                     window,
                     null,
                     CultureInfo.InvariantCulture);
 
-                IOleWindow oleWindow = (IOleWindow)dummy;
+                IOleWindow oleWindow = (IOleWindow)document;
 
                 IntPtr iE = oleWindow.GetWindow();
                 KeyStruct ks;
@@ -545,14 +545,14 @@ namespace Aras.Client.Controls
 
                 LocalWindowsHook lwh;
 
-                object dummy = window.GetType().InvokeMember("document",
+                object document = window.GetType().InvokeMember("document",
                     BindingFlags.GetProperty,
                     null,
                     window,
                     null,
                     CultureInfo.InvariantCulture);
 
-                IOleWindow oleWindow = (IOleWindow)dummy;
+                IOleWindow oleWindow = (IOleWindow)document;
 
                 IntPtr iE = oleWindow.GetWindow();
                 KeyStruct ks;
@@ -608,14 +608,14 @@ namespace Aras.Client.Controls
                     throw new ArgumentException("The window object cannot be null");
                 }
 
-                object dummy = window.GetType().InvokeMember("document",
+                object document = window.GetType().InvokeMember("document",
                     BindingFlags.GetProperty,
                     null,
                     window,
                     null,
                     CultureInfo.InvariantCulture);
 
-                IOleWindow oleWindow = (IOleWindow)dummy;
+                IOleWindow oleWindow = (IOleWindow)document;
 
                 IntPtr iE = oleWindow.GetWindow();
                 KeyStruct ks;

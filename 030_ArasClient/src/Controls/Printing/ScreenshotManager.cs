@@ -96,10 +96,10 @@ namespace Aras.Client.Controls.Printing
             {
                 using (var g = Graphics.FromImage(bitmap))
                 {
-                    var window1 = PrintWindow(window, obj.WindowLocationX, obj.WindowLocationY, obj.ScreenshotWidth, obj.ScreenshotHeight);
+                    var windowImage = PrintWindow(window, obj.WindowLocationX, obj.WindowLocationY, obj.ScreenshotWidth, obj.ScreenshotHeight);
 
                     g.DrawImage(baseImage, 0, 0);
-                    g.DrawImage(window1, obj.CurrentWindowPositionX, obj.CurrentWindowPositionY);
+                    g.DrawImage(windowImage, obj.CurrentWindowPositionX, obj.CurrentWindowPositionY);
                     g.Save();
 
                     return GetBase64String(bitmap, obj.IeVersion);
