@@ -799,22 +799,22 @@ namespace Aras.Client.Controls
 				//generation of the new validate for this dir file name
 				//with prefix given (fname_prefix)
 				int i = 0;
-				bool f = true;
-				while(f)
+				bool fileExists = true;
+				while(fileExists)
 				{
 					i++;
 					filename = wd+fname_prefix+i.ToString()+"."+fname_extension;
-					f = File.Exists(filename);
+					fileExists = File.Exists(filename);
 				}
 				string fname_series="";
-				RegistryKey rk1 = Registry.ClassesRoot.OpenSubKey("."+fname_extension);
-				if(rk1 != null)
+				RegistryKey classKey = Registry.ClassesRoot.OpenSubKey("."+fname_extension);
+				if(classKey != null)
 				{
-					string str1 = (string)rk1.GetValue("");
-					if(str1 != null)
+					string progId = (string)classKey.GetValue("");
+					if(progId != null)
 					{
-						rk1 = Registry.ClassesRoot.OpenSubKey(str1);
-						fname_series = (string)rk1.GetValue("");
+						classKey = Registry.ClassesRoot.OpenSubKey(progId);
+						fname_series = (string)classKey.GetValue("");
 					}
 					else
 					{
@@ -1525,16 +1525,16 @@ namespace Aras.Client.Controls
 		//Gets the encoding for an object
 		private static Encoding getEncodingFromObject(object encObject)
 		{
-			Encoding encObj=Encoding.UTF8;
+			Encoding encoding=Encoding.UTF8;
 			if(encObject is String)
 			{
-				encObj=Encoding.GetEncoding((string)encObject);
+				encoding=Encoding.GetEncoding((string)encObject);
 			}
 			else if(encObject is int)
 			{
-				encObj=Encoding.GetEncoding((int)encObject);
+				encoding=Encoding.GetEncoding((int)encObject);
 			}
-			return encObj;
+			return encoding;
 		}
 
         private static void CheckPM_IOCompatibility(string path)
