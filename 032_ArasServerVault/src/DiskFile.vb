@@ -365,10 +365,10 @@ Friend Class DiskFile
        ''' <param name="path">The path.</param>
        Private Sub DeleteEmptyDirectories(ByVal path As String)
            Dim currentDir As IDirectoryInfo = _directoryFactory.GetInstance(path)
-           Dim obj As Object = GetDirectorySynchronizationObject(currentDir, _dbName)
+           Dim syncObj As Object = GetDirectorySynchronizationObject(currentDir, _dbName)
            ' Taken under the same key as CreateDirectoryIfNeeded, so a folder is not removed
            ' while another request creates it.
-           SyncLock obj
+           SyncLock syncObj
                ' Walks upward deleting empty folders. It stops at the folder named like the
                ' database or ".transactions", so those always remain. ".failedTransactions" is
                ' not protected and is removed once empty.
@@ -479,8 +479,8 @@ Friend Class DiskFile
        ''' <param name="directory">The directory.</param>
        Private Sub CreateDirectoryIfNeeded(ByVal directory As IDirectoryInfo)
            ' Shares its lock with DeleteEmptyDirectories for the same key.
-           Dim obj As Object = GetDirectorySynchronizationObject(directory, _dbName)
-           SyncLock obj
+           Dim syncObj As Object = GetDirectorySynchronizationObject(directory, _dbName)
+           SyncLock syncObj
                If Not directory.Exists Then directory.Create()
            End SyncLock
        End Sub

@@ -102,10 +102,8 @@ Friend Module HttpFileSender
         End If
 
         Dim rangeArray As String() = rangeHeaderValue.Replace("bytes=", "").Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
-        Dim bounds As String
         For Each r As String In rangeArray
-            bounds = r
-            Dim b As String() = bounds.Split("-".ToCharArray())
+            Dim b As String() = r.Split("-".ToCharArray())
             If b IsNot Nothing AndAlso b.Length = 2 Then
                 Dim minBound As Long
                 Dim maxBound As Long
@@ -174,9 +172,9 @@ Friend Module HttpFileSender
                                 ByVal rangeList As List(Of Long()), _
                                 ByVal multipartHeaderList As List(Of String()), _
                                 ByVal vaultFile As IVaultFile)
-        If statusCode = 200 Then
+        If statusCode = HttpStatusCode.OK Then
             vaultFile.Transmit(response, 0, vaultFile.Length)
-        ElseIf statusCode = 206 Then
+        ElseIf statusCode = HttpStatusCode.PartialContent Then
             If rangeList.Count = 1 Then
                 Dim nextRange As Long() = rangeList(0)
                 vaultFile.Transmit(response, nextRange(0), nextRange(1) - nextRange(0) + 1)

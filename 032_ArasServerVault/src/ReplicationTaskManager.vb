@@ -33,7 +33,7 @@ Friend Class ReplicationTaskManager
         Dim fileId As String = elem.GetAttribute("id")
         Dim fileName As String = elem.SelectSingleNode("filename").InnerText
         Dim sourceVaultUrl As String = elem.SelectSingleNode("from_vault").InnerText
-        Dim replTypeNode As String = elem.SelectSingleNode("replication_type").InnerText
+        Dim replicationType As String = elem.SelectSingleNode("replication_type").InnerText
 
         Dim downloadKey As String = Utils.GenerateDownloadKey(fileId, fileName)
         Dim requestUrl As New Uri(String.Format(CultureInfo.InvariantCulture, "{0}?dbName={1}&fileId={2}&fileName={3}&rkey={4}", _
@@ -48,7 +48,7 @@ Friend Class ReplicationTaskManager
                                              request.Headers.Get("DATABASE"), False)
         Utils.DownloadFile(requestUrl, vaultFile, AddressOf SetHeaders, data)
 
-        If String.Equals(replTypeNode, "Move", StringComparison.Ordinal) Then
+        If String.Equals(replicationType, "Move", StringComparison.Ordinal) Then
             Dim soapActionsList As String() = {"PrepareDeleteFile", _
                                                "ConfirmDeleteFile"}
             requestUrl = New Uri(sourceVaultUrl)

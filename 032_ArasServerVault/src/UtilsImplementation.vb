@@ -157,8 +157,7 @@ Friend Class UtilsImplementation
         Dim xdoc As System.Xml.XmlDocument = XmlUtils.CreateXmlDocument
         Using respStream As System.Net.WebResponse = wReq.GetResponse()
             Using sr As New StreamReader(respStream.GetResponseStream())
-                Dim ats As String = sr.ReadToEnd()
-                xdoc.LoadXml(ats)
+                xdoc.LoadXml(sr.ReadToEnd())
             End Using
         End Using
 
@@ -327,9 +326,8 @@ Friend Class UtilsImplementation
     'in vault 'nrm', then the file_id would be something like:
     '   nrm3B04676A7B664107AD41A2A116298A44
     Friend Function GenerateDownloadKey(ByVal fileId As String, ByVal fileName As String) As String Implements IUtilsImplementation.GenerateDownloadKey
-        Dim stringToHash As String = CType(fileId.Substring(0, 16) + "_#_" + fileName + "_$_" + fileId.Substring(16), String)
-        Dim md5Str As String = GenerateMd5(stringToHash)
-        Return md5Str
+        Dim stringToHash As String = fileId.Substring(0, 16) + "_#_" + fileName + "_$_" + fileId.Substring(16)
+        Return GenerateMd5(stringToHash)
     End Function
 
     Friend Function GenerateMd5(ByVal seed As String) As String Implements IUtilsImplementation.GenerateMd5

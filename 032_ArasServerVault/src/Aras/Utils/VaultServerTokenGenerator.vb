@@ -19,11 +19,11 @@ Module VaultServerTokenGenerator
         Try
             'backwards conversion with decryption
             Dim token64 = HttpServerUtility.UrlTokenDecode(token)
-            Dim temp2 = token64.Skip(32).ToArray
-            Dim a2 = New Guid(token64.Take(16).ToArray)
-            Dim a1 = New Guid(XorEncryptDecrypt(token64.Skip(16).Take(16), temp2).ToArray)
+            Dim timeBytes = token64.Skip(32).ToArray
+            Dim storedGuid = New Guid(token64.Take(16).ToArray)
+            Dim computedGuid = New Guid(XorEncryptDecrypt(token64.Skip(16).Take(16), timeBytes).ToArray)
 
-            Return a2 = a1
+            Return storedGuid = computedGuid
         Catch ex As Exception
             'any problem with converting something => bad token
             Return False
