@@ -183,17 +183,17 @@ namespace Aras.Vault.Core
 										// pipeline, so on IIS 6 the response's private header list
 										// is read and edited in place by reflection.
 										System.Collections.ArrayList arrayList = (System.Collections.ArrayList)type.InvokeMember("_customHeaders", BindingFlags.Instance | BindingFlags.GetField | BindingFlags.NonPublic, null, application.Context.Response, null);
-										foreach (object obj in arrayList)
+										foreach (object customHeader in arrayList)
 										{
-											PropertyInfo propertyInfo = obj.GetType().GetProperty("Name", BindingFlags.Instance | BindingFlags.NonPublic);
-											String headerName = (String)propertyInfo.GetValue(obj, null);
+											PropertyInfo propertyInfo = customHeader.GetType().GetProperty("Name", BindingFlags.Instance | BindingFlags.NonPublic);
+											String headerName = (String)propertyInfo.GetValue(customHeader, null);
 											if (headerName == header.Name)
 											{
-												FieldInfo fieldValue = obj.GetType().GetField("_value", BindingFlags.Instance | BindingFlags.NonPublic);
-												existingHeaderValue = (string)fieldValue.GetValue(obj);
+												FieldInfo fieldValue = customHeader.GetType().GetField("_value", BindingFlags.Instance | BindingFlags.NonPublic);
+												existingHeaderValue = (string)fieldValue.GetValue(customHeader);
 												// The configured value is prepended, so configured
 												// "a" and existing "b" give "a;b".
-												fieldValue.SetValue(obj, header.Value + ";" + existingHeaderValue);
+												fieldValue.SetValue(customHeader, header.Value + ";" + existingHeaderValue);
 												break;
 											}
 										}
