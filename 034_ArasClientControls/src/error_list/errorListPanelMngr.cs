@@ -75,7 +75,7 @@ namespace Aras.Client.Controls.error_list
             _error_list_flat.Clear();
 
             {
-                DataSet ds = (DataSet)_error_list_flat;
+                DataSet ds = _error_list_flat;
                 {
 			        DataTable tbl = ds.Tables["error_flat"];
                     foreach (object item in _result.Items ?? new object[0])
