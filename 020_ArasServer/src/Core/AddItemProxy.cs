@@ -526,12 +526,12 @@ namespace Aras.Server.Core
                 }
                 else
                 {
-                    RelationshipTypeInfo relationshipTypeInfo = CCO.Cache.GetRelTypeInfoFromCache(CriteriaForRelationshipType.RelatedItemType, (string)ct.Id);
+                    RelationshipTypeInfo relationshipTypeInfo = CCO.Cache.GetRelTypeInfoFromCache(CriteriaForRelationshipType.RelatedItemType, ct.Id);
                     parentTypeName = relationshipTypeInfo.Parent_itemtype_name;
                 }
             }
 
-            this.AddRelationshipEx(inDom, outDom, true, parentTypeName, (string)null);
+            this.AddRelationshipEx(inDom, outDom, true, parentTypeName, null);
         }
 
         //returns an instance of RelationshipTypeInfo associated with a relatinoship
@@ -553,7 +553,7 @@ namespace Aras.Server.Core
             SetItemStateInstructions ins = new SetItemStateInstructions();
             ins.LeaveNewVersionValueAsIs = true;
             
-            CCO.LifeCycle.SetItemState(ct, new string[]{itemId}, (string)null, startStateId, ins);
+            CCO.LifeCycle.SetItemState(ct, new string[]{itemId}, null, startStateId, ins);
         }
 
         /// <summary>
@@ -1055,7 +1055,7 @@ namespace Aras.Server.Core
                 RegisterNewIsRelationshipItemType(newItemTypeId);
                 XmlNode sourceId = itemType.SelectSingleNode("Relationships/Item[@type='Property' and name='source_id']");
                 XmlNode relatedId = itemType.SelectSingleNode("Relationships/Item[@type='Property' and name='related_id']");
-                XmlDocument newRelTypeDom1 = XML.CreateNewXMLDocument(
+                XmlDocument newRelTypeDom = XML.CreateNewXMLDocument(
                     "<Item type='RelationshipType' action='add' doGetItem='0'><name>" +
                     itemTypeName +
                     "</name><relationship_id>" + newItemTypeId +
@@ -1065,7 +1065,7 @@ namespace Aras.Server.Core
                     ((relatedId == null) ? "" : XML.GetNodeElement(relatedId, "data_source")) +
                     "</related_id></Item>");
                 XmlDocument relTypeResponse = XML.CreateNewXMLDocument();
-                AddItemImpl(newRelTypeDom1, relTypeResponse);
+                AddItemImpl(newRelTypeDom, relTypeResponse);
                 if (XML.HasAnyFault(relTypeResponse)) {
                     throw new InnovatorServerException(relTypeResponse);
                 }
@@ -1232,8 +1232,8 @@ namespace Aras.Server.Core
                     db.StoredLength = Convert.ToInt32(storedLength, System.Globalization.CultureInfo.InvariantCulture);
                 }
                 if(string.IsNullOrEmpty(defaultValue)) {
-                    foreach(PropertyTranslationsList.TranslationInfo obj in toTranslationList) {
-                        defaultValue = obj.Default_value;
+                    foreach(PropertyTranslationsList.TranslationInfo translation in toTranslationList) {
+                        defaultValue = translation.Default_value;
                         if (!string.IsNullOrEmpty(defaultValue)) {
                             break;
                         }
@@ -1364,8 +1364,8 @@ namespace Aras.Server.Core
             XmlElement item = addItemDom.DocumentElement;
             // All request attributes are copied first. type, action and id are then overwritten so
             // that the nested add always inserts a row of the relationship type.
-            foreach (XmlNode xmlNode in relationship.SelectNodes("@*"))
-                item.SetAttribute(xmlNode.Name, xmlNode.Value);
+            foreach (XmlNode attribute in relationship.SelectNodes("@*"))
+                item.SetAttribute(attribute.Name, attribute.Value);
             item.SetAttribute("type", relationshipTypeInfo.Name);
             item.SetAttribute("action", "add");
             if (!string.IsNullOrEmpty(itemId))
@@ -1423,21 +1423,21 @@ namespace Aras.Server.Core
                     return;
 
                 }
-                XmlNodeList xmlNodeList = dom.SelectNodes("/*[local-name()='Envelope' and (namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]/*[local-name()='Body' and (namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]/Result/Item");
+                XmlNodeList relatedItems = dom.SelectNodes("/*[local-name()='Envelope' and (namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]/*[local-name()='Body' and (namespace-uri()='http://schemas.xmlsoap.org/soap/envelope/' or namespace-uri()='')]/Result/Item");
                 // Exactly one Item must come back. Zero or several make the related id ambiguous
                 // and end the call with a fault in outDom.
-                if (xmlNodeList.Count != 1)
+                if (relatedItems.Count != 1)
                 {
                     string lookupstr = CCO.ErrorLookup.Lookup("AddRelationshipEx_RelatedShouldBeOnlyOne");
-                    XML.SetErrorMessage(outDom, FaultCodes.Aras_GeneralServerFault, lookupstr, "ItemMethods: AddRelationshipEx: " + Conversions.ToString(xmlNodeList.Count) + " related items found. Must be one and only one.");
+                    XML.SetErrorMessage(outDom, FaultCodes.Aras_GeneralServerFault, lookupstr, "ItemMethods: AddRelationshipEx: " + Conversions.ToString(relatedItems.Count) + " related items found. Must be one and only one.");
                     return;
                 }
                 // The nested related Item replaces the plain related_id value in the response, and
                 // its id becomes the value stored in the database.
                 XML.SetItemProperty(relationship, "related_id", "");
-                elementRelatedItem = (XmlElement)xmlNodeList.Item(0);
-                XmlNode xmlNode = relationship.SelectSingleNode("related_id");
-                xmlNode.AppendChild(outDom.ImportNode(elementRelatedItem, true));
+                elementRelatedItem = (XmlElement)relatedItems.Item(0);
+                XmlNode relatedIdNode = relationship.SelectSingleNode("related_id");
+                relatedIdNode.AppendChild(outDom.ImportNode(elementRelatedItem, true));
                 relatedItemId = elementRelatedItem.GetAttribute("id");
             }else{
                 if (relatedItemId != null)
@@ -1564,18 +1564,18 @@ private void UpdateValueOrRelatedIdAndPermission(InnovatorDatabase innovatorData
             }
             if (!string.IsNullOrEmpty(scriptPart))
             {
-                CultureInfo ci1 = CultureInfo.InvariantCulture;
+                CultureInfo culture = CultureInfo.InvariantCulture;
                 // Placeholders are {0} for the table, {1} for the SET list and {2} for a line
                 // break. With the float case, the result is an UPDATE on the relationship table
                 // with SET [RELATED_ID] = (...) followed by WHERE [ID] = @id.
                 string generatedScript = "{2}UPDATE {0}{2}SET{1}{2}WHERE [ID] = @id";
                 
-                var ci2 = new object[3];
-                ci2[0] = innovatorDatabase.GetTableName(relationshipType);
-                ci2[1] = scriptPart;
-                ci2[2] = "\r\n";
+                var formatArgs = new object[3];
+                formatArgs[0] = innovatorDatabase.GetTableName(relationshipType);
+                formatArgs[1] = scriptPart;
+                formatArgs[2] = "\r\n";
                 
-                string script = string.Format(ci1, generatedScript, ci2);
+                string script = string.Format(culture, generatedScript, formatArgs);
                 // @id is added last and always, because it is required by the WHERE clause
                 // whichever SET parts were built.
                 innovatorDBCommandParameters.Add("@id", InnovatorDataType.item_, itemId);
