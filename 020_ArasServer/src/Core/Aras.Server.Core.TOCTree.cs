@@ -39,10 +39,10 @@ namespace Aras.Server.Core
         // Return the RecordSet that represents an Itemtype tree on the database level
         private static Aras.Server.Core.IInnovatorDataSet GetDatasetForTOCTree(IInnovatorDatabase conn, bool isRoot)
         {
-            string tblName1 = conn.GetTableName("TOC_ACCESS");
-            string tblName2 = conn.GetTableName("VALUE");
-            string tblName3 = conn.GetTableName("ITEMTYPE");
-            string tblName4 = conn.GetTableName("SAVEDSEARCH");
+            string tocAccessTableName = conn.GetTableName("TOC_ACCESS");
+            string valueTableName = conn.GetTableName("VALUE");
+            string itemTypeTableName = conn.GetTableName("ITEMTYPE");
+            string savedSearchTableName = conn.GetTableName("SAVEDSEARCH");
             string listTableName = conn.GetTableName("List");
             string[] labels = {"val.label", "label_plural"};
             string[] mlLabels = new string[] { "", "" };
@@ -141,7 +141,7 @@ ORDER  BY mysort,
 
             // Placeholder order must match the {n} markers in strSQL. {9} is the saved search
             // label with its alias, and {11} is the same label without the alias.
-            strSQL = string.Format(CultureInfo.InvariantCulture, strSQL, conn.sqlNull(), catlabel, tblName1, tblName2, tblName3,tblName4, conn.sqlSubstring(), tocIdList, itemlabel, ssLabel, ownerIdList, ssLabelNoIdent);
+            strSQL = string.Format(CultureInfo.InvariantCulture, strSQL, conn.sqlNull(), catlabel, tocAccessTableName, valueTableName, itemTypeTableName,savedSearchTableName, conn.sqlSubstring(), tocIdList, itemlabel, ssLabel, ownerIdList, ssLabelNoIdent);
             parameters.Add("@list_name", InnovatorDataType.string_, "Categories");
             parameters.Add("@show_on_toc", InnovatorDataType.boolean_, "1");
             // The condition ISNULL(label, '') <> '' excludes saved searches whose label is null or
@@ -506,20 +506,20 @@ ORDER  BY mysort,
             return false;
         }
 
-        private static string[] GetArrayNode(string str, Hashtable list, bool returnLabel)
+        private static string[] GetArrayNode(string categoryValue, Hashtable list, bool returnLabel)
         {
             // Split path to hierarchy into array that contains source values for categories
-            string[] src = Conversions.ToString(str).Split("/".ToCharArray());
+            string[] src = categoryValue.Split("/".ToCharArray());
             int intIndex = -1;
 
             if (src.Length == 1)
             {
                 // this value contains only one category ID 
-                if (list.ContainsKey(str))
+                if (list.ContainsKey(categoryValue))
                 {
-                    return new[] { Conversions.ToString(list[str]) };
+                    return new[] { Conversions.ToString(list[categoryValue]) };
                 }
-                return new[] { TreatEscapedChars(str) };
+                return new[] { TreatEscapedChars(categoryValue) };
             }
             
             // this value contains hierarchy of categories splitted by "/" symbol  
@@ -566,9 +566,9 @@ ORDER  BY mysort,
                     // When the full path is a known category value, its label replaces the last
                     // element. The parent path's labels, resolved recursively, are copied over the
                     // leading elements. Otherwise the unescaped raw segments stay.
-                    if (list.ContainsKey(str))
+                    if (list.ContainsKey(categoryValue))
                     {
-                        newSrcToArray[newSrc.Count - 1] = Conversions.ToString(list[str]);
+                        newSrcToArray[newSrc.Count - 1] = Conversions.ToString(list[categoryValue]);
                         GetArrayNode(tmp, list, true).CopyTo(newSrcToArray, 0);
                     }
                 }
