@@ -350,7 +350,7 @@ namespace Aras.Server.Core
 					andNodeIn.AppendChild(rootItemRelships.ChildNodes[i].CloneNode(true));
 				}
 				queryDom.DocumentElement.AppendChild(orNode);
-                //generation like "%" to avoid IR-011021
+                //generation like "%" to match every generation
                 XML.SetItemProperty(queryDom.DocumentElement, "generation", "%");
                 Xml.SetItemPropertyAttribute(queryDom.DocumentElement, "generation", "condition", "like");
 			}

@@ -86,7 +86,7 @@ namespace Aras.Server.Replication
       string sourceVaultId = FindSourceVault(item, fileId, initiatingEvent);
       if (string.IsNullOrEmpty(sourceVaultId))
       {
-        //SCR-752 If we can't access source vault, then there is no point to proceed
+        //If we can't access source vault, then there is no point to proceed
         return;
       }
 
@@ -95,7 +95,7 @@ namespace Aras.Server.Replication
       if (string.Equals(initiatingEvent, "onDemand", StringComparison.Ordinal) &&
         string.Equals(sourceVaultId, _vaultWithHighestReadPriority, StringComparison.Ordinal))
       {
-        /*SCR-2131 If the initiating event is "onDemand" and the target vault has the highest read priority,
+        /*If the initiating event is "onDemand" and the target vault has the highest read priority,
         there is no need to do replication for this file.
         */
         return;
@@ -141,7 +141,7 @@ namespace Aras.Server.Replication
         }
       }
 
-      //SCR-1547 In general, if there is no any not stale vault, then there are no sense to do replication.
+      //In general, if there is no any not stale vault, then there are no sense to do replication.
       if (string.IsNullOrEmpty(sourceVaultId))
       {
         // Only onEvent may fall back to a vault that is not listed in the request.

@@ -201,7 +201,7 @@ namespace Aras.Server.Replication
                     // held on entry survives the update.
                     fileIsLocked = (txn.getLockStatus() == 1);}
 
-                //#23593 - emulate complicated scenarios with considering configurable execution attempts number
+                //emulate complicated scenarios with considering configurable execution attempts number
                 if (string.Equals(status, FailedStatus))
                 {
                     //get variables
@@ -256,7 +256,7 @@ namespace Aras.Server.Replication
                 }
                 txn.setProperty("error_msg", errMsg);
 
-                //#14809 - provide only start_time and end_time, latest are updated automatically at server-side
+                //provide only start_time and end_time, latest are updated automatically at server-side
 
                 //NOTE: CompletedStatus | FailedStatus | DiscardedStatus
                 if ((string.Equals(status, CompletedStatus) || string.Equals(status, FailedStatus)
