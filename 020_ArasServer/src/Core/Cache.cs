@@ -522,8 +522,7 @@ namespace Aras.Server.Core
 
             XmlElement docEl = cacheQueryDom.DocumentElement;
             string levels = docEl.GetAttribute("levels");
-            int intLevels = Conversions.ToInteger(levels);
-            return intLevels;
+            return Conversions.ToInteger(levels);
         }
 
         /// <summary>
@@ -1703,7 +1702,7 @@ order by l.NAME "
             DateTime lastModifiedDate = default(DateTime);
             if (!dataSet.Eof)
             {
-                object dataElement = (!(dataSet[0].Equals(DBNull.Value)) && dataSet[0] != null) ? dataSet[0] : (object)lastModifiedDate;
+                object dataElement = (!(dataSet[0].Equals(DBNull.Value)) && dataSet[0] != null) ? dataSet[0] : lastModifiedDate;
                 lastModifiedDate = Conversions.ToDate(dataElement);
             }
             resultElem.InnerXml = lastModifiedDate.ToString("yyyy-MM-ddTHH:mm:ss.ff", CultureInfo.InvariantCulture);
@@ -1742,7 +1741,7 @@ order by l.NAME "
             {
                 eName = EscapeSpecialCharacters(data[0].ToString());
                 id = data[1].ToString();
-                object elValObj = (!(data[2].Equals(DBNull.Value)) && data[2] != null) ? data[2] : (object)lDate;
+                object elValObj = (!(data[2].Equals(DBNull.Value)) && data[2] != null) ? data[2] : lDate;
                 lDate = Conversions.ToDate(elValObj);
                 timeStamp = lDate.ToString("yyyy-MM-ddTHH:mm:ss.ff", CultureInfo.InvariantCulture);
                 if (colIndex != 0)
@@ -2049,8 +2048,7 @@ order by l.NAME "
             }
             else
             {
-                var ex = new ArgumentOutOfRangeException("criteriaType");
-                throw ex;
+                throw new ArgumentOutOfRangeException("criteriaType");
             }
             var key = new ArrayList(3);
             key.Add("GetRelTypeFromCache");
@@ -2070,7 +2068,7 @@ order by l.NAME "
         /// </summary>
         private ICacheable GetRelTypeFromCache_DB(ArrayList key)
         {
-            string id2 = Conversions.ToString(key[1]);
+            string criteriaValue = Conversions.ToString(key[1]);
             string accessType = Conversions.ToString(key[2]);
             string condition = null;
             var pars = new InnovatorDBCommandParameterCollection();
@@ -2090,7 +2088,7 @@ order by l.NAME "
                 pars.Add("@id", InnovatorDataType.string_);
             }
 
-            pars[0].Value = id2;
+            pars[0].Value = criteriaValue;
             condition = condition + " = @id"; 
             RelTypesList results = RelTypesList.Create(condition, pars, this.InnDatabase);
             if (results.Count > 0)
@@ -2233,8 +2231,7 @@ order by l.NAME "
             }
             else
             {
-                ArgumentOutOfRangeException ex = new ArgumentOutOfRangeException("accessType");
-                throw ex;
+                throw new ArgumentOutOfRangeException("accessType");
             }
             XmlDocument cDom = XML.CreateNewXMLDocument();
             return this.GetItemTypeFromCache_Implementation(criteriaType, typeId,true, null).GetInstanceContentAsXmlElement(this.CCO, cDom);
