@@ -316,7 +316,7 @@ namespace Aras.Server.Core
 						// because the union matched the row on any one of them.
 						for(int i = 0; i < propsList.Count; i++)
 						{
-							if(!string.Equals(id, Conversions.ToString(rs[propsList[i], (object)null]), StringComparison.Ordinal))
+							if(!string.Equals(id, Conversions.ToString(rs[propsList[i], null]), StringComparison.Ordinal))
 							{
 								continue;
 							}
@@ -823,7 +823,7 @@ namespace Aras.Server.Core
 								if(sqlText != "")
 								{
 									sqlText =
-										Strings.Left(Conversions.ToString(sqlText), Strings.Len(Conversions.ToString(sqlText)) - 11);
+										Strings.Left(sqlText, Strings.Len(sqlText) - 11);
 									sqlText = " SELECT SUM([COUNTER]) AS [CNT]  FROM (" + sqlText + ") AS [A]";
 								}
 								rs = conn.ExecuteSelectCommand(sqlText, cmdPars);

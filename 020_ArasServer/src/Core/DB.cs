@@ -102,8 +102,8 @@ namespace Aras.Server.Core
     /// <returns><see cref="InnovatorDatabase" /> or null.</returns>
     public InnovatorDatabase GetDatabase(int flag)
     {
-      var activate = Conversions.ToBoolean((object)(flag & 1));
-      var openConnection = Conversions.ToBoolean((object)(flag & 2));
+      var activate = Conversions.ToBoolean(flag & 1);
+      var openConnection = Conversions.ToBoolean(flag & 2);
 
       try
       {

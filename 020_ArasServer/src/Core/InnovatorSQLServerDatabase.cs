@@ -234,25 +234,25 @@ namespace Aras.Server.Core
             {
                 if (i == 1)
                 {
-                    procObjId = Conversions.ToString(ds["ID1", (object)""]);
+                    procObjId = Conversions.ToString(ds["ID1", ""]);
                     procName = "GetPermissions";
                     procFullName = perfFullName;
                 }
                 else if (i == 2)
                 {
-                    procObjId = Conversions.ToString(ds["ID2", (object)""]);
+                    procObjId = Conversions.ToString(ds["ID2", ""]);
                     procName = "GetDiscoverPermissions";
                     procFullName = getDiscoversPermissionName;
                 }
                 else if (i == 3)
                 {
-                    procObjId = Conversions.ToString(ds["ID3", (object)""]);
+                    procObjId = Conversions.ToString(ds["ID3", ""]);
                     procName = "GenerateTableOfIDs";
                     procFullName = generateTableOfIDsFullName;
                 }
                 else if (i == 4)
                 {
-                    procObjId = Conversions.ToString(ds["ID4", (object)""]);
+                    procObjId = Conversions.ToString(ds["ID4", ""]);
                     procName = "GenerateTableOfValues";
                     procFullName = generateTableOfValuesFullName;
                 }
@@ -269,7 +269,7 @@ namespace Aras.Server.Core
         {
             const string SELECT_SQL = "SELECT pr.DEFAULT_SCHEMA_NAME \r\nFROM   sys.database_principals AS pr \r\nWHERE  pr.[NAME] = SESSION_USER ";
             InnovatorDataSet ds = this.ExecuteSelectCommand(SELECT_SQL);
-            return Conversions.ToString(ds["DEFAULT_SCHEMA_NAME", (object)""]);
+            return Conversions.ToString(ds["DEFAULT_SCHEMA_NAME", ""]);
         }
 
         internal static string ReplaceVariablesInSqlFunction(string functionName, string functionBody)
@@ -397,7 +397,7 @@ namespace Aras.Server.Core
         private string GetServerProperty(string propertyName)
         {
             InnovatorDataSet ds = this.ExecuteSelectCommand("SELECT Serverproperty('" + propertyName + "') AS '" + propertyName + "'");
-            return Conversions.ToString(ds[propertyName, (object)""]);
+            return Conversions.ToString(ds[propertyName, ""]);
         }
 
         public override void CommitTransaction()
@@ -540,7 +540,7 @@ namespace Aras.Server.Core
             if (maxRecords == -1 || maxRecords > itemCount)
             {
                 InnovatorDataSet dr = this.ExecuteSelectCommand(sqlCount, dbParams);
-                itemCount = Conversions.ToInteger(dr[0, (object)0]);
+                itemCount = Conversions.ToInteger(dr[0, 0]);
             }
             return new InnovatorDataSet(ds);
         }
@@ -1126,7 +1126,7 @@ namespace Aras.Server.Core
             if (!string.IsNullOrEmpty(indexName))
             {
                 indexName = "ind" + indexName;
-                if ((Strings.Len(Conversions.ToString(indexName)) > 30))
+                if ((Strings.Len(indexName) > 30))
                 {
                     throw new InnovatorDatabaseException(("GetNewIndexName: index name is too long (" + indexName + ")."));
                 }
@@ -1216,12 +1216,12 @@ namespace Aras.Server.Core
                         if (!dr.Eof)
                         {
                             string id = Conversions.ToString(dr["id"]);
-                            int iCurrentValue = Conversions.ToInteger(dr["current_value", (object)0]);
-                            int iStep = Conversions.ToInteger(dr["step", (object)1]);
-                            int iPadTo = Conversions.ToInteger(dr["pad_to", (object)0]);
-                            string vPadWith = Conversions.ToString(dr["pad_with", (object)""]);
-                            string vPrefix = Conversions.ToString(dr["prefix", (object)""]);
-                            string vSufix = Conversions.ToString(dr["suffix", (object)""]);
+                            int iCurrentValue = Conversions.ToInteger(dr["current_value", 0]);
+                            int iStep = Conversions.ToInteger(dr["step", 1]);
+                            int iPadTo = Conversions.ToInteger(dr["pad_to", 0]);
+                            string vPadWith = Conversions.ToString(dr["pad_with", ""]);
+                            string vPrefix = Conversions.ToString(dr["prefix", ""]);
+                            string vSufix = Conversions.ToString(dr["suffix", ""]);
                             iCurrentValue = checked(iCurrentValue + iStep);
                             p1 = new InnovatorDBCommandParameterCollection();
                             p1.Add("@id", InnovatorDataType.item_, id);
@@ -1301,7 +1301,7 @@ namespace Aras.Server.Core
             InnovatorDataSet dr = this.ExecuteSelectCommand(SQL_SELECT, p1);
             if (!(dr.Eof))
             {
-                result = Conversions.ToString(dr["pkName", (object)""]);
+                result = Conversions.ToString(dr["pkName", ""]);
             }
             return result;
         }
@@ -1312,7 +1312,7 @@ namespace Aras.Server.Core
             if (!string.IsNullOrEmpty(pkName))
             {
                 pkName = "pk" + pkName;
-                if ((Strings.Len(Conversions.ToString(pkName)) > 30))
+                if ((Strings.Len(pkName) > 30))
                 {
                     throw new InnovatorDatabaseException(("GetNewPKName: primary key name is too long (" + pkName + ")."));
                 }
@@ -1332,7 +1332,7 @@ namespace Aras.Server.Core
             InnovatorDataSet dr = this.ExecuteSelectCommand(SQL_SELECT, p1);
             if (!(dr.Eof))
             {
-                result = Conversions.ToString(dr["uconstrName", (object)""]);
+                result = Conversions.ToString(dr["uconstrName", ""]);
             }
             return result;
         }
@@ -1392,7 +1392,7 @@ namespace Aras.Server.Core
             if (!string.IsNullOrEmpty(uConstrName))
             {
                 uConstrName = "un" + uConstrName;
-                if ((Strings.Len(Conversions.ToString(uConstrName)) > 30))
+                if ((Strings.Len(uConstrName) > 30))
                 {
                     throw new InnovatorDatabaseException(("GetNewUConstrName: unique constraint name is too long (" + uConstrName + ")."));
                 }
@@ -1430,7 +1430,7 @@ WHERE
             InnovatorDataSet dr = this.ExecuteSelectCommand(SQL_SELECT, p1);
             if (!(dr.Eof))
             {
-                return Conversions.ToString(dr["resName", (object)""]);
+                return Conversions.ToString(dr["resName", ""]);
             }
             return "";
         }
@@ -1452,8 +1452,7 @@ WHERE
         [Obsolete("Is not used in server core", false)]
         public override string[] ParseDBError(string errorDescription)
         {
-            string[] outResult = new string[] { errorDescription, errorDescription };
-            return outResult;
+            return new string[] { errorDescription, errorDescription };
         }
 
         public override string GetDBObjectOwnerPrefix()

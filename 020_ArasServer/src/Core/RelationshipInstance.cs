@@ -18,7 +18,7 @@ namespace Aras.Server.Core
 			_id = Aras.VisualBasic.CompilerServices.Conversions.ToString(rs["id"]);
 			// The two-argument indexer is passed null, while "id" is read with a plain indexer, so
 			// related_id may be absent or empty.
-			_relatedId = Aras.VisualBasic.CompilerServices.Conversions.ToString(rs["related_id", (object)null]);
+			_relatedId = Aras.VisualBasic.CompilerServices.Conversions.ToString(rs["related_id", null]);
 		}
 		
 		internal string Id { get { return _id; } }

@@ -12,8 +12,8 @@ namespace Aras.Server.Core
     internal UpdatableRelationshipInfo(IInnovatorDataSet rs) : base(rs)
     {
       // related_id falls back to null when missing, but behavior falls back to an empty string.
-      related_id = Conversions.ToString(rs["related_id", (object)null]);
-      behavior = Conversions.ToString(rs["behavior", (object)""]);
+      related_id = Conversions.ToString(rs["related_id", null]);
+      behavior = Conversions.ToString(rs["behavior", ""]);
     }
   }
 }
