@@ -277,19 +277,19 @@ namespace Aras.Server.Core
         /// the second parameter, where both parameters are xpaths 
         /// (i.e. the second string separated with '/').
         /// </summary>
-        /// <param name="str1"></param>
-        /// <param name="str2"></param>
+        /// <param name="path"></param>
+        /// <param name="prefix"></param>
         /// <returns></returns>
-        private static bool StartsWith(string str1, string str2)
+        private static bool StartsWith(string path, string prefix)
         {
-            // True only when str1 begins with str2 followed by '/'. The length check skips
+            // True only when path begins with prefix followed by '/'. The length check skips
             // building the regex when a match is impossible.
-            if (str2.Length > str1.Length)
+            if (prefix.Length > path.Length)
                 return false;
 
-            Regex exp = new Regex("^" + Regex.Escape(str2) + "/", RegexOptions.CultureInvariant);
+            Regex exp = new Regex("^" + Regex.Escape(prefix) + "/", RegexOptions.CultureInvariant);
 
-            return exp.IsMatch(str1);
+            return exp.IsMatch(path);
         }
 
         /// <summary>
