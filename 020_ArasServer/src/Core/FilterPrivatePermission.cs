@@ -14,24 +14,24 @@ namespace Aras.Server.Core{
 
     [SuppressMessage("Microsoft.Performance","CA1822:MarkMembersAsStatic")]
     private void IInternalMethod_Main(XmlDocument inDom, XmlDocument outDom, object eventData){
-      XmlElement selectSingleNode = (XmlElement)inDom.SelectSingleNode("/Item");
+      XmlElement requestItem = (XmlElement)inDom.SelectSingleNode("/Item");
       bool addPrivateFilter = true;	  
       // A request by id fetches a known item, so no filter is added.
-      if (selectSingleNode.HasAttribute("id")){
+      if (requestItem.HasAttribute("id")){
         addPrivateFilter = false;
       }
 
       if (addPrivateFilter){
-        XmlNodeList nodeList = selectSingleNode.SelectNodes("self::Item//id");
+        XmlNodeList nodeList = requestItem.SelectNodes("self::Item//id");
         int i = 0;
         XmlNode id = null;
-        XmlNode xmlNode = null;
+        XmlNode parent = null;
         i = 0;
         for (; i <= nodeList.Count - 1; i = checked(i + 1)){
           id = nodeList.Item(i);
           // Climbs out of nested AND/OR wrappers so the check below sees the Item that really owns
           // the criterion.
-          for (xmlNode = id.ParentNode; (Operators.CompareString(xmlNode.LocalName, "AND", false) == 0) | (Operators.CompareString(xmlNode.LocalName, "OR", false) == 0); xmlNode = id.ParentNode){
+          for (parent = id.ParentNode; (Operators.CompareString(parent.LocalName, "AND", false) == 0) | (Operators.CompareString(parent.LocalName, "OR", false) == 0); parent = id.ParentNode){
             id = id.ParentNode;
           }
 
@@ -43,18 +43,18 @@ namespace Aras.Server.Core{
 
         if (addPrivateFilter){
           // Relationship searches are left unfiltered.
-          nodeList = selectSingleNode.SelectNodes("self::Item[@relationship_type]");
+          nodeList = requestItem.SelectNodes("self::Item[@relationship_type]");
           if (nodeList.Count > 0){
             addPrivateFilter = false;
           }
 
           // Explicitly asking for private items, by eq, like or no condition, switches the filter
           // off.
-          nodeList = selectSingleNode.SelectNodes("self::Item//is_private[.='1' and (@condition='eq' or @condition='like' or not(@condition))]");
+          nodeList = requestItem.SelectNodes("self::Item//is_private[.='1' and (@condition='eq' or @condition='like' or not(@condition))]");
           i = 0;
           for (; i <= nodeList.Count - 1; i = checked(i + 1)){
             id = nodeList.Item(i);
-            for (xmlNode = id.ParentNode; (Operators.CompareString(xmlNode.LocalName, "AND", false) == 0) | (Operators.CompareString(xmlNode.LocalName, "OR", false) == 0); xmlNode = id.ParentNode){
+            for (parent = id.ParentNode; (Operators.CompareString(parent.LocalName, "AND", false) == 0) | (Operators.CompareString(parent.LocalName, "OR", false) == 0); parent = id.ParentNode){
               id = id.ParentNode;
             }
 
@@ -66,11 +66,11 @@ namespace Aras.Server.Core{
       }
 
       if (addPrivateFilter){
-        XmlElement xmlElement = inDom.CreateElement("is_private");
-        xmlElement.SetAttribute("condition", "ne");
-        xmlElement.InnerText = "1";
+        XmlElement isPrivate = inDom.CreateElement("is_private");
+        isPrivate.SetAttribute("condition", "ne");
+        isPrivate.InnerText = "1";
         // Appended to the root Item, so it narrows only the top-level search.
-        inDom.SelectSingleNode("/Item").AppendChild(xmlElement);
+        inDom.SelectSingleNode("/Item").AppendChild(isPrivate);
       }
     }
 
