@@ -98,8 +98,7 @@ namespace Aras.Server.Core
     /// </summary>
     private static FailedPropertyDetails[] GetFailedPropertyDetailsArray()
     {
-      var result = new FailedPropertyDetails[0];
-      return result;
+      return new FailedPropertyDetails[0];
     }
 
     public string GetNameOfDetail { get; set; }

@@ -309,8 +309,7 @@ namespace Aras.Server.Core
             }
             catch (DBUniqueConstraintViolationException Mex)
             {
-                InnovatorServerException validException = normalizer.GetValidException(Mex);
-                throw validException;
+                throw normalizer.GetValidException(Mex);
             }
         }
 

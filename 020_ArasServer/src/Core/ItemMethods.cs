@@ -107,8 +107,7 @@ namespace Aras.Server.Core {
     internal int GetNextSortOrder(int currentValue) {
       XmlDocument FaultResponseDom;
       try {
-        int sortOrder = System.Convert.ToInt32(checked(currentValue + 128));
-        return sortOrder;
+        return checked(currentValue + 128);
       }
       catch (Exception) {
         FaultResponseDom = XML.CreateNewXMLDocument();

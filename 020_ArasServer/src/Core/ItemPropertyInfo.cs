@@ -458,8 +458,7 @@ namespace Aras.Server.Core
         {
             string propertyName = GetPropertyNameForItemObject();
             // The property is nullable unless it is required.
-            IPropertyDefinition result = new PropertyDefinition<ItemObject>(propertyName, !Is_required);
-            return result;
+            return new PropertyDefinition<ItemObject>(propertyName, !Is_required);
         }
 
         internal override ItemTypeInfo GetDataSourceItemType(ICache cache)

@@ -1033,8 +1033,7 @@ WHERE i.[ID] IN (SELECT [ID] FROM " + callContext.DB.InnDatabase.GetTableName(th
 		internal string GetSqlToSetVersionPropertiesOnPromote(LCSInfo lifeCycleState, SetItemStateInstructions instructions,
 			IInnovatorDatabase connection, InnovatorDBCommandParameterCollection sqlParams)
 		{
-			string sqlClause = this._myVersioningDiscipline.GetSqlToSetVersionPropertiesOnPromote(lifeCycleState, instructions, connection, sqlParams);
-			return sqlClause;
+			return this._myVersioningDiscipline.GetSqlToSetVersionPropertiesOnPromote(lifeCycleState, instructions, connection, sqlParams);
 		}
 		internal UpdatedItemInfoFromDb[] GetUpdatedItemsInfo(CallContext callContext, ItemCriteria itemCriteria, ref string[] idlist)
 		{

@@ -594,38 +594,31 @@ namespace Aras.Server.Core
         /// </summary>
         static private bool GetIsRelationship(XmlNode item)
         {
-            bool value = string.Equals(XML.GetNodeElement(item, Constants.DomProperty.IsRelationship), "1", StringComparison.Ordinal);
-            return value;
+            return string.Equals(XML.GetNodeElement(item, Constants.DomProperty.IsRelationship), "1", StringComparison.Ordinal);
         }
         static private bool GetIsVersionable(XmlElement item)
         {
-            bool value = string.Equals(XML.GetNodeElement(item, Constants.DomProperty.IsVersionable), "1", StringComparison.Ordinal);
-            return value;
+            return string.Equals(XML.GetNodeElement(item, Constants.DomProperty.IsVersionable), "1", StringComparison.Ordinal);
         }
         static private string GetItemTypeIdentityId(Cache cacheProxy)
         {
-            string id = cacheProxy.GetItemTypeFromCache(CriteriaType.ItemTypeName, "Identity").Id;
-            return id;
+            return cacheProxy.GetItemTypeFromCache(CriteriaType.ItemTypeName, "Identity").Id;
         }
         static private string GetItemTypeLifeCycleStateId(Cache cacheProxy)
         {
-            string id = cacheProxy.GetItemTypeFromCache(CriteriaType.ItemTypeName, "Life Cycle State").Id;
-            return id;
+            return cacheProxy.GetItemTypeFromCache(CriteriaType.ItemTypeName, "Life Cycle State").Id;
         }
         static private string GetItemTypePermissionId(Cache cacheProxy)
         {
-            string id = cacheProxy.GetItemTypeFromCache(CriteriaType.ItemTypeName, "Permission").Id;
-            return id;
+            return cacheProxy.GetItemTypeFromCache(CriteriaType.ItemTypeName, "Permission").Id;
         }
         static private string GetItemTypeTeamId(Cache cacheProxy)
         {
-            string id = cacheProxy.GetItemTypeFromCache(CriteriaType.ItemTypeName, "Team").Id;
-            return id;
+            return cacheProxy.GetItemTypeFromCache(CriteriaType.ItemTypeName, "Team").Id;
         }
         static private string GetItemTypeUserId(Cache cacheProxy)
         {
-            string id = cacheProxy.GetItemTypeFromCache(CriteriaType.ItemTypeName, "User").Id;
-            return id;
+            return cacheProxy.GetItemTypeFromCache(CriteriaType.ItemTypeName, "User").Id;
         }
         /// <summary>
         /// The method appends an empty Relationships element if none exists, so callers can always
@@ -642,8 +635,7 @@ namespace Aras.Server.Core
         }
         static private VersioningDisciplineType GetVersioningDiscipline(XmlNode item)
         {
-            VersioningDisciplineType value = ItemTypeInfo.StringToVersioningDisciplineType(XML.GetNodeElement(item, VersioningDisciplinePropertyName));
-            return value;
+            return ItemTypeInfo.StringToVersioningDisciplineType(XML.GetNodeElement(item, VersioningDisciplinePropertyName));
         }
         /// <summary>
         /// The ids of the Identity, Life Cycle State, User, Permission and Team ItemTypes are read
