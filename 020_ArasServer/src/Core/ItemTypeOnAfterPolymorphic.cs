@@ -86,9 +86,8 @@ namespace Aras.Server.Core
 			string name = itemTypeFromCache.Name;
 			
 			XmlNodeList propertyItems = itemTypeItem.SelectNodes("Relationships/Item[@type='Property']");
-			foreach (var obj in propertyItems)
+			foreach (XmlElement propertyItem in propertyItems)
 			{
-			    XmlElement propertyItem = (XmlElement) obj;
 				string propertyName = propertyItem.SelectSingleNode("name").InnerText;
 				// If the "itemtype" property still points at a List under another name, that List
 				// is renamed to this type's name, the property repointed, and the view named after
