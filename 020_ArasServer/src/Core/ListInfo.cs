@@ -191,13 +191,11 @@ namespace Aras.Server.Core
 			result.SetAttribute("id", _id);
 			result.SetAttribute("name", _name);
 
-			value result1 = null;
 			foreach (value listDefValue in _valueArr)
 			{
-				result1 = listDefValue;
-				if (result1 != null)
+				if (listDefValue != null)
 				{
-					result.AppendChild(result1.ToXml(doc));
+					result.AppendChild(listDefValue.ToXml(doc));
 				}
 			}
 			return result;
@@ -494,8 +492,7 @@ namespace Aras.Server.Core
 			{
 				if (string.IsNullOrEmpty(str))
 				{
-					string[] EmptyStrings = new string[0];
-					return EmptyStrings;
+					return new string[0];
 				}
 
 				// "$" protects existing "$" characters as "\$". Then "\," becomes "$$", the split
@@ -503,7 +500,7 @@ namespace Aras.Server.Core
 				// "x,y" and "z".
 				string duplicatedDelimiter = "$";
 				// order is significant here, esp. if duplicatedDelimiter is \
-				if (((string)(duplicatedDelimiter)) == "\\")
+				if (duplicatedDelimiter == "\\")
 				{
 					duplicatedDelimiter = "#";
 				}

@@ -337,7 +337,7 @@ namespace Aras.Server.Core
 			itemIdsAndLockedById.Add(id, lockedById);
 
 			// If itemDOM is null, we need to create it and fill it based on the rest of the parameters; otherwise, we can assume it's already properly formatted.
-			this.UnlockItems(innovatorDatabase, xml, cache, variables, errorLookup, serverEvents, delete, itemType, (Dictionary<string, string>)itemIdsAndLockedById, itemDom);
+			this.UnlockItems(innovatorDatabase, xml, cache, variables, errorLookup, serverEvents, delete, itemType, itemIdsAndLockedById, itemDom);
 		}
 
 		/// <summary>
@@ -418,7 +418,7 @@ namespace Aras.Server.Core
 		/// <param name="idlist">A list of Item IDs of the item(s) that should be unlocked.</param>
 		internal void UnlockItems(IInnovatorDatabase innovatorDatabase, XML xml, Cache cache, IVariables variables, IErrorLookup errorLookup, ServerEvents serverEvents, IDelete delete, ItemTypeInfo itemType, IList<string> idlist)
 		{
-			this.UnlockItems(innovatorDatabase, xml, cache, variables, errorLookup, serverEvents, delete, itemType, idlist, (XmlDocument)null);
+			this.UnlockItems(innovatorDatabase, xml, cache, variables, errorLookup, serverEvents, delete, itemType, idlist, null);
 		}
 
 		/// <summary>
@@ -523,7 +523,7 @@ namespace Aras.Server.Core
 			{
 				itemDom = XML.CreateNewXMLDocument();
 				itemDom.LoadXml("<Item type='" + itemType.Name + "' />");
-				itemElement = (XmlElement)itemDom.DocumentElement;
+				itemElement = itemDom.DocumentElement;
 			}
 			else
 			{
@@ -625,7 +625,7 @@ namespace Aras.Server.Core
 					}
 
 					// No itemDom is passed, since the dependent items are unlocked automatically.
-					UnlockItems(innovatorDatabase, xml, cache, variables, errorLookup, serverEvents, delete, relatedItemType, lockedDependentRelatedItemsWithIds, (XmlDocument)null);
+					UnlockItems(innovatorDatabase, xml, cache, variables, errorLookup, serverEvents, delete, relatedItemType, lockedDependentRelatedItemsWithIds, null);
 				}
 			}
 

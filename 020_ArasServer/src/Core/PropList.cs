@@ -963,9 +963,9 @@ namespace Aras.Server.Core.MetaDataInfo
 
         internal ArrayList ToArrayList()
         {
-            ArrayList alist = new ArrayList((int)(this._list.Length));
+            ArrayList alist = new ArrayList(this._list.Length);
             XmlDocument dom = XML.CreateNewXMLDocument();
-            for (int i = 0; i <= unchecked((int)(this._list.Length - 1)); i++)
+            for (int i = 0; i <= this._list.Length - 1; i++)
             {
                 alist.Add(this._list[i].ToXml(dom));
             }
@@ -976,7 +976,7 @@ namespace Aras.Server.Core.MetaDataInfo
         {
             List<string> ids = new List<string>(3*this._list.Length);
             ServerEventInfo sePr = null;
-            for (int seIndex = 0; seIndex <= unchecked((int)(this._list.Length - 1)); seIndex++)
+            for (int seIndex = 0; seIndex <= this._list.Length - 1; seIndex++)
             {
                 sePr = this._list[seIndex];
                 ids.Add(sePr.Id);
@@ -1050,7 +1050,7 @@ namespace Aras.Server.Core
         {
             List<string> ids = new List<string>(3*this._list.Length);
             SystemEventHandlerInfo seHandlerInfo = null;
-            for (int indexSeHandler = 0; indexSeHandler <= unchecked((int)(this._list.Length - 1)); indexSeHandler++)
+            for (int indexSeHandler = 0; indexSeHandler <= this._list.Length - 1; indexSeHandler++)
             {
                 seHandlerInfo = this._list[indexSeHandler];
                 ids.Add(seHandlerInfo.Id);

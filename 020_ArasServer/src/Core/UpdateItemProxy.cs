@@ -361,11 +361,11 @@ namespace Aras.Server.Core {
                             //If item property has name "TEAM_ID" then check for appropriate ACL of current permission_id
                             //! This should be done before update
                             if (String.Equals(name, "team_id", StringComparison.Ordinal) && !string.Equals(sqlClause, teamId, StringComparison.Ordinal))
-                                headRelationshipsPermUpdates.Add("TEAM_ID", String.IsNullOrEmpty(sqlClause) ? (string)null : sqlClause);
+                                headRelationshipsPermUpdates.Add("TEAM_ID", String.IsNullOrEmpty(sqlClause) ? null : sqlClause);
                             if (String.Equals(name, "owned_by_id", StringComparison.Ordinal) && !string.Equals(sqlClause, ownedById, StringComparison.Ordinal))
-                                headRelationshipsPermUpdates.Add("OWNED_BY_ID", String.IsNullOrEmpty(sqlClause) ? (string)null : sqlClause);
+                                headRelationshipsPermUpdates.Add("OWNED_BY_ID", String.IsNullOrEmpty(sqlClause) ? null : sqlClause);
                             if (String.Equals(name, "managed_by_id", StringComparison.Ordinal) && !string.Equals(sqlClause, managedById, StringComparison.Ordinal))
-                                headRelationshipsPermUpdates.Add("MANAGED_BY_ID", String.IsNullOrEmpty(sqlClause) ? (string)null : sqlClause);
+                                headRelationshipsPermUpdates.Add("MANAGED_BY_ID", String.IsNullOrEmpty(sqlClause) ? null : sqlClause);
 
                             if (String.Compare(sqlClause, "", StringComparison.Ordinal) == 0) {
                                 sqlClause = null;
@@ -777,12 +777,10 @@ namespace Aras.Server.Core {
                 // follows the parent's request not to fetch results.
                 if (!doGetItem) {
                     // getItem processing for each relationship item with does not have attribute doGetItem=1 
-                    XmlElement relationshipItemMetadata = null;
                     var relationshipItems = clonedItem.SelectNodes("Relationships/Item[not(@doGetItem)]") as IEnumerable;
                     if (relationshipItems != null)
                         foreach (XmlElement relationshipItem in relationshipItems) {
-                            relationshipItemMetadata = relationshipItem;
-                            relationshipItemMetadata.SetAttribute("doGetItem", "0");
+                            relationshipItem.SetAttribute("doGetItem", "0");
                         }
                 }
 

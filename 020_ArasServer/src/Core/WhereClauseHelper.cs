@@ -78,7 +78,7 @@ namespace Aras.Server.Core
             {
                 // Only parse errors become InvalidWhereClauseException; other exceptions propagate
                 // unchanged.
-                throw ServerExceptionFactory.Create(ErrorLookup, typeof(Aras.Server.Core.InvalidWhereClauseException), (FailedItemDetails)null, exception, (IGetItemProxy)null);
+                throw ServerExceptionFactory.Create(ErrorLookup, typeof(Aras.Server.Core.InvalidWhereClauseException), null, exception, null);
             }
 
 

@@ -6,7 +6,7 @@ namespace Aras.Workflow;
 public class OnCloseEventArgs : WorkflowEventArgs
 {
   internal OnCloseEventArgs(WorkflowProcessActivity activity, ActivityAssignment assignment)
-    : base(activity, WorkflowEvent.OnClose, assignment, (ActivityAssignment) null, (string) null)
+    : base(activity, WorkflowEvent.OnClose, assignment, null, null)
   {
   }
 

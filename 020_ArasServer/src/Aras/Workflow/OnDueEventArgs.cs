@@ -6,7 +6,7 @@ namespace Aras.Workflow;
 public class OnDueEventArgs : WorkflowEventArgs
 {
   internal OnDueEventArgs(WorkflowProcessActivity activity, ActivityAssignment assignment)
-    : base(activity, WorkflowEvent.OnDue, assignment, (ActivityAssignment) null, (string) null)
+    : base(activity, WorkflowEvent.OnDue, assignment, null, null)
   {
   }
 

@@ -9,7 +9,7 @@ public class OnEscalateEventArgs : OnDelegateEventArgs
     WorkflowProcessActivity activity,
     ActivityAssignment currentAssignment,
     ActivityAssignment newAssignment)
-    : base(activity, WorkflowEvent.OnEscalate, currentAssignment, newAssignment, (string) null)
+    : base(activity, WorkflowEvent.OnEscalate, currentAssignment, newAssignment, null)
   {
   }
 }

@@ -9,7 +9,7 @@ public class OnRefuseEventArgs : OnDelegateEventArgs
     WorkflowProcessActivity activity,
     ActivityAssignment currentAssignment,
     ActivityAssignment newAssignment)
-    : base(activity, WorkflowEvent.OnRefuse, currentAssignment, newAssignment, (string) null)
+    : base(activity, WorkflowEvent.OnRefuse, currentAssignment, newAssignment, null)
   {
   }
 }

@@ -6,7 +6,7 @@ namespace Aras.Workflow;
 public class OnRemindEventArgs : WorkflowEventArgs
 {
   internal OnRemindEventArgs(WorkflowProcessActivity activity, ActivityAssignment assignment)
-    : base(activity, WorkflowEvent.OnRemind, assignment, (ActivityAssignment) null, (string) null)
+    : base(activity, WorkflowEvent.OnRemind, assignment, null, null)
   {
   }
 

@@ -15,7 +15,7 @@ public class OnVoteEventArgs : WorkflowEventArgs
     WorkflowProcessActivity currentActivity,
     ActivityAssignment currentAssignment,
     WorkflowProcessPath[] pathsToVote)
-    : base(currentActivity, WorkflowEvent.OnVote, currentAssignment, (ActivityAssignment) null, (string) null)
+    : base(currentActivity, WorkflowEvent.OnVote, currentAssignment, null, null)
   {
     this._pathsToVote = pathsToVote;
   }

@@ -17,7 +17,7 @@ public class WorkflowEventArgs
   /// For events that involve no assignment and no delegate.
   /// </summary>
   internal WorkflowEventArgs(WorkflowProcessActivity activity, WorkflowEvent eventType)
-    : this(activity, eventType, (ActivityAssignment) null, (ActivityAssignment) null, (string) null)
+    : this(activity, eventType, null, null, null)
   {
   }
 
