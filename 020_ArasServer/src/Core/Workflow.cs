@@ -99,8 +99,8 @@ namespace Aras.Server.Core
 					rel.SelectSingleNode("source_id").InnerText = newid;
 			}
 			var tmp = outDom.DocumentElement.CloneNode(true);
-			var result2 = CCProxy.MakeBordersInternal(outDom);
-			result2.AppendChild(result2.OwnerDocument.ImportNode(tmp, true));
+			var resultNode = CCProxy.MakeBordersInternal(outDom);
+			resultNode.AppendChild(resultNode.OwnerDocument.ImportNode(tmp, true));
 		}
 
 		internal void CopyRelationshipsFromTemplate(XmlElement sourceItem, string templateId, ItemTypeInfo templateRelationship, string relationshipName, string itemPropertyMode)
@@ -402,8 +402,8 @@ namespace Aras.Server.Core
 						string templatePathId = Aras.VisualBasic.CompilerServices.Conversions.ToString(row["ID"]);
 						string templateSourceActivityId = Aras.VisualBasic.CompilerServices.Conversions.ToString(row["SOURCE_ID", ""]);
 						string templateRelatedActivityId = Aras.VisualBasic.CompilerServices.Conversions.ToString(row["RELATED_ID", ""]);
-						var sourceAct2 = activities[templateSourceActivityId];
-						var PathRel = CCO.XML.CreateNewRelationship("Workflow Process Path", sourceAct2, templateRelatedActivityId, responseDom);
+						var sourceActivity = activities[templateSourceActivityId];
+						var PathRel = CCO.XML.CreateNewRelationship("Workflow Process Path", sourceActivity, templateRelatedActivityId, responseDom);
 						XML.SetItemProperty(PathRel, "sort_order", Aras.VisualBasic.CompilerServices.Conversions.ToString(row["sort_order"]));
 						FillNodeWithNonSystemProps(row, wfPathType, PathRel);
 
@@ -869,7 +869,7 @@ ORDER  BY [SORT_ORDER]";
 
 			string newWPid = ((XmlElement)tmpDom.SelectSingleNode("//Item[@type='Workflow Process']")).GetAttribute("id");
 			XmlDocument itemDom = XML.CreateNewXMLDocument("<Item />");
-			var firstItem = (XmlElement)itemDom.DocumentElement;
+			var firstItem = itemDom.DocumentElement;
 			firstItem = CCO.XML.CreateNewRelationship("Workflow", firstItem, newWPid, tmpDom);
 			XML.SetItemProperty(firstItem, "source_type", sourceItid);
 			XML.SetItemProperty(firstItem, "source_id", sourceItemId);
@@ -1404,14 +1404,14 @@ ORDER  BY [SORT_ORDER]";
 			CopyRelationshipsFromTemplate(item, sourceId, CCO.Cache.GetItemTypeFromCache(CriteriaType.Name, "Activity Variable"), "Activity Variable Value", "variable");
 			CopyRelationshipsFromTemplate(item, sourceId, CCO.Cache.GetItemTypeFromCache(CriteriaType.Name, "Activity Task"), "Activity Task Value", "task");
 
-			XmlElement returnItem2 = null;
+			XmlElement returnItem = null;
 			XmlDocument outAssgnmtDom = XML.CreateNewXMLDocument();
 			ApplyItemInternal(tmpDom, outAssgnmtDom);
 			if (XML.HasAnyFault(outAssgnmtDom))
 				throw new InnovatorServerException(outAssgnmtDom);
 
-			returnItem2 = CCO.XML.GetNotNullResponseItem(outAssgnmtDom);
-			newAssgnmtId = returnItem2.GetAttribute("id");
+			returnItem = CCO.XML.GetNotNullResponseItem(outAssgnmtDom);
+			newAssgnmtId = returnItem.GetAttribute("id");
 
 			ActivityAssignment activityAssignment = new ActivityAssignment(InnDatabase, CCO.ErrorLookup, CCO.Cache, newAssgnmtId);
 			return activityAssignment;
@@ -1688,7 +1688,7 @@ ORDER  BY [SORT_ORDER]";
 		/// </remarks>
 		internal void EvaluateActivityInternal(XmlDocument itemDom, XmlDocument responseDom)
 		{
-			bool isOverriden1 = false;
+			bool isOverriden = false;
 			InnovatorDatabase innovatorDatabase = InnDatabase;
 			XmlNodeList paths = null;
 			string updateSql = null;
@@ -1753,8 +1753,8 @@ ORDER  BY [SORT_ORDER]";
 
 			for (int i = 0; i <= paths.Count - 1; i++)
 			{
-				XmlElement item1 = (XmlElement)paths[i];
-				pathName = item1.InnerText;
+				XmlElement pathElement = (XmlElement)paths[i];
+				pathName = pathElement.InnerText;
 
 				isDelegate = string.Equals(pathName, "Delegate", StringComparison.Ordinal);
 				isEscalate = string.Equals(pathName, "Escalate", StringComparison.Ordinal);
@@ -1777,11 +1777,11 @@ ORDER  BY [SORT_ORDER]";
 				for (int i2 = 0; i2 <= length2 - 1; i2++)
 				{
 					WorkflowProcessPath pathInfo = outgoingPaths[i2];
-					if (string.Equals(pathInfo.Id, item1.GetAttribute("id"), StringComparison.Ordinal) || string.Equals(pathInfo.Name, item1.InnerText, StringComparison.OrdinalIgnoreCase))
+					if (string.Equals(pathInfo.Id, pathElement.GetAttribute("id"), StringComparison.Ordinal) || string.Equals(pathInfo.Name, pathElement.InnerText, StringComparison.OrdinalIgnoreCase))
 					{
-						if (!(isOverriden1))
+						if (!(isOverriden))
 						{
-							isOverriden1 = pathInfo.IsOverride;
+							isOverriden = pathInfo.IsOverride;
 						}
 						if (!(pathIdList.Contains(pathInfo)))
 						{
@@ -1884,7 +1884,7 @@ ORDER  BY [SORT_ORDER]";
 					// 3 approve/reject activities has to be performed by any manager.
 					// overriden path "complete activity" is set
 					// as soon as one of the managers assignemnt is closed, the overriden path is taken, ignoring other assignments
-					if (isOverriden1)
+					if (isOverriden)
 					{
 						foreach (WorkflowProcessPath pathInfo in pathIdList)
 						{
@@ -2865,9 +2865,9 @@ WHERE  instance.is_current = @is_current
 		    if (XML.HasAnyFault(responseDom))
 		        return;
 		    
-			var returnItem1 = CCO.XML.GetNotNullResponseItem(responseDom);
+			var returnItem = CCO.XML.GetNotNullResponseItem(responseDom);
 			itemDom.LoadXml("<Item type='Workflow' action='add'><source_id>" + typeId + "</source_id><related_id>" +
-				returnItem1.GetAttribute("id") + "</related_id><source_type>" + defItemTypeInfo.Id + "</source_type></Item>");
+				returnItem.GetAttribute("id") + "</related_id><source_type>" + defItemTypeInfo.Id + "</source_type></Item>");
 			ApplyItemInternal(itemDom, responseDom);
 		}
 
@@ -2914,9 +2914,9 @@ WHERE  instance.is_current = @is_current
 			if (XML.HasAnyFault(responseDom))
 				return;
 
-			var returnItem1 = CCO.XML.GetNotNullResponseItem(responseDom);
+			var returnItem = CCO.XML.GetNotNullResponseItem(responseDom);
 			itemDom.LoadXml("<Item type='Workflow' action='add'><source_id>" + typeId + "</source_id><related_id>" +
-				returnItem1.GetAttribute("id") + "</related_id><source_type>" + defItemTypeInfo.Id + "</source_type></Item>");
+				returnItem.GetAttribute("id") + "</related_id><source_type>" + defItemTypeInfo.Id + "</source_type></Item>");
 			ApplyItemInternal(itemDom, responseDom);
 		}
 
@@ -3401,10 +3401,10 @@ ORDER  BY x,
 					throw new InnovatorServerException(wfResponseDom);
 
 				wfInDom.LoadXml("<Item type=\"Workflow Process\" id=\"" + CCO.XML.GetItemProperty(CCO.XML.GetNotNullResponseItem(wfResponseDom), "related_id") + "\" />");
-				XmlDocument tmpResultDom2 = CreateXMLDocument();
-				CCO.Workflow.StartWorkflowInternal(wfInDom, tmpResultDom2);
-				if (XML.HasAnyFault(tmpResultDom2))
-					throw new InnovatorServerException(tmpResultDom2);
+				XmlDocument tmpResultDom = CreateXMLDocument();
+				CCO.Workflow.StartWorkflowInternal(wfInDom, tmpResultDom);
+				if (XML.HasAnyFault(tmpResultDom))
+					throw new InnovatorServerException(tmpResultDom);
 			}
 		}
 	}

@@ -423,13 +423,13 @@ namespace Aras.Workflow
                     parameters.Clear();
                     parameters.Add("@id", InnovatorDataType.item_, assigneeId);
                     parameters.Add("@aliasIdList", InnovatorDataType.string_, string.Join(",", Aras.Server.Security.Permissions.Current.GetIsAliasIdentitiesList()));
-                    var data1 = innDB.ExecuteSelectCommand(statement, parameters);
+                    var members = innDB.ExecuteSelectCommand(statement, parameters);
 
-                    while (!data1.Eof)
+                    while (!members.Eof)
                     {
                         //if the given assignee is not an alias then should check IsAlias for every user(normal, alias user) in that group.
-                        context.Workflow.AddActivityAssignment(Id, Conversions.ToString(data1["related_id"]), null, Conversions.ToString(data[0]), Conversions.ToBoolean(data[1, false]), "0");
-                        data1.MoveNext();
+                        context.Workflow.AddActivityAssignment(Id, Conversions.ToString(members["related_id"]), null, Conversions.ToString(data[0]), Conversions.ToBoolean(data[1, false]), "0");
+                        members.MoveNext();
                     }
                 }
 
