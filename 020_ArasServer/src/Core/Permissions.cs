@@ -163,9 +163,9 @@ namespace Aras.Server.Core
                 }
                 else
                 {
-                    var tmp1 = CCO.Variables.GetLoginName();
-                    var tmp2 = CCO.Variables.GetUserPassword();
-                    if (Operators.CompareString(tmp1, authenticateInfo.UserName, false) != 0 || Operators.CompareString(tmp2, authenticateInfo.UserPassword, false) != 0)
+                    var loginName = CCO.Variables.GetLoginName();
+                    var userPassword = CCO.Variables.GetUserPassword();
+                    if (Operators.CompareString(loginName, authenticateInfo.UserName, false) != 0 || Operators.CompareString(userPassword, authenticateInfo.UserPassword, false) != 0)
                     {
                         throw new AlreadyLoggedInException();
                     }
@@ -1136,10 +1136,8 @@ GROUP BY LOGON_ENABLED", new InnovatorDBCommandParameterCollection());
                     "SERVER_PROTOCOL", "SERVER_SOFTWARE", "HTTP_USER_AGENT", "AUTH_TYPE", "AUTH_USER",
                     "LOGON_USER", "REMOTE_USER"
                 };
-                string log = null;
-                foreach (string str in logs)
+                foreach (string log in logs)
                 {
-                    log = str;
                     CCO.Logger.debuglog(log, CCO.ContextII.ServerVariables[log]);
                 }
             }
@@ -1613,8 +1611,7 @@ WHERE  login_name = @login_name ";
                 throw ItemNotFoundException.Create(CCO.ErrorLookup, new FailedItemDetails("User", CriteriaType.Name, loginName));
             }
 
-            string[] returnValue = new[] { Conversions.ToString(rs["login_name"]), Conversions.ToString(rs["logon_enabled", "0"]) };
-            return returnValue;
+            return new[] { Conversions.ToString(rs["login_name"]), Conversions.ToString(rs["logon_enabled", "0"]) };
         }
 
         #endregion

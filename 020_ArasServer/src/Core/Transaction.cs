@@ -585,10 +585,8 @@ namespace Aras.Server.Core
                 return;
             }
 
-            WorkflowEmail email = null;
-            foreach (WorkflowEmail current in this._workflowEmailsList)
+            foreach (WorkflowEmail email in this._workflowEmailsList)
             {
-                email = current;
                 this.CCO.Email.SendEmailToIdentityInternal(
                     email.IdentityName, email.Subject, email.PlainBody, email.HtmlBody,
                     email.FromUser);

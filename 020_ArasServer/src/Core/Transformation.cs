@@ -128,11 +128,8 @@ namespace Aras.Server.Core
 			MatchCollection r;
 			r = re.Matches(body);
 
-			Match m = null;
-
-			foreach (Match m_loopVariable in r)
+			foreach (Match m in r)
 			{
-				m = m_loopVariable;
 				// Positions are 1-based to suit Strings.Mid. For "a$[USER]b" the match has Index 1
 				// and Length 7, so pos is 2, "a" is copied, the token is Mid("$[USER]", 3, 4) =
 				// "USER", and lastpos becomes 9.
@@ -179,11 +176,8 @@ namespace Aras.Server.Core
 			MatchCollection r;
 			r = re.Matches(body);
 
-			Match m = null;
-
-			foreach (Match m_loopVariable in r)
+			foreach (Match m in r)
 			{
-				m = m_loopVariable;
 				int pos = m.Index + 1;
 				int len = m.Length;
 

@@ -750,12 +750,10 @@ namespace Aras.Server.Core
             string sItemtypeId = GetItemProperty(elem, "ItemTypeId");
             string itemtypeName = GetItemProperty(elem, "ItemTypeName");
             string viewType = GetItemProperty(elem, "ViewType");
-            string tmp;
 
             if (string.Compare(sItemtypeId, "", false) == 0 && string.Compare(itemtypeName, "", false) == 0)
             {
-                tmp = CCO.ErrorLookup.Lookup("FormFromItemType_InternalErrorMalformedXML");
-                XML.SetErrorMessage(outDom, FaultCodes.Aras_GeneralServerFault, tmp);
+                XML.SetErrorMessage(outDom, FaultCodes.Aras_GeneralServerFault, CCO.ErrorLookup.Lookup("FormFromItemType_InternalErrorMalformedXML"));
                 return;
             }
 
@@ -1455,8 +1453,6 @@ namespace Aras.Server.Core
                 return;
             }
 
-            XmlElement itemNd = null;
-            XmlElement itemResponseNode = null;
             XmlDocument uAMLDom = XML.CreateNewXMLDocument();
 
             XmlDocument tmpOut = XML.CreateNewXMLDocument();
@@ -1464,10 +1460,8 @@ namespace Aras.Server.Core
 
             XmlNodeList amlNodes = aml.SelectNodes("./*");
 
-            foreach (XmlElement nd in amlNodes)
+            foreach (XmlElement itemNd in amlNodes)
             {
-                itemNd = nd;
-
                 uAMLDom.RemoveAll();
                 uAMLDom.AppendChild(uAMLDom.ImportNode(itemNd, true));
 
@@ -1498,9 +1492,8 @@ namespace Aras.Server.Core
                     itemList = tmpOut.SelectNodes("//Item[not(ancestor::node()[local-name()='Item'])]");
                 }
 
-                foreach (XmlElement el4 in itemList)
+                foreach (XmlElement itemResponseNode in itemList)
                 {
-                    itemResponseNode = el4;
                     resNode.AppendChild(outDom.ImportNode(itemResponseNode, true));
                 }
             }

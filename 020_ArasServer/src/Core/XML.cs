@@ -561,8 +561,7 @@ namespace Aras.Server.Core
 		internal static XmlElement MakeBordersImplementation(XmlDocument xmlDom, bool useI18NNamespace)
 		{
 			XmlElement bodyNode = XML.MakeBody_Implementation(xmlDom, useI18NNamespace);
-			XmlElement resultNode = XML.AppendNewNode(bodyNode, "Result");
-			return resultNode;
+			return XML.AppendNewNode(bodyNode, "Result");
 		}
 
 		internal static XmlElement MakeBordersImplementation(XmlDocument xmlDom)
@@ -1252,24 +1251,20 @@ namespace Aras.Server.Core
 		private static void Substitution(XmlElement node, Substvaluefcn2 fcn, object cb)
 		{
 			XmlAttributeCollection atts = null;
-			XmlNode n = null;
-			XmlAttribute att = null;
 			int cl = 0;
 			if (node.HasAttributes)
 			{
 				atts = node.Attributes;
-				foreach (XmlAttribute a in atts)
+				foreach (XmlAttribute att in atts)
 				{
-					att = a;
 					att.Value = fcn(att.Value, cb);
 				}
 			}
 			if (node.HasChildNodes)
 			{
 				cl = 0;
-				foreach (XmlNode cn in node.ChildNodes)
+				foreach (XmlNode n in node.ChildNodes)
 				{
-					n = cn;
 					if (n is XmlElement child)
 					{
 						cl++;

@@ -859,8 +859,7 @@ namespace Aras.Server.SSVC
 					string evemtIdString = CallContext.XML.GetItemProperty(resultItem, "history_events");
 					if (!string.IsNullOrEmpty(evemtIdString))
 					{
-						string[] result = (evemtIdString).Split(Convert.ToChar("|"));
-						return result;
+						return evemtIdString.Split(Convert.ToChar("|"));
 					}
 				}
 			}
@@ -1132,7 +1131,6 @@ namespace Aras.Server.SSVC
             List<string> fileSelectorTemplatesList = new List<string>();
             Dictionary<string, MarkupHolder> allFileSelectors = new Dictionary<string, MarkupHolder>();
             string request = string.Empty;
-            XmlNode infoNode = null;
             string holderId = null;
             string holderType = null;
             string itemConfigId = null;
@@ -1145,9 +1143,8 @@ namespace Aras.Server.SSVC
 
             //split xml data from all request to MarkupHolders and MarkupHolderTemplates grops.
             //each group of folderdata can be requested at a time. 
-            foreach (XmlNode item in items)
+            foreach (XmlNode infoNode in items)
             {
-                infoNode = item;
                 itemConfigId = infoNode.Attributes["aggregation_data"].Value;
                 AggregationData data = (AggregationData)SSVCManager.DeserializeDataStringToObject(data: itemConfigId, type: typeof(AggregationData));
                 data.ItemNode = infoNode;

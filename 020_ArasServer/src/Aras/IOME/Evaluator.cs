@@ -815,11 +815,8 @@ public class Evaluator
     /// </summary>
     private static Type find_type_by_typename(Assembly ass, string name)
     {
-        Type t;
-
-        foreach (Type typeLoopVariable in ass.GetTypes())
+        foreach (Type t in ass.GetTypes())
         {
-            t = typeLoopVariable;
             if (Operators.CompareString(t.FullName, name, false) == 0)
             {
                 return t;
