@@ -27,9 +27,9 @@ namespace Aras.Server
         /// </summary>
         internal static InnovatorServerContext InitCurrent(Aras.Server.Core.CallContext cco)
         {
-            var obj = new InnovatorServerContext(cco);
-            HttpContext.Current.Items.Add(ArasInnovatorServerContext, obj);
-            return obj;
+            var context = new InnovatorServerContext(cco);
+            HttpContext.Current.Items.Add(ArasInnovatorServerContext, context);
+            return context;
         }
         /// <summary>
         /// Null until InitCurrent has run in this request; throws outside a web request.

@@ -605,7 +605,7 @@ namespace Aras.Server.Core
 	{
 		private readonly TranslationInfo[] _list = new TranslationInfo[0];
 
-		private PropertyTranslationsList(LanguagesList list, string propName, string itemTypeId, string[] defVals, bool flag)
+		private PropertyTranslationsList(LanguagesList list, string propName, string itemTypeId, string[] defVals, bool setDefaultValues)
 		{
 
 			_list = new TranslationInfo[list.Length];
@@ -627,7 +627,7 @@ namespace Aras.Server.Core
 					defValue = defVals[index];
 
 				}
-				_list[index] = new TranslationInfo(list[index], propName, itemTypeId, defValue, flag);
+				_list[index] = new TranslationInfo(list[index], propName, itemTypeId, defValue, setDefaultValues);
 			}
 		}
 

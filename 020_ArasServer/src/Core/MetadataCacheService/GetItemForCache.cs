@@ -77,17 +77,16 @@ namespace Aras.Server.Core.MetadataCacheService
         {
             // Read before the call, so the tracing choice does not depend on state changed by the
             // request.
-            bool bool1 = CCO.Utilities.startup_catchp();
+            bool startup_catchp = CCO.Utilities.startup_catchp();
             try
             {
-                var resp = rc.ProcessRequest();
-                return resp;
+                return rc.ProcessRequest();
             }
             catch (System.Threading.ThreadAbortException ex)
             {
                 // Both branches rethrow. Only when startup_catchp was true is the abort message
                 // traced first.
-                if (!bool1)
+                if (!startup_catchp)
                 {
                     throw;
                 }
