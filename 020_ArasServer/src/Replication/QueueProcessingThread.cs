@@ -220,14 +220,14 @@ namespace Aras.Server.Replication
       // Build AML
       // but first we need maximum batch size
       string maxBatch = ((XmlElement)data.Rnode).GetAttribute("max_batch");
-      int nMaxBatch = 25;
+      int nMaxBatch = QueueProcessingCycle.MaxBatchSize;
       if (!(string.IsNullOrEmpty(maxBatch)))
       {
         try
         {
           nMaxBatch = int.Parse(maxBatch, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture);
           // Zero, negative or unparsable values fall back to a batch size of 25.
-          if (nMaxBatch <= 0) nMaxBatch = 25;
+          if (nMaxBatch <= 0) nMaxBatch = QueueProcessingCycle.MaxBatchSize;
         }
         catch { }
       }
@@ -242,14 +242,14 @@ namespace Aras.Server.Replication
       }
 
       string vaultTimeout = ((XmlElement)data.Rnode).GetAttribute("vault_timeout");
-      int nVaultTimeout = 5000;
+      int nVaultTimeout = QueueProcessingCycle.DefaultVaultTimeout;
       if (!(string.IsNullOrEmpty(vaultTimeout)))
       {
         try
         {
           nVaultTimeout = int.Parse(vaultTimeout, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture);
           // Zero, negative or unparsable values fall back to 5000.
-          if (nVaultTimeout <= 0) nVaultTimeout = 5000;
+          if (nVaultTimeout <= 0) nVaultTimeout = QueueProcessingCycle.DefaultVaultTimeout;
         }
         catch { }
       }
