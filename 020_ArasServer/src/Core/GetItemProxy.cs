@@ -1799,18 +1799,10 @@ namespace Aras.Server.Core
             string itemId = CCO.XML.GetNotEmptyId(criteriaItem);
 
             // The request itself runs on the current generation's id, with its select, levels and
-            // the user's permissions.
+            // the user's permissions. The is_current filter gives one row, so [0] is that generation.
             XmlDocument lastVersionDom = (XmlDocument)itemDom.Clone();
             CCO.XML.GetNotNullRequestItem(lastVersionDom).SetAttribute("id", GetItemVersions(itemType, itemId, true)[0]);
             GetItemInternal(lastVersionDom, responseDom);
-        }
-
-        internal void GetItemLastVersionInternal(ItemTypeInfo itemTypeInfo, string itemId, string selectProperties, XmlDocument responseDom)
-        {
-            string[] historyIds = GetItemVersions(itemTypeInfo, itemId, true);
-            // Relies on the is_current filter giving one row, so [0] is the current version. This
-            // call ignores permissions.
-            GetSingleItem(itemTypeInfo.Name, historyIds[0] /* последняя версия итемы*/, selectProperties, responseDom);
         }
 
         internal string[] GetItemVersions(ItemTypeInfo itemType, string id, bool onlyIsCurrent)
