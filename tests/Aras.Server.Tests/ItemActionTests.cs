@@ -123,5 +123,18 @@ namespace Aras.Server.Tests
 
             Assert.Contains("CREATE TYPE [DATA_TYPE_P1] FROM DECIMAL(10,0)  NULL", db.Statements);
         }
+
+        [Fact]
+        public void AWorkingDirectoryWithAnAmpersandIsAnsweredAsItIs()
+        {
+            var db = new Database();
+            var callContext = NewCallContext(db, "WorkingDirectory");
+            db.Tables["[USER]"] = Row("working_directory", @"C:\R&D");
+            var outDom = XML.CreateNewXMLDocument();
+
+            callContext.DB.GetUserWorkingDirectoryInternal(XML.CreateNewXMLDocument("<Item type='User' id='U1'/>"), outDom);
+
+            Assert.Equal(@"C:\R&D", outDom.SelectSingleNode("//Result")?.InnerText);
+        }
     }
 }

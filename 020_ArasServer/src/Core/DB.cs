@@ -114,12 +114,12 @@ namespace Aras.Server.Core
 
         if (activate)
         {
-          return this.GetDatabaseOrThrowException(DatabaseGetType.OpenConnection);
+          return this.GetDatabaseOrThrowException(DatabaseGetType.ActivateDatabase);
         }
 
         if (openConnection)
         {
-          return this.GetDatabaseOrThrowException(DatabaseGetType.ActivateDatabase);
+          return this.GetDatabaseOrThrowException(DatabaseGetType.OpenConnection);
         }
 
         return this.GetDatabaseOrThrowException(DatabaseGetType.None);
@@ -147,7 +147,7 @@ namespace Aras.Server.Core
         connection.CommandTimeout =
           Conversions.ToInteger(
             InnovatorApplication.GetOperatingParameter(CCO.SessionII, "CommandTimeout", "3900"));
-        if (type == DatabaseGetType.ActivateAndOpen || type == DatabaseGetType.None)
+        if (type == DatabaseGetType.ActivateAndOpen || type == DatabaseGetType.OpenConnection)
         {
           connection.OpenConnection();
         }
@@ -540,7 +540,7 @@ namespace Aras.Server.Core
       }
 
       var bodyNode = CCProxy.MakeBordersInternal(responseDom);
-      bodyNode.InnerXml = result;
+      bodyNode.InnerText = result;
     }
 
     /// <summary>
@@ -597,7 +597,7 @@ namespace Aras.Server.Core
       }
 
       var bodyNode = CCProxy.MakeBordersInternal(responseDom);
-      bodyNode.InnerXml = result;
+      bodyNode.InnerText = result;
     }
 
     /// <summary>
