@@ -900,7 +900,7 @@ namespace Aras.Server.Core
 			string oldSourceID = "";
 			if(isNameCollectionsItemType)
 			{
-				RelationshipTypeInfo relItemType = CCO.Cache.GetRelTypeInfoFromCache(CriteriaForRelationshipType.ByName, id);		
+				RelationshipTypeInfo relItemType = CCO.Cache.GetRelTypeInfoFromCache(CriteriaForRelationshipType.ById, id);		
 				oldSourceID = relItemType.Relationship_id;
 			}
 
