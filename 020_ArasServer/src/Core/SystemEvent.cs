@@ -164,19 +164,19 @@ namespace Aras.Server.Core
 			public XmlDocument Fire(SystemEvent systemEvent, XmlDocument inDom, object eventData)
 			{
 				XmlDocument outDom = XML.CreateNewXMLDocument("<empty/>");
-				// Both documents are reset after each handler, so the caller's inDom is
-				// overwritten and each handler after the first sees an empty input.
+				// Both documents are reset before each handler, so every handler sees the caller's
+				// input and the last handler's output is returned.
 				if (inDom == null) inDom = XML.CreateNewXMLDocument("<empty/>");
+				string inXml = inDom.OuterXml;
 
 				foreach (CacheMethodInfo methodInfo in systemEvent.SystemEventHandlerList)
 				{
+					outDom.LoadXml("<empty/>");
+					inDom.LoadXml(inXml);
 					applyItem.ExecuteSystemEvent(methodInfo, inDom, outDom, systemEvent.EventType, eventData);
-					// The first fault aborts the handlers that remain; the result is always
-					// "<empty/>" when the loop finishes.
+					// The first fault aborts the handlers that remain.
 					if (XML.HasAnyFault(outDom))
 						throw new InnovatorServerException(outDom);
-					outDom.LoadXml("<empty/>");
-					inDom.LoadXml("<empty/>");
 				}
 				return outDom;
 			}
