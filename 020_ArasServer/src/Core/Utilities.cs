@@ -2345,6 +2345,9 @@ namespace Aras.Server.Core
                 case SoapActionType.storeversionfile:
                     VersionConfig.StoreToVersionFile(CCO, inDom, outDom);
                     break;
+                case SoapActionType.loadversionfile:
+                    VersionConfig.LoadVersionFile(outDom);
+                    break;
                 case SoapActionType.deleteversionfile:
                     VersionConfig.DeleteVersionFile(outDom);
                     break;

@@ -178,6 +178,14 @@ namespace Aras.Server.Core
 			return false;
 		}
 
+		internal static void LoadVersionFile(XmlDocument outDom)
+		{
+			UpdateInfoContent versionData = null;
+			LoadFromVersionFile(ref versionData);
+			XmlElement nd = XML.MakeBordersImplementation(outDom);
+			nd.AppendChild(outDom.ImportNode(versionData.SerializeToDom().DocumentElement, true));
+		}
+
 		internal static void DeleteVersionFile(XmlDocument outDom)
 		{
 			XML.MakeBordersImplementation(outDom);
