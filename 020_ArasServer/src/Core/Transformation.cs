@@ -277,19 +277,18 @@ namespace Aras.Server.Core
 			this.logger.debuglog("xmldom", xmlDom);
 
 
-			// Escaping happens before both stages. Values inserted by stage 1 therefore enter the
-			// stylesheet unescaped.
+			// Stage 1 runs first, so bracket values can form part of a curly-brace XPath
+			// expression before it is compiled.
+			body = this.SubstitutionStage1Internal(body);
+			this.logger.debuglog("Stage1", body);
+
+			// Escaping happens after stage 1 and before stage 2, so the values inserted by stage 1
+			// enter the stylesheet escaped like the rest of the body.
 			if (doEscape4xml)
 			{
 				body = ExtensionMethods.EscapeXml(body);
 				this.logger.debuglog("Escape4XML", body);
 			}
-
-
-			// Stage 1 runs first, so bracket values can form part of a curly-brace XPath
-			// expression before it is compiled.
-			body = this.SubstitutionStage1Internal(body);
-			this.logger.debuglog("Stage1", body);
 
 			body = this.SubstitutionStage2(ref body, ref matchName, ref xmlDom);
 			this.logger.debuglog("Stage2", body);
