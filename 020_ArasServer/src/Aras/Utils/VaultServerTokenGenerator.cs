@@ -7,6 +7,9 @@ namespace Aras.Utils
 {
     internal static class VaultServerTokenGenerator
     {
+        // Seconds a token is accepted after it is made: the vault makes a new one for each request as it sends it.
+        private const int TokenTimeout = 100;
+
         public static string GenerateToken()
         {
             var utcNowBytes = BitConverter.GetBytes(DateTime.UtcNow.ToBinary());
@@ -25,7 +28,7 @@ namespace Aras.Utils
                 var guidOrginal = new Guid(tokenBytes.Take(16).ToArray());
                 var guidChecked = new Guid(tokenBytes.Skip(16).Take(16).XorEncryptDecrypt(key).ToArray());
 
-                return guidOrginal == guidChecked;
+                return guidOrginal == guidChecked && (DateTime.UtcNow - DateTime.FromBinary(BitConverter.ToInt64(key, 0))).TotalSeconds <= TokenTimeout;
             }
             catch
             {

@@ -7,6 +7,8 @@ Imports System.Web.Configuration
 Namespace Global.Aras.Utils
 Module VaultServerTokenGenerator
 
+    ' Seconds a token is accepted after it is made: the vault makes a new one for each request as it sends it.
+    Private Const TokenTimeout As Integer = 100
 
     Public Function GenerateToken() As String
         Dim currentTimeBytes As Byte() = BitConverter.GetBytes(DateTime.UtcNow.ToBinary())
@@ -23,7 +25,7 @@ Module VaultServerTokenGenerator
             Dim storedGuid = New Guid(token64.Take(16).ToArray)
             Dim computedGuid = New Guid(XorEncryptDecrypt(token64.Skip(16).Take(16), timeBytes).ToArray)
 
-            Return storedGuid = computedGuid
+            Return storedGuid = computedGuid AndAlso (DateTime.UtcNow - DateTime.FromBinary(BitConverter.ToInt64(timeBytes, 0))).TotalSeconds <= TokenTimeout
         Catch ex As Exception
             'any problem with converting something => bad token
             Return False
