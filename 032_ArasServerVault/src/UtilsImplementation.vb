@@ -79,7 +79,6 @@ Friend Class UtilsImplementation
             End If
         Else
             http_prefix_client = "https://"
-            http_prefix_client = "http://"
 
             If (http_port_client = "443") Then
                 http_port_client = ""
@@ -211,7 +210,8 @@ Friend Class UtilsImplementation
         End Try
 
         s = respStream.GetResponseStream
-        Dim contentLength As Long = Convert.ToInt64(respStream.Headers.Get("Content-Length"), System.Globalization.CultureInfo.InvariantCulture)
+        ' -1 when the answer names no length (a chunked one): then there is no size to check the file against.
+        Dim contentLength As Long = respStream.ContentLength
         Dim totalBytes As Long = 0
         Dim vfStream As Stream
         vfStream = Nothing
@@ -239,7 +239,7 @@ Friend Class UtilsImplementation
             End If
         End Try
 
-        If totalBytes <> contentLength Then
+        If contentLength >= 0 AndAlso totalBytes <> contentLength Then
             Try
                 vf.CleanContainer()
             Catch

@@ -53,4 +53,29 @@ Public Class DiskFileTests
             Return Nothing
         End Function
     End Class
+
+    <Fact>
+    Public Sub AFileSentWithoutALengthIsDownloadedWhole()
+        Dim url As String = "http://127.0.0.1:" & FtpsServer.FreePort() & "/"
+        Dim listener As New System.Net.HttpListener()
+        listener.Prefixes.Add(url)
+        listener.Start()
+        Try
+            ' The answer comes in chunks, with no Content-Length.
+            listener.BeginGetContext(Sub(result)
+                                         Dim response As System.Net.HttpListenerResponse = listener.EndGetContext(result).Response
+                                         response.SendChunked = True
+                                         Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes("sent in chunks")
+                                         response.OutputStream.Write(bytes, 0, bytes.Length)
+                                         response.Close()
+                                     End Sub, Nothing)
+            Dim factory As New WrappedDirectoryFactory()
+            Dim vaultFile As New DiskFile("Main", FileId, "b.txt", Nothing, factory.GetInstance(_root), factory, New FileStreamFactory(), New TreeSettings())
+            Dim utils As New UtilsImplementation()
+            utils.DownloadFile(New Uri(url), vaultFile, Nothing, Nothing)
+            Assert.Equal("sent in chunks", File.ReadAllText(Path.Combine(_root, "Main", "0", "12", FileId.Substring(3), "b.txt")))
+        Finally
+            listener.Close()
+        End Try
+    End Sub
 End Class

@@ -223,4 +223,12 @@ Public Class TransformUrlTests
         Assert.Equal("http://vault.local:8080/a http://front.local:81/b", New UtilsImplementation().TransformUrl(
             "$[http_prefix_server]$[http_host_server]$[http_port_server]/a $[http_prefix_client]$[http_host_client]$[http_port_client]/b", variables))
     End Sub
+
+    <Fact>
+    Public Sub AClientOnHttpsGetsTheHttpsPrefix()
+        Dim variables As New System.Collections.Specialized.NameValueCollection() From {
+            {"SERVER_NAME", "vault.local"}, {"SERVER_PORT", "8080"}, {"SERVER_PORT_SECURE", "0"}, {"HTTP_HOST", "front.local:444"},
+            {"HTTPS", "on"}, {"URL", "/Vault/x.aspx"}, {"SCRIPT_NAME", "/Vault/x.aspx"}}
+        Assert.Equal("https://front.local:444/b", New UtilsImplementation().TransformUrl("$[http_prefix_client]$[http_host_client]$[http_port_client]/b", variables))
+    End Sub
 End Class
