@@ -30,6 +30,7 @@ namespace Aras.Utils
                 if (wexc.Response != null)
                 {
                     message += ((HttpWebResponse)wexc.Response).StatusDescription;
+                    wexc.Response.Close();
                 }
                 else
                 {
@@ -38,21 +39,28 @@ namespace Aras.Utils
                 throw new WebException(message, wexc); // don't hide exception; but let it bubble up.
             }
             
-            Stream responseStream = objResponse.GetResponseStream();
-            response.Clear();
-            int iContentLength = Convert.ToInt32(objResponse.Headers.Get("Content-Length"), CultureInfo.InvariantCulture);
-            response.AddHeader("Content-Length", iContentLength.ToString(CultureInfo.InvariantCulture));
-            const int chunkSize = 8192;
-            var chunk = new byte[chunkSize];
-            while (true)
+            try
             {
-                int bytesRead = responseStream.Read(chunk, 0, chunkSize);
-                if (bytesRead == 0)
-                    break;
+                Stream responseStream = objResponse.GetResponseStream();
+                response.Clear();
+                // A response without a length (such as a chunked one) is passed on without one.
+                if (objResponse.ContentLength >= 0)
+                    response.AddHeader("Content-Length", objResponse.ContentLength.ToString(CultureInfo.InvariantCulture));
+                const int chunkSize = 8192;
+                var chunk = new byte[chunkSize];
+                while (true)
+                {
+                    int bytesRead = responseStream.Read(chunk, 0, chunkSize);
+                    if (bytesRead == 0)
+                        break;
 
-                response.OutputStream.Write(chunk, 0, bytesRead);
+                    response.OutputStream.Write(chunk, 0, bytesRead);
+                }
             }
-            objResponse.Close();
+            finally
+            {
+                objResponse.Close();
+            }
         }
     }
 }

@@ -40,6 +40,7 @@ namespace Aras.Utils
                 {
                     //If a response is received, then it carries the error status
                     String status = ((HttpWebResponse)wExc.Response).StatusDescription;
+                    wExc.Response.Close();
                     throw new WebException(status, wExc);
                 }
                 throw;
