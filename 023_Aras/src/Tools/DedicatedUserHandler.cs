@@ -3,6 +3,7 @@ using System.Collections;
 using System.Diagnostics.CodeAnalysis;
 using System.Net;
 using System.Web;
+using System.Web.Configuration;
 using System.Xml;
 using Aras.Net;
 using Aras.Server.Core;
@@ -66,6 +67,14 @@ namespace Aras.Tools
                 {
                     sppage.ProcessRequest(HttpContext.Current);
                     Credentials = sppage.GetDedicatedUserCredentials();
+                }
+                // The dedicated user's credentials go only to the document library that the
+                // DedicatedUserUrl setting names, compared as GetSite compares site addresses.
+                string dedicatedUserUrl = WebConfigurationManager.AppSettings["DedicatedUserUrl"];
+                if (dedicatedUserUrl == null || SPConnector.EscapeUrl(URL).ToUpperInvariant() != SPConnector.EscapeUrl(dedicatedUserUrl).ToUpperInvariant())
+                {
+                    SetResponseErrorMessage("The dedicated user can't be used for '" + URL + "'.");
+                    return false;
                 }
                 return true;
             }
