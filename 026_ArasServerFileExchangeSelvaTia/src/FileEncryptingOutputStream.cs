@@ -128,7 +128,7 @@ namespace Aras.Server.FileExchange.SelvaTia
 
                     if (publicKeyDataLength < 128)
                     {
-                        bytesInSymmetricKeyData = 4;
+                        bytesInSymmetricKeyData = Math.Min(bytesInSymmetricKeyData, (short)16);
 
                         if ((forwardedSessionKey != null) && (bytesInSymmetricKeyData != bytesInForwardedSessionKey))
                         {

@@ -31,12 +31,12 @@ namespace Aras.Server.FileExchange.SelvaTia.Tests
             return path;
         }
 
-        private string Encrypt(byte[] content)
+        private string Encrypt(byte[] content, LorreroKeys receiver = null)
         {
             string plain = Path.Combine(_dir, "plain.bin"), sealedFile = Path.Combine(_dir, "sealed.bin");
             File.WriteAllBytes(plain, content);
             FileEncryptionAndDecryption.FileEncryptOrDecrypt(Config("send.xml", "Encryption",
-                "<SENDERPRIVATEKEY>" + Sender.PrivateHex + "</SENDERPRIVATEKEY>", "<PUBLICKEY>" + Receiver.PublicHex + "</PUBLICKEY>", plain, sealedFile));
+                "<SENDERPRIVATEKEY>" + Sender.PrivateHex + "</SENDERPRIVATEKEY>", "<PUBLICKEY>" + (receiver ?? Receiver).PublicHex + "</PUBLICKEY>", plain, sealedFile));
             return sealedFile;
         }
 
@@ -57,6 +57,19 @@ namespace Aras.Server.FileExchange.SelvaTia.Tests
             FileEncryptionAndDecryption.FileEncryptOrDecrypt(DecryptConfig(sealedFile, Receiver.PrivateHex));
 
             Assert.Equal(content, File.ReadAllBytes(Path.Combine(_dir, "back.bin")));
+        }
+
+        [Fact]
+        public void AReceiverKeyUnder1024BitsStillGetsA16ByteSessionKey()
+        {
+            var small = new LorreroKeys("42", 512);
+            string sealedFile = Encrypt(new byte[] { 1, 2, 3, 4, 5 }, small);
+            byte[] bytes = File.ReadAllBytes(sealedFile);
+            // Header 52, one destination of 24 plus its 64-byte envelope, then the marker and the key size.
+            Assert.Equal(16, bytes[140 + 2] << 8 | bytes[140 + 3]);
+
+            FileEncryptionAndDecryption.FileEncryptOrDecrypt(DecryptConfig(sealedFile, small.PrivateHex));
+            Assert.Equal(new byte[] { 1, 2, 3, 4, 5 }, File.ReadAllBytes(Path.Combine(_dir, "back.bin")));
         }
 
         [Fact]

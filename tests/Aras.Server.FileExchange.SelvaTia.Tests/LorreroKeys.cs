@@ -8,16 +8,16 @@ using Org.BouncyCastle.X509;
 
 namespace Tests.FileExchange
 {
-    /// <summary>A 1024-bit RSA pair in the key format that the encryption code reads, as hex text.</summary>
+    /// <summary>An RSA pair (1024 bits unless given) in the key format that the encryption code reads, as hex text.</summary>
     internal sealed class LorreroKeys
     {
         internal string PublicHex;
         internal string PrivateHex;
 
-        internal LorreroKeys(string keyId)
+        internal LorreroKeys(string keyId, int bits = 1024)
         {
             var generator = new RsaKeyPairGenerator();
-            generator.Init(new KeyGenerationParameters(new SecureRandom(), 1024));
+            generator.Init(new KeyGenerationParameters(new SecureRandom(), bits));
             AsymmetricCipherKeyPair pair = generator.GenerateKeyPair();
             PublicHex = Wrap(SubjectPublicKeyInfoFactory.CreateSubjectPublicKeyInfo(pair.Public).GetDerEncoded(), keyId);
             PrivateHex = Wrap(PrivateKeyInfoFactory.CreatePrivateKeyInfo(pair.Private).GetDerEncoded(), keyId);
