@@ -47,6 +47,13 @@ namespace Aras.Client.HttpHandlers.Tests
         }
 
         [Fact]
+        public void LocalizationDataKeepsQuotedWordsOfADatePattern()
+        {
+            var r = Site.Send("/Client/LocalizationDataFormatHandler.ashx?type=Date&locale=lv-lv");
+            Assert.Contains("\"dateFormat-long\":\"EEEE, yyyy. 'gada' d. MMMM\"", r.Body);
+        }
+
+        [Fact]
         public void LocalizationDataRefusesAnUnknownType()
         {
             Assert.Equal(500, Site.Send("/Client/LocalizationDataFormatHandler.ashx?type=Plural&locale=ru-ru").Status);

@@ -519,13 +519,17 @@ namespace Aras.Client.HttpHandlers.MetaDataInfo
         {
             // With the default comparer the reverse order is z, tt, t, K, g, f, dddd, ddd. Because
             // "z" is handled before "K", the "z" in the "vz" output of K is not turned into "Z"
-            // again. Plain string replacement also rewrites these letters inside quoted literal
-            // text.
-            foreach (KeyValuePair<string, string> formatChar in FormatCharMappingStorage.Reverse())
+            // again. Both pattern forms quote literal text in single quotes, so only the parts
+            // outside the quotes (the even ones after splitting) are rewritten.
+            string[] parts = format.Split('\'');
+            for (int i = 0; i < parts.Length; i += 2)
             {
-                format = format.Replace(formatChar.Key, formatChar.Value);
+                foreach (KeyValuePair<string, string> formatChar in FormatCharMappingStorage.Reverse())
+                {
+                    parts[i] = parts[i].Replace(formatChar.Key, formatChar.Value);
+                }
             }
-            return format;
+            return string.Join("'", parts);
         }
 
         //Ordering of the keys is very important. Do not change this without strong need to.
