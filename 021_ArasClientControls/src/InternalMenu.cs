@@ -312,7 +312,7 @@ namespace Aras.Client.Controls {
         for (int step = 0; step < ContextMenu.MenuItems.Count; step++) {
           IMenuElement me = ContextMenu.MenuItems[step] as IMenuElement;
           // Every IMenuElement subitem must have a non-null id. Subitems that do not implement
-          // IMenuElement, such as a plain ToolStripSeparator added by AddSeparatorItem, are skipped.
+          // IMenuElement are skipped.
           if (me == null) {
             continue;
           }
@@ -548,12 +548,12 @@ namespace Aras.Client.Controls {
         }
 
         if (position < 0) {
-          // Separators get no id and no manager registration, so FindItem and lookups by id cannot
-          // reach them.
-          MenuItems.Add(new ToolStripSeparator());
+          // Separators get no manager registration, so lookups by id through MainMenu cannot reach
+          // them.
+          MenuItems.Add(new MenuSeparator(parent, this));
         }
         else {
-          MenuItems.Insert(position, new ToolStripSeparator());
+          MenuItems.Insert(position, new MenuSeparator(parent, this));
         }
       } catch (Exception exception) {
  	      UnhandledErrorHandler.HandleException(exception);

@@ -67,6 +67,17 @@ namespace Aras.Client.Controls.Tests
         }
 
         [Fact]
+        public void ASeparatorOfAMenuIsReturnedByItsIndex()
+        {
+            WithMenu(menu =>
+            {
+                IMenuContainerComIncoming file = (IMenuContainerComIncoming)menu.FindMenu("file");
+                Assert.IsType<MenuSeparator>(file.GetItemAt(1));
+                Assert.Equal("file", file.GetItemAt(1).GetParentItem().GetId());
+            });
+        }
+
+        [Fact]
         public void ClicksReachTheHostAsSelectAndCheck()
         {
             WithMenu(menu =>
