@@ -24,6 +24,12 @@ namespace Aras.Client.Controls
             fontBackup = font;
         }
 
+        /// <summary>A copy that changes apart from this one.</summary>
+        internal ItemProperties Copy()
+        {
+            return (ItemProperties)MemberwiseClone();
+        }
+
         /// <summary>
         /// Reads "#rrggbb", "rrggbb" or a colour name; anything else gives the default.
         /// </summary>

@@ -669,8 +669,8 @@ namespace Aras.Client.Controls
     }
 
     /// <summary>
-    /// The link style and item properties come from the structure's defaults. New ItemProperties
-    /// are created only when no default exists.
+    /// The link style and item properties come from the structure's defaults; each item gets its
+    /// own copy of the default ItemProperties, as its colour and font change alone.
     /// </summary>
     public StructureItem(Structure structure, string label)
     {
@@ -679,7 +679,7 @@ namespace Aras.Client.Controls
       this.label = label;
       this.link = structure.def_link;
       if (structure.def_itemproperties != null)
-        properties = structure.def_itemproperties;
+        properties = structure.def_itemproperties.Copy();
       else
         properties = new ItemProperties();
     }
