@@ -57,6 +57,16 @@ namespace Aras.Client.Controls.Tests
         }
 
         [Fact]
+        public void AFileAddressListedTwiceForDownloadIsRefused()
+        {
+            WithVault(vault =>
+            {
+                Assert.True(vault.AddFileToDownloadList("http://127.0.0.1/a.txt", "a.txt"));
+                Assert.False(vault.AddFileToDownloadList("http://127.0.0.1/a.txt", "b.txt"));
+            });
+        }
+
+        [Fact]
         public void ListedFilesArePostedWithThePagesHeadersAndCookies()
         {
             string first = LocalFile("a.txt", "first file");

@@ -965,7 +965,7 @@ namespace Aras.Client.Controls
 			{
 				if(!(String.IsNullOrEmpty(fileUrl) || String.IsNullOrEmpty(displayName)))
 				{
-					if (!downloadFileList.ContainsValue(fileUrl))
+					if (!downloadFileList.ContainsKey(fileUrl))
 					{
 						downloadFileList.Add(fileUrl, displayName);
 						return true;
@@ -1336,6 +1336,7 @@ namespace Aras.Client.Controls
 					throw new ArgumentException("Please supply a document url.");
 				}
 
+				HttpWebResponse response = null;
 				System.IO.Stream responseStream = null;
 				System.IO.BinaryReader binaryReader = null;
 				System.IO.BinaryWriter binaryWriter = null;
@@ -1353,7 +1354,7 @@ namespace Aras.Client.Controls
                     cookieContainerProvider = CookieContainerProviderFactory.GetContextBasedCookieContainerProvider(requestedUri);
 
                     HttpWebRequest request = (HttpWebRequest)ApplicationRequestProvider.Instance.GetWebRequest(requestedUri, cookieContainerProvider);
-					HttpWebResponse response = (HttpWebResponse)request.GetResponse();
+					response = (HttpWebResponse)request.GetResponse();
 
                     if (localFileInfo.Exists == false || localFileInfo.Length != response.ContentLength || localFileInfo.LastWriteTime != response.LastModified)
                     {
@@ -1406,6 +1407,17 @@ namespace Aras.Client.Controls
 				catch (Exception ex)
 				{
 					System.Windows.Forms.MessageBox.Show(ex.Message);
+				}
+				finally
+				{
+					if (binaryReader != null)
+					{
+						binaryReader.Close();
+					}
+					if (response != null)
+					{
+						response.Close();
+					}
 				}
 			}
 			catch (Exception ex)
