@@ -63,11 +63,6 @@ namespace Aras.Tools
 
             if (Request.Headers["SP-User"] == null)
             {
-                using (SPHttpHandler sppage = new SPHttpHandler())
-                {
-                    sppage.ProcessRequest(HttpContext.Current);
-                    Credentials = sppage.GetDedicatedUserCredentials();
-                }
                 // The dedicated user's credentials go only to the document library that the
                 // DedicatedUserUrl setting names, compared as GetSite compares site addresses.
                 string dedicatedUserUrl = WebConfigurationManager.AppSettings["DedicatedUserUrl"];
@@ -75,6 +70,11 @@ namespace Aras.Tools
                 {
                     SetResponseErrorMessage("The dedicated user can't be used for '" + URL + "'.");
                     return false;
+                }
+                using (SPHttpHandler sppage = new SPHttpHandler())
+                {
+                    sppage.ProcessRequest(HttpContext.Current);
+                    Credentials = sppage.GetDedicatedUserCredentials();
                 }
                 return true;
             }

@@ -1410,10 +1410,7 @@ namespace Aras.Client.Controls
 				}
 				finally
 				{
-					if (binaryReader != null)
-					{
-						binaryReader.Close();
-					}
+					// Closing the response closes its stream, which the reader reads.
 					if (response != null)
 					{
 						response.Close();
