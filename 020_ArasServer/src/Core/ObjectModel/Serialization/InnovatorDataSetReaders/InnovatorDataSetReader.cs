@@ -28,7 +28,7 @@ namespace Aras.Server.Core.ObjectModel.Serialization.InnovatorDataSetReaders
 
             foreach (GetItemProxy.SelectedColumnInfo currentColumnInfo in this._allColumnsInfo)
             {
-                // Columns with a sub-select list also get the SubSelect option.
+                // Columns with a sub-select list also get the SelectSubList option.
                 IPropertyDefinition current_definition = currentColumnInfo.Prop.GetPropertyDefinition(_cco, _options | (String.IsNullOrEmpty(currentColumnInfo.SubSelectList) ? 0 : DataSetReaderOptions.SelectSubList));
                 // Several columns can map to one property; only the first definition of a name is
                 // kept, compared case insensitively, since duplicates would make DefineProperty
